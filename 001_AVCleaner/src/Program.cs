@@ -1,0 +1,14 @@
+using System;
+using AskiaCommon;
+namespace AVCleaner
+{
+    class Program
+    {
+        static void Main()
+        {
+            // Load the context before Cleaner is built, since its constructor reads AppSettings.
+            AppContext.LoadDefaultContext("AVCleaner", false);
+            Cleaner.GetInstance().Clean();
+        }
+    }
+}

@@ -1,0 +1,27 @@
+Imports SyvonixCommon
+
+Public Class GradientSelection
+    Inherits System.Web.UI.Page
+    Protected m_MyTranslation As Translation = AppContext.GetTranslation
+    Protected AppHelper As WebAppHelper = WebAppHelper.GetInstance
+
+#Region " Web Form Designer Generated Code "
+
+    'This call is required by the Web Form Designer.
+    <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+
+    End Sub
+
+    Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
+        'CODEGEN: This method call is required by the Web Form Designer
+        'Do not modify it using the code editor.
+        InitializeComponent()
+    End Sub
+
+#End Region
+
+    Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        'Put user code to initialize the page here
+    End Sub
+
+End Class

@@ -1,0 +1,35 @@
+Public Class PlugInProperties
+    Inherits System.Web.UI.Page
+
+    Protected m_MyTranslation As SyvonixCommon.Translation = SyvonixCommon.AppContext.GetTranslation()
+    Protected m_nPlugInId As Integer = 0
+    Protected AppHelper As SyvonixCommon.WebAppHelper = SyvonixCommon.WebAppHelper.GetInstance()
+
+#Region " Web Form Designer Generated Code "
+
+    'This call is required by the Web Form Designer.
+    <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+
+    End Sub
+
+    'NOTE: The following placeholder declaration is required by the Web Form Designer.
+    'Do not delete or move it.
+    Private designerPlaceholderDeclaration As System.Object
+
+    Private Sub Page_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Init
+        'CODEGEN: This method call is required by the Web Form Designer
+        'Do not modify it using the code editor.
+        InitializeComponent()
+    End Sub
+
+#End Region
+
+    Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        m_nPlugInId = CInt(Request.Params("PlugId"))
+
+        MyBaseline.Title = m_MyTranslation("frmPlugInProperties")
+        MyBaseline.IconSrc = "../../../Styles/Images/Icon32x/PlugIn.png"
+    End Sub
+
+
+End Class

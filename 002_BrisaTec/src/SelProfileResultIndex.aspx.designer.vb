@@ -1,0 +1,24 @@
+Option Strict Off
+Option Explicit On
+
+
+Partial Public Class SelProfileResultIndex
+    
+    '''<summary>
+    '''form1 control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents form1 As Global.System.Web.UI.HtmlControls.HtmlForm
+    
+    '''<summary>
+    '''ResultsIndexCtrl control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents ResultsIndexCtrl As Global.BrisaTec.ResultsIndexControl
+End Class

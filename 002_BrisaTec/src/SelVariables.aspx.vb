@@ -1,0 +1,30 @@
+Public Class SelVariables
+    Inherits System.Web.UI.Page
+
+    Protected WithEvents Form1 As System.Web.UI.HtmlControls.HtmlForm
+
+    Protected m_MyTranslation As SyvonixCommon.Translation = SyvonixCommon.AppContext.GetTranslation()
+    Protected m_nLevelId As Integer = 1
+    Protected AppHelper As SyvonixCommon.WebAppHelper = SyvonixCommon.WebAppHelper.GetInstance
+
+#Region " Web Form Designer Generated Code "
+
+    'This call is required by the Web Form Designer.
+    <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+
+    End Sub
+    Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
+        'CODEGEN: This method call is required by the Web Form Designer
+        'Do not modify it using the code editor.
+        InitializeComponent()
+    End Sub
+
+#End Region
+
+    Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        Page.EnableViewState = False
+
+        If Request.Params("LevelId") <> "" Then m_nLevelId = CInt(Request.Params("LevelId"))
+
+    End Sub
+End Class

@@ -1,0 +1,50 @@
+Imports SyvonixCommon
+Imports System.Web
+Imports System.Web.UI
+Imports System.Web.UI.WebControls
+
+Imports SyvonixDAL
+Imports SyvonixExchange
+Imports SyvonixSurvey
+
+Public Class SurveyGenerationProgress
+    Inherits System.Web.UI.Page
+
+    Protected m_strSurveyName As String = String.Empty
+    Protected m_strXmlPath As String = String.Empty
+    Protected m_MyTranslation As Translation = AppContext.GetTranslation
+    Private AppSettings As AppSettings = AppSettings.GetInstance
+    Protected AppHelper As WebAppHelper = WebAppHelper.GetInstance()
+
+    Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
+        Dim mySurvey As ISurvey = SurveyFactory.GetSurvey(CInt(Request.Params("sId")))
+        m_strSurveyName = mySurvey.Name
+
+
+        Dim sResourcesFolder As String = AppSettings(AppSettings.eKey.SYVONIX_APP_PATH) & "SurveyResources\"
+        Dim sPath As String = sResourcesFolder & m_strSurveyName & "\State.xml"
+
+        If IsInsideFolder(sPath, sResourcesFolder) Then
+            DeleteFile(sPath, True)
+        End If
+        m_strXmlPath = "../../../" & AppContext.GetPathAsUrl(sPath)
+        Dim remote As IRemoteCall = RemoteFactory.GetRemoteCall(eRemoteService.AVDataGatherer)
+        Dim h As New HashList
+        h.Add("sryId", mySurvey.Id)
+        remote.Call("GenerateSurveyStructure", h)
+        csLog.Trace(csLog.eType.Infos, "Generate the structure of survey '" & m_strSurveyName & "'", "Generate the structure of survey '" & m_strSurveyName & "'", "SurveyGenerationProgress.aspx.vb")
+        TraceInReport(csReportEvent.eEventType.GenerateXmlOfSurvey, mySurvey.Id)
+    End Sub
+
+    Private Shared Function IsInsideFolder(ByVal strPath As String, ByVal strBaseFolder As String) As Boolean
+        Try
+            Dim strFullBase As String = System.IO.Path.GetFullPath(strBaseFolder)
+            If Not strFullBase.EndsWith(System.IO.Path.DirectorySeparatorChar.ToString()) Then
+                strFullBase &= System.IO.Path.DirectorySeparatorChar
+            End If
+            Return System.IO.Path.GetFullPath(strPath).StartsWith(strFullBase, StringComparison.OrdinalIgnoreCase)
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+End Class

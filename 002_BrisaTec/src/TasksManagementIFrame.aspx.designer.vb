@@ -1,0 +1,23 @@
+Option Strict On
+Option Explicit On
+
+Partial Public Class TasksManagementIFrame
+
+    '''<summary>
+    '''Form1 control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents Form1 As Global.System.Web.UI.HtmlControls.HtmlForm
+
+    '''<summary>
+    '''rptTasks control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents rptTasks As Global.System.Web.UI.WebControls.Repeater
+End Class

@@ -1,0 +1,82 @@
+Imports System.Collections.Generic
+
+Public Class csPlugInCollection
+    Inherits CollectionBase
+
+#Region "Init"
+    Public Enum eInitType
+        BySurvey
+        ByGroup
+    End Enum
+    Public Sub New()
+        Dim SQLQuery As String
+
+        SQLQuery = "Select PlugInId from AV_PlugIns where isDeleted=0 order by [Name]"
+
+        Init(SQLQuery)
+    End Sub
+    Public Sub New(InitType As eInitType, Id As Integer)
+        Dim SQLQuery As String
+
+        SQLQuery = ""
+        Select Case InitType
+            Case eInitType.BySurvey
+                SQLQuery = "Select PlugInId from AV_GroupSurveyPlugIn where SurveyId=" & Id
+            Case eInitType.ByGroup
+                ' Rows with GroupId 0 are returned for every group as well.
+                SQLQuery = "Select PlugInId from AV_GroupSurveyPlugIn where GroupId=" & Id & " Or GroupId=0"
+        End Select
+        Init(SQLQuery)
+    End Sub
+    Private Sub Init(SQLQuery As String)
+        Dim R As IDataReader
+
+        R = SyvonixDAL.QueryFactory.GetQuery.GetReader(SQLQuery)
+        ' With no reader, the collection stays empty.
+        If Not IsNothing(R) Then
+            While R.Read
+                ' Each row adds one item, so duplicate PlugInId rows appear twice.
+                List.Add(New csPlugIn(CType(R!PlugInId, Integer)))
+            End While
+            R.Close()
+        End If
+    End Sub
+#End Region
+#Region "Properties"
+    Default Public Property PlugIns(Index As Integer) As csPlugIn
+        Get
+            Return CType(Me.List(Index), csPlugIn)
+        End Get
+        Set(value As csPlugIn)
+            Me.List(Index) = value
+        End Set
+    End Property
+#End Region
+#Region "Methods"
+    Public Function ToXml() As String
+        Dim x As String
+        Dim i As Integer, p As csPlugIn, d As String
+
+        x = "<ROOT>" & vbCrLf
+        ' With no items, only an empty ROOT element is returned.
+        For i = 0 To Count - 1
+            p = PlugIns(i)
+            d = p.Description
+            ' Descriptions over 85 characters are cut to 82 plus "...", so a 100-character text
+            ' becomes exactly 85.
+            If d.Length > 85 Then d = d.Substring(0, 82) & "..."
+            ' A backslash-escaped quote becomes &quot; so it cannot close the d attribute.
+            d = csFormatting.JavaScriptEncode(d).Replace("\""", "&quot;")
+            x &= "<item id=""" & p.Id & """ c=""" & p.Name & """ t=""0"" isV=""" & _
+                IIf(p.isDisabled, "1", "0") & """ " _
+                & "d" _
+                & "=" & """" & d & """" _
+                & "/>" _
+                & vbCrLf
+            p = Nothing
+        Next
+        x &= "</ROOT>"
+        Return x
+    End Function
+#End Region
+End Class
