@@ -1,7 +1,7 @@
 using System;
 using System.Collections;
 using System.IO;
-using AskiaCommon;
+using SyvonixCommon;
 using BrisaTecCmn.AskiaCommon.TemporaryResourcesCollector;
 namespace AVCleaner
 {

@@ -1,5 +1,5 @@
 using System;
-using AskiaCommon;
+using SyvonixCommon;
 namespace AVCleaner
 {
     class Program

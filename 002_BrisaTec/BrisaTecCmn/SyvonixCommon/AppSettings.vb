@@ -1,0 +1,133 @@
+Imports System.Xml
+
+Namespace SyvonixCommon
+
+    ''' <summary>
+    ''' The settings shared by the web site, AVTasksManager and AVCleaner, read from one XML file
+    ''' (&lt;settings&gt;&lt;add key="..." value="..."/&gt;&lt;/settings&gt;). "{root}" in a value stands for the
+    ''' folder that holds the file.
+    ''' </summary>
+    Public Class AppSettings
+
+        Public Const SettingsFileName As String = "BrisaTec.settings.xml"
+        Public Const SettingsVariable As String = "BRISATEC_SETTINGS"
+
+        Public Enum eKey
+            ActivityTimeOut
+            AllowBinaryVersionChecking
+            AllowSyvonixTechSupport
+            APP_PATH
+            AppLogsDirectory
+            AppRelease
+            AppTasksDirectory
+            ASAP_UseDatabase
+            AutoStartAVS
+            AutoStartAVTasks
+            AV_RelativeBrowserPath
+            AV_RelativeWebSitePath
+            AV_RootPath
+            BackupDirectory
+            BASES_PATH
+            BasePath
+            BIN_PATH
+            CacheDelay
+            CHART_ENGINE
+            ChartEngine
+            ClientDirectory
+            ConnectionString
+            ConnexionTimeOut
+            csReportQueryString
+            CurrentVersionDate
+            DbFolder
+            DS_DATA_PATH
+            eDownloadCenterKey
+            eFAQUrl
+            email_version
+            eServerRootPath
+            eUserComment
+            eUserGuideUrl
+            GENERAL_UrlOfCompany
+            InstallDir
+            InstallRoot
+            IsUseBrisaTecReader
+            LatestVersionDate
+            LAUTH_AccountManagement
+            LAUTH_ActiveDirectory
+            LAUTH_FirstTimeLoginValidity
+            LicenceAlertDelay
+            LockDuration
+            LogDirectory
+            LogTimeToLive
+            MaxSessionTimeOut
+            NumberOfAttempts
+            PhysicalAppPath
+            ProductVersion
+            QuestionnairesFolder
+            ReportDb
+            SaveChart_EnableFLASH
+            Sender_Address
+            Sender_DisplayName
+            ServerPath
+            SmtpEnableSsl
+            SmtpPassword
+            SmtpPort
+            SmtpServer
+            SmtpUserName
+            surveyHaveCategory
+            SurveyDirectory
+            SYVONIX_APP_PATH
+            TracesDir
+            UploadDirectory
+        End Enum
+
+        Private Shared _instance As AppSettings
+        Private ReadOnly _values As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Private _filePath As String
+
+        Public Shared Function GetInstance() As AppSettings
+            If _instance Is Nothing Then
+                _instance = New AppSettings()
+                _instance.Reload()
+            End If
+            Return _instance
+        End Function
+
+        ''' <summary>The value of a key, "" when the file does not name it.</summary>
+        Default Public ReadOnly Property Item(ByVal key As eKey) As String
+            Get
+                Dim value As String = Nothing
+                If _values.TryGetValue(key.ToString(), value) Then Return value
+                Return ""
+            End Get
+        End Property
+
+        ''' <summary>The settings file: the file named by BRISATEC_SETTINGS, else the nearest
+        ''' BrisaTec.settings.xml in the program's folder or one of its parents.</summary>
+        Public Shared Function FindSettingsFile() As String
+            Dim named As String = Environment.GetEnvironmentVariable(SettingsVariable)
+            If Not String.IsNullOrEmpty(named) Then Return named
+            Dim folder As DirectoryInfo = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+            While folder IsNot Nothing
+                Dim candidate As String = System.IO.Path.Combine(folder.FullName, SettingsFileName)
+                If File.Exists(candidate) Then Return candidate
+                folder = folder.Parent
+            End While
+            Return Nothing
+        End Function
+
+        ''' <summary>Reads the settings file again.</summary>
+        Public Sub Reload()
+            _values.Clear()
+            _filePath = FindSettingsFile()
+            If _filePath Is Nothing OrElse Not File.Exists(_filePath) Then Return
+            Dim root As String = System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(_filePath))
+            Dim doc As New XmlDocument()
+            doc.Load(_filePath)
+            For Each node As XmlElement In doc.SelectNodes("/settings/add")
+                _values(node.GetAttribute("key")) = node.GetAttribute("value").Replace("{root}", root)
+            Next
+        End Sub
+
+    End Class
+
+End Namespace
