@@ -113,7 +113,7 @@ Public Class [Global]
     End Sub
 
     Sub Application_BeginRequest(sender As Object, e As EventArgs) Handles Me.BeginRequest
-        Dim strFile As String = Request.PhysicalPath.ToLowerInvariant()
+        Dim strFile As String = Request.PhysicalPath.ToLowerInvariant().Replace("/", "\")
 
         ' Matched on the lowercased physical path with Windows separators. The administration
         ' folder needs a signed-in user holding the Administration right. Anything else gets 403

@@ -95,11 +95,23 @@ Namespace SyvonixCommon
         ''' <summary>The value of a key, "" when the file does not name it.</summary>
         Default Public ReadOnly Property Item(ByVal key As eKey) As String
             Get
-                Dim value As String = Nothing
-                If _values.TryGetValue(key.ToString(), value) Then Return value
-                Return ""
+                Return GetValue(key.ToString())
             End Get
         End Property
+
+        ''' <summary>A value that no eKey names (e.g. the port of a remote service), "" when absent.</summary>
+        Public Function GetValue(ByVal name As String) As String
+            Dim value As String = Nothing
+            If _values.TryGetValue(name, value) Then Return value
+            Return ""
+        End Function
+
+        ''' <summary>The path of the settings file, "" when there is none.</summary>
+        Public Shared Function GetSyvonixConfigPath() As String
+            Dim path As String = FindSettingsFile()
+            If path Is Nothing OrElse Not File.Exists(path) Then Return ""
+            Return path
+        End Function
 
         ''' <summary>The settings file: the file named by BRISATEC_SETTINGS, else the nearest
         ''' BrisaTec.settings.xml in the program's folder or one of its parents.</summary>

@@ -60,9 +60,9 @@ Namespace SyvonixDAL
 
         ''' <summary>The rows of a SELECT, read at once so the connection is free again; whole numbers come as
         ''' Integer and reals as Double, as from Access. Nothing on error (see LastException).</summary>
-        Public Function GetReader(ByVal sql As String) As IDataReader
+        Public Function GetReader(ByVal sql As String, ByVal ParamArray parameters() As Object) As IDataReader
             Try
-                Using cn As SqliteConnection = Open(), cmd As New SqliteCommand(Adapt(sql), cn), dr As IDataReader = cmd.ExecuteReader()
+                Using cn As SqliteConnection = Open(), cmd As SqliteCommand = Command(sql, cn, parameters), dr As IDataReader = cmd.ExecuteReader()
                     Dim t As New DataTable()
                     For i As Integer = 0 To dr.FieldCount - 1
                         t.Columns.Add(If(t.Columns.Contains(dr.GetName(i)), dr.GetName(i) & i, dr.GetName(i)), GetType(Object))
@@ -86,6 +86,27 @@ Namespace SyvonixDAL
 
         Public Function Execute(ByVal sql As String) As Boolean
             Return Execute(sql, 0, Nothing, Nothing)
+        End Function
+
+        ''' <summary>Runs a statement whose "?" marks take the values in order.</summary>
+        Public Function Execute(ByVal sql As String, ByVal ParamArray values() As Object) As Boolean
+            Try
+                Using cn As SqliteConnection = Open(), cmd As SqliteCommand = Command(sql, cn, values)
+                    cmd.ExecuteNonQuery()
+                End Using
+                Return True
+            Catch ex As Exception
+                _lastException = ex
+                Return False
+            End Try
+        End Function
+
+        Private Shared Function Command(ByVal sql As String, ByVal cn As SqliteConnection, ByVal values() As Object) As SqliteCommand
+            Dim cmd As New SqliteCommand(Adapt(sql), cn)
+            For Each value As Object In values
+                cmd.Parameters.Add(New SqliteParameter() With {.Value = value})
+            Next
+            Return cmd
         End Function
 
         ''' <summary>Runs an INSERT and gives the new row's key in newId.</summary>

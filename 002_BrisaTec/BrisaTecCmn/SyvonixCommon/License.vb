@@ -1,0 +1,30 @@
+Namespace SyvonixCommon
+
+    Public Enum eLicenceState
+        eNotValid = 0
+        eDemo = 1
+        eValid = 2
+        eValide = eValid
+    End Enum
+
+    Public Interface ILicense
+        Function GetState() As eLicenceState
+    End Interface
+
+    ''' <summary>The licence. No licence key exists here: the licence is not valid and allows nothing.</summary>
+    Public Class LicenseFactory
+
+        Private Class License
+            Implements ILicense
+            Public Function GetState() As eLicenceState Implements ILicense.GetState
+                Return eLicenceState.eNotValid
+            End Function
+        End Class
+
+        Public Shared Function GetLicense() As ILicense
+            Return New License()
+        End Function
+
+    End Class
+
+End Namespace

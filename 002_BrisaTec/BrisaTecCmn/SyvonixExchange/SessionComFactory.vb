@@ -1,0 +1,74 @@
+Imports Syvonix.Common
+Imports SyvonixCommon
+Imports SyvonixUsers
+
+Namespace SyvonixExchange
+
+    ''' <summary>
+    ''' The session service, in the site's process: it checks logins, locks an account for
+    ''' LockDuration minutes after NumberOfAttempts wrong passwords, and keeps sessions active.
+    ''' </summary>
+    Public Class SessionComFactory
+
+        Private Shared ReadOnly _failures As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
+        Private Shared ReadOnly _lockedUntil As New Dictionary(Of String, Date)(StringComparer.OrdinalIgnoreCase)
+
+        Private Class SessionCom
+            Implements ISessionCom
+
+            Private _exceptionNumber As Errors.eErrorCode = Errors.eErrorCode.None
+
+            Public ReadOnly Property ExceptionNumber As Errors.eErrorCode Implements ISessionCom.ExceptionNumber
+                Get
+                    Return _exceptionNumber
+                End Get
+            End Property
+
+            Public Function CanConnectUser(ByVal login As String, ByVal password As String) As Boolean Implements ISessionCom.CanConnectUser
+                login = login & ""
+                SyncLock _failures
+                    Dim lockedUntil As Date
+                    If _lockedUntil.TryGetValue(login, lockedUntil) AndAlso lockedUntil > Date.Now Then
+                        _exceptionNumber = Errors.eErrorCode.Role_UserLocked
+                        Return False
+                    End If
+                    Dim user As New User(User.FindByLogin(login))
+                    If user.Id = 0 Then
+                        _exceptionNumber = Errors.eErrorCode.Role_UnknownUser
+                        Return False
+                    End If
+                    If Not user.CheckPassword(password & "") Then
+                        Dim settings As AppSettings = AppSettings.GetInstance()
+                        Dim count As Integer = If(_failures.ContainsKey(login), _failures(login), 0) + 1
+                        _failures(login) = count
+                        Dim attempts As Integer = Converter.ToInt(settings(AppSettings.eKey.NumberOfAttempts))
+                        If attempts > 0 AndAlso count >= attempts Then
+                            _lockedUntil(login) = Date.Now.AddMinutes(Converter.ToDouble(settings(AppSettings.eKey.LockDuration)))
+                            _failures.Remove(login)
+                        End If
+                        _exceptionNumber = Errors.eErrorCode.Role_BadPassword
+                        Return False
+                    End If
+                    _failures.Remove(login)
+                    _exceptionNumber = Errors.eErrorCode.None
+                    Return True
+                End SyncLock
+            End Function
+
+            Public Sub RemoveSession(ByVal sessionId As String) Implements ISessionCom.RemoveSession
+                AppContext.RemoveSession(sessionId)
+            End Sub
+
+            Public Sub SetActivity(ByVal sessionId As String) Implements ISessionCom.SetActivity
+                Dim session As AppContext.UserSession = AppContext.FindSession(sessionId)
+                If session IsNot Nothing Then session.LastActivity = Date.Now
+            End Sub
+        End Class
+
+        Public Shared Function GetClientSession() As ISessionCom
+            Return New SessionCom()
+        End Function
+
+    End Class
+
+End Namespace

@@ -1,0 +1,9 @@
+Namespace SyvonixUsers
+
+    ''' <summary>One item of a right profile: whether it is shown and its access level.</summary>
+    Public Class RightItem
+        Public Property Visible As Boolean
+        Public Property Level As Right.eLevel
+    End Class
+
+End Namespace

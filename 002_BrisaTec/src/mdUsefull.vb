@@ -1,0 +1,32 @@
+Imports System.Globalization
+
+''' <summary>Helpers shared by the site's pages.</summary>
+Public Module mdUsefull
+
+    Public Function isFileExists(ByVal path As String) As Boolean
+        Return Not String.IsNullOrEmpty(path) AndAlso IO.File.Exists(path)
+    End Function
+
+    Public Function HtmlEncode(ByVal text As String) As String
+        Return HttpUtility.HtmlEncode(text & "")
+    End Function
+
+    ''' <summary>True for True, a non-zero number, "true" and "-1"; False for anything else.</summary>
+    Public Function GetBoolean(ByVal value As Object) As Boolean
+        Try
+            Return SyvonixCommon.Converter.ToBoolean(value)
+        Catch ex As FormatException
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>A date given as an OLE Automation number or as dd/MM/yyyy text, written in format; "" when it is no date.</summary>
+    Public Function TransformDateToString(ByVal value As Object, ByVal format As String) As String
+        Dim text As String = (value & "").Trim()
+        Dim oaDate As Double, result As Date
+        If Double.TryParse(text, NumberStyles.Float, CultureInfo.InvariantCulture, oaDate) Then Return Date.FromOADate(oaDate).ToString(format)
+        If Date.TryParseExact(text, New String() {"dd/MM/yyyy HH:mm:ss", "dd/MM/yyyy"}, CultureInfo.InvariantCulture, DateTimeStyles.None, result) Then Return result.ToString(format)
+        Return ""
+    End Function
+
+End Module
