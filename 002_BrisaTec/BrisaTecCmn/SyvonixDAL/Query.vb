@@ -45,8 +45,10 @@ Namespace SyvonixDAL
             Return If(value, "-1", "0")
         End Function
 
-        ''' <summary>The statement in SQLite's dialect: "SELECT TOP n ..." becomes "SELECT ... LIMIT n".</summary>
-        Public Shared Function Adapt(ByVal sql As String) As String
+        ''' <summary>The statement in SQLite's dialect: "SELECT TOP n ..." becomes "SELECT ... LIMIT n",
+        ''' "DELETE * FROM" becomes "DELETE FROM".</summary>
+        Private Shared Function Adapt(ByVal sql As String) As String
+            sql = Regex.Replace(sql, "^(\s*DELETE)\s+\*\s+(FROM)", "$1 $2", RegexOptions.IgnoreCase)
             Dim m As Match = Regex.Match(sql, "^(\s*SELECT\s+)TOP\s+(\d+)\s+(.*?)\s*;?\s*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             If m.Success Then Return m.Groups(1).Value & m.Groups(3).Value & " LIMIT " & m.Groups(2).Value
             Return sql
