@@ -3,7 +3,7 @@ Imports SyvonixDAL
 
 Namespace SyvonixUsers
 
-    ''' <summary>A right profile (AV_Rights) and its items (AV_RightItems) by category.</summary>
+    ''' <summary>A right profile of AV_Rights: its Definition XML holds the items of each category.</summary>
     Public Class Right
 
         Public Enum eLevel
@@ -13,6 +13,7 @@ Namespace SyvonixUsers
             OwnerGroup = 2
             OwnerCompany = 3
             FullAccess = 4
+            Modify = 4
         End Enum
 
         Private ReadOnly _id As Integer
@@ -22,21 +23,26 @@ Namespace SyvonixUsers
 
         Public Sub New(ByVal rightId As Integer)
             _id = rightId
-            Dim reader As IDataReader = QueryFactory.GetQuery().GetReader("SELECT Category, ItemName, Visible, [Level] FROM AV_RightItems WHERE RightId=?", rightId)
+            Dim reader As IDataReader = QueryFactory.GetQuery().GetReader("SELECT Definition FROM AV_Rights WHERE RightId=?", rightId)
             If reader Is Nothing Then Return
-            While reader.Read()
-                Dim category As RightItemCollection = Nothing
-                Select Case reader("Category") & ""
-                    Case "Administration" : category = Administration
-                    Case "Analyse" : category = Analyse
-                    Case "Authentication" : category = Authentication
-                End Select
-                If category IsNot Nothing Then
-                    category.Add(reader("ItemName") & "", New RightItem With {.Visible = Converter.ToBoolean(reader("Visible")),
-                        .Level = CType(Converter.ToInt(reader("Level")), eLevel)})
-                End If
-            End While
+            Dim definition As String = If(reader.Read(), reader("Definition") & "", "")
             reader.Close()
+            If definition = "" Then Return
+            Dim doc As New Xml.XmlDocument()
+            doc.LoadXml(definition)
+            For Each category As Xml.XmlElement In doc.DocumentElement.ChildNodes.OfType(Of Xml.XmlElement)()
+                Dim items As RightItemCollection = Nothing
+                Select Case category.Name
+                    Case "Administration" : items = Administration
+                    Case "Analyse" : items = Analyse
+                    Case "Authentication" : items = Authentication
+                End Select
+                If items Is Nothing Then Continue For
+                For Each item As Xml.XmlElement In category.GetElementsByTagName("Item")
+                    items.Add(item.GetAttribute("Name"), New RightItem With {.Visible = Converter.ToBoolean(item.GetAttribute("Visible")),
+                        .Level = CType(Converter.ToInt(item.GetAttribute("Level")), eLevel)})
+                Next
+            Next
         End Sub
 
         Public ReadOnly Property Id As Integer

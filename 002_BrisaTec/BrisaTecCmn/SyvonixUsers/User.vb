@@ -23,7 +23,7 @@ Namespace SyvonixUsers
             If reader.Read() Then
                 _Id = userId
                 Name = reader("UserName") & ""
-                Email = reader("UserEmail") & ""
+                Email = reader("Email") & ""
                 Login = reader("UserLogin") & ""
                 LanguageId = Converter.ToInt(reader("LanguageId"))
                 _RightId = Converter.ToInt(reader("RightId"))

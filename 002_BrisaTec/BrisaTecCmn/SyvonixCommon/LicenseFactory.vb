@@ -1,16 +1,5 @@
 Namespace SyvonixCommon
 
-    Public Enum eLicenceState
-        eNotValid = 0
-        eDemo = 1
-        eValid = 2
-        eValide = eValid
-    End Enum
-
-    Public Interface ILicense
-        Function GetState() As eLicenceState
-    End Interface
-
     ''' <summary>The licence. No licence key exists here: the licence is not valid and allows nothing.</summary>
     Public Class LicenseFactory
 

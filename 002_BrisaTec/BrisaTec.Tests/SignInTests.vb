@@ -1,0 +1,58 @@
+Imports System.Web
+Imports SyvonixCommon
+Imports SyvonixUsers
+
+''' <summary>Sign-in through UserConnection and the session service, as Authentificate.aspx runs it (the cookies and the redirect are tried against the running site).</summary>
+Public Class SignInTests
+
+    Private Shared ReadOnly Folder As String = TestDatabase.Folder
+
+    Private Shared Function NewConnection() As UserConnection
+        Return New UserConnection("Pages/MainMenu.aspx", AppContext.GetTranslation(eLanguageId.eng_uk), "")
+    End Function
+
+    <Fact>
+    Public Sub AdministratorIsAcceptedAndHisSessionHoldsHisRight()
+        Assert.True(SyvonixExchange.SessionComFactory.GetClientSession().CanConnectUser("admin", "admin"))
+        Dim session As AppContext.UserSession = AppContext.CreateSession(New User(User.FindByLogin("admin")))
+        Assert.Equal("admin", AppContext.FindSession(session.Id).User.Login)
+        Assert.True(AppContext.FindSession(session.ConnectionKey, True).Right.Administration("Administration").Visible)
+        AppContext.RemoveSession(session.Id)
+        Assert.Null(AppContext.FindSession(session.Id))
+    End Sub
+
+    <Fact>
+    Public Sub WrongPasswordOrUnknownLoginIsRefused()
+        Dim connection As UserConnection = NewConnection()
+        Assert.False(connection.Connect("admin", "wrong", False))
+        Assert.Equal("Unknown login or wrong password", connection.LastException.Message)
+        Assert.False(connection.Connect("nobody", "admin", False))
+        Assert.Null(HttpContext.Current)
+    End Sub
+
+    <Fact>
+    Public Sub WithoutSessionNobodyIsSignedIn()
+        Assert.Null(AppContext.GetUser())
+        Assert.Null(AppContext.GetRight())
+        Assert.Equal("", AppContext.GetSessionId())
+    End Sub
+
+    <Fact>
+    Public Sub AccountLocksAfterTooManyWrongPasswords()
+        QueryFactory.GetQuery().Execute("INSERT INTO AV_Users (UserName, UserLogin, UserPassword, RightId, GroupId) VALUES ('Lock', 'lock', ?, 1, 1)", "21232F297A57A5A743894A0E4A801FC3")
+        Dim session As SyvonixExchange.ISessionCom = SyvonixExchange.SessionComFactory.GetClientSession()
+        For i As Integer = 1 To 3
+            Assert.False(session.CanConnectUser("lock", "wrong"))
+            Assert.Equal(Syvonix.Common.Errors.eErrorCode.Role_BadPassword, session.ExceptionNumber)
+        Next
+        Assert.False(session.CanConnectUser("lock", "admin"))
+        Assert.Equal(Syvonix.Common.Errors.eErrorCode.Role_UserLocked, session.ExceptionNumber)
+    End Sub
+
+    <Fact>
+    Public Sub TranslationFallsBackToEnglish()
+        Assert.Equal("Unknown login or wrong password", AppContext.GetTranslation(eLanguageId.fra_fr)("MsgBadLoginOrPassword"))
+        Assert.Equal("", AppContext.GetTranslation(eLanguageId.eng_uk)("NoSuchKey"))
+    End Sub
+
+End Class

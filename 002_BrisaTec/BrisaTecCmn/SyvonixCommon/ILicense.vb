@@ -1,0 +1,7 @@
+Namespace SyvonixCommon
+
+    Public Interface ILicense
+        Function GetState() As eLicenceState
+    End Interface
+
+End Namespace
