@@ -80,6 +80,12 @@ Namespace SyvonixCommon
             UploadDirectory
         End Enum
 
+        Public Enum eAJAXKey
+            DisallowConcurrentUsers
+            HelpURL
+            SessionTimeOut
+        End Enum
+
         Private Shared _instance As AppSettings
         Private ReadOnly _values As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         Private _filePath As String
@@ -93,11 +99,41 @@ Namespace SyvonixCommon
         End Function
 
         ''' <summary>The value of a key, "" when the file does not name it.</summary>
-        Default Public ReadOnly Property Item(ByVal key As eKey) As String
+        Default Public Property Item(ByVal key As eKey) As String
             Get
                 Return GetValue(key.ToString())
             End Get
+            Set(ByVal value As String)
+                _values(key.ToString()) = value
+            End Set
         End Property
+
+        Default Public Property Item(ByVal key As eAJAXKey) As String
+            Get
+                Return GetValue(key.ToString())
+            End Get
+            Set(ByVal value As String)
+                _values(key.ToString()) = value
+            End Set
+        End Property
+
+        ''' <summary>Writes the values back into the settings file; "{root}" stays in the paths.</summary>
+        Public Sub Save()
+            If _filePath Is Nothing Then Return
+            Dim root As String = System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(_filePath))
+            Dim doc As New XmlDocument()
+            doc.Load(_filePath)
+            For Each pair As KeyValuePair(Of String, String) In _values
+                Dim node As XmlElement = CType(doc.SelectSingleNode("/settings/add[@key='" & pair.Key & "']"), XmlElement)
+                If node Is Nothing Then
+                    node = doc.CreateElement("add")
+                    node.SetAttribute("key", pair.Key)
+                    doc.DocumentElement.AppendChild(node)
+                End If
+                node.SetAttribute("value", pair.Value.Replace(root, "{root}"))
+            Next
+            doc.Save(_filePath)
+        End Sub
 
         ''' <summary>A value that no eKey names (e.g. the port of a remote service), "" when absent.</summary>
         Public Function GetValue(ByVal name As String) As String
