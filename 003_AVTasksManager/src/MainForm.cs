@@ -112,10 +112,10 @@ namespace AVTasksManager
                 case "GenerateSurveyStructure":
                     Write("Receive command: Generate survey structure");
 
-                    // The key is matched exactly as "suvyId". Any other spelling is ignored.
-                    if (parameters.ContainsKey("suvyId"))
+                    // The key is matched exactly as "sryId". Any other spelling is ignored.
+                    if (parameters.ContainsKey("sryId"))
                     {
-                        string surveyId = parameters["suvyId"].ToString();
+                        string surveyId = parameters["sryId"].ToString();
                         if (MathUsefull.IsNumber(surveyId))
                         {
                             int id = Converter.ToInt(surveyId);

@@ -39,6 +39,10 @@ Namespace SyvonixExchange
             Return New RemoteCall(service)
         End Function
 
+        Public Shared Function GetRemoteListener(ByVal service As eRemoteService) As IRemoteListener
+            Return New RemoteListener(service)
+        End Function
+
     End Class
 
 End Namespace

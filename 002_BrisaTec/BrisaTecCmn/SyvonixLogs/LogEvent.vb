@@ -25,6 +25,11 @@ Namespace SyvonixLogs
                 LOG_EVENT_TYPE + CInt(type), AppContext.GetUserId(), AppContext.GetIPAddress(), Date.Now.ToOADate(), title & "", description & "", source & "")
         End Sub
 
+        ''' <summary>The same entry, from the program appName; eventId is not kept.</summary>
+        Public Shared Sub AddEvent(ByVal type As eType, ByVal title As String, ByVal description As String, ByVal source As String, ByVal eventId As Integer, ByVal appName As String)
+            AddEvent(type, title, description, appName & ": " & source)
+        End Sub
+
         Public Shared Sub AddEvent(ByVal ex As Exception)
             AddEvent(eType.e_ErrorException, ex.Message, ex.ToString(), ex.Source)
         End Sub

@@ -1,0 +1,7 @@
+Imports SyvonixCommon
+
+Namespace SyvonixExchange
+
+    Public Delegate Sub ReceptionEventHandler(ByVal s As SocketObject, ByVal message As String, ByVal parameters As HashList)
+
+End Namespace

@@ -1,0 +1,5 @@
+Namespace SyvonixProcess
+
+    Public Delegate Sub TaskEventHandler(ByVal task As ITask)
+
+End Namespace
