@@ -98,7 +98,7 @@ Public Class [Global]
             ' Logging failures are swallowed so the transfer to PageError.htm still happens.
             Dim objError As Exception = Server.GetLastError()
             If Not IsNothing(objError) Then
-                LogEvent.AddEvent(objError)
+                SyvonixLogs.LogEvent.AddEvent(objError)
             End If
         Catch
         End Try

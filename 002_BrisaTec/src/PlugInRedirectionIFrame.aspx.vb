@@ -29,7 +29,7 @@ Public Class PlugInRedirectionIFrame
 
         With m_MyPlugIn
             For i As Integer = 0 To .ParametersCount - 1
-                With .Item(i)
+                With .Parameters(i)
                     If .isOnPlugIn = True Then
                         m_strParameters &= "<input type=""hidden"" name=""" & .Name & """ value=""" & .Value & """>"
                     End If

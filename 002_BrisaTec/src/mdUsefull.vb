@@ -29,4 +29,17 @@ Public Module mdUsefull
         Return ""
     End Function
 
+    ''' <summary>The file name of path, without its extension unless withoutExtension is False.</summary>
+    Public Function GetFileName(ByVal path As String, Optional ByVal withoutExtension As Boolean = True) As String
+        Return If(withoutExtension, IO.Path.GetFileNameWithoutExtension(path.Replace("\", "/")), IO.Path.GetFileName(path.Replace("\", "/")))
+    End Function
+
+    Public Function FormatNumberToString(ByVal number As Integer, ByVal width As Integer) As String
+        Return number.ToString().PadLeft(width, "0"c)
+    End Function
+
+    Public Function DecryptValue(ByVal value As String) As String
+        Return New SyvonixSecurity.Cryptography.CryptographyEngine(SyvonixSecurity.Cryptography.CryptographyEngine.AlgorithmType.Rijndael).Decrypt(value, ENCRYPTION_KEY_HASH)
+    End Function
+
 End Module

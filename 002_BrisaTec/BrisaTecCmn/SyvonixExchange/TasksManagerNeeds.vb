@@ -13,7 +13,16 @@ Namespace SyvonixExchange
         ReadOnly Property Name As String
     End Interface
 
+    Public Interface IMailTemplateCollection
+        Inherits IEnumerable(Of IMailTemplate)
+    End Interface
+
     Public Class MailFactory
+
+        Private Class MailTemplateCollection
+            Inherits List(Of IMailTemplate)
+            Implements IMailTemplateCollection
+        End Class
 
         Private Class MailTemplate
             Implements IMailTemplate
@@ -35,8 +44,8 @@ Namespace SyvonixExchange
             Return New MailPool()
         End Function
 
-        Public Shared Function GetMailTemplateCollection() As IEnumerable(Of IMailTemplate)
-            Dim list As New List(Of IMailTemplate)
+        Public Shared Function GetMailTemplateCollection() As IMailTemplateCollection
+            Dim list As New MailTemplateCollection()
             Dim dr As IDataReader = QueryFactory.GetQuery().GetReader("SELECT EmailId, Name FROM AV_Emails ORDER BY Name")
             If dr Is Nothing Then Return list
             Using dr

@@ -40,7 +40,7 @@ Namespace SyvonixUsers
                 If items Is Nothing Then Continue For
                 For Each item As Xml.XmlElement In category.GetElementsByTagName("Item")
                     items.Add(item.GetAttribute("Name"), New RightItem With {.Visible = Converter.ToBoolean(item.GetAttribute("Visible")),
-                        .Level = CType(Converter.ToInt(item.GetAttribute("Level")), eLevel)})
+                        .Level = CType(Converter.ToInt(item.GetAttribute("Level")), eLevel), .MaxUnits = Converter.ToInt(item.GetAttribute("MaxUnits"))})
                 Next
             Next
         End Sub

@@ -4,6 +4,7 @@ Namespace SyvonixUsers
     Public Class RightItem
         Public Property Visible As Boolean
         Public Property Level As Right.eLevel
+        Public Property MaxUnits As Integer
     End Class
 
 End Namespace
