@@ -1,0 +1,54 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Threading;
+using SyvonixCommon;
+using SyvonixExchange;
+using Process = System.Diagnostics.Process;
+using SyvonixProcess;
+using Xunit;
+
+public class MainFormTests
+{
+    static string WaitForLine(string log, string text)
+    {
+        for (int i = 0; i < 300; i++, Thread.Sleep(100))
+            if (File.Exists(log) && File.ReadAllText(log).Contains(text)) return text;
+        return File.Exists(log) ? File.ReadAllText(log) : "no log";
+    }
+
+    [Fact]
+    public void CommandsAreLoggedAndTasksRun()
+    {
+        string dir = Path.Combine(Path.GetTempPath(), "avtasks-" + Guid.NewGuid().ToString("N")) + "/";
+        var root = new DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory);
+        while (!File.Exists(Path.Combine(root.FullName, "BrisaTec.sln"))) root = root.Parent;
+        Process.Start(new ProcessStartInfo("python3", Path.Combine(root.FullName, "002_BrisaTec/src/Databases/create_databases.py") + " " + dir) { UseShellExecute = false }).WaitForExit();
+        Directory.CreateDirectory(dir + "Logs");
+        File.WriteAllText(dir + "settings.xml", "<settings><add key=\"DbFolder\" value=\"" + dir + "\"/><add key=\"csReportQueryString\" value=\"" + dir +
+            "BrisaTecReport.mdb\"/><add key=\"AppLogsDirectory\" value=\"" + dir + "\"/><add key=\"AppTasksDirectory\" value=\"" + dir + "\"/><add key=\"Port_AvTasksManager\" value=\"18111\"/></settings>");
+        Environment.SetEnvironmentVariable("BRISATEC_SETTINGS", dir + "settings.xml");
+        SyvonixCommon.AppContext.LoadDefaultContext("Tests", false);
+        ITask task = SyvonixProcess.TasksFactory.GetTask(0);
+        task.Name = "manual";
+        Assert.True(task.Save());
+
+        var start = new ProcessStartInfo("setsid", "xvfb-run -a mono " + Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "AVTasksManager.exe")) { UseShellExecute = false };
+        start.EnvironmentVariables["MONO_IOMAP"] = "all";
+        Process program = Process.Start(start);
+        try
+        {
+            string log = dir + "Logs/" + DateTime.Now.ToString("yyyyMMdd") + "_TasksManager.log";
+            Assert.Equal("AVCleaner.exe'", WaitForLine(log, "AVCleaner.exe'"));
+            IRemoteCall call = RemoteFactory.GetRemoteCall(eRemoteService.AvTasksManager);
+            call.Call("StartEmailing", new HashList { { "emailing", "1#2#3" } });
+            call.Call("StartTask", new HashList { { "taskId", task.Id } });
+            Assert.Equal("[Exception] Bad emailing info", WaitForLine(log, "[Exception] Bad emailing info"));
+            Assert.Equal("The task 'manual' was succesfully done", WaitForLine(log, "The task 'manual' was succesfully done"));
+        }
+        finally
+        {
+            Process.Start("kill", "-TERM -- -" + program.Id).WaitForExit();
+        }
+    }
+}
