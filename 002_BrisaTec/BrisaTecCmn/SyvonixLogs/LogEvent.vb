@@ -23,6 +23,30 @@ Namespace SyvonixLogs
             If query Is Nothing Then Return
             query.Execute("INSERT INTO Events (EventType, UserId, IPAddress, EventDate, Title, Description, Source) VALUES (?, ?, ?, ?, ?, ?, ?)",
                 LOG_EVENT_TYPE + CInt(type), AppContext.GetUserId(), AppContext.GetIPAddress(), Date.Now.ToOADate(), title & "", description & "", source & "")
+            Trace(type, title, description, source)
+        End Sub
+
+        ''' <summary>Adds the entry, newest first, to the day's ClientDirectory\Logs\yyyyMMdd_TraceLog.xml that the site's
+        ''' event viewer lists (the site's csLog layout; t: 0 information, 1 error, 2 warning).</summary>
+        Private Shared Sub Trace(ByVal type As eType, ByVal title As String, ByVal description As String, ByVal source As String)
+            Dim folder As String = AppSettings.GetInstance()(AppSettings.eKey.ClientDirectory) & "Logs\"
+            If Not Directory.Exists(folder) Then Return
+            Dim file As String = folder & Date.Now.ToString("yyyyMMdd") & "_TraceLog.xml"
+            SyncLock GetType(LogEvent)
+                Try
+                    Dim doc As New Xml.XmlDocument()
+                    If IO.File.Exists(file) Then doc.Load(file) Else doc.LoadXml("<root v=""1.0.0""/>")
+                    Dim item As Xml.XmlElement = doc.CreateElement("item")
+                    Dim values As String() = {doc.DocumentElement.ChildNodes.Count.ToString(), title & "", If(type = eType.Information, "0", If(type = eType.Warning, "2", "1")),
+                        description & "", Date.Now.ToString(), AppContext.GetUserId().ToString(), AppContext.ApplicationName, AppContext.GetIPAddress(), source & ""}
+                    For i As Integer = 0 To values.Length - 1
+                        item.SetAttribute({"id", "c", "t", "d", "dt", "usrId", "usrName", "ip", "s"}(i), values(i))
+                    Next
+                    doc.DocumentElement.PrependChild(item)
+                    doc.Save(file)
+                Catch ex As Exception
+                End Try
+            End SyncLock
         End Sub
 
         ''' <summary>The same entry, from the program appName; eventId is not kept.</summary>
