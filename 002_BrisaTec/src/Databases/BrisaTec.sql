@@ -619,3 +619,5 @@ INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,Translat
 INSERT INTO AV_TaskType VALUES(10,'lblTasks10',3,5,0,0),(11,'lblTasks11',3,5,0,0),(12,'lblTasks12',3,5,0,0),(13,'lblTasks13',3,5,0,0),(14,'lblTasks14',3,5,0,0);
 INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('lblTasks10',2057,'Launch after mapping',1),('lblTasks11',2057,'Launch before mapping',1),('lblTasks12',2057,'Launch acquisition',1),('lblTasks13',2057,'Inverse survey',1),('lblTasks14',2057,'Backup survey',1);
 UPDATE AV_Translation SET TranslationCaption='Sunday,Monday,Tuesday,Wednesday,Thursday,Friday,Saturday' WHERE TranslationKey='optWeekDays' AND LanguageId=2057;
+INSERT INTO AV_Parameters VALUES(1,1,'UserLanguage','2057','prmUserLanguage'),(2,2,'SurveyId','0','prmSurveyId'),(3,3,'Application','BrisaTec','prmApplication');
+INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('prmUserLanguage',2057,'Language of the user',1),('prmSurveyId',2057,'Survey',1),('prmApplication',2057,'Application',1);
