@@ -616,3 +616,4 @@ INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,Translat
 ('rightSettingsChart',2057,'Settings chart',18),
 ('rightDisableEulaOnActivation',2057,'Disable eula on activation',18),
 ('rightPasswordQuality',2057,'Password quality',18);
+INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('lblLogin',2057,'Login',1),('lblPassword',2057,'Password',1),('lblRememberMe',2057,'Remember me',1),('cmdConnect',2057,'Sign in',1);

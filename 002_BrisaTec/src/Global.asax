@@ -1,0 +1,1 @@
+<%@ Application Inherits="BrisaTec.Global" Language="C#" %>

@@ -1,0 +1,28 @@
+<%@ Page Language="C#" AutoEventWireup="false" %>
+<script runat="server">
+// Main screen: the menu bar from AV_Menus (csMenu); the chosen pages open in the frame p_wndMain.
+string js = "", vars = "";
+protected override void OnLoad(EventArgs e) {
+  if (SyvonixCommon.AppContext.GetUser() == null) { Response.Redirect("../Authentificate.aspx"); return; }
+  var m = new BrisaTec.csMenu(0);
+  for (int i = 0; i < m.MenuCount; i++) { js += m[i].GetJSMenu(); Declare(m[i]); }
+}
+// Declares every action name, so that an action this page does not define yet does nothing.
+void Declare(BrisaTec.csJSMenu m) {
+  if (System.Text.RegularExpressions.Regex.IsMatch(m.Action, @"^(?!null$)\w+$")) vars += "var " + m.Action + ";";
+  for (int i = 0; i <= m.ItemCount; i++) Declare(m[i]);
+}
+</script>
+<!DOCTYPE html>
+<html><head><meta charset="utf-8"><title>BrisaTec</title>
+<link rel="stylesheet" href="../Styles/css/MenuXp.css"><script src="../Scripts/Menu.js"></script>
+<script>
+function go(u){p_wndMain.location=u;}
+function showAbout(){go('About.aspx');}
+function disconnect(){location='../Authentificate.aspx?quit=1';}
+</script></head>
+<body style="margin:0"><div id="bar"></div><iframe name="p_wndMain" style="border:0;width:100%;height:calc(100vh - 30px)"></iframe>
+<script><%= vars %>
+var MyMenuBar=new MenuBar();
+<%= js %>MyMenuBar.write(document.getElementById('bar'));</script>
+</body></html>

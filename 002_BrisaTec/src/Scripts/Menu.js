@@ -1,0 +1,54 @@
+// Client menus built by the script that csJSMenu emits: a MenuBar of MenuButtons, each opening a Menu of items.
+function Menu(){this.items=[];}
+Menu.prototype.cssFile='';
+Menu.prototype.mouseHoverDisabled=false;
+Menu.prototype.add=function(i){this.items.push(i);return i;};
+Menu.open=[];Menu.groups={};
+Menu.close=function(n){while(Menu.open.length>n)document.body.removeChild(Menu.open.pop());};
+Menu.css=function(){var f=Menu.prototype.cssFile,l;if(f&&Menu.css.f!=f){Menu.css.f=f;l=document.createElement('link');l.rel='stylesheet';l.href=f;document.head.appendChild(l);}};
+// Shows the menu at page position x,y; n is the level of a submenu (0 for a menu).
+Menu.prototype.popup=function(x,y,n){
+  n=n||0;Menu.close(n);Menu.css();
+  var d=document.createElement('div');d.className='Menu';d.style.left=x+'px';d.style.top=y+'px';
+  this.items.forEach(function(it){
+    var r=d.appendChild(document.createElement('div'));
+    if(it instanceof MenuSeparator){r.className='MenuSeparator';return;}
+    r.className='MenuItem'+(it.disabled?' disabled':'');r.title=it.toolTip||'';
+    r.innerHTML='<span class="MenuIcon">'+(it.icon?'<img src="'+it.icon+'">':it.checked?'&#10003;':'')+'</span>'+it.caption+
+      (it.shortcut?'<span class="MenuShortcut">'+it.shortcut+'</span>':'')+(it.subMenu?'<span class="MenuArrow">&#9656;</span>':'');
+    r.onmouseover=function(){Menu.close(n+1);if(it.subMenu&&!it.disabled){var b=r.getBoundingClientRect();it.subMenu.popup(b.right+scrollX,b.top+scrollY,n+1);}};
+    r.onclick=function(){if(!it.disabled&&!it.subMenu){Menu.close(0);it.click();}};
+  });
+  Menu.open.push(document.body.appendChild(d));
+};
+function MenuBar(){this.items=[];}
+MenuBar.prototype=new Menu();
+// Draws the bar into el (default: the end of the page).
+MenuBar.prototype.write=function(el){
+  var bar=document.createElement('div'),self=this;bar.className='MenuBar';Menu.css();
+  this.items.forEach(function(b){
+    var s=bar.appendChild(document.createElement('span'));
+    s.className='MenuButton'+(b.disabled?' disabled':'');s.innerHTML=b.caption;s.title=b.toolTip||'';
+    function show(){var r=s.getBoundingClientRect();b.subMenu.popup(r.left+scrollX,r.bottom+scrollY);Menu.bar=s;}
+    s.onclick=function(){if(b.disabled)return;if(!b.subMenu)b.click();else if(Menu.open.length&&Menu.bar==s)Menu.close(0);else show();};
+    s.onmouseover=function(){if(b.subMenu&&!b.disabled&&Menu.open.length&&Menu.bar!=s&&!self.mouseHoverDisabled)show();};
+  });
+  (el||document.body).appendChild(bar);
+};
+// action: a function (or null) run with this = the item; subMenu: a Menu shown beside the item.
+function MenuItem(caption,action,icon,subMenu){this.caption=caption;this.action=action;this.icon=icon;this.subMenu=subMenu;}
+MenuItem.prototype.add=function(i){return(this.subMenu=this.subMenu||new Menu()).add(i);};
+MenuItem.prototype.click=function(){if(typeof this.action=='function')this.action.call(this);};
+function MenuButton(caption,menu){this.caption=caption;this.subMenu=menu;}
+MenuButton.prototype=new MenuItem();
+function MenuSeparator(){}
+function CheckBoxMenuItem(caption,checked,action){this.caption=caption;this.checked=checked;this.action=action;}
+CheckBoxMenuItem.prototype=new MenuItem();
+CheckBoxMenuItem.prototype.click=function(){this.checked=!this.checked;MenuItem.prototype.click.call(this);};
+function RadioButtonMenuItem(caption,checked,group,action){this.caption=caption;this.checked=checked;this.action=action;(Menu.groups[group]=Menu.groups[group]||[]).push(this);this.group=group;}
+RadioButtonMenuItem.prototype=new MenuItem();
+RadioButtonMenuItem.prototype.click=function(){Menu.groups[this.group].forEach(function(r){r.checked=false;});this.checked=true;MenuItem.prototype.click.call(this);};
+// Toolbar arrow cell: opens the menu under the clicked cell.
+function PopupSubMenuOf(m){var r=event.target.getBoundingClientRect();m.popup(r.left+scrollX,r.bottom+scrollY);}
+document.addEventListener('mousedown',function(e){if(!e.target.closest('.Menu,.MenuBar'))Menu.close(0);});
+window.addEventListener('blur',function(){Menu.close(0);});
