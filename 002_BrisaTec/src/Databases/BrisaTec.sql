@@ -621,3 +621,4 @@ INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,Translat
 UPDATE AV_Translation SET TranslationCaption='Sunday,Monday,Tuesday,Wednesday,Thursday,Friday,Saturday' WHERE TranslationKey='optWeekDays' AND LanguageId=2057;
 INSERT INTO AV_Parameters VALUES(1,1,'UserLanguage','2057','prmUserLanguage'),(2,2,'SurveyId','0','prmSurveyId'),(3,3,'Application','BrisaTec','prmApplication');
 INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('prmUserLanguage',2057,'Language of the user',1),('prmSurveyId',2057,'Survey',1),('prmApplication',2057,'Application',1);
+INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('lblLogin',2057,'Login',1),('lblPassword',2057,'Password',1),('lblRememberMe',2057,'Remember me',1),('cmdConnect',2057,'Sign in',1);
