@@ -10,7 +10,9 @@ function ShowProperties() { if (selectedId) props(selectedId); }
 function DeleteTask() { if (selectedId) location.href = "TasksListIFrame.aspx?SurveyId=<%= m_nSurveyId %>&Action=1&TaskId=" + selectedId; }
 </script></head><body>
 <table><asp:Repeater id="rptTasks" runat="server"><ItemTemplate>
-<tr id="t<%# Eval("[TaskId]") %>" class="<%# Eval("[ClassName]") %>" onclick="select(<%# Eval("[TaskId]") %>)" ondblclick="ShowProperties()">
+<tr id="t<%# Eval("[TaskId]") %>" class="<%# Eval("[ClassName]") %>" onmousedown="select(<%# Eval("[TaskId]") %>)" ondblclick="ShowProperties()">
 <td><%# Server.HtmlEncode(Eval("[Caption]") + "") %></td><td><%# Server.HtmlEncode(Eval("[Description]") + "") %></td><td><%# Eval("[Type]") %></td></tr>
 </ItemTemplate></asp:Repeater></table>
+<script>MyContextMenu.write(document.body.insertBefore(document.createElement("div"), document.body.firstChild));
+document.oncontextmenu = function (e) { mnuMain.popup(e.pageX, e.pageY); return false; };</script>
 </body></html>

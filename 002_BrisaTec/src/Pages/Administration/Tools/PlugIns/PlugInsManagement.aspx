@@ -16,7 +16,7 @@ function load() {
       r.insertCell(-1).textContent = it.getAttribute("c");
       r.insertCell(-1).textContent = it.getAttribute("d");
       r.className = it.getAttribute("isV") == "1" ? "ItemRed" : "ItemBlue";
-      r.onclick = function (id, row) { return function () { for (var j = 0; j < t.rows.length; j++) t.rows[j].style.fontWeight = ""; row.style.fontWeight = "bold"; selectedId = id; }; }(it.getAttribute("id"), r);
+      r.onmousedown = function (id, row) { return function () { for (var j = 0; j < t.rows.length; j++) t.rows[j].style.fontWeight = ""; row.style.fontWeight = "bold"; selectedId = id; }; }(it.getAttribute("id"), r);
       r.ondblclick = showProperties;
     }
   };
@@ -24,4 +24,6 @@ function load() {
 }
 </script></head><body onload="load()">
 <uc:FlatTab id="fltPlugInsList" runat="server" /><table id="tbl"></table>
+<script>MyContextMenu.write(document.body.insertBefore(document.createElement("div"), document.body.firstChild));
+document.oncontextmenu = function (e) { mnuPlugIn.popup(e.pageX, e.pageY); return false; };</script>
 </body></html>

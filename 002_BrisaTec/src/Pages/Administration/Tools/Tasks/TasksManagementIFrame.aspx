@@ -21,7 +21,9 @@ setInterval(function () {
 }, 5000);
 </script></head><body>
 <table><asp:Repeater id="rptTasks" runat="server"><ItemTemplate>
-<tr id="t<%# Eval("[TaskId]") %>" class="<%# Eval("[ClassName]") %>" onclick="select(<%# Eval("[TaskId]") %>)" ondblclick="ShowProperties()">
+<tr id="t<%# Eval("[TaskId]") %>" class="<%# Eval("[ClassName]") %>" onmousedown="select(<%# Eval("[TaskId]") %>)" ondblclick="ShowProperties()">
 <td><%# Server.HtmlEncode(Eval("[Caption]") + "") %></td><td><%# Server.HtmlEncode(Eval("[Type]") + "") %></td><td><%# Eval("[LastExecution]") %></td><td><%# Server.HtmlEncode(Eval("[NextExecution]") + "") %></td></tr>
 </ItemTemplate></asp:Repeater></table>
+<script>MyContextMenu.write(document.body.insertBefore(document.createElement("div"), document.body.firstChild));
+document.oncontextmenu = function (e) { mnuTask.popup(e.pageX, e.pageY); return false; };</script>
 </body></html>
