@@ -1,0 +1,36 @@
+Imports BrisaTec
+
+Public Class PlugInAndTaskListTests
+
+    Private Shared ReadOnly Folder As String = TestDatabase.Folder
+
+    <Fact>
+    Public Sub PlugInSavedWithItsParameters()
+        Dim p As New csPlugIn()
+        p.Name = "Viewer"
+        p.Url = "http://127.0.0.1/viewer"
+        p.AccessType = csPlugIn.eAccessType.eAllGroups_AllSurveys
+        Assert.True(p.Save())
+        Dim saved As New csPlugIn(p.Id)
+        Assert.Equal(3, saved.ParametersCount)
+        saved(2).isOnPlugIn = True
+        saved.SaveParameters()
+        Dim again As New csPlugIn(p.Id)
+        Assert.Equal({"Viewer", "Application"}, {again.Name, again(2).Name})
+        Assert.Equal({False, False, True}, {again(0).isOnPlugIn, again(1).isOnPlugIn, again(2).isOnPlugIn})
+    End Sub
+
+    <Fact>
+    Public Sub TaskOneIsNeverDeletedAndChainsAreCut()
+        Dim q As Query = QueryFactory.GetQuery()
+        q.Execute("INSERT INTO AV_Tasks (TaskId, Name, UserId) VALUES (1, 'first', 1)")
+        q.Execute("INSERT INTO AV_Tasks (Name, UserId, TaskIdWhenTaskSuccess) VALUES ('chained', 1, 1)")
+        Assert.False(New csTasks(1).Delete())
+        Dim chained As New csTasksCollection(1) ' by name: "chained", "first"
+        Dim last As csTasks = chained(0)
+        q.Execute("UPDATE AV_Tasks SET TaskIdWhenTaskAbort=? WHERE TaskId=1", last.Id)
+        Assert.True(New csTasks(last.Id).Delete())
+        Assert.Equal({"first", "0"}, {New csTasks(1).Name, New csTasks(1).TaskIdWhenFailed.ToString()})
+    End Sub
+
+End Class
