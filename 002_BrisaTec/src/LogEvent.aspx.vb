@@ -137,7 +137,7 @@ Public Class LogEvent
 
         ' Both sides of the comparison below are in yyyymmdd form, so numeric order matches date
         ' order.
-        Dim DateOfDeletion As String = mdUsefull.TransformDateToString(Request.Params.Item("dtOfDeletion"), "yyyymmdd")
+        Dim DateOfDeletion As String = mdUsefull.TransformDateToString(Request.Params.Item("dtOfDeletion"), "yyyyMMdd")
 
         Try
             Dim numberOfFiles As Integer = 0
@@ -156,7 +156,7 @@ Public Class LogEvent
                     strDate = TransformToDate(strDate, "dd/mm/yyyy")
 
                     ' Strict less-than keeps the log of the chosen date itself.
-                    If CLng(mdUsefull.TransformDateToString(strDate, "yyyymmdd")) < CLng(DateOfDeletion) Then
+                    If CLng(mdUsefull.TransformDateToString(strDate, "yyyyMMdd")) < CLng(DateOfDeletion) Then
                         Try
                             ' A file that cannot be deleted is logged, and the loop continues with
                             ' the rest.
