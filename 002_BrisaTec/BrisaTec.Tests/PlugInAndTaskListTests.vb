@@ -33,4 +33,23 @@ Public Class PlugInAndTaskListTests
         Assert.Equal({"first", "0"}, {New csTasks(1).Name, New csTasks(1).TaskIdWhenFailed.ToString()})
     End Sub
 
+    <Fact>
+    Public Sub AuditReportFiltersByDate()
+        Dim q As Query = QueryFactory.GetQuery(Folder & "BrisaTecReport.mdb")
+        For Each d As Date In {#1/10/2026#, #1/11/2026 9:00:00 AM#, #1/12/2026#}
+            q.Execute("INSERT INTO Events (EventType, EventDate) VALUES (77, ?)", d.ToOADate())
+        Next
+        Dim c As New csReportCondition()
+        c.AddCondition(csReportCondition.eOperator.eEqual, csReportCondition.eConditionType.Type, 77)
+        c.isDateAfter = True
+        c.DateAfter = #1/11/2026#.ToOADate()
+        c.isDateBefore = True
+        c.DateBefore = #1/12/2026#.ToOADate()
+        Using dr As IDataReader = q.GetReader("SELECT EventDate FROM Events WHERE " & c.GetConditionWHERE())
+            Assert.True(dr.Read())
+            Assert.Equal(#1/11/2026 9:00:00 AM#, Date.FromOADate(CDbl(dr(0))))
+            Assert.False(dr.Read())
+        End Using
+    End Sub
+
 End Class
