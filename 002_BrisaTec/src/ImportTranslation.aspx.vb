@@ -62,7 +62,7 @@ Public Class LanguageImportation
         Dim fullFileName As System.Web.HttpPostedFile = Me.MyTranslatedFile.PostedFile
         Dim FileImage() As Byte = Nothing
 
-        ReDim FileImage(CType(fullFileName.ContentLength, Integer))
+        ReDim FileImage(CType(fullFileName.ContentLength, Integer) - 1)
         fullFileName.InputStream.Read(FileImage, 0, CType(fullFileName.ContentLength, Integer))
 
         Dim strFilePath As String = SyvonixCommon.AppContext.GetTempFile(".xls")

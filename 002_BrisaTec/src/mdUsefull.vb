@@ -29,4 +29,27 @@ Public Module mdUsefull
         Return ""
     End Function
 
+    ''' <summary>Records an event of the signed-in user in the report database.</summary>
+    Public Sub TraceInReport(ByVal type As csReportEvent.eEventType, Optional ByVal surveyId As Integer = 0, Optional ByVal itemId1 As Integer = 0, Optional ByVal itemId2 As Integer = 0, Optional ByVal itemId3 As Integer = 0)
+        Dim user As SyvonixUsers.User = SyvonixCommon.AppContext.GetUser()
+        Dim ev As New csReportEvent With {.Type = type, .SurveyId = surveyId, .IPAddress = SyvonixCommon.AppContext.GetIPAddress()}
+        If user IsNot Nothing Then ev.UserId = user.Id : ev.GroupId = user.GroupId
+        ev(0) = itemId1 : ev(1) = itemId2 : ev(2) = itemId3
+        ev.Save()
+    End Sub
+
+    ''' <summary>One node of a client XML list; caption and attributes go in as given.</summary>
+    Public Function GetXmlNodeListAsString(ByVal id As String, ByVal caption As String, ByVal type As String, ByVal otherAttributes As String) As String
+        Return "<i id=""" & id & """ c=""" & caption & """ t=""" & type & """ " & otherAttributes & "/>"
+    End Function
+
+    Public Function SaveUploadedFile(ByVal path As String, ByVal content As Byte()) As csError
+        Try
+            IO.File.WriteAllBytes(path, content)
+            Return New csError(csError.eCustomError.eSUCCESS)
+        Catch ex As Exception
+            Return New csError(ex, "mdUsefull.SaveUploadedFile", "", "", csError.eCustomError.eSystem_CANNOT_SAVE_UPLOADED_FILE)
+        End Try
+    End Function
+
 End Module

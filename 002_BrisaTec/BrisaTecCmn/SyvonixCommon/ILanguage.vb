@@ -4,7 +4,12 @@ Namespace SyvonixCommon
 
     Public Interface ILanguage
         Inherits IDbObject
-        ReadOnly Property IsRightToLeft As Boolean
+        Property IsRightToLeft As Boolean
+        Property IsDisabled As Boolean
+        Property DecimalSymbol As String
+        Property ThousandSeparator As String
+        ReadOnly Property LastException As Exception
+        Sub SetLCID(ByVal lcid As Integer)
     End Interface
 
 End Namespace

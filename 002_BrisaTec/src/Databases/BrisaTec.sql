@@ -616,3 +616,5 @@ INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,Translat
 ('rightSettingsChart',2057,'Settings chart',18),
 ('rightDisableEulaOnActivation',2057,'Disable eula on activation',18),
 ('rightPasswordQuality',2057,'Password quality',18);
+ALTER TABLE AV_Language ADD COLUMN DecimalSymbol TEXT DEFAULT '.';
+ALTER TABLE AV_Language ADD COLUMN ThousandSeparator TEXT DEFAULT ',';
