@@ -1,0 +1,2 @@
+<%@ Page Language="C#" Inherits="BrisaTec.SendEmailAsynch" AutoEventWireup="false" %>
+<r id="<%= m_nErrorId %>"><%= HttpUtility.HtmlEncode(m_strErrorDescription) %></r>
