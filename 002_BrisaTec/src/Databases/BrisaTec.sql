@@ -618,3 +618,4 @@ INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,Translat
 ('rightPasswordQuality',2057,'Password quality',18);
 ALTER TABLE AV_Language ADD COLUMN DecimalSymbol TEXT DEFAULT '.';
 ALTER TABLE AV_Language ADD COLUMN ThousandSeparator TEXT DEFAULT ',';
+INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('lblLogin',2057,'Login',1),('lblPassword',2057,'Password',1),('lblRememberMe',2057,'Remember me',1),('cmdConnect',2057,'Sign in',1);
