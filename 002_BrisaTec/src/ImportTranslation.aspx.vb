@@ -68,7 +68,7 @@ Public Class LanguageImportation
         Dim strFilePath As String = SyvonixCommon.AppContext.GetTempFile(".xls")
         Dim objError As csError = mdUsefull.SaveUploadedFile(strFilePath, FileImage)
 
-        If objError.ErrorType <> csError.eCustomError.eSUCCESS Then
+        If objError.ErrorType <> csError.eCustomError.e_No_Error Then
             Me.m_nErrorId = -1
             Me.m_strErrorDescription = objError.MessageForJS
             Return String.Empty

@@ -41,7 +41,7 @@ Public Class SendEmailAsynch
     End Sub
 
     Private Sub StartEmailing()
-        Dim oRemoteEmail As SyvonixExchange.IRemoteCall = SyvonixExchange.RemoteFactory.GetRemoteCall(CType(2, SyvonixExchange.eRemoteService))
+        Dim oRemoteEmail As SyvonixExchange.IRemoteCall = SyvonixExchange.RemoteFactory.GetRemoteCall(SyvonixExchange.eRemoteService.AvTasksManager)
         Dim oParams As SyvonixCommon.HashList = New SyvonixCommon.HashList
         Call oParams.Add("emailing", Request.Params("userIds"))
         oRemoteEmail.Call("StartEmailing", oParams)

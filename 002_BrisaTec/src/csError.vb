@@ -142,7 +142,6 @@ Public Class csError
 	Public Enum eCustomError
 #Region "System Error"
 		e_No_Error = 0
-		eSUCCESS = 0
 		eSystem_CANNOT_CREATE_FOLDER = -11000
 		eSystem_CANNOT_CREATE_FOLDER_OF_USER = -11001
 		eSystem_CANNOT_CREATE_FOLDER_OF_GROUP = -11002

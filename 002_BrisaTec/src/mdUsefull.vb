@@ -46,7 +46,7 @@ Public Module mdUsefull
     Public Function SaveUploadedFile(ByVal path As String, ByVal content As Byte()) As csError
         Try
             IO.File.WriteAllBytes(path, content)
-            Return New csError(csError.eCustomError.eSUCCESS)
+            Return New csError()
         Catch ex As Exception
             Return New csError(ex, "mdUsefull.SaveUploadedFile", "", "", csError.eCustomError.eSystem_CANNOT_SAVE_UPLOADED_FILE)
         End Try

@@ -619,3 +619,9 @@ INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,Translat
 ALTER TABLE AV_Language ADD COLUMN DecimalSymbol TEXT DEFAULT '.';
 ALTER TABLE AV_Language ADD COLUMN ThousandSeparator TEXT DEFAULT ',';
 INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('lblLogin',2057,'Login',1),('lblPassword',2057,'Password',1),('lblRememberMe',2057,'Remember me',1),('cmdConnect',2057,'Sign in',1);
+INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES
+('lblName',2057,'Name',1),('cmdOk',2057,'OK',1),('cmdCancel',2057,'Cancel',1),('cmdSend',2057,'Send',1),
+('lblDecimalSymbol',2057,'Decimal symbol',1),('lblThousandSeparator',2057,'Thousand separator',1),('lblRightToLeft',2057,'Right to left',1),('lblDisabled',2057,'Disabled',1),
+('lblSmtpServer',2057,'SMTP server',1),('lblSmtpPort',2057,'SMTP port',1),('lblSmtpUserName',2057,'SMTP user name',1),('lblSmtpPassword',2057,'SMTP password',1),
+('lblSenderDisplayName',2057,'Sender name',1),('lblSenderAddress',2057,'Sender address',1),('lblEmailTemplate',2057,'E-mail template',1),('lblRecipients',2057,'Recipients',1),
+('MsgNoRecipient',2057,'Choose at least one recipient and a template.',1),('MsgEmailingStarted',2057,'The e-mailing has started.',1);

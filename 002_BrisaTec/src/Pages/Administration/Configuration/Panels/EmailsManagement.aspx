@@ -15,8 +15,8 @@ function DeleteEmail() { if (lst().value && confirm(lst().options[lst().selected
 function sendEmail() { if (lst().value) window.open("../../Dialogs/SendEmail.aspx?type=-1&id=" + lst().value, "SendEmail", "width=640,height=520"); }
 function loadList() {
   var x = new XMLHttpRequest(); x.open("GET", "<%= m_strXmlFileName %>", false); x.send();
-  var n = x.responseXML.getElementsByTagName("i");
-  for (var i = 0; i < n.length; i++) { var o = new Option(n[i].getAttribute("c"), n[i].getAttribute("id")); o.title = n[i].getAttribute("d"); lst().add(o); }
+  var n = x.responseXML.documentElement.children;
+  for (var i = 0; i < n.length; i++) { var o = new Option(n[i].getAttribute("c") || n[i].getAttribute("caption"), n[i].getAttribute("id")); o.title = n[i].getAttribute("d"); lst().add(o); }
 }
 </script>
 <script><%= m_strContextualMenu %></script>
@@ -25,7 +25,7 @@ function loadList() {
 <form id="Form1" runat="server" method="post">
 <%= AppHelper.GetCsrfInput() %>
 <input type="hidden" name="nAction" value="1" /><input type="hidden" name="EmailId" />
-<script>if (window.MyContextMenu) MyContextMenu.write();</script>
+<div id="bar"></div><script>MyContextMenu.write(document.getElementById("bar"));</script>
 <fieldset id="tab0"><legend><%= m_MyTranslation["tabMailConfig"] %></legend>
 <table>
 <tr><td><%= m_MyTranslation["lblSmtpServer"] %></td><td><input name="txtSmtpServer" value="<%= HttpUtility.HtmlEncode(m_strSmtpServer) %>" /></td></tr>

@@ -20,9 +20,9 @@ function post(action, fields) {
 function deleteLanguage() { if (lst().value && confirm(lst().options[lst().selectedIndex].text)) post(2, { LgId: lst().value }); }
 function loadList() {
   var x = new XMLHttpRequest(); x.open("GET", "<%= m_strXmlFilePath %>", false); x.send();
-  var n = x.responseXML.getElementsByTagName("i");
+  var n = x.responseXML.documentElement.children;
   for (var i = 0; i < n.length; i++) {
-    var o = new Option(n[i].getAttribute("c"), n[i].getAttribute("id"));
+    var o = new Option(n[i].getAttribute("c") || n[i].getAttribute("caption"), n[i].getAttribute("id"));
     if (n[i].getAttribute("isD") == "1") o.style.color = "gray";
     lst().add(o);
   }
@@ -35,7 +35,7 @@ function loadList() {
 <%= AppHelper.GetCsrfInput() %>
 <input type="hidden" name="action" value="0" /><input type="hidden" name="LgId" /><input type="hidden" name="LgName" />
 <input type="hidden" name="DecSymbol" /><input type="hidden" name="ThousandSep" /><input type="hidden" name="IsRightToLeft" /><input type="hidden" name="IsDisabled" />
-<script>if (window.MyContextMenu) MyContextMenu.write();</script>
+<div id="bar"></div><script>MyContextMenu.write(document.getElementById("bar"));</script>
 <av:FlatTab id="FlatTabLanguage" runat="server" />
 <div><select id="lstLanguages" size="15" style="width:100%" ondblclick="showProperties()"></select></div>
 <% if (m_nErrorId != 0) { %><div class="error"><%= HttpUtility.HtmlEncode(m_strErrorDescription) %></div><% } %>
