@@ -9,11 +9,10 @@ function collect() { var f = document.forms[0]; f.GroupIds.value = ids("grp"); f
 <body>
 <form id="Form1" runat="server" onsubmit="collect()">
 <%= AppHelper.GetCsrfInput() %>
-<input type="hidden" name="nLanguageId" value="<%= HttpUtility.HtmlEncode(Request.Params["nLanguageId"]) %>" />
 <input type="hidden" name="GroupIds" /><input type="hidden" name="PlugInIds" />
 <asp:Repeater id="rptGroups" runat="server"><ItemTemplate><div><label><input type="checkbox" name="grp" value="<%# DataBinder.Eval(Container.DataItem, "TranslationGroupId") %>" checked /><%# HttpUtility.HtmlEncode(DataBinder.Eval(Container.DataItem, "TranslationCaption") + "") %></label></div></ItemTemplate></asp:Repeater>
 <asp:Repeater id="rptPlugIns" runat="server"><ItemTemplate><div><label><input type="checkbox" name="plg" value="<%# DataBinder.Eval(Container.DataItem, "PlugInId") %>" /><%# HttpUtility.HtmlEncode(DataBinder.Eval(Container.DataItem, "Name") + "") %></label></div></ItemTemplate></asp:Repeater>
 <input type="submit" value="<%= m_MyTranslation["mnuExportTranslation"] %>" />
-<% if (m_nErrorId != 0) { %><div class="error"><%= m_strErrorDescription %></div><% } else if (m_strTranslationFilePath != "") { %><a id="lnkFile" href="<%= m_strTranslationFilePath %>" download="Translation_<%= HttpUtility.HtmlEncode(Request.Params["nLanguageId"]) %>.xls"><%= m_MyTranslation["mnuExportTranslation"] %></a><script>document.getElementById("lnkFile").click();</script><% } %>
+<% if (m_nErrorId != 0) { %><div class="error"><%= m_strErrorDescription %></div><% } else if (m_strTranslationFilePath != "") { %><a id="lnkFile" href="<%= m_strTranslationFilePath %>" download="Translation.xls"><%= m_MyTranslation["mnuExportTranslation"] %></a><script>document.getElementById("lnkFile").click();</script><% } %>
 </form>
 </body></html>

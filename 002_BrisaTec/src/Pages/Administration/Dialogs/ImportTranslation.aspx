@@ -4,7 +4,6 @@
 <body>
 <form id="Form1" runat="server" enctype="multipart/form-data">
 <%= AppHelper.GetCsrfInput() %>
-<input type="hidden" name="nLanguageId" value="<%= HttpUtility.HtmlEncode(Request.Params["nLanguageId"]) %>" />
 <input type="file" id="MyTranslatedFile" runat="server" />
 <input type="submit" value="<%= m_MyTranslation["mnuImportTranslation"] %>" />
 <% if (m_nActionId == 1) { %><div class="<%= m_nErrorId == 0 ? "message" : "error" %>"><%= m_strErrorDescription %></div><% } %>
