@@ -40,6 +40,8 @@ Public Module mdUsefull
 
     Public Function DecryptValue(ByVal value As String) As String
         Return New SyvonixSecurity.Cryptography.CryptographyEngine(SyvonixSecurity.Cryptography.CryptographyEngine.AlgorithmType.Rijndael).Decrypt(value, ENCRYPTION_KEY_HASH)
+    End Function
+
     ''' <summary>Records an event of the signed-in user in the report database.</summary>
     Public Sub TraceInReport(ByVal type As csReportEvent.eEventType, Optional ByVal surveyId As Integer = 0, Optional ByVal itemId1 As Integer = 0, Optional ByVal itemId2 As Integer = 0, Optional ByVal itemId3 As Integer = 0)
         Dim user As SyvonixUsers.User = SyvonixCommon.AppContext.GetUser()
