@@ -102,7 +102,7 @@ Public Class AccountActivation
     End Function
 
     Private Sub Connect()
-        Dim ocConn As New UserConnection("MainMenu.aspx", m_MyTranslation, "../")
+        Dim ocConn As New SyvonixUsers.UserConnection("MainMenu.aspx", m_MyTranslation, "../")
         If ocConn.Connect(Request.Params.Item("txtLogin"), Request.Params.Item("p"), True) = False Then
             If Not IsNothing(ocConn.LastException) Then m_strErrorMessage = ocConn.LastException.Message
         End If

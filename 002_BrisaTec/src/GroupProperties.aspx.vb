@@ -174,7 +174,7 @@ Partial Public Class GroupProperties
 			.DisableConcurrentUsers = CType(Request.Params("cmbDisableConcurrentUsers"), Integer)
 			If (Request.Params("DateOfExpiration") <> "" And .Id <> 1) Then
 				' Add verification if during of javascript control the date was good
-				.LicenceExpiration = SyvonixCommon.mdUsefull.ToDate(Request.Params("DateOfExpiration")).ToOADate()
+				.LicenceExpiration = mdUsefull.ToDate(Request.Params("DateOfExpiration")).ToOADate()
 				If Request.Params("cmbAlertEmail") <> "" Then
 					.LicenceEmail = CType(Request.Params("cmbAlertEmail"), Integer)
 					.LicenceSendAlertTo = CType(Request.Params("SendAlertTo"), String)
@@ -203,7 +203,7 @@ Partial Public Class GroupProperties
 			End If
             m_nErrorId = 0
             m_strErrorDescription = ""
-            Call TraceInReport(SyvonixCommon.csReportEvent.eEventType.SaveGroup, 0, m_MyGroup.Id, 0, 0)
+            Call TraceInReport(csReportEvent.eEventType.SaveGroup, 0, m_MyGroup.Id, 0, 0)
         Else
             m_nErrorId = -1
             m_strErrorDescription = m_MyGroup.LastException.Message
@@ -220,7 +220,7 @@ Partial Public Class GroupProperties
             m_MyGroup.CompanyId = group.CompanyId
             m_strErrorDescription = ""
             m_nErrorId = 0
-            Call TraceInReport(SyvonixCommon.csReportEvent.eEventType.DeleteGroup, 0, group.Id, 0, 0)
+            Call TraceInReport(csReportEvent.eEventType.DeleteGroup, 0, group.Id, 0, 0)
             Call csLog.Trace(csLog.eType.Infos, "Delete group '" & group.Name & "'", "Delete group '" & group.Name & "'", "BrisaTec.GroupProperties.DeleteGroup()")
         Else
             m_nErrorId = -1

@@ -80,7 +80,7 @@ Public Class ImportUsersIFrame
         postedFile.InputStream.Read(FileImage, 0, iFileLength)
         Dim objError As csError = mdUsefull.SaveUploadedFile(FilePath.Replace("[fileExt]", ".xls"), FileImage)
 
-        If objError.ErrorType <> csError.eCustomError.eSUCCESS Then
+        If objError.ErrorType <> csError.eCustomError.e_No_Error Then
             Me.m_nErrorId = -1
             Me.m_strErrorDescription = objError.MessageForJS
             Return False

@@ -93,7 +93,7 @@ Public Class ManualUpdateIFrame
                 Dim MyAppSettings As SyvonixCommon.AppSettings = SyvonixCommon.AppSettings.GetInstance
                 MyPostedFile.InputStream.Read(FileContent, 0, nfileSize)
                 Dim MyError As csError = mdUsefull.SaveUploadedFile(MyAppSettings(SyvonixCommon.AppSettings.eKey.eServerRootPath) & "ServerResources\" & arrComponentName(CInt(ArrIndex(m_nIndex - 1))), FileContent)
-                If MyError.ErrorType <> csError.eErrorType.eNoError Then
+                If MyError.ErrorType <> csError.eCustomError.e_No_Error Then
                     m_nErrorId = -1
                     m_strErrorDescription = MyError.MessageForJS
                 End If

@@ -135,7 +135,7 @@ Partial Public Class UserProperties
             m_strIsDisable = " checked disabled"
 
             'If already have 3 virtual user so cannot add others
-            If User.GetVirtualUserCount() = 3 Then
+            If SyvonixUsers.User.GetVirtualUserCount() = 3 Then
                 m_strIsVirtualUser = "style=""display:none"""
             End If
         Else
@@ -143,7 +143,7 @@ Partial Public Class UserProperties
             If m_MyUser.IsVirtual Then
                 m_strIsVirtualUser = " checked"
             Else
-                If m_MyUser.id = 1 Or User.GetVirtualUserCount() = 3 Then
+                If m_MyUser.id = 1 Or SyvonixUsers.User.GetVirtualUserCount() = 3 Then
                     m_strIsVirtualUser = "style=""display:none"""
                 End If
             End If

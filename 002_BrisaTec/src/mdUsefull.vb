@@ -29,4 +29,112 @@ Public Module mdUsefull
         Return ""
     End Function
 
+    ''' <summary>Writes an event of the signed-in user into the report database's Events.</summary>
+    Public Sub TraceInReport(ByVal type As csReportEvent.eEventType, Optional ByVal surveyId As Integer = 0, Optional ByVal itemId As Integer = 0, Optional ByVal itemId2 As Integer = 0, Optional ByVal itemId3 As Integer = 0)
+        Dim user As SyvonixUsers.User = SyvonixCommon.AppContext.GetUser()
+        Dim ev As New csReportEvent With {.Type = type, .SurveyId = surveyId, .IPAddress = SyvonixCommon.AppContext.GetIPAddress()}
+        If user IsNot Nothing Then
+            ev.UserId = user.Id
+            ev.GroupId = user.GroupId
+            ev.CompanyId = user.CompanyId
+        End If
+        ev(0) = itemId
+        ev(1) = itemId2
+        ev(2) = itemId3
+        ev.Save()
+    End Sub
+
+    ''' <summary>One node of an XML list file: id, caption, node type and further attributes (a="v").</summary>
+    Public Function GetXmlNodeListAsString(ByVal id As String, ByVal caption As String, ByVal type As String, ByVal extraAttributes As String) As String
+        Return "<node id=""" & Security.SecurityElement.Escape(id & "") & """ caption=""" & Security.SecurityElement.Escape(caption & "") & """ type=""" & type & """ " & extraAttributes & "/>"
+    End Function
+
+    ''' <summary>Writes the tree of companies, groups and users into the temporary folder: root.xml (companies, after
+    ''' everybody when withEverybody), Company_id.xml (its groups) and Group_id.xml (its users). Node ids are the prefix,
+    ''' a, c, g or u and the id; node types are -1 everybody, 0 company, 1 group, 2 user. Gives the folder.</summary>
+    Public Function WriteXmlsOfCompanies(ByVal folder As String, Optional ByVal prefix As String = "", Optional ByVal withEverybody As Boolean = False) As String
+        Dim path As String = SyvonixCommon.AppContext.GetTempDirectory() & folder
+        IO.Directory.CreateDirectory(path)
+        Dim root As New StringBuilder(If(withEverybody, GetXmlNodeListAsString(prefix & "a0", "Every body", "-1", ""), ""))
+        Dim groups As New SyvonixUsers.GroupCollection()
+        Dim users As New SyvonixUsers.UserCollection()
+        For Each company As SyvonixUsers.Company In New SyvonixUsers.CompanyCollection()
+            root.Append(GetXmlNodeListAsString(prefix & "c" & company.Id, company.Name, "0", ""))
+            WriteXmlList(path & "Company_" & company.Id & ".xml", String.Concat(groups.Where(Function(g) g.CompanyId = company.Id).Select(Function(g) GetXmlNodeListAsString(prefix & "g" & g.Id, g.Name, "1", ""))))
+        Next
+        For Each group As SyvonixUsers.Group In groups
+            WriteXmlList(path & "Group_" & group.Id & ".xml", String.Concat(users.Where(Function(u) u.GroupId = group.Id).Select(Function(u) GetXmlNodeListAsString(prefix & "u" & u.Id, u.Name, "2", ""))))
+        Next
+        WriteXmlList(path & "root.xml", root.ToString())
+        Return path
+    End Function
+
+    Private Sub WriteXmlList(ByVal path As String, ByVal nodes As String)
+        IO.File.WriteAllText(path, "<ROOT>" & nodes & "</ROOT>", Encoding.UTF8)
+    End Sub
+
+    ''' <summary>How many users exist (not deleted).</summary>
+    Public Function GetUserCount() As Integer
+        Return New SyvonixUsers.UserCollection().Count
+    End Function
+
+    ''' <summary>The whole part of a number (the day of an OLE Automation date).</summary>
+    Public Function GetAbsoluteNumber(ByVal value As Double) As Double
+        Return Math.Floor(value)
+    End Function
+
+    Public Function ToDate(ByVal text As String) As Date
+        Return Date.ParseExact(text.Trim(), "dd/MM/yyyy", CultureInfo.InvariantCulture)
+    End Function
+
+    ''' <summary>True when password is the signed-in user's.</summary>
+    Public Function IsValidPassword(ByVal password As String) As Boolean
+        Dim user As SyvonixUsers.User = SyvonixCommon.AppContext.GetUser()
+        Return user IsNot Nothing AndAlso user.CheckPassword(password)
+    End Function
+
+    ''' <summary>Writes an uploaded file; the error, if any, is in the result.</summary>
+    Public Function SaveUploadedFile(ByVal path As String, ByVal data As Byte()) As csError
+        Try
+            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(path))
+            IO.File.WriteAllBytes(path, data)
+            Return New csError()
+        Catch ex As Exception
+            Return New csError(ex, "mdUsefull.SaveUploadedFile()", "", "", csError.eCustomError.eUNKNOWN)
+        End Try
+    End Function
+
+    Public Enum eAVSState
+        eStopped = SyvonixCommon.Constants.eUpdateState.ARRETE
+        eRunning = SyvonixCommon.Constants.eUpdateState.ENCOURS
+        eToFinish = SyvonixCommon.Constants.eUpdateState.ATERMINER
+    End Enum
+
+    Private Function UpdateStatePath() As String
+        Return SyvonixCommon.AppSettings.GetInstance()(SyvonixCommon.AppSettings.eKey.eServerRootPath) & "ServerResources\UpdateState.xml"
+    End Function
+
+    ''' <summary>Writes the state of the update into ServerResources\UpdateState.xml.</summary>
+    Public Sub WriteUpdateState(ByVal state As eAVSState)
+        IO.File.WriteAllText(UpdateStatePath(), "<root state=""" & CInt(state) & """/>", Encoding.UTF8)
+    End Sub
+
+    ''' <summary>The state that UpdateState.xml holds, stopped when there is none.</summary>
+    Public Function GetStateOfUpdate() As SyvonixCommon.Constants.eUpdateState
+        If Not isFileExists(UpdateStatePath()) Then Return SyvonixCommon.Constants.eUpdateState.ARRETE
+        Dim doc As New Xml.XmlDocument()
+        doc.Load(UpdateStatePath())
+        Return CType(SyvonixCommon.Converter.ToInt(doc.DocumentElement.GetAttribute("state")), SyvonixCommon.Constants.eUpdateState)
+    End Function
+
+    ''' <summary>Removes the folders that a former update left in ServerResources; the files stay.</summary>
+    Public Sub cleanServerResources()
+        Dim folder As String = SyvonixCommon.AppSettings.GetInstance()(SyvonixCommon.AppSettings.eKey.eServerRootPath) & "ServerResources"
+        If IO.Directory.Exists(folder) Then
+            For Each subFolder As String In IO.Directory.GetDirectories(folder)
+                IO.Directory.Delete(subFolder, True)
+            Next
+        End If
+    End Sub
+
 End Module

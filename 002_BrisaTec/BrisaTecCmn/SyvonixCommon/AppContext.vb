@@ -86,7 +86,12 @@ Namespace SyvonixCommon
 
         ''' <summary>Opens a session for a signed-in user and returns its id.</summary>
         Public Shared Function CreateSession(ByVal user As User) As UserSession
-            Dim session As New UserSession With {.Id = Guid.NewGuid().ToString("N"), .ConnectionKey = Guid.NewGuid().ToString("N"),
+            Return CreateSession(Guid.NewGuid().ToString("N"), user)
+        End Function
+
+        ''' <summary>Opens a session of that id for a user.</summary>
+        Public Shared Function CreateSession(ByVal sessionId As String, ByVal user As User) As UserSession
+            Dim session As New UserSession With {.Id = sessionId, .ConnectionKey = Guid.NewGuid().ToString("N"),
                 .User = user, .Right = New Right(user.RightId), .LastActivity = Date.Now}
             SyncLock _sessions
                 _sessions(session.Id) = session
@@ -108,6 +113,13 @@ Namespace SyvonixCommon
                 Next
             End SyncLock
             Return Nothing
+        End Function
+
+        ''' <summary>The open sessions.</summary>
+        Public Shared Function GetSessions() As List(Of UserSession)
+            SyncLock _sessions
+                Return _sessions.Values.ToList()
+            End SyncLock
         End Function
 
         Public Shared Function FindSessionOfUser(ByVal userId As Integer) As UserSession

@@ -7,7 +7,7 @@ Namespace SyvonixCommon
 
         Private Class Language
             Implements ILanguage
-            Public LanguageId As Integer, Caption As String, RightToLeft As Boolean
+            Public LanguageId As Integer, Caption As String, RightToLeft As Boolean, Disabled As Boolean
             Public ReadOnly Property Id As Integer Implements IDbObject.Id
                 Get
                     Return LanguageId
@@ -28,6 +28,11 @@ Namespace SyvonixCommon
             Public Function Delete() As Boolean Implements IDbObject.Delete
                 Return QueryFactory.GetQuery().Execute("UPDATE AV_Language SET isDeleted=1 WHERE LanguageId=?", LanguageId)
             End Function
+            Public ReadOnly Property IsDisabled As Boolean Implements ILanguage.IsDisabled
+                Get
+                    Return Disabled
+                End Get
+            End Property
             Public ReadOnly Property IsRightToLeft As Boolean Implements ILanguage.IsRightToLeft
                 Get
                     Return RightToLeft
@@ -52,11 +57,11 @@ Namespace SyvonixCommon
 
         Public Shared Function GetLanguageCollection() As ILanguageCollection
             Dim languages As New LanguageCollection()
-            Dim reader As IDataReader = QueryFactory.GetQuery().GetReader("SELECT LanguageId, LanguageCaption, IsRightToLeft FROM AV_Language WHERE isDeleted=0 ORDER BY LanguageCaption")
+            Dim reader As IDataReader = QueryFactory.GetQuery().GetReader("SELECT LanguageId, LanguageCaption, IsRightToLeft, isDisabled FROM AV_Language WHERE isDeleted=0 ORDER BY LanguageCaption")
             If reader Is Nothing Then Return languages
             While reader.Read()
                 languages.Add(New Language With {.LanguageId = CInt(reader("LanguageId")), .Caption = reader("LanguageCaption") & "",
-                    .RightToLeft = Converter.ToBoolean(reader("IsRightToLeft"))})
+                    .RightToLeft = Converter.ToBoolean(reader("IsRightToLeft")), .Disabled = Converter.ToBoolean(reader("isDisabled"))})
             End While
             reader.Close()
             Return languages

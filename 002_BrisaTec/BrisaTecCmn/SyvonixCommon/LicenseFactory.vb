@@ -8,6 +8,11 @@ Namespace SyvonixCommon
             Public Function GetState() As eLicenceState Implements ILicense.GetState
                 Return eLicenceState.eNotValid
             End Function
+            Public ReadOnly Property MaxUsers As Integer Implements ILicense.MaxUsers
+                Get
+                    Return 0
+                End Get
+            End Property
         End Class
 
         Public Shared Function GetLicense() As ILicense

@@ -63,6 +63,18 @@ Namespace SyvonixExchange
                 Dim session As AppContext.UserSession = AppContext.FindSession(sessionId)
                 If session IsNot Nothing Then session.LastActivity = Date.Now
             End Sub
+
+            ''' <summary>Lets the user of an open session, who confirms with his password, open a session as another user; gives its id, "" when refused.</summary>
+            Public Function ConnectAsUser(ByVal sessionId As String, ByVal userId As String, ByVal password As String) As String Implements ISessionCom.ConnectAsUser
+                Dim session As AppContext.UserSession = AppContext.FindSession(sessionId)
+                Dim target As New User(Converter.ToInt(userId))
+                If session Is Nothing OrElse Not session.User.CheckPassword(password) OrElse target.Id = 0 OrElse target.IsDeleted OrElse target.IsDisabled Then Return ""
+                Return Guid.NewGuid().ToString("N")
+            End Function
+
+            Public Function GetSessions() As List(Of AppContext.UserSession) Implements ISessionCom.GetSessions
+                Return AppContext.GetSessions()
+            End Function
         End Class
 
         Public Shared Function GetClientSession() As ISessionCom

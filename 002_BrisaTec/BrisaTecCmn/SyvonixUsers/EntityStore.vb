@@ -1,0 +1,58 @@
+Imports SyvonixDAL
+
+Namespace SyvonixUsers
+
+    ''' <summary>Rows of the users' tables: saved with parameters, deleted by marking them (recycle bin).</summary>
+    Friend Module EntityStore
+
+        ''' <summary>Inserts the row when id is 0, else updates it; columns "A,B,..." take values in order, the first
+        ''' being the name, which may not be empty. Gives the row's id, 0 on failure (error in ex).</summary>
+        Function SaveRow(ByVal table As String, ByVal key As String, ByVal id As Integer, ByVal columns As String, ByRef ex As Exception, ByVal ParamArray values() As Object) As Integer
+            If (values(0) & "").Trim() = "" Then
+                ex = New ArgumentException("The name cannot be empty.")
+                Return 0
+            End If
+            Dim names() As String = columns.Split(","c)
+            Dim q As Query = QueryFactory.GetQuery()
+            Dim sql As String = If(id = 0, "INSERT INTO " & table & "(" & columns & ") VALUES(" & String.Join(",", names.Select(Function(n) "?")) & ")",
+                "UPDATE " & table & " SET " & String.Join(",", names.Select(Function(n) n & "=?")) & " WHERE " & key & "=" & id)
+            If Not q.Execute(sql, values) Then
+                ex = q.LastException
+                Return 0
+            End If
+            ex = Nothing
+            Return If(id <> 0, id, Scalar("SELECT MAX(" & key & ") FROM " & table))
+        End Function
+
+        ''' <summary>Marks the rows of table that match where (with values) as deleted now.</summary>
+        Function DeleteRows(ByVal table As String, ByVal where As String, ByRef ex As Exception, ByVal ParamArray values() As Object) As Boolean
+            Dim q As Query = QueryFactory.GetQuery()
+            Dim args As New List(Of Object) From {Date.Now.ToOADate()}
+            args.AddRange(values)
+            If q.Execute("UPDATE " & table & " SET isDeleted=-1,DeletionDate=? WHERE " & where, args.ToArray()) Then Return True
+            ex = q.LastException
+            Return False
+        End Function
+
+        ''' <summary>The first column of the first row as a number, 0 when none.</summary>
+        Function Scalar(ByVal sql As String, ByVal ParamArray values() As Object) As Integer
+            Dim reader As IDataReader = QueryFactory.GetQuery().GetReader(sql, values)
+            If reader Is Nothing Then Return 0
+            Scalar = If(reader.Read(), SyvonixCommon.Converter.ToInt(reader(0)), 0)
+            reader.Close()
+        End Function
+
+        ''' <summary>The ids that a query gives in its first column.</summary>
+        Function Ids(ByVal sql As String, ByVal ParamArray values() As Object) As List(Of Integer)
+            Ids = New List(Of Integer)
+            Dim reader As IDataReader = QueryFactory.GetQuery().GetReader(sql, values)
+            If reader Is Nothing Then Return Ids
+            While reader.Read()
+                Ids.Add(SyvonixCommon.Converter.ToInt(reader(0)))
+            End While
+            reader.Close()
+        End Function
+
+    End Module
+
+End Namespace
