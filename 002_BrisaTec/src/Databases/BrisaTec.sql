@@ -616,3 +616,9 @@ INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,Translat
 ('rightSettingsChart',2057,'Settings chart',18),
 ('rightDisableEulaOnActivation',2057,'Disable eula on activation',18),
 ('rightPasswordQuality',2057,'Password quality',18);
+CREATE TABLE AV_TabStyles(TabStyleId INTEGER PRIMARY KEY AUTOINCREMENT,Name TEXT,Definition TEXT,ApplyTo INT DEFAULT 1,UserId INT DEFAULT 0,isDeleted INT DEFAULT 0);
+INSERT INTO AV_TabStyles(TabStyleId,Name,Definition,ApplyTo,UserId) VALUES(1,'Default','',4,1);
+INSERT INTO AV_Rights(RightId,RightName,Definition,Authorizations) VALUES(2,'Analyst','<Right><Administration><Item Name="Administration" Visible="0" Level="0"/></Administration><Analyse><Item Name="Profiles" Visible="1" Level="1" MaxUnits="100"/><Item Name="SubPopulation" Visible="1" Level="1" MaxUnits="100"/><Item Name="TabStyle" Visible="1" Level="1" MaxUnits="100"/><Item Name="Chart" Visible="1" Level="1" MaxUnits="100"/></Analyse><Authentication><Item Name="DisableEulaOnActivation" Visible="0" Level="0"/><Item Name="PasswordQuality" Visible="1" Level="3"/></Authentication></Right>','');
+INSERT INTO AV_Companies(CompanyId,CompanyName,CreatedBy) VALUES(2,'Client company',1);
+INSERT INTO AV_Groups(GroupId,GroupName,CompanyId) VALUES(2,'Analysts',2),(3,'Managers',2);
+INSERT INTO AV_Users(UserId,UserName,UserLogin,UserPassword,Email,LanguageId,RightId,GroupId,DateOfPasswordChange) VALUES(2,'Analyst','analyst','05D5C5DFB743A5BD8FD7494FDC9BDB00','analyst@localhost',2057,2,2,45658),(3,'Manager','manager','1D0258C2440A8D19E716292B231E3190','manager@localhost',2057,2,3,45658);

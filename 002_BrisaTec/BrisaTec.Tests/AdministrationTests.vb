@@ -1,0 +1,108 @@
+Imports SyvonixCommon
+Imports SyvonixUsers
+Imports SyvonixSecurity
+
+''' <summary>Companies, groups, users and rights as the administration pages save them; password policy and history.</summary>
+Public Class AdministrationTests
+
+    Private Shared ReadOnly Folder As String = TestDatabase.Folder
+
+    <Fact>
+    Public Sub CompanyGroupAndUserAreAddedRenamedMovedAndDeleted()
+        Dim company As New Company(0) With {.Name = "Acme"}
+        Assert.True(company.Save())
+        Dim group As New Group() With {.Name = "Sales", .CompanyId = company.Id}
+        Assert.True(group.Save())
+        Dim user As New User() With {.Name = "Bob", .Login = "bob", .GroupId = group.Id, .RightId = 2, .Password = PasswordPolicy.Generate()}
+        Assert.True(user.Save())
+        Dim loaded As New User(user.Id)
+        Assert.Equal(company.Id, loaded.CompanyId)
+        loaded.Name = "Robert"
+        loaded.GroupId = 3
+        Assert.True(loaded.Save())
+        Assert.Equal("Robert", New UserCollection().GetObjectById(user.Id).Name)
+        Assert.Equal(2, New User(user.Id).CompanyId)
+        loaded.GroupId = group.Id
+        Assert.True(loaded.Save())
+        group.Name = "Sales team"
+        Assert.True(group.Save())
+        Assert.True(company.Delete())
+        Assert.Null(New UserCollection().GetObjectById(user.Id))
+        Assert.True(New User(user.Id).IsDeleted)
+        Assert.Null(New GroupCollection().GetObjectById(group.Id))
+        Assert.Null(New CompanyCollection().GetObjectById(company.Id))
+    End Sub
+
+    <Fact>
+    Public Sub EmptyNameIsRefused()
+        Dim user As New User() With {.Name = " ", .Login = "nameless"}
+        Assert.False(user.Save())
+        Assert.Equal("The name cannot be empty.", user.LastException.Message)
+        Assert.Equal(0, user.Id)
+    End Sub
+
+    <Fact>
+    Public Sub RightLevelsAndSubItemsComeFromTheDefinition()
+        Dim analyst As New Right(2)
+        Assert.False(analyst.Administration("Administration").Visible)
+        Assert.Equal(Right.eLevel.OwnerOnly, analyst.Analyse("TabStyle").Level)
+        Assert.Equal(3, CInt(analyst.Authentication("PasswordQuality").Level))
+        Assert.True(New Right(1).Analyse("CustomCalculations")("CalcScript").Visible)
+        Assert.Equal(1000, New Right(1).Analyse("Profiles").MaxUnits)
+        Dim created As New Right(0) With {.Name = "Viewer"}
+        Assert.DoesNotContain("Visible=""1""", created.ToXml())
+        created.Definition = "<Right><Administration><Item Name=""Administration"" Visible=""1"" Level=""2""/></Administration></Right>"
+        Assert.True(created.Save())
+        Assert.Equal(Right.eLevel.OwnerGroup, New Right(created.Id).Administration("Administration").Level)
+        Assert.False(analyst.Delete())
+        Assert.True(created.Delete())
+        Assert.Null(New RightCollection().GetObjectById(created.Id))
+    End Sub
+
+    <Fact>
+    Public Sub AdministeredEntitiesIncludeTheGroupsAndUsersOfACompany()
+        Dim admin As New AdministrateEntity(7)
+        admin.Add(2, AdministrateEntity.eEntityType.Company)
+        Assert.True(admin.Save())
+        Dim reloaded As New AdministrateEntity(7)
+        Assert.True(reloaded.Contains(3, AdministrateEntity.eEntityType.Group))
+        Assert.True(reloaded.Contains(2, AdministrateEntity.eEntityType.User))
+        Assert.False(reloaded.Contains(1, AdministrateEntity.eEntityType.User))
+        reloaded.AddAll()
+        Assert.True(reloaded.Contains(1, AdministrateEntity.eEntityType.User))
+    End Sub
+
+    <Fact>
+    Public Sub PasswordQualityGrowsWithKindsAndLength()
+        Assert.Equal(PasswordPolicy.eQualityLevel.e_None, PasswordPolicy.GetQualityLevel(""))
+        Assert.Equal(PasswordPolicy.eQualityLevel.e_Lowest, PasswordPolicy.GetQualityLevel("abcdefghijkl"))
+        Assert.Equal(PasswordPolicy.eQualityLevel.e_Low, PasswordPolicy.GetQualityLevel("abc123"))
+        Assert.Equal(PasswordPolicy.eQualityLevel.e_Medium, PasswordPolicy.GetQualityLevel("Abcdef12"))
+        Assert.Equal(PasswordPolicy.eQualityLevel.e_High, PasswordPolicy.GetQualityLevel(PasswordPolicy.Generate()))
+        Assert.Equal("a", XSS.RequestCleaner.Clean("a<script>"))
+    End Sub
+
+    <Fact>
+    Public Sub ChangedPasswordIsCheckedAndKeptInTheHistory()
+        Dim user As New User(2) With {.Password = "Analyst#2026"}
+        Assert.True(user.Save())
+        Assert.True(New User(2).CheckPassword("Analyst#2026"))
+        Dim history As IDataReader = QueryFactory.GetQuery(Folder & "BrisaTecReport.mdb").GetReader("SELECT COUNT(*) FROM AV_Users WHERE UserId=2")
+        history.Read()
+        Assert.Equal(1, CInt(history(0)))
+        user.Password = "analyst"
+        Assert.True(user.Save())
+    End Sub
+
+    <Fact>
+    Public Sub ConnectAsUserNeedsTheAdministratorsPassword()
+        Dim session As AppContext.UserSession = AppContext.CreateSession(New User(1))
+        Dim sessionCom As SyvonixExchange.ISessionCom = SyvonixExchange.SessionComFactory.GetClientSession()
+        Assert.Equal("", sessionCom.ConnectAsUser(session.Id, "2", "wrong"))
+        Assert.NotEqual("", sessionCom.ConnectAsUser(session.Id, "2", "admin"))
+        Assert.Contains(session, sessionCom.GetSessions())
+        AppContext.RemoveSession(session.Id)
+        Assert.Equal(0, LicenseFactory.GetLicense().MaxUsers)
+    End Sub
+
+End Class
