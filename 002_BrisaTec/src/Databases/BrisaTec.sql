@@ -622,3 +622,4 @@ INSERT INTO AV_Rights(RightId,RightName,Definition,Authorizations) VALUES(2,'Ana
 INSERT INTO AV_Companies(CompanyId,CompanyName,CreatedBy) VALUES(2,'Client company',1);
 INSERT INTO AV_Groups(GroupId,GroupName,CompanyId) VALUES(2,'Analysts',2),(3,'Managers',2);
 INSERT INTO AV_Users(UserId,UserName,UserLogin,UserPassword,Email,LanguageId,RightId,GroupId,DateOfPasswordChange) VALUES(2,'Analyst','analyst','05D5C5DFB743A5BD8FD7494FDC9BDB00','analyst@localhost',2057,2,2,45658),(3,'Manager','manager','1D0258C2440A8D19E716292B231E3190','manager@localhost',2057,2,3,45658);
+INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('lblLogin',2057,'Login',1),('lblPassword',2057,'Password',1),('lblRememberMe',2057,'Remember me',1),('cmdConnect',2057,'Sign in',1);
