@@ -24,6 +24,7 @@ Namespace SyvonixSurvey
     End Interface
 
     Public Interface ISurveyCollection
+        Inherits IEnumerable(Of ISurvey)
         ReadOnly Property Count As Integer
         Default ReadOnly Property Item(ByVal index As Integer) As ISurvey
     End Interface
@@ -79,6 +80,11 @@ Namespace SyvonixSurvey
 
         Public Shared Function GetCollection() As ISurveyCollection
             Return Read("SELECT * FROM AV_Surveys WHERE isDeleted=0 ORDER BY Name")
+        End Function
+
+        ''' <summary>The surveys a user may open (administration pages): all of them here.</summary>
+        Public Shared Function GetCollection(ByVal user As SyvonixUsers.User) As ISurveyCollection
+            Return GetCollection()
         End Function
 
     End Class

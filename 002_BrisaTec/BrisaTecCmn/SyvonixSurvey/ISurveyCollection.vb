@@ -1,7 +1,0 @@
-Namespace SyvonixSurvey
-
-    Public Interface ISurveyCollection
-        Inherits IEnumerable(Of ISurvey)
-    End Interface
-
-End Namespace
