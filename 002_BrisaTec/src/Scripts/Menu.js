@@ -52,3 +52,24 @@ RadioButtonMenuItem.prototype.click=function(){Menu.groups[this.group].forEach(f
 function PopupSubMenuOf(m){var r=event.target.getBoundingClientRect();m.popup(r.left+scrollX,r.bottom+scrollY);}
 document.addEventListener('mousedown',function(e){if(!e.target.closest('.Menu,.MenuBar'))Menu.close(0);});
 window.addEventListener('blur',function(){Menu.close(0);});
+// Lists and trees drawn from the XML list files the pages write (<ROOT><node id caption type [d]/>...</ROOT>), in el.
+// o.child(node): URL of the node's children (a tree), or nothing; o.checked: ids shown with checked boxes (check boxes
+// when given); o.open(node): double click; o.menu: Menu shown on right click; o.drop(node,target): drag and drop.
+// o.sel is the selected node (n.p its parent node), o.selEl its row.
+function XmlList(el,url,o,p){
+  var x=new XMLHttpRequest();x.open('GET',url+'?'+Date.now());
+  x.onload=function(){if(!x.responseXML)return;[].forEach.call(x.responseXML.getElementsByTagName('node'),function(n){
+    n.p=p;var d=document.createElement('div'),r=document.createElement('span'),sub=document.createElement('div'),c=o.child&&o.child(n),t,k;
+    if(c){t=document.createElement('a');t.textContent='+ ';t.href='#';d.appendChild(t);
+      t.onclick=function(){if(!sub.loaded){sub.loaded=1;XmlList(sub,c,o,n);}else sub.hidden=!sub.hidden;t.textContent=sub.hidden?'+ ':'- ';return false;};}
+    if(o.checked){k=document.createElement('input');k.type='checkbox';k.value=n.getAttribute('id');k.checked=o.checked.indexOf(k.value)>=0;d.appendChild(k);}
+    r.textContent=n.getAttribute('caption');r.title=n.getAttribute('d')||'';r.draggable=!!o.drop;d.appendChild(r);sub.style.marginLeft='16px';d.appendChild(sub);
+    function sel(){if(o.selEl)o.selEl.className='';o.sel=n;o.selEl=r;r.className='sel';}
+    r.onclick=sel;r.ondblclick=function(){sel();if(o.open)o.open(n);};
+    r.oncontextmenu=function(e){sel();if(o.menu)o.menu.popup(e.pageX,e.pageY);return false;};
+    r.ondragstart=function(){o.drag=n;};r.ondragover=function(e){e.preventDefault();};r.ondrop=function(e){e.preventDefault();o.drop(o.drag,n);};
+    el.appendChild(d);});if(o.done)o.done();};
+  x.send();
+}
+// The values of the checked boxes under el whose ids start with prefix, as "1;2;3".
+function checkedIds(el,prefix){return [].filter.call(el.querySelectorAll('input[type=checkbox]:checked'),function(k){return k.value.indexOf(prefix)==0;}).map(function(k){return k.value.substr(prefix.length);}).join(';');}
