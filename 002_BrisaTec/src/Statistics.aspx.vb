@@ -214,7 +214,7 @@ Public Class Statistics
         For i = 0 To strFiles.Length - 1
             If (InStr(GetFileName(strFiles(i), False), "Stats") > 0) And (GetFileExtension(strFiles(i)) = "txt") Then
                 strCurFileName = GetFileName(strFiles(i), False).Replace("Stats", "").Replace(".txt", "")
-                If CLng(strCurFileName) < CLng(TransformDateToString(Request.Params("dtOfDeletion"), "yyyymmdd")) Then
+                If CLng(strCurFileName) < CLng(TransformDateToString(Request.Params("dtOfDeletion"), "yyyyMMdd")) Then
                     Try
                         DeleteFile(strFiles(i), True)
                     Catch objExcep As Exception

@@ -20,6 +20,7 @@ Namespace SyvonixCommon
             AppLogsDirectory
             AppRelease
             AppTasksDirectory
+            AppToolBarTitle
             ASAP_UseDatabase
             AutoStartAVS
             AutoStartAVTasks
@@ -76,8 +77,19 @@ Namespace SyvonixCommon
             surveyHaveCategory
             SurveyDirectory
             SYVONIX_APP_PATH
+            SyvonixBasePath
+            SyvonixCtrlPath
+            SyvonixQesPath
             TracesDir
             UploadDirectory
+            URLForComment
+            URLForDownloadCenter
+            URLForFAQ
+            URLForHelp
+            URLOfApplication
+            URLOfWebSite
+            VistaPath
+            VistaURLPath
         End Enum
 
         Public Enum eAJAXKey

@@ -5,6 +5,8 @@ Namespace SyvonixExchange
     Public Interface IRemoteCall
         Sub [Call](ByVal method As String)
         Sub [Call](ByVal method As String, ByVal parameters As HashList)
+        Sub [Call](ByVal server As IServer, ByVal method As String)
+        Function CallAndWaitResponse(ByVal server As IServer, ByVal method As String) As String
     End Interface
 
 End Namespace

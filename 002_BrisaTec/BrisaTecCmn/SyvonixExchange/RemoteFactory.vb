@@ -23,16 +23,43 @@ Namespace SyvonixExchange
             End Sub
 
             Public Sub [Call](ByVal method As String, ByVal parameters As HashList) Implements IRemoteCall.Call
-                Dim port As Integer = Converter.ToInt(AppSettings.GetInstance().GetValue("Port_" & _service.ToString()))
-                If port = 0 Then Return
-                Dim line As String = method & String.Concat(parameters.Select(Function(p) vbTab & p.Key & "=" & Convert.ToString(p.Value)))
+                Send(Converter.ToInt(AppSettings.GetInstance().GetValue("Port_" & _service.ToString())), method & String.Concat(parameters.Select(Function(p) vbTab & p.Key & "=" & Convert.ToString(p.Value))), False)
+            End Sub
+
+            ''' <summary>Sends the command to the service of that server, at its port in AV_Servers.</summary>
+            Public Sub [Call](ByVal server As IServer, ByVal method As String) Implements IRemoteCall.Call
+                Send(Port(server), method, False)
+            End Sub
+
+            ''' <summary>Sends the command and gives the service's answer, "" when it does not answer.</summary>
+            Public Function CallAndWaitResponse(ByVal server As IServer, ByVal method As String) As String Implements IRemoteCall.CallAndWaitResponse
+                Return Send(Port(server), method, True)
+            End Function
+
+            Private Function Port(ByVal server As IServer) As Integer
+                Select Case _service
+                    Case eRemoteService.AVS
+                        Return server.BrisaTecServer.Port
+                    Case eRemoteService.AvTasksManager
+                        Return server.AVTasksManager.Port
+                End Select
+                Return Converter.ToInt(AppSettings.GetInstance().GetValue("Port_" & _service.ToString()))
+            End Function
+
+            Private Shared Function Send(ByVal port As Integer, ByVal line As String, ByVal waitResponse As Boolean) As String
+                If port = 0 Then Return ""
                 Try
                     Using client As New TcpClient("127.0.0.1", port), writer As New StreamWriter(client.GetStream())
                         writer.WriteLine(line)
+                        writer.Flush()
+                        If Not waitResponse Then Return ""
+                        client.ReceiveTimeout = 10000
+                        Return New StreamReader(client.GetStream()).ReadToEnd()
                     End Using
-                Catch ex As SocketException
+                Catch ex As Exception When TypeOf ex Is SocketException OrElse TypeOf ex Is IOException
+                    Return ""
                 End Try
-            End Sub
+            End Function
         End Class
 
         Public Shared Function GetRemoteCall(ByVal service As eRemoteService) As IRemoteCall

@@ -1,0 +1,8 @@
+Namespace SyvonixCommon
+
+    Public Enum eLicenceInfo
+        eCanBuildWithDundas
+        DundasActivation = eCanBuildWithDundas
+    End Enum
+
+End Namespace

@@ -1,0 +1,8 @@
+Namespace SyvonixExchange
+
+    Public Enum eBrisaTecWebSiteMode
+        NotActive = 0
+        Active = 1
+    End Enum
+
+End Namespace
