@@ -78,7 +78,6 @@ Namespace SyvonixExchange
             End Property
 
             ''' <summary>Stores the server; for this machine's server the ports also go into the
-            ''' settings (Port_AVS, Port_AvTasksManager, Port_Admin) that the services listen on.</summary>
             Public Function Save() As Boolean Implements IServer.Save
                 Dim q As Query = QueryFactory.GetQuery()
                 If Not q.Execute("UPDATE AV_Servers SET Description=?,IPAddress=?,Type=?,BrisaTecWebSiteMode=?,DisableSurveyBrowsing=?,ServerReferenceId=?,AVSPort=?,AVSTimeout=?,AVSLoadingMode=?,AVTPort=?,AVTLoadingMode=?,AVMPort=? WHERE ServerId=?",
@@ -90,7 +89,6 @@ Namespace SyvonixExchange
                     Dim settings As AppSettings = AppSettings.GetInstance()
                     settings.SetValue("Port_" & eRemoteService.AVS.ToString(), _avs.Port.ToString())
                     settings.SetValue("Port_" & eRemoteService.AvTasksManager.ToString(), _avt.Port.ToString())
-                    settings.SetValue("Port_" & eRemoteService.Admin.ToString(), _avm.Port.ToString())
                     settings.Save()
                 End If
                 Return True

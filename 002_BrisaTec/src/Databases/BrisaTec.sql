@@ -616,3 +616,4 @@ INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,Translat
 ('rightSettingsChart',2057,'Settings chart',18),
 ('rightDisableEulaOnActivation',2057,'Disable eula on activation',18),
 ('rightPasswordQuality',2057,'Password quality',18);
+UPDATE AV_Servers SET AVTPort=8110 WHERE ServerId=1;
