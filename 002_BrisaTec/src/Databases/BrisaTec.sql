@@ -617,3 +617,4 @@ INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,Translat
 ('rightDisableEulaOnActivation',2057,'Disable eula on activation',18),
 ('rightPasswordQuality',2057,'Password quality',18);
 UPDATE AV_Servers SET AVTPort=8110 WHERE ServerId=1;
+INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('lblLogin',2057,'Login',1),('lblPassword',2057,'Password',1),('lblRememberMe',2057,'Remember me',1),('cmdConnect',2057,'Sign in',1);
