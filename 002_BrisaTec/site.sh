@@ -5,7 +5,8 @@ R=$(cd "$(dirname "$0")/.." && pwd); I=$R/install; S=$I/site; SRC=$R/002_BrisaTe
 stop() {
   [ -f "$I/nginx.pid" ] && kill "$(cat "$I/nginx.pid")" 2>/dev/null
   [ -f "$I/fcgi.pid" ] && kill "$(cat "$I/fcgi.pid")" 2>/dev/null
-  rm -f "$I/nginx.pid" "$I/fcgi.pid"; return 0
+  [ -f "$I/avs.pid" ] && kill "$(cat "$I/avs.pid")" 2>/dev/null
+  rm -f "$I/nginx.pid" "$I/fcgi.pid" "$I/avs.pid"; return 0
 }
 start() {
   set -e; stop
@@ -40,6 +41,8 @@ END
     /socket=tcp:127.0.0.1:9088 /logfile="$I/fcgi.log" /loglevels=Standard >"$I/fcgi.out" 2>&1 </dev/null &
   echo $! > "$I/fcgi.pid"
   nginx -p "$I" -c "$I/nginx.conf" -e "$I/nginx/error.log"
+  BRISATEC_SETTINGS=$R/BrisaTec.settings.xml setsid python3 "$R/stubs/BrisaTecServer.py" >"$I/avs.log" 2>&1 </dev/null &
+  echo $! > "$I/avs.pid"
   echo "http://127.0.0.1:8088/ (login admin / admin)"
 }
 case "$1" in start) start ;; stop) stop ;; *) echo "usage: $0 start|stop"; exit 1 ;; esac
