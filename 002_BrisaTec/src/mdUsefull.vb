@@ -112,4 +112,10 @@ Public Module mdUsefull
         Return (text & "").Replace("&lt;", "<").Replace("&gt;", ">").Replace("&quot;", """").Replace("&apos;", "'").Replace("&amp;", "&")
     End Function
 
+    ''' <summary>Whether text is a whole number ("12", "-3").</summary>
+    Public Function isNumber(ByVal text As String) As Boolean
+        Dim n As Long
+        Return Long.TryParse((text & "").Trim(), n)
+    End Function
+
 End Module
