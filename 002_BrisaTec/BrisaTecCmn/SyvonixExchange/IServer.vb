@@ -14,6 +14,7 @@ Namespace SyvonixExchange
         ReadOnly Property BrisaTecManager As ServerComponent
         ReadOnly Property LastException As Exception
         Function Save() As Boolean
+        Function GetSurveysCount() As Integer
     End Interface
 
 End Namespace

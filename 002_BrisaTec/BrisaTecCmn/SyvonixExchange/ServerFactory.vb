@@ -77,6 +77,13 @@ Namespace SyvonixExchange
                 End Get
             End Property
 
+            ''' <summary>The surveys (not in the recycle bin) that this server analyses.</summary>
+            Public Function GetSurveysCount() As Integer Implements IServer.GetSurveysCount
+                Dim dr As IDataReader = QueryFactory.GetQuery().GetReader("SELECT COUNT(*) FROM AV_Surveys WHERE ServerId=? AND isDeleted=0", _id)
+                If dr Is Nothing OrElse Not dr.Read() Then Return 0
+                Return Converter.ToInt(dr(0))
+            End Function
+
             ''' <summary>Stores the server; for this machine's server the ports also go into the
             Public Function Save() As Boolean Implements IServer.Save
                 Dim q As Query = QueryFactory.GetQuery()
