@@ -29,27 +29,45 @@ Public Module mdUsefull
         Return ""
     End Function
 
-    Public Function GetUserCount() As Integer
-        Return New SyvonixUsers.UserCollection().Count
+    ''' <summary>The file name of path, without its extension unless withoutExtension is False.</summary>
+    Public Function GetFileName(ByVal path As String, Optional ByVal withoutExtension As Boolean = True) As String
+        Return If(withoutExtension, IO.Path.GetFileNameWithoutExtension(path.Replace("\", "/")), IO.Path.GetFileName(path.Replace("\", "/")))
     End Function
 
-    ''' <summary>Writes an event of the current user into the report database.</summary>
+    Public Function FormatNumberToString(ByVal number As Integer, ByVal width As Integer) As String
+        Return number.ToString().PadLeft(width, "0"c)
+    End Function
+
+    Public Function DecryptValue(ByVal value As String) As String
+        Return New SyvonixSecurity.Cryptography.CryptographyEngine(SyvonixSecurity.Cryptography.CryptographyEngine.AlgorithmType.Rijndael).Decrypt(value, ENCRYPTION_KEY_HASH)
+    End Function
+
+    ''' <summary>Records an event of the signed-in user in the report database.</summary>
     Public Sub TraceInReport(ByVal type As csReportEvent.eEventType, Optional ByVal surveyId As Integer = 0, Optional ByVal itemId1 As Integer = 0, Optional ByVal itemId2 As Integer = 0, Optional ByVal itemId3 As Integer = 0)
-        Dim ev As New csReportEvent()
         Dim user As SyvonixUsers.User = SyvonixCommon.AppContext.GetUser()
-        ev.Type = type
-        If user IsNot Nothing Then
-            ev.UserId = user.Id
-            ev.GroupId = user.GroupId
-        End If
-        ev.SurveyId = surveyId
-        ev.IPAddress = SyvonixCommon.AppContext.GetIPAddress()
-        ev(0) = itemId1
-        ev(1) = itemId2
-        ev(2) = itemId3
+        Dim ev As New csReportEvent With {.Type = type, .SurveyId = surveyId, .IPAddress = SyvonixCommon.AppContext.GetIPAddress()}
+        If user IsNot Nothing Then ev.UserId = user.Id : ev.GroupId = user.GroupId
+        ev(0) = itemId1 : ev(1) = itemId2 : ev(2) = itemId3
         ev.Save()
     End Sub
 
+    ''' <summary>One node of a client XML list; caption and attributes go in as given.</summary>
+    Public Function GetXmlNodeListAsString(ByVal id As String, ByVal caption As String, ByVal type As String, ByVal otherAttributes As String) As String
+        Return "<i id=""" & id & """ c=""" & caption & """ t=""" & type & """ " & otherAttributes & "/>"
+    End Function
+
+    Public Function SaveUploadedFile(ByVal path As String, ByVal content As Byte()) As csError
+        Try
+            IO.File.WriteAllBytes(path, content)
+            Return New csError()
+        Catch ex As Exception
+            Return New csError(ex, "mdUsefull.SaveUploadedFile", "", "", csError.eCustomError.eSystem_CANNOT_SAVE_UPLOADED_FILE)
+        End Try
+    End Function
+
+    Public Function GetUserCount() As Integer
+        Return New SyvonixUsers.UserCollection().Count
+    End Function
     ''' <summary>Whether password is the signed-in user's.</summary>
     Public Function IsValidPassword(ByVal password As String) As Boolean
         Dim user As SyvonixUsers.User = SyvonixCommon.AppContext.GetUser()
@@ -92,12 +110,6 @@ Public Module mdUsefull
         Catch ex As Exception When silent
         End Try
     End Sub
-
-    Public Function GetFileName(ByVal path As String, ByVal withoutExtension As Boolean) As String
-        path = path.Replace("\", "/")
-        Return If(withoutExtension, IO.Path.GetFileNameWithoutExtension(path), IO.Path.GetFileName(path))
-    End Function
-
     ''' <summary>The extension without its dot ("txt").</summary>
     Public Function GetFileExtension(ByVal path As String) As String
         Return IO.Path.GetExtension(path.Replace("\", "/")).TrimStart("."c)
