@@ -150,4 +150,60 @@ Public Module mdUsefull
         End If
     End Sub
 
+    ''' <summary>Writes the server tree into &lt;Temp&gt;srvList\Servers.xml: roots with their mirrors. A root's id is
+    ''' "a&lt;id&gt;" (the root and all its mirrors) unless plainIds. Gives the number of servers.</summary>
+    Public Function WriteXmlsOfServers(ByVal plainIds As Boolean) As Integer
+        Dim servers As List(Of SyvonixExchange.IServer) = SyvonixExchange.ServerFactory.GetServerCollection()
+        Dim doc As New Xml.XmlDocument()
+        doc.AppendChild(doc.CreateElement("Servers"))
+        For Each root As SyvonixExchange.IServer In servers.Where(Function(s) s.ServerReferenceId = 0)
+            Dim node As Xml.XmlElement = AddServerNode(doc.DocumentElement, If(plainIds, "", "a") & root.Id, root.Name)
+            For Each mirror As SyvonixExchange.IServer In servers.Where(Function(s) s.ServerReferenceId = root.Id)
+                AddServerNode(node, mirror.Id.ToString(), mirror.Name)
+            Next
+        Next
+        Dim folder As String = SyvonixCommon.AppContext.GetTempDirectory() & "srvList\"
+        CreateFolder(folder)
+        doc.Save(folder & "Servers.xml")
+        Return servers.Count
+    End Function
+
+    Private Function AddServerNode(ByVal parent As Xml.XmlElement, ByVal id As String, ByVal name As String) As Xml.XmlElement
+        Dim node As Xml.XmlElement = parent.OwnerDocument.CreateElement("Server")
+        node.SetAttribute("Id", id)
+        node.SetAttribute("Name", name)
+        Return CType(parent.AppendChild(node), Xml.XmlElement)
+    End Function
+
+    Public Sub CreateFolder(ByVal path As String)
+        IO.Directory.CreateDirectory(path)
+    End Sub
+
+    ''' <summary>Deletes the file; when silent, a failure is ignored.</summary>
+    Public Sub DeleteFile(ByVal path As String, ByVal silent As Boolean)
+        Try
+            IO.File.Delete(path)
+        Catch ex As Exception When silent
+        End Try
+    End Sub
+    ''' <summary>The extension without its dot ("txt").</summary>
+    Public Function GetFileExtension(ByVal path As String) As String
+        Return IO.Path.GetExtension(path.Replace("\", "/")).TrimStart("."c)
+    End Function
+
+    ''' <summary>Text made fit for an XML attribute value, and back.</summary>
+    Public Function HtmlEncodeToXml(ByVal text As String) As String
+        Return Security.SecurityElement.Escape(text & "")
+    End Function
+
+    Public Function HtmlDecodeFromXml(ByVal text As String) As String
+        Return (text & "").Replace("&lt;", "<").Replace("&gt;", ">").Replace("&quot;", """").Replace("&apos;", "'").Replace("&amp;", "&")
+    End Function
+
+    ''' <summary>Whether text is a whole number ("12", "-3").</summary>
+    Public Function isNumber(ByVal text As String) As Boolean
+        Dim n As Long
+        Return Long.TryParse((text & "").Trim(), n)
+    End Function
+
 End Module
