@@ -1,7 +1,7 @@
 Imports SyvonixSurvey
 Imports SyvonixDAL
 Imports System.Text
-Imports csReportEvent
+Imports BrisaTec.csReportEvent
 
 Public Class IFrameSurveyPackages
     Inherits System.Web.UI.Page
@@ -123,7 +123,7 @@ Public Class IFrameSurveyPackages
 
     Private Sub LoadPackageList()
 
-        Dim l_CurrentUser As SyvonixCommon.User = SyvonixCommon.AppContext.GetUser()
+        Dim l_CurrentUser As SyvonixUsers.User = SyvonixCommon.AppContext.GetUser()
 
         Dim l_builder As New StringBuilder
         Dim l_Enum As System.Collections.Generic.IEnumerator(Of ISurveyPackage) = CType(SurveyPackageFactory.GetCollection(m_nSurveyId), SyvonixCommon.IBasicList(Of ISurveyPackage)).GetEnumerator()

@@ -1,7 +1,7 @@
 Imports SyvonixSurvey
 Imports SyvonixDAL
 Imports System.Text
-Imports csReportEvent
+Imports BrisaTec.csReportEvent
 
 ''' <summary>
 ''' Summary description for IFrameSurveyWeightings.

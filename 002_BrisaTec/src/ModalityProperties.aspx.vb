@@ -1,3 +1,4 @@
+Imports SyvonixCommon
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
 
@@ -156,7 +157,7 @@ Public Class ModalityProperties
         Dim questions As SyvonixSurvey.IQuestionCollection = CType(WebCache.GetValue(m_strLocation), SyvonixSurvey.IQuestionCollection)
         If IsNothing(questions) Then
             Dim ex As Exception = New Exception(String.Format("Cannot found the collection of questions from '{0}' in cache", m_strLocation))
-            LogEvent.AddEvent(ex)
+            SyvonixLogs.LogEvent.AddEvent(ex)
             Response.Write(String.Format("<r id=""1"">{0}</r>", Converter.HTMLEncode(ex.Message)))
             Response.End()
             Exit Sub
@@ -167,7 +168,7 @@ Public Class ModalityProperties
         Dim objQuestionN As SyvonixSurvey.IQuestion = questions.GetFromUniqueIdentifier(m_strQuestionKey)
         If IsNothing(objQuestionN) Then
             Dim ex As Exception = New Exception("Cannot found the question into the collection")
-            LogEvent.AddEvent(ex)
+            SyvonixLogs.LogEvent.AddEvent(ex)
             Response.Write(String.Format("<r id=""1"">{0}</r>", Converter.HTMLEncode(ex.Message)))
             Response.End()
             Exit Sub
@@ -183,7 +184,7 @@ Public Class ModalityProperties
             Dim objResponse As SyvonixSurvey.IResponse = objQuestionN.Responses.GetFromUniqueIdentifier(e)
             If IsNothing(objResponse) Then
                 Dim ex As Exception = New Exception("Cannot found the response")
-                LogEvent.AddEvent(ex)
+                SyvonixLogs.LogEvent.AddEvent(ex)
                 Response.Write(String.Format("<r id=""1"">{0}</r>", Converter.HTMLEncode(ex.Message)))
                 Response.End()
                 Exit Sub

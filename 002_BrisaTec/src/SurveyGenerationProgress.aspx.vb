@@ -28,9 +28,9 @@ Public Class SurveyGenerationProgress
             DeleteFile(sPath, True)
         End If
         m_strXmlPath = "../../../" & AppContext.GetPathAsUrl(sPath)
-        Dim remote As IRemoteCall = RemoteFactory.GetRemoteCall(eRemoteService.AVDataGatherer)
+        Dim remote As IRemoteCall = RemoteFactory.GetRemoteCall(eRemoteService.AvTasksManager)
         Dim h As New HashList
-        h.Add("sryId", mySurvey.Id)
+        h.Add("suvyId", mySurvey.Id)
         remote.Call("GenerateSurveyStructure", h)
         csLog.Trace(csLog.eType.Infos, "Generate the structure of survey '" & m_strSurveyName & "'", "Generate the structure of survey '" & m_strSurveyName & "'", "SurveyGenerationProgress.aspx.vb")
         TraceInReport(csReportEvent.eEventType.GenerateXmlOfSurvey, mySurvey.Id)

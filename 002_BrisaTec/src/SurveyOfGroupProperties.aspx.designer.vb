@@ -20,5 +20,5 @@ Partial Public Class SurveyOfGroupProperties
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents SurveySettingsCtrl As Global.LSWUControl
+    Protected WithEvents SurveySettingsCtrl As Global.BrisaTec.LSWUControl
 End Class

@@ -1,6 +1,5 @@
 Option Strict On
 Option Explicit On 
-Imports System.Text.RegularExpressions
 Imports System.Web
 Imports System.Web.UI
 Imports System.Web.UI.WebControls

@@ -29,4 +29,42 @@ Public Module mdUsefull
         Return ""
     End Function
 
+    ''' <summary>Records an event of the audit report for the current user.</summary>
+    Public Sub TraceInReport(ByVal type As csReportEvent.eEventType, Optional ByVal surveyId As Integer = 0, Optional ByVal itemId1 As Integer = 0, Optional ByVal itemId2 As Integer = 0, Optional ByVal itemId3 As Integer = 0)
+        Dim report As New csReportEvent()
+        Dim user As SyvonixUsers.User = SyvonixCommon.AppContext.GetUser()
+        report.Type = type
+        report.SurveyId = surveyId
+        report(0) = itemId1
+        report(1) = itemId2
+        report(2) = itemId3
+        report.IPAddress = SyvonixCommon.AppContext.GetIPAddress()
+        If user IsNot Nothing Then
+            report.UserId = user.Id
+            report.GroupId = user.GroupId
+        End If
+        report.Save()
+    End Sub
+
+    ''' <summary>One node of a client XML list: &lt;i id c t extra/&gt; (caption encoded here).</summary>
+    Public Function GetXmlNodeListAsString(ByVal id As String, ByVal caption As String, ByVal type As String, ByVal otherAttributes As String) As String
+        Return "<i id=""" & HttpUtility.HtmlAttributeEncode(id) & """ c=""" & HttpUtility.HtmlAttributeEncode(caption) & """ t=""" & type & """ " & otherAttributes & "/>"
+    End Function
+
+    Public Function GetFileName(ByVal path As String) As String
+        Return IO.Path.GetFileName(path.Replace("\", "/"))
+    End Function
+
+    Public Function GetFileExtension(ByVal path As String) As String
+        Return IO.Path.GetExtension(path.Replace("\", "/"))
+    End Function
+
+    ''' <summary>Deletes a file when it exists; errors are raised only when asked.</summary>
+    Public Sub DeleteFile(ByVal path As String, ByVal throwErrors As Boolean)
+        Try
+            If IO.File.Exists(path) Then IO.File.Delete(path)
+        Catch When Not throwErrors
+        End Try
+    End Sub
+
 End Module

@@ -24,7 +24,10 @@ Namespace SyvonixCommon
             Public User As User
             Public Right As Right
             Public LastActivity As Date
+            Public SurveyId As Integer
         End Class
+
+        Private Shared _surveyId As Integer
 
         ''' <summary>Loads the shared settings file for the program named appName.</summary>
         Public Shared Sub LoadDefaultContext(ByVal appName As String, ByVal isWeb As Boolean)
@@ -167,6 +170,23 @@ Namespace SyvonixCommon
                 End If
                 Return translation
             End SyncLock
+        End Function
+
+        ''' <summary>Makes the survey the current one of the session (of the program when not on the web).</summary>
+        Public Shared Sub OpenSurvey(ByVal surveyId As Integer)
+            Dim session As UserSession = CurrentSession()
+            If session Is Nothing Then _surveyId = surveyId Else session.SurveyId = surveyId
+        End Sub
+
+        ''' <summary>The current survey, Nothing when none is open.</summary>
+        Public Shared Function GetSurvey() As SyvonixSurvey.ISurvey
+            Dim session As UserSession = CurrentSession()
+            Return SyvonixSurvey.SurveyFactory.GetSurvey(If(session Is Nothing, _surveyId, session.SurveyId))
+        End Function
+
+        ''' <summary>The analysis control of a survey.</summary>
+        Public Shared Function GetBrisaTecCtrl(ByVal surveyId As Integer) As BRISATECCTRLLib.Analyse
+            Return New BRISATECCTRLLib.Analyse With {.SurveyId = surveyId}
         End Function
 
         Public Shared Function GetIPAddress() As String

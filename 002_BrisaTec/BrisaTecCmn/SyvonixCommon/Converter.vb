@@ -18,6 +18,11 @@ Namespace SyvonixCommon
             Return 0
         End Function
 
+        ''' <summary>The text encoded for HTML or an XML attribute.</summary>
+        Public Shared Function HTMLEncode(ByVal value As String) As String
+            Return Web.HttpUtility.HtmlEncode(value & "")
+        End Function
+
         ''' <summary>"1", "-1", "true" are True; "0", "false", "" and Nothing are False; anything else throws.</summary>
         Public Shared Function ToBoolean(ByVal value As Object) As Boolean
             If value Is Nothing OrElse TypeOf value Is DBNull Then Return False

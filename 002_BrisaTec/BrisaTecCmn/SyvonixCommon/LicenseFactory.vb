@@ -8,6 +8,7 @@ Namespace SyvonixCommon
             Public Function GetState() As eLicenceState Implements ILicense.GetState
                 Return eLicenceState.eNotValid
             End Function
+            Public ReadOnly Property MaxSurveys As Integer Implements ILicense.MaxSurveys
         End Class
 
         Public Shared Function GetLicense() As ILicense

@@ -14,6 +14,8 @@ Namespace SyvonixUsers
             OwnerCompany = 3
             FullAccess = 4
             Modify = 4
+            VIEWING = 1
+            ADD_MODIFY = 4
         End Enum
 
         Private ReadOnly _id As Integer
@@ -40,8 +42,15 @@ Namespace SyvonixUsers
                 If items Is Nothing Then Continue For
                 For Each item As Xml.XmlElement In category.GetElementsByTagName("Item")
                     items.Add(item.GetAttribute("Name"), New RightItem With {.Visible = Converter.ToBoolean(item.GetAttribute("Visible")),
-                        .Level = CType(Converter.ToInt(item.GetAttribute("Level")), eLevel)})
+                        .Level = CType(Converter.ToInt(item.GetAttribute("Level")), eLevel), .Collection = items})
                 Next
+            Next
+        End Sub
+
+        ''' <summary>A right that shows every item at that level.</summary>
+        Public Sub New(ByVal level As eLevel)
+            For Each items As RightItemCollection In {Administration, Analyse, Authentication}
+                items.AllItems = New RightItem With {.Visible = True, .Level = level}
             Next
         End Sub
 

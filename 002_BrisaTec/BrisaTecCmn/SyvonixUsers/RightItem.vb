@@ -4,6 +4,14 @@ Namespace SyvonixUsers
     Public Class RightItem
         Public Property Visible As Boolean
         Public Property Level As Right.eLevel
+        Friend Collection As RightItemCollection
+
+        ''' <summary>A sub-item (the definition's nested items are kept with the category's).</summary>
+        Default Public ReadOnly Property Item(ByVal name As String) As RightItem
+            Get
+                Return If(Collection, New RightItemCollection())(name)
+            End Get
+        End Property
     End Class
 
 End Namespace

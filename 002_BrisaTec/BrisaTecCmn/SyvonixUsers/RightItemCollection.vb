@@ -9,9 +9,12 @@ Namespace SyvonixUsers
             Get
                 Dim found As RightItem = Nothing
                 If _items.TryGetValue(name, found) Then Return found
-                Return New RightItem()
+                Return If(AllItems, New RightItem())
             End Get
         End Property
+
+        ''' <summary>What every item answers in a right made for a level.</summary>
+        Friend AllItems As RightItem
 
         Friend Sub Add(ByVal name As String, ByVal rightItem As RightItem)
             _items(name) = rightItem

@@ -616,3 +616,28 @@ INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,Translat
 ('rightSettingsChart',2057,'Settings chart',18),
 ('rightDisableEulaOnActivation',2057,'Disable eula on activation',18),
 ('rightPasswordQuality',2057,'Password quality',18);
+ALTER TABLE AV_Surveys ADD COLUMN CaptionInTree INT DEFAULT 0;
+ALTER TABLE AV_Surveys ADD COLUMN CaptionInProfile INT DEFAULT 0;
+ALTER TABLE AV_Surveys ADD COLUMN IsShowDK INT DEFAULT 1;
+ALTER TABLE AV_Surveys ADD COLUMN IsShowNA INT DEFAULT 1;
+ALTER TABLE AV_Surveys ADD COLUMN SelectDKByDefault INT DEFAULT 0;
+ALTER TABLE AV_Surveys ADD COLUMN SelectNAByDefault INT DEFAULT 0;
+ALTER TABLE AV_Surveys ADD COLUMN ShowCompletedOnly INT DEFAULT 0;
+ALTER TABLE AV_Surveys ADD COLUMN UseInvertData INT DEFAULT 0;
+ALTER TABLE AV_Surveys ADD COLUMN CCAServerId INT DEFAULT 0;
+ALTER TABLE AV_Surveys ADD COLUMN CCASurveyId INT DEFAULT 0;
+ALTER TABLE AV_Surveys ADD COLUMN DataStorageType INT DEFAULT 0;
+ALTER TABLE AV_Packages ADD COLUMN RemoveItems TEXT;
+CREATE TABLE AV_Survey_DataSources(DataSourceId INTEGER PRIMARY KEY AUTOINCREMENT,SurveyId INT DEFAULT 0,Path TEXT,Type INT DEFAULT 0,SortOrder INT DEFAULT 0);
+CREATE TABLE AV_Survey_Settings(SurveyId INT,GroupId INT DEFAULT 0,UserId INT DEFAULT 0,Settings TEXT);
+CREATE TABLE AV_Weightings(WeightingId INTEGER PRIMARY KEY AUTOINCREMENT,Name TEXT,SurveyId INT DEFAULT 0,IdFromSurveyFile INT DEFAULT 0);
+CREATE TABLE AV_CalculatedQuestions(CalculatedQuestionId INTEGER PRIMARY KEY AUTOINCREMENT,Name TEXT,SurveyId INT DEFAULT 0,UserId INT DEFAULT 0,Script TEXT);
+CREATE TABLE AV_Universes(UniverseId INTEGER PRIMARY KEY AUTOINCREMENT,Name TEXT,SurveyId INT DEFAULT 0,UserId INT DEFAULT 0,Script TEXT);
+CREATE TABLE AV_Portfolios(PortfolioId INTEGER PRIMARY KEY AUTOINCREMENT,Name TEXT,SurveyId INT DEFAULT 0,UserId INT DEFAULT 0,Script TEXT);
+CREATE TABLE AV_HierarchicalScripts(UserId INT PRIMARY KEY,Script TEXT);
+INSERT INTO AV_Surveys(SurveyId,Name,Description,ServerId,DataSource,DataSourceType) VALUES(1,'Sample','Sample survey shipped for tries and tests',1,'Sample.qes',0);
+INSERT INTO AV_Survey_Settings(SurveyId,GroupId,UserId,Settings) VALUES(1,1,0,'');
+INSERT INTO AV_Weightings(Name,SurveyId,IdFromSurveyFile) VALUES('Weight by gender',1,1);
+INSERT INTO AV_Packages(Name,SurveyId,RemoveItems) VALUES('Without comment',1,'5');
+INSERT INTO AV_Survey_SubPopulations(Name,SurveyId,UserId,ApplyTo,Script) VALUES('Women',1,1,1,'gender=2');
+INSERT INTO AV_Universes(Name,SurveyId,UserId,Script) VALUES('Wave 1',1,1,'wave=1');

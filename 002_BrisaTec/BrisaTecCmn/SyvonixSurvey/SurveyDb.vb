@@ -1,0 +1,34 @@
+Imports SyvonixCommon
+Imports SyvonixDAL
+Namespace SyvonixSurvey
+
+    ''' <summary>Database and file helpers of the survey classes.</summary>
+    Friend Module SurveyDb
+
+        ''' <summary>The rows of a SELECT; none when it fails.</summary>
+        Function Rows(ByVal sql As String, ByVal ParamArray values() As Object) As DataRowCollection
+            Dim table As New DataTable()
+            Dim reader As IDataReader = QueryFactory.GetQuery().GetReader(sql, values)
+            If reader IsNot Nothing Then table.Load(reader)
+            Return table.Rows
+        End Function
+
+        ''' <summary>Runs a statement; throws when it fails, so callers keep the exception.</summary>
+        Sub Run(ByVal sql As String, ByVal ParamArray values() As Object)
+            Dim query As Query = QueryFactory.GetQuery()
+            If Not query.Execute(sql, values) Then Throw query.LastException
+        End Sub
+
+        ''' <summary>A data file path as stored: a relative one lies in the SurveyDirectory setting.</summary>
+        Function FullPath(ByVal path As String) As String
+            If path = "" OrElse IO.Path.IsPathRooted(path) Then Return path
+            Return AppSettings.GetInstance()(AppSettings.eKey.SurveyDirectory) & path
+        End Function
+
+        Function Int(ByVal value As Object) As Integer
+            Return Converter.ToInt(value)
+        End Function
+
+    End Module
+
+End Namespace

@@ -1,0 +1,36 @@
+Imports SyvonixDAL
+
+Namespace SyvonixUsers
+
+    ''' <summary>What the survey pages need of a user.</summary>
+    Partial Public Class User
+
+        ''' <summary>The user's own survey folder; "" for the common one.</summary>
+        Public ReadOnly Property SurveyDirectory As String
+            Get
+                Dim reader As IDataReader = QueryFactory.GetQuery().GetReader("SELECT SurveyDirectory FROM AV_Users WHERE UserId=?", Id)
+                Dim folder As String = If(reader IsNot Nothing AndAlso reader.Read(), reader(0) & "", "")
+                Return folder
+            End Get
+        End Property
+
+        ''' <summary>Gives all this user's data (sub-populations, profiles, folders, tasks, calculated questions,
+        ''' portfolios, own survey settings) to another user.</summary>
+        Public Function ReAssignData(ByVal targetUserId As Integer) As Boolean
+            Dim query As Query = QueryFactory.GetQuery()
+            If New User(targetUserId).Id = 0 Then
+                _LastException = New ArgumentException("User " & targetUserId & " not found")
+                Return False
+            End If
+            For Each table As String In {"AV_Survey_SubPopulations", "AV_Survey_Profiles", "AV_Folders", "AV_Tasks", "AV_CalculatedQuestions", "AV_Portfolios", "AV_Survey_Settings"}
+                If Not query.Execute("UPDATE " & table & " SET UserId=? WHERE UserId=?", targetUserId, Id) Then
+                    _LastException = query.LastException
+                    Return False
+                End If
+            Next
+            Return True
+        End Function
+
+    End Class
+
+End Namespace
