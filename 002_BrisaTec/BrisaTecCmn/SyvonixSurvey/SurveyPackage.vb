@@ -24,7 +24,7 @@ Namespace SyvonixSurvey
 
         Friend Overrides Sub Fill(ByVal row As DataRow)
             MyBase.Fill(row)
-            RemoveItems.AddRange((row("RemoveItems") & "").Split("$"c).Where(Function(s) s <> ""))
+            RemoveItems.AddRange(CStr(row("RemoveItems") & "").Split("$"c).Where(Function(s) s <> ""))
         End Sub
     End Class
 

@@ -1,0 +1,145 @@
+Imports SyvonixSurvey
+Imports SyvonixCommon
+
+''' <summary>The survey library on the seeded sample survey (a copy of stubs/SurveyData/Sample.qes).</summary>
+Public Class SurveyTests
+
+    Private Shared ReadOnly Folder As String = Prepare()
+
+    Private Shared Function Prepare() As String
+        Dim dir As String = TestDatabase.Folder
+        Dim root As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While Not File.Exists(Path.Combine(root.FullName, "BrisaTec.sln"))
+            root = root.Parent
+        End While
+        File.Copy(Path.Combine(root.FullName, "stubs", "SurveyData", "Sample.qes"), dir & "Sample.qes", True)
+        AppSettings.GetInstance()(AppSettings.eKey.SurveyDirectory) = dir
+        AppSettings.GetInstance()(AppSettings.eKey.SYVONIX_APP_PATH) = dir
+        AppSettings.GetInstance()(AppSettings.eKey.PhysicalAppPath) = dir
+        Return dir
+    End Function
+
+    <Fact>
+    Public Sub SampleSurveyLoadsFromItsDataFile()
+        Dim survey As ISurvey = SurveyFactory.GetSurvey(1)
+        Assert.True(survey.Reload())
+        Assert.Equal(eSurveyGlobalState.eLoaded, survey.GetSurveyState().State)
+        Assert.Equal(5, survey.Questions.Count())
+        Assert.Equal("Female", survey.Questions.GetFromUniqueIdentifier("Q1").Responses.GetFromUniqueIdentifier("Q1R2").Caption)
+        Assert.Equal(18, WaveFactory.GetCollection(1)(0).InterviewCount)
+        Assert.Null(SurveyFactory.GetSurvey(0))
+    End Sub
+
+    <Fact>
+    Public Sub AddedSurveyIsListedThenGoesToTheBin()
+        Dim survey As ISurvey = SurveyFactory.GetSurvey()
+        survey.Name = "Copy"
+        Assert.True(survey.AddDataSource(Folder & "Sample.qes", eDataSourceType.eQes))
+        Assert.True(survey.Save())
+        Assert.Contains(SurveyFactory.GetCollection(), Function(s) s.Id = survey.Id)
+        Assert.True(survey.Delete())
+        Assert.DoesNotContain(SurveyFactory.GetCollection(), Function(s) s.Id = survey.Id)
+        Dim missing As ISurvey = SurveyFactory.GetSurvey()
+        Assert.True(missing.AddDataSource(Folder & "None.qes", eDataSourceType.eQes))
+        Assert.False(missing.Save())
+        Assert.IsType(Of FileNotFoundException)(missing.LastException)
+    End Sub
+
+    <Fact>
+    Public Sub SurveyPropertiesStaySaved()
+        Dim survey As ISurvey = SurveyFactory.GetSurvey(1)
+        survey.Description = "Changed"
+        survey.CaptionInTree = eCaptionType.eLongCaption
+        survey.UseInvertData = True
+        Assert.True(survey.Save())
+        survey = SurveyFactory.GetSurvey(1)
+        Assert.Equal("Changed", survey.Description)
+        Assert.Equal(eCaptionType.eLongCaption, survey.CaptionInTree)
+        Assert.True(survey.UseInvertData)
+    End Sub
+
+    <Fact>
+    Public Sub CategoriesFollowTheDataFile()
+        Dim survey As ISurvey = SurveyFactory.GetSurvey(1)
+        Assert.True(survey.AddDataSource("Sample.qes", eDataSourceType.Path))
+        Assert.True(survey.AddDataSource("Sample.qes", eDataSourceType.Path))
+        Dim sources As IBasicList(Of ISurveyDataSource) = SurveyFactory.GetSurveyDataSources(1)
+        Assert.Equal("Sample.qes", sources(0).Path)
+        Assert.True(survey.SetDataSourcesOrder(sources(2).Id & ";" & sources(1).Id))
+        Assert.Equal(sources(2).Id, SurveyFactory.GetSurveyDataSources(1)(1).Id)
+        Assert.True(survey.RemoveDataSource(sources(1).Id))
+        Assert.True(survey.RemoveDataSource(sources(2).Id))
+        Assert.False(survey.RemoveDataSource(sources(2).Id))
+        Assert.False(survey.AddDataSource("None.qes", eDataSourceType.Path))
+    End Sub
+
+    <Fact>
+    Public Sub PackageKeepsItsRemovedQuestions()
+        Dim package As ISurveyPackage = SurveyPackageFactory.GetPackage(0)
+        package.SurveyId = 1
+        package.Name = "Short"
+        package.RemoveItems.AddRange({"4", "5"})
+        Assert.True(package.Save())
+        Assert.Equal({"4", "5"}, SurveyPackageFactory.GetPackage(package.Id).RemoveItems)
+        Assert.True(package.Delete())
+        Assert.DoesNotContain(SurveyPackageFactory.GetCollection(1), Function(p) p.Id = package.Id)
+    End Sub
+
+    <Fact>
+    Public Sub WeightingsImportFromTheSurveyFile()
+        Dim fromFile As IWeighting = WeightingFactory.GetCollectionFromSurveyFile(1)(1)
+        Assert.Equal("Weight by region", fromFile.Name)
+        Assert.True(fromFile.Save())
+        Dim listed As IWeightingCollection = WeightingFactory.GetCollection(1)
+        Assert.Equal(-1, listed(0).Id)
+        Assert.Contains(listed, Function(w) w.Id = fromFile.Id AndAlso w.IdFromSurveyFile = 2)
+        Assert.True(WeightingFactory.GetWeighting(fromFile.Id).Delete())
+    End Sub
+
+    <Fact>
+    Public Sub UserSettingsOverrideTheGroupOnlyWhereSet()
+        Dim group As New SyvonixUsers.Group(1), user As New SyvonixUsers.User(1)
+        Dim groupSettings As ISurveySettings = SurveySettingsFactory.GetByGroup(1, group)
+        groupSettings.WeightingId = 5
+        groupSettings.LanguageId = 1036
+        Assert.True(groupSettings.Save())
+        Dim own As ISurveySettings = SurveySettingsFactory.GetByUser(1, user).UserSettings
+        Assert.Equal(-9999, own.WeightingId)
+        own.LanguageId = 2057
+        Assert.True(own.Save())
+        Dim effective As ISurveySettings = SurveySettingsFactory.GetByUser(1, user)
+        Assert.Equal(5, effective.WeightingId)
+        Assert.Equal(2057, effective.LanguageId)
+        Assert.Contains("<s id=""1"" n=""Sample""", SurveySettingsFactory.GetCollection(group).ToXml())
+    End Sub
+
+    <Fact>
+    Public Sub StructureIsGenerated()
+        Dim done As Boolean
+        Dim generator As New SurveyStructure(1)
+        AddHandler generator.OnDone, Sub(g) done = True
+        generator.GenerateXml()
+        Assert.True(done)
+        Assert.Contains("done", File.ReadAllText(Folder & "SurveyResources/Sample/State.xml"))
+        Assert.Contains("shortcut=""brands""", File.ReadAllText(Folder & "SurveyResources/Sample/Structure.xml"))
+    End Sub
+
+    <Fact>
+    Public Sub SubPopulationCopiesIntoAnotherSurvey()
+        Dim target As ISurvey = SurveyFactory.GetSurvey()
+        target.Name = "Target"
+        target.AddDataSource("Sample.qes", eDataSourceType.eQes)
+        Assert.True(target.Save())
+        Dim report As Analysis.UserData.IPortfolioReport = Analysis.UserData.PortfolioFactory.GetPorfolioReport()
+        Dim copy As ISubPopulation = SubPopulationFactory.GetSubPopulation(1, False).CopyTo(SyvonixScripting.SyvonixScriptAdaptorFactory.GetAdaptor(SurveyFactory.GetSurvey(1), target), report)
+        Assert.True(copy.Id > 1)
+        Assert.Equal("gender=2", SubPopulationFactory.GetSubPopulation(copy.Id, False).Script)
+        Assert.Contains("Women: imported", File.ReadAllText(report.FilePath))
+    End Sub
+
+    <Fact>
+    Public Sub ItemPropertiesKeyRoundTrips()
+        Assert.Equal("1;-10;3;-1", ItemPropertiesFactory.FromKey("1;-10;3;-1").ToKey())
+    End Sub
+
+End Class
