@@ -641,3 +641,4 @@ INSERT INTO AV_Weightings(Name,SurveyId,IdFromSurveyFile) VALUES('Weight by gend
 INSERT INTO AV_Packages(Name,SurveyId,RemoveItems) VALUES('Without comment',1,'5');
 INSERT INTO AV_Survey_SubPopulations(Name,SurveyId,UserId,ApplyTo,Script) VALUES('Women',1,1,1,'gender=2');
 INSERT INTO AV_Universes(Name,SurveyId,UserId,Script) VALUES('Wave 1',1,1,'wave=1');
+INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('lblLogin',2057,'Login',1),('lblPassword',2057,'Password',1),('lblRememberMe',2057,'Remember me',1),('cmdConnect',2057,'Sign in',1);
