@@ -30,6 +30,12 @@ Namespace SyvonixSurvey
         VistaDB = 5
     End Enum
 
+    ''' <summary>The data storage a reload task inverts the survey into.</summary>
+    Public Enum eInversionType
+        QES = 0
+        SQL = 4
+    End Enum
+
     Public Enum eFiltredQuestionsMode
         Include = 0
         Exclude = 1
