@@ -13,6 +13,7 @@ start() {
   mkdir -p "$S/bin" "$I/nginx"
   tar -C "$SRC" --exclude='*.vb' --exclude='*.vbproj' --exclude=./bin --exclude=./obj --exclude=./Databases -cf - . | tar -C "$S" -xf -
   cp /usr/lib/mono/4.5/Mono.Data.Sqlite.dll "$S/bin/"; cp "$SRC"/bin/Debug/net452/*.{dll,pdb} "$S/bin/"
+  mkdir -p "$I/Surveys"; cp -n "$R"/stubs/SurveyData/*.qes "$I/Surveys/"
   [ -f "$I/Databases/BrisaTec.mdb" ] || python3 "$SRC/Databases/create_databases.py" "$I/Databases/"
   cat > "$I/nginx.conf" <<END
 user $(id -un);

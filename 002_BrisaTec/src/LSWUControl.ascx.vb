@@ -218,7 +218,7 @@ Public Class LSWUControl
         Dim ValueList As New Text.StringBuilder
         ' Any nonzero IsOffLine selects Offline. Only 0 selects Online.
         ValueList.Append(csFormatting.GetSelectOption(-1, "Offline", (MyItem.Value <> 0)))
-        ValueList.Append(csFormatting.GetSelectOption(-1, "Online", (MyItem.Value = 0)))
+        ValueList.Append(csFormatting.GetSelectOption(0, "Online", (MyItem.Value = 0)))
 
         ' -9999 in UserSettings means the user has not set this value. Any other value means the
         ' row holds its own value and is shown as not inherited. The same test repeats in every
