@@ -28,7 +28,7 @@ Public Class SurveyGenerationProgress
             DeleteFile(sPath, True)
         End If
         m_strXmlPath = "../../../" & AppContext.GetPathAsUrl(sPath)
-        Dim remote As IRemoteCall = RemoteFactory.GetRemoteCall(eRemoteService.AvTasksManager)
+        Dim remote As IRemoteCall = RemoteFactory.GetRemoteCall(eRemoteService.AVDataGatherer)
         Dim h As New HashList
         h.Add("suvyId", mySurvey.Id)
         remote.Call("GenerateSurveyStructure", h)

@@ -181,7 +181,8 @@ Namespace SyvonixCommon
         ''' <summary>The current survey, Nothing when none is open.</summary>
         Public Shared Function GetSurvey() As SyvonixSurvey.ISurvey
             Dim session As UserSession = CurrentSession()
-            Return SyvonixSurvey.SurveyFactory.GetSurvey(If(session Is Nothing, _surveyId, session.SurveyId))
+            Dim id As Integer = If(session Is Nothing, _surveyId, session.SurveyId)
+            Return If(id = 0, Nothing, SyvonixSurvey.SurveyFactory.GetSurvey(id))
         End Function
 
         ''' <summary>The analysis control of a survey.</summary>
