@@ -50,13 +50,13 @@ Namespace SyvonixSurvey
         End Sub
 
         Private Function Enumerate() As IEnumerator(Of ILoopLevel) Implements IEnumerable(Of ILoopLevel).GetEnumerator
-            Return Cast(Of ILoopLevel).GetEnumerator()
+            Return DirectCast(ToArray(), IEnumerable(Of ILoopLevel)).GetEnumerator()
         End Function
         Private Function EnumerateWaves() As IEnumerator(Of IWave) Implements IEnumerable(Of IWave).GetEnumerator
-            Return Cast(Of IWave).GetEnumerator()
+            Return DirectCast(ToArray(), IEnumerable(Of IWave)).GetEnumerator()
         End Function
         Private Function EnumerateScenarios() As IEnumerator(Of IScenario) Implements IEnumerable(Of IScenario).GetEnumerator
-            Return Cast(Of IScenario).GetEnumerator()
+            Return DirectCast(ToArray(), IEnumerable(Of IScenario)).GetEnumerator()
         End Function
         Private ReadOnly Property CountOf As Integer Implements IBasicList(Of ILoopLevel).Count, IBasicList(Of IWave).Count, IBasicList(Of IScenario).Count
             Get
