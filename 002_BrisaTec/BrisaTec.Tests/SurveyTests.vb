@@ -145,4 +145,28 @@ Public Class SurveyTests
         Assert.Equal("1;-10;3;-1", ItemPropertiesFactory.FromKey("1;-10;3;-1").ToKey())
     End Sub
 
+    <Fact>
+    Public Sub ResponseChangesStayInTheQuestionCollection()
+        Dim questions As IQuestionCollection = SurveyFactory.GetSurvey(1).Questions
+        Dim question As IQuestion = questions.GetFromUniqueIdentifier("Q2")
+        Dim response As IResponse = question.Responses.GetFromUniqueIdentifier("Q2R3")
+        response.Caption = "Est"
+        response.Properties = ItemPropertiesFactory.FromKey("1;-10;1;-10")
+        question.Responses.Update(response)
+        questions.Update(question)
+        response = questions.GetFromUniqueIdentifier("Q2").Responses.GetFromUniqueIdentifier("Q2R3")
+        Assert.Equal("Est", response.Caption)
+        Assert.Equal(1, response.Properties.WeightingId)
+    End Sub
+
+    <Fact>
+    Public Sub DataIsReassignedToAnotherUser()
+        Assert.True(QueryFactory.GetQuery().Execute("INSERT INTO AV_Users (UserName,UserLogin,GroupId) VALUES ('Other','other',1)"))
+        Dim other As Integer = SyvonixUsers.User.FindByLogin("other")
+        Assert.True(New SyvonixUsers.User(1).ReAssignData(other))
+        Assert.Equal(other, CType(SubPopulationFactory.GetSubPopulation(1, False), ScriptedItem).UserId)
+        Assert.True(New SyvonixUsers.User(other).ReAssignData(1))
+        Assert.False(New SyvonixUsers.User(1).ReAssignData(999))
+    End Sub
+
 End Class

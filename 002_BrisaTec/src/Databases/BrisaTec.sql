@@ -642,3 +642,7 @@ INSERT INTO AV_Packages(Name,SurveyId,RemoveItems) VALUES('Without comment',1,'5
 INSERT INTO AV_Survey_SubPopulations(Name,SurveyId,UserId,ApplyTo,Script) VALUES('Women',1,1,1,'gender=2');
 INSERT INTO AV_Universes(Name,SurveyId,UserId,Script) VALUES('Wave 1',1,1,'wave=1');
 INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('lblLogin',2057,'Login',1),('lblPassword',2057,'Password',1),('lblRememberMe',2057,'Remember me',1),('cmdConnect',2057,'Sign in',1);
+INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES
+('lblAllowSort',2057,'Allow sort',1),('lblCaptionInProfile',2057,'Caption in profile',1),('lblCaptionInTree',2057,'Caption in tree',1),
+('lblDataStorage',2057,'Data storage',1),('lblDescription',2057,'Description',1),('lblName',2057,'Name',1),('lblServer',2057,'Server',1),
+('lblShowCompletedOnly',2057,'Completed interviews only',1),('lblUseInvertData',2057,'Use inverted data',1),('lblValue',2057,'Value',1);
