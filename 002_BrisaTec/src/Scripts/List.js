@@ -4,7 +4,7 @@ document.head.insertAdjacentHTML('beforeend','<style>.ListRow{padding:2px 4px;cu
 function List(url,el,o){
   var self=this;this.el=el;this.o=o||{};this.rows=[];this.selected=null;
   var x=new XMLHttpRequest();x.open('GET',url,false);x.send();
-  var d=x.responseXML||new DOMParser().parseFromString(x.responseText,'text/xml');
+  var d=x.responseXML||new DOMParser().parseFromString(x.responseText.replace(/^\ufeff/,''),'text/xml');
   [].forEach.call(d.documentElement.getElementsByTagName('i'),function(n){self.add(n);});
   el.oncontextmenu=function(e){if(self.o.menu){self.o.menu.popup(e.pageX,e.pageY);}return false;};
 }

@@ -3,7 +3,7 @@
 <html><head><meta charset="utf-8"><script src="../../../../Scripts/Menu.js"></script><script src="../../../../Scripts/List.js"></script>
 <script>
 var list,latest='<%= m_strLatestPath %>';
-function AddCategory(){var p=prompt('<%= m_MyTranslation["mnuAddCategory"] %>',latest);if(p)post('IFrameSurveyCategories.aspx',{SurveyId:<%= m_nSurveyId %>,Action:1,sPath:p});}
+function AddCategory(){var p=prompt('<%= m_MyTranslation["mnuAddCategory"] %> '+latest,'');if(p)post('IFrameSurveyCategories.aspx',{SurveyId:<%= m_nSurveyId %>,Action:1,sPath:p});}
 function DeleteCategory(){if(list.id())post('IFrameSurveyCategories.aspx',{SurveyId:<%= m_nSurveyId %>,Action:2,CategoryId:list.id()});}
 function move(d){var r=list.selected,i=list.rows.indexOf(r);if(!r||i+d<0||i+d>=list.rows.length)return;list.rows.splice(i,1);list.rows.splice(i+d,0,r);
  post('IFrameSurveyCategories.aspx',{SurveyId:<%= m_nSurveyId %>,Action:3,CategoryId:list.rows.map(function(x){return x.node.getAttribute('id');}).join(';')});}
