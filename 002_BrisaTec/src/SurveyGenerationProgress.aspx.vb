@@ -30,7 +30,7 @@ Public Class SurveyGenerationProgress
         m_strXmlPath = "../../../" & AppContext.GetPathAsUrl(sPath)
         Dim remote As IRemoteCall = RemoteFactory.GetRemoteCall(eRemoteService.AVDataGatherer)
         Dim h As New HashList
-        h.Add("suvyId", mySurvey.Id)
+        h.Add("sryId", mySurvey.Id)
         remote.Call("GenerateSurveyStructure", h)
         csLog.Trace(csLog.eType.Infos, "Generate the structure of survey '" & m_strSurveyName & "'", "Generate the structure of survey '" & m_strSurveyName & "'", "SurveyGenerationProgress.aspx.vb")
         TraceInReport(csReportEvent.eEventType.GenerateXmlOfSurvey, mySurvey.Id)
