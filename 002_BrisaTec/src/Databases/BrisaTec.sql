@@ -59,7 +59,7 @@ INSERT INTO AV_Emails VALUES(1,'Password reset','Sent when a user asks for a new
 INSERT INTO AV_Email_Translation VALUES(1,2057,'Password reset','Hello ??UserName??,
 Open this link to choose a new password: ??FirstTimeLoginLink??',''),(2,2057,'Your account','Hello ??UserName??,
 Your login is ??UserLogin??. Open this link to sign in: ??FirstTimeLoginLink??','');
-INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES
+INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES
 ('AllRightsReservedLink',2057,'All rights reserved',1),
 ('HGReport0',2057,'Date',1),
 ('HGReport1',2057,'Time',1),
@@ -618,10 +618,10 @@ INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,Translat
 ('rightPasswordQuality',2057,'Password quality',18);
 UPDATE AV_Servers SET AVTPort=8110 WHERE ServerId=1;
 INSERT INTO AV_TaskType VALUES(10,'lblTasks10',3,5,0,0),(11,'lblTasks11',3,5,0,0),(12,'lblTasks12',3,5,0,0),(13,'lblTasks13',3,5,0,0),(14,'lblTasks14',3,5,0,0);
-INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('lblTasks10',2057,'Launch after mapping',1),('lblTasks11',2057,'Launch before mapping',1),('lblTasks12',2057,'Launch acquisition',1),('lblTasks13',2057,'Inverse survey',1),('lblTasks14',2057,'Backup survey',1);
+INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('lblTasks10',2057,'Launch after mapping',1),('lblTasks11',2057,'Launch before mapping',1),('lblTasks12',2057,'Launch acquisition',1),('lblTasks13',2057,'Inverse survey',1),('lblTasks14',2057,'Backup survey',1);
 UPDATE AV_Translation SET TranslationCaption='Sunday,Monday,Tuesday,Wednesday,Thursday,Friday,Saturday' WHERE TranslationKey='optWeekDays' AND LanguageId=2057;
 INSERT INTO AV_Parameters VALUES(1,1,'UserLanguage','2057','prmUserLanguage'),(2,2,'SurveyId','0','prmSurveyId'),(3,3,'Application','BrisaTec','prmApplication');
-INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('prmUserLanguage',2057,'Language of the user',1),('prmSurveyId',2057,'Survey',1),('prmApplication',2057,'Application',1);
+INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('prmUserLanguage',2057,'Language of the user',1),('prmSurveyId',2057,'Survey',1),('prmApplication',2057,'Application',1);
 ALTER TABLE AV_Language ADD COLUMN DecimalSymbol TEXT DEFAULT '.';
 ALTER TABLE AV_Language ADD COLUMN ThousandSeparator TEXT DEFAULT ',';
 CREATE TABLE AV_TabStyles(TabStyleId INTEGER PRIMARY KEY AUTOINCREMENT,Name TEXT,Definition TEXT,ApplyTo INT DEFAULT 1,UserId INT DEFAULT 0,isDeleted INT DEFAULT 0);
@@ -630,10 +630,40 @@ INSERT INTO AV_Rights(RightId,RightName,Definition,Authorizations) VALUES(2,'Ana
 INSERT INTO AV_Companies(CompanyId,CompanyName,CreatedBy) VALUES(2,'Client company',1);
 INSERT INTO AV_Groups(GroupId,GroupName,CompanyId) VALUES(2,'Analysts',2),(3,'Managers',2);
 INSERT INTO AV_Users(UserId,UserName,UserLogin,UserPassword,Email,LanguageId,RightId,GroupId,DateOfPasswordChange) VALUES(2,'Analyst','analyst','05D5C5DFB743A5BD8FD7494FDC9BDB00','analyst@localhost',2057,2,2,45658),(3,'Manager','manager','1D0258C2440A8D19E716292B231E3190','manager@localhost',2057,2,3,45658);
-INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('lblLogin',2057,'Login',1),('lblPassword',2057,'Password',1),('lblRememberMe',2057,'Remember me',1),('cmdConnect',2057,'Sign in',1);
+INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('lblLogin',2057,'Login',1),('lblPassword',2057,'Password',1),('lblRememberMe',2057,'Remember me',1),('cmdConnect',2057,'Sign in',1);
 INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES
 ('lblName',2057,'Name',1),('cmdOk',2057,'OK',1),('cmdCancel',2057,'Cancel',1),('cmdSend',2057,'Send',1),
 ('lblDecimalSymbol',2057,'Decimal symbol',1),('lblThousandSeparator',2057,'Thousand separator',1),('lblRightToLeft',2057,'Right to left',1),('lblDisabled',2057,'Disabled',1),
 ('lblSmtpServer',2057,'SMTP server',1),('lblSmtpPort',2057,'SMTP port',1),('lblSmtpUserName',2057,'SMTP user name',1),('lblSmtpPassword',2057,'SMTP password',1),
 ('lblSenderDisplayName',2057,'Sender name',1),('lblSenderAddress',2057,'Sender address',1),('lblEmailTemplate',2057,'E-mail template',1),('lblRecipients',2057,'Recipients',1),
 ('MsgNoRecipient',2057,'Choose at least one recipient and a template.',1),('MsgEmailingStarted',2057,'The e-mailing has started.',1);
+ALTER TABLE AV_Surveys ADD COLUMN CaptionInTree INT DEFAULT 0;
+ALTER TABLE AV_Surveys ADD COLUMN CaptionInProfile INT DEFAULT 0;
+ALTER TABLE AV_Surveys ADD COLUMN IsShowDK INT DEFAULT 1;
+ALTER TABLE AV_Surveys ADD COLUMN IsShowNA INT DEFAULT 1;
+ALTER TABLE AV_Surveys ADD COLUMN SelectDKByDefault INT DEFAULT 0;
+ALTER TABLE AV_Surveys ADD COLUMN SelectNAByDefault INT DEFAULT 0;
+ALTER TABLE AV_Surveys ADD COLUMN ShowCompletedOnly INT DEFAULT 0;
+ALTER TABLE AV_Surveys ADD COLUMN UseInvertData INT DEFAULT 0;
+ALTER TABLE AV_Surveys ADD COLUMN CCAServerId INT DEFAULT 0;
+ALTER TABLE AV_Surveys ADD COLUMN CCASurveyId INT DEFAULT 0;
+ALTER TABLE AV_Surveys ADD COLUMN DataStorageType INT DEFAULT 0;
+ALTER TABLE AV_Packages ADD COLUMN RemoveItems TEXT;
+CREATE TABLE AV_Survey_DataSources(DataSourceId INTEGER PRIMARY KEY AUTOINCREMENT,SurveyId INT DEFAULT 0,Path TEXT,Type INT DEFAULT 0,SortOrder INT DEFAULT 0);
+CREATE TABLE AV_Survey_Settings(SurveyId INT,GroupId INT DEFAULT 0,UserId INT DEFAULT 0,Settings TEXT);
+CREATE TABLE AV_Weightings(WeightingId INTEGER PRIMARY KEY AUTOINCREMENT,Name TEXT,SurveyId INT DEFAULT 0,IdFromSurveyFile INT DEFAULT 0);
+CREATE TABLE AV_CalculatedQuestions(CalculatedQuestionId INTEGER PRIMARY KEY AUTOINCREMENT,Name TEXT,SurveyId INT DEFAULT 0,UserId INT DEFAULT 0,Script TEXT);
+CREATE TABLE AV_Universes(UniverseId INTEGER PRIMARY KEY AUTOINCREMENT,Name TEXT,SurveyId INT DEFAULT 0,UserId INT DEFAULT 0,Script TEXT);
+CREATE TABLE AV_Portfolios(PortfolioId INTEGER PRIMARY KEY AUTOINCREMENT,Name TEXT,SurveyId INT DEFAULT 0,UserId INT DEFAULT 0,Script TEXT);
+CREATE TABLE AV_HierarchicalScripts(UserId INT PRIMARY KEY,Script TEXT);
+INSERT INTO AV_Surveys(SurveyId,Name,Description,ServerId,DataSource,DataSourceType) VALUES(1,'Sample','Sample survey shipped for tries and tests',1,'Sample.qes',0);
+INSERT INTO AV_Survey_Settings(SurveyId,GroupId,UserId,Settings) VALUES(1,1,0,'');
+INSERT INTO AV_Weightings(Name,SurveyId,IdFromSurveyFile) VALUES('Weight by gender',1,1);
+INSERT INTO AV_Packages(Name,SurveyId,RemoveItems) VALUES('Without comment',1,'5');
+INSERT INTO AV_Survey_SubPopulations(Name,SurveyId,UserId,ApplyTo,Script) VALUES('Women',1,1,1,'gender=2');
+INSERT INTO AV_Universes(Name,SurveyId,UserId,Script) VALUES('Wave 1',1,1,'wave=1');
+INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('lblLogin',2057,'Login',1),('lblPassword',2057,'Password',1),('lblRememberMe',2057,'Remember me',1),('cmdConnect',2057,'Sign in',1);
+INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES
+('lblAllowSort',2057,'Allow sort',1),('lblCaptionInProfile',2057,'Caption in profile',1),('lblCaptionInTree',2057,'Caption in tree',1),
+('lblDataStorage',2057,'Data storage',1),('lblDescription',2057,'Description',1),('lblName',2057,'Name',1),('lblServer',2057,'Server',1),
+('lblShowCompletedOnly',2057,'Completed interviews only',1),('lblUseInvertData',2057,'Use inverted data',1),('lblValue',2057,'Value',1);
