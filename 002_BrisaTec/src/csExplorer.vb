@@ -91,6 +91,7 @@ Public Class csExplorer
 		All = -1
 		SyvonixSurvey = 0
 		DIMENSION = 1
+		LayOut = 2
 		Images = 99
 	End Enum
 #End Region

@@ -205,4 +205,23 @@ Public Module mdUsefull
         Dim n As Long
         Return Long.TryParse((text & "").Trim(), n)
     End Function
+
+    ''' <summary>Node types of the client lists: a folder, an item of a folder.</summary>
+    Public Enum eNodeType
+        Folder = 0
+        FolderContent = 1
+    End Enum
+
+    ''' <summary>The encoding of the XML files the pages write.</summary>
+    Public Function getEncoding() As Text.Encoding
+        Return New Text.UTF8Encoding(False)
+    End Function
+
+    ''' <summary>Deletes the folder and its content; when silent, a failure is ignored.</summary>
+    Public Sub DeleteFolder(ByVal path As String, ByVal silent As Boolean)
+        Try
+            IO.Directory.Delete(path, True)
+        Catch ex As Exception When silent
+        End Try
+    End Sub
 End Module

@@ -17,6 +17,12 @@ Namespace SyvonixCommon
                 _values(AppContext.GetSessionId() & "|" & key) = value
             End SyncLock
         End Sub
+
+        Public Shared Sub RemoveValue(ByVal key As String)
+            SyncLock _values
+                _values.Remove(AppContext.GetSessionId() & "|" & key)
+            End SyncLock
+        End Sub
     End Class
 
 End Namespace

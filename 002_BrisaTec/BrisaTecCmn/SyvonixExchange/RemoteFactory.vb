@@ -23,8 +23,20 @@ Namespace SyvonixExchange
             End Sub
 
             Public Sub [Call](ByVal method As String, ByVal parameters As HashList) Implements IRemoteCall.Call
-                Send(Converter.ToInt(AppSettings.GetInstance().GetValue("Port_" & _service.ToString())), method & String.Concat(parameters.Select(Function(p) vbTab & p.Key & "=" & Convert.ToString(p.Value))), False)
+                Send(Port(Nothing), Line(method, parameters), False)
             End Sub
+
+            Private Shared Function Line(ByVal method As String, ByVal parameters As HashList) As String
+                Return method & String.Concat(parameters.Select(Function(p) vbTab & p.Key & "=" & Convert.ToString(p.Value)))
+            End Function
+
+            Public Function CallAndWaitResponse(ByVal method As String, ByVal parameters As HashList) As String Implements IRemoteCall.CallAndWaitResponse
+                Return Send(Port(Nothing), Line(method, parameters), True)
+            End Function
+
+            Public Function CallAndWaitResponse(ByVal server As IServer, ByVal method As String, ByVal parameters As HashList) As String Implements IRemoteCall.CallAndWaitResponse
+                Return Send(Port(server), Line(method, parameters), True)
+            End Function
 
             ''' <summary>Sends the command to the service of that server, at its port in AV_Servers.</summary>
             Public Sub [Call](ByVal server As IServer, ByVal method As String) Implements IRemoteCall.Call
@@ -37,12 +49,14 @@ Namespace SyvonixExchange
             End Function
 
             Private Function Port(ByVal server As IServer) As Integer
-                Select Case _service
-                    Case eRemoteService.AVS
-                        Return server.BrisaTecServer.Port
-                    Case eRemoteService.AvTasksManager
-                        Return server.AVTasksManager.Port
-                End Select
+                If server IsNot Nothing Then
+                    Select Case _service
+                        Case eRemoteService.AVS
+                            Return server.BrisaTecServer.Port
+                        Case eRemoteService.AvTasksManager
+                            Return server.AVTasksManager.Port
+                    End Select
+                End If
                 Return Converter.ToInt(AppSettings.GetInstance().GetValue("Port_" & _service.ToString()))
             End Function
 

@@ -132,6 +132,29 @@ Namespace SyvonixExchange
             Return GetServers(" WHERE ServerReferenceId=0")
         End Function
 
+        '''<summary>The servers whose survey files may be browsed.</summary>
+        Public Shared Function GetServersForSurveyBrowsing() As IServerCollection
+            Return New ServerCollection(GetServers(" WHERE DisableSurveyBrowsing=0"))
+        End Function
+
+        Private Class ServerCollection
+            Inherits List(Of IServer)
+            Implements IServerCollection
+            Public Sub New(ByVal servers As IEnumerable(Of IServer))
+                MyBase.New(servers)
+            End Sub
+            Private ReadOnly Property CountOf As Integer Implements IServerCollection.Count
+                Get
+                    Return Count
+                End Get
+            End Property
+            Private ReadOnly Property ItemOf(ByVal index As Integer) As IServer Implements IServerCollection.Item
+                Get
+                    Return Me(index)
+                End Get
+            End Property
+        End Class
+
         Public Shared Function GetServerCount() As Integer
             Return GetServers("").Count
         End Function

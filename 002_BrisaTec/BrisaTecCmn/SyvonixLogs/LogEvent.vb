@@ -58,6 +58,10 @@ Namespace SyvonixLogs
             AddEvent(eType.e_ErrorException, ex.Message, ex.ToString(), ex.Source)
         End Sub
 
+        Public Shared Sub AddEvent(ByVal ex As Exception, ByVal type As eType, ByVal message As String)
+            AddEvent(type, message, ex.ToString(), ex.Source)
+        End Sub
+
     End Class
 
 End Namespace

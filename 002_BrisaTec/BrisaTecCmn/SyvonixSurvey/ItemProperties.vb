@@ -1,11 +1,15 @@
 Namespace SyvonixSurvey
 
     ''' <summary>The level, sub-population, weighting and universe of an item; key "level;subpop;weighting;universe".</summary>
-    Public Class ItemProperties
+    <Serializable> Public Class ItemProperties
         Public Property LevelId As Integer = -10
         Public Property SubPopulationId As Integer = -10
         Public Property WeightingId As Integer = -10
         Public Property UniverseId As Integer = -10
+
+        Public Function Clone() As ItemProperties
+            Return DirectCast(MemberwiseClone(), ItemProperties)
+        End Function
 
         Public Function ToKey() As String
             Return String.Join(";", LevelId, SubPopulationId, WeightingId, UniverseId)

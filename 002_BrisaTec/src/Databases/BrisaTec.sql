@@ -667,3 +667,6 @@ INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaptio
 ('lblAllowSort',2057,'Allow sort',1),('lblCaptionInProfile',2057,'Caption in profile',1),('lblCaptionInTree',2057,'Caption in tree',1),
 ('lblDataStorage',2057,'Data storage',1),('lblDescription',2057,'Description',1),('lblName',2057,'Name',1),('lblServer',2057,'Server',1),
 ('lblShowCompletedOnly',2057,'Completed interviews only',1),('lblUseInvertData',2057,'Use inverted data',1),('lblValue',2057,'Value',1);
+ALTER TABLE AV_Survey_Profiles ADD COLUMN Questions TEXT;
+ALTER TABLE AV_Portfolios ADD COLUMN ExportOptions TEXT;
+CREATE TABLE AV_Portfolio_Items(PortfolioItemId INTEGER PRIMARY KEY AUTOINCREMENT,PortfolioId INT DEFAULT 0,Name TEXT,ItemOrder INT DEFAULT 0,LoadingOptions TEXT,isDeleted INT DEFAULT 0,DeletionDate DOUBLE DEFAULT 0);

@@ -13,6 +13,7 @@ Namespace Analysis.UserData
     Public Interface IPortfolioItemLoadingOptions
         Default Property Item(ByVal key As String) As ePortfolioItemLoadingType
         Function ToXml() As String
+        Sub Update(ByVal key As String, ByVal value As ePortfolioItemLoadingType)
     End Interface
 
     ''' <summary>The text file that tells what an import did.</summary>
@@ -22,7 +23,10 @@ Namespace Analysis.UserData
     End Interface
 
     Public Interface IPortfolio
-        Inherits IScriptedObject
+        Inherits IScriptedObject, IExceptionnable
+        ReadOnly Property Items As IBasicList(Of IPortfolioItem)
+        ReadOnly Property Settings As IPortfolioSettings
+        Function GetKey() As String
         Function CopyTo(ByVal adaptor As SyvonixScripting.ISyvonixScriptAdapator, ByVal map As ISurveysEquivalenceMap, ByVal report As IPortfolioReport) As IPortfolio
     End Interface
 
@@ -40,6 +44,35 @@ Namespace Analysis.UserData
 
         Public Function CopyTo(ByVal adaptor As SyvonixScripting.ISyvonixScriptAdapator, ByVal map As ISurveysEquivalenceMap, ByVal report As IPortfolioReport) As IPortfolio Implements IPortfolio.CopyTo
             Return Copy(Of Portfolio)(adaptor, report)
+        End Function
+
+        Private ReadOnly _settings As New PortfolioSettings()
+        Public ReadOnly Property Settings As IPortfolioSettings Implements IPortfolio.Settings
+            Get
+                Return _settings
+            End Get
+        End Property
+
+        Protected Overrides Function Values() As Dictionary(Of String, Object)
+            Dim v As Dictionary(Of String, Object) = MyBase.Values()
+            v("ExportOptions") = _settings.ExportOptionsXml
+            Return v
+        End Function
+
+        Friend Overrides Sub Fill(ByVal row As DataRow)
+            MyBase.Fill(row)
+            _settings.ExportOptionsXml = row("ExportOptions") & ""
+        End Sub
+
+        '''<summary>The items of the folder, in their order.</summary>
+        Public ReadOnly Property Items As IBasicList(Of IPortfolioItem) Implements IPortfolio.Items
+            Get
+                Return New BasicList(Of IPortfolioItem)(DbItem.Load(Of PortfolioItem)("isDeleted=0 AND PortfolioId=?", Id).OrderBy(Function(i) i.ItemOrder))
+            End Get
+        End Property
+
+        Public Function GetKey() As String Implements IPortfolio.GetKey
+            Return CStr(Id)
         End Function
     End Class
 
@@ -73,6 +106,10 @@ Namespace Analysis.UserData
                 Next
                 Return node.OuterXml
             End Function
+
+            Public Sub Update(ByVal key As String, ByVal value As ePortfolioItemLoadingType) Implements IPortfolioItemLoadingOptions.Update
+                Values(key) = value
+            End Sub
         End Class
 
         Private Class Report
@@ -109,6 +146,10 @@ Namespace Analysis.UserData
 
         Public Shared Function GetPortfolio(ByVal id As Integer) As IPortfolio
             Return DbItem.LoadOne(Of Portfolio)(id)
+        End Function
+
+        Public Shared Function GetPortfolioItem(ByVal id As Integer) As IPortfolioItem
+            Return DbItem.Load(Of PortfolioItem)("PortfolioItemId=?", id).FirstOrDefault()
         End Function
 
         Public Shared Function GetPorfolioReport() As IPortfolioReport

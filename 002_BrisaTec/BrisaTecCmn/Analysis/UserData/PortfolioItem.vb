@@ -1,0 +1,83 @@
+Imports SyvonixCommon
+Imports SyvonixSurvey
+
+Namespace Analysis.UserData
+
+    Public Interface IPortfolioSettings
+        Property ExportOptions As Analysis.XTab.IMergeOptionsExport
+    End Interface
+
+    Public Class PortfolioSettings
+        Implements IPortfolioSettings
+        Friend Property ExportOptionsXml As String = ""
+        Public Property ExportOptions As XTab.IMergeOptionsExport Implements IPortfolioSettings.ExportOptions
+            Get
+                Return If(ExportOptionsXml = "", Nothing, XTab.MergeOptionsFactory.GetExportOptions(XTab.MergeOptionsFactory.ToElement(ExportOptionsXml)))
+            End Get
+            Set(ByVal value As XTab.IMergeOptionsExport)
+                ExportOptionsXml = If(value Is Nothing, "", value.ToXml())
+            End Set
+        End Property
+    End Class
+
+    ''' <summary>An item of a portfolio folder (AV_Portfolio_Items): a saved analysis, its place and loading options.</summary>
+    Public Interface IPortfolioItem
+        Inherits ISurveyObject, IExceptionnable
+        ReadOnly Property PortfolioId As Integer
+        ReadOnly Property LoadingOptions As IPortfolioItemLoadingOptions
+        Sub ChangeOrder(ByVal order As Integer)
+    End Interface
+
+    Friend Class PortfolioItem
+        Inherits DbItem
+        Implements IPortfolioItem
+
+        Private _portfolioId As Integer
+        Friend ItemOrder As Integer
+        Private _options As IPortfolioItemLoadingOptions = PortfolioFactory.GetPortfolioItemLoadingOptions()
+
+        Protected Overrides ReadOnly Property Table As String = "AV_Portfolio_Items"
+        Protected Overrides ReadOnly Property Key As String = "PortfolioItemId"
+
+        Protected Overrides Function Values() As Dictionary(Of String, Object)
+            Return New Dictionary(Of String, Object) From {{"Name", Name}, {"PortfolioId", _portfolioId}, {"ItemOrder", ItemOrder}, {"LoadingOptions", _options.ToXml()}}
+        End Function
+
+        Friend Overrides Sub Fill(ByVal row As DataRow)
+            _id = Int(row(Key))
+            Name = row("Name") & ""
+            _portfolioId = Int(row("PortfolioId"))
+            ItemOrder = Int(row("ItemOrder"))
+            _options = PortfolioFactory.GetPortfolioItemLoadingOptions(row("LoadingOptions") & "")
+        End Sub
+
+        Public ReadOnly Property PortfolioId As Integer Implements IPortfolioItem.PortfolioId
+            Get
+                Return _portfolioId
+            End Get
+        End Property
+
+        Public ReadOnly Property LoadingOptions As IPortfolioItemLoadingOptions Implements IPortfolioItem.LoadingOptions
+            Get
+                Return _options
+            End Get
+        End Property
+
+        Public Sub ChangeOrder(ByVal order As Integer) Implements IPortfolioItem.ChangeOrder
+            ItemOrder = order
+            Save()
+        End Sub
+
+        ''' <summary>Sends the item to the recycle bin.</summary>
+        Public Overrides Function Delete() As Boolean
+            Try
+                Run("UPDATE AV_Portfolio_Items SET isDeleted=-1,DeletionDate=? WHERE PortfolioItemId=?", Date.Now.ToOADate(), _id)
+                Return True
+            Catch ex As Exception
+                _lastException = ex
+                Return False
+            End Try
+        End Function
+    End Class
+
+End Namespace

@@ -1,0 +1,32 @@
+Imports System.Runtime.Serialization.Formatters.Binary
+
+Namespace SyvonixCommon
+
+    ''' <summary>Binary files of serialisable objects.</summary>
+    Public Class SerializerBase(Of T)
+
+        Public Sub Serialize(ByVal value As T, ByVal path As String)
+            Using file As IO.FileStream = IO.File.Create(path)
+                Call New BinaryFormatter().Serialize(file, value)
+            End Using
+        End Sub
+
+        Public Function Deserialize(ByVal path As String) As T
+            Using file As IO.FileStream = IO.File.OpenRead(path)
+                Return DirectCast(New BinaryFormatter().Deserialize(file), T)
+            End Using
+        End Function
+
+        ''' <summary>A deep copy.</summary>
+        Friend Shared Function Copy(ByVal value As T) As T
+            Using m As New IO.MemoryStream()
+                Dim f As New BinaryFormatter()
+                f.Serialize(m, value)
+                m.Position = 0
+                Return DirectCast(f.Deserialize(m), T)
+            End Using
+        End Function
+
+    End Class
+
+End Namespace
