@@ -42,7 +42,7 @@ def forward(line):
     except (OSError, ValueError):
         pass
 
-def handle(cmd):
+def handle(cmd, *params):
     global avs
     if cmd in ('StartAVS', 'RestartAVS'): avs = True
     elif cmd == 'StopAVS': avs = False
@@ -57,6 +57,14 @@ def handle(cmd):
     elif cmd == 'GetServerState':
         state = {'BrisaTecServer': avs, 'AVTasksManager': answers(cfg.get('Port_AvTasksManager'))}
         return '<HashList>%s</HashList>' % ''.join('<Item Key="%s" Value="%s"/>' % (k, 'Started' if v else 'Stopped') for k, v in state.items())
+    elif cmd == 'GetDirContent':
+        # The folders and the files of the asked kind in DirPath: <HashList> of full path -> "dir" or "file".
+        p = dict(x.split('=', 1) for x in params if '=' in x)
+        d = p.get('DirPath', ''); folder = d.replace('\\', '/')
+        ext = ('.qes', '.qew', '.qem', '.pkd', '.sav') if 'syvonixSurvey' in p else ('.mdd',) if 'dimensionSurvey' in p else ('.png', '.jpg', '.jpeg', '.gif') if 'images' in p else ''
+        names = sorted(os.listdir(folder)) if os.path.isdir(folder) else []
+        isdir = lambda n: os.path.isdir(os.path.join(folder, n))
+        return '<HashList>%s</HashList>' % ''.join('<Item Key=%s Value="%s"/>' % (quoteattr(d + n), 'dir' if isdir(n) else 'file') for n in names if isdir(n) or n.lower().endswith(ext))
     return ''
 
 def serve():
@@ -81,7 +89,7 @@ def serve():
             conn.settimeout(5)
             try:
                 line = conn.makefile(encoding='utf-8').readline().strip()
-                conn.sendall(handle(line.split('\t')[0]).encode('utf-8'))
+                conn.sendall(handle(*line.split('\t')).encode('utf-8'))
             except OSError:
                 pass
 

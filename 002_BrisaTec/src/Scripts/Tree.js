@@ -1,0 +1,49 @@
+// Question trees of the analysis panels: drawn with XmlList from the files SurveyStructure writes (Q.xml, a node's f = file of its
+// children, sel = response selected), edited through Tree.aspx (<r id="0|1">message</r>). qTree(el, folder, tvw) draws the cached tree tvw.
+var T={};
+function qTree(el,folder,tvw,name){
+  el.innerHTML='';T.el=el;T.tvw=tvw;var q=[];
+  T.o={child:function(n){q.push(n);var f=n.getAttribute('f');return f?folder+'/'+f:null;},menu:window.mnuItem||window.mnuMain,checked:[],
+    done:function(){[].forEach.call(el.querySelectorAll('input'),function(k){if(k.node)return;var n=k.node=q.shift();
+      if(n.getAttribute('type')=='q'){k.style.display='none';return;}
+      k.checked=n.getAttribute('sel')=='1';k.onclick=function(){tree({action:'chk',q:qId(n),r:enc(n.getAttribute('id')),chkV:k.checked});};});}};
+  XmlList(el,folder+'/'+(name||'Q')+'.xml',T.o);
+}
+function enc(id){return (id||'').replace(/;/g,'~#SEMI~COLON#~');}
+function qNode(n){while(n&&n.getAttribute('type')!='q')n=n.p;return n;}
+function qId(n){return enc(qNode(n).getAttribute('id'));}
+function sel(){if(!T.o||!T.o.sel){alert('?');throw 0;}return T.o.sel;}
+// Runs a tree action; p.tvw defaults to the panel's tree.
+function tree(p,done){
+  p.tvw=p.tvw||T.tvw;var x=new XMLHttpRequest(),q=[];for(var k in p)q.push(k+'='+encodeURIComponent(p[k]));
+  x.open('GET',(T.url||'Tree.aspx')+'?'+q.join('&'));
+  x.onload=function(){var r=/<r id="(\d)">([\s\S]*)<\/r>/.exec(x.responseText)||[0,1,x.statusText];if(r[1]=='1'){var d=document.createElement('div');d.innerHTML=r[2];alert(d.textContent);}else if(done)done();};
+  x.send();
+}
+function resp(n){return n.getAttribute('type')=='q'?'':enc(n.getAttribute('id'));}
+function sendTo(t){var n=sel();tree({action:'add',tvw:t,tvwSrc:T.tvw,q:qId(n)});}
+function sendToRows(){sendTo('TvwRow');}function sendToCols(){sendTo('TvwCol');}function sendToEdges(){sendTo('TvwEdge');}
+function sendToMyView(){sendTo('TvwMyView');}function sendToProfile(){sendTo('TvwMyProfile');}
+function copyItem(done){var n=sel();T.copied=qId(n);tree({action:'cpy',tvwSrc:T.tvw,q:qId(n)},done);}
+function cutItem(){copyItem(remove);}
+function pasteItem(){tree({action:'pst'},function(){location.reload();});}
+function pastePresentation(){tree({action:'pstPr',tvwSrc:'TvwClipBoard',prSrc:T.copied,q:qId(sel())});}
+function rename(){var n=sel(),c=prompt('',n.getAttribute('caption'));if(c)tree({action:'rn',q:qId(n),r:resp(n),n:c},function(){T.o.selEl.textContent=c;});}
+function remove(){var n=sel();tree({action:'rmv',q:qId(n),r:resp(n)},function(){T.o.selEl.parentNode.remove();});}
+function removeAll(){tree({action:'rmv',q:'ALL'},function(){T.el.innerHTML='';});}
+// Groups the checked responses of the selected question.
+function group(d){var n=qNode(sel()),r=[].filter.call(T.o.selEl.parentNode.querySelectorAll('input:checked'),function(k){return k.node&&k.node.getAttribute('type')!='q';}).map(function(k){return enc(k.node.getAttribute('id'));});
+  tree({action:'grp',q:qId(n),r:r.join(';'),grpEc:'G'+Date.now(),grpDt:d},function(){location.reload();});}
+function groupWithoutDetails(){group(false);}function groupWithDetails(){group(true);}
+function splitResponses(){var n=sel();tree({action:'spl',q:qId(n),r:resp(n)},function(){location.reload();});}
+function checkAll(v){tree({action:'chk',q:qId(sel()),r:'ALL',chkV:v},function(){location.reload();});}
+function checkedAll(){checkAll(true);}function uncheckedAll(){checkAll(false);}
+function dkna(a,v){tree({action:a,q:qId(sel()),chkV:v});}
+function removeDKNA(){dkna('chkDKNA',false);}function removeDK(){dkna('chkDK',false);}function removeNA(){dkna('chkNA',false);}
+function addDKNA(){dkna('chkDKNA',true);}function addDK(){dkna('chkDK',true);}function addNA(){dkna('chkNA',true);}
+var selectAll,sortAll,unsortAll,addCalcResponse,editCalcResponse,displayProperties,openClose,showOpenResponses;
+// The <item> elements of a list file that a page wrote (<root><item id c .../></root>).
+function items(u){var x=new XMLHttpRequest();x.open('GET',u,false);x.send();return [].slice.call(new DOMParser().parseFromString(x.responseText.replace(/^\ufeff/,''),'text/xml').getElementsByTagName('item'));}
+// Draws the items as rows of el (text: f(item)); click selects (el.sel), double click runs open(item).
+function itemRows(el,list,f,open){el.innerHTML='';list.forEach(function(i){var r=el.appendChild(document.createElement('div'));r.className='ListRow';r.textContent=f(i);
+  r.onclick=function(){[].forEach.call(el.children,function(c){c.className='ListRow';});r.className='ListRow ListSelected';el.sel=i;};r.ondblclick=function(){r.onclick();open(i);};});}
