@@ -58,7 +58,7 @@ Namespace SyvonixSurvey
         Property ParentResponse As IResponse
     End Interface
 
-    Public Class SharingProperties
+    <Serializable> Public Class SharingProperties
         Public Property QuestionShortcut As String = ""
     End Class
 

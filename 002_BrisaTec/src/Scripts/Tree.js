@@ -2,7 +2,7 @@
 // children, sel = response selected), edited through Tree.aspx (<r id="0|1">message</r>). qTree(el, folder, tvw) draws the cached tree tvw.
 var T={};
 function qTree(el,folder,tvw,name){
-  el.innerHTML='';T.el=el;T.tvw=tvw;var q=[];
+  el.innerHTML='';T.el=el;T.tvw=tvw;var q=[];folder=folder.replace(/\/$/,'');
   T.o={child:function(n){q.push(n);var f=n.getAttribute('f');return f?folder+'/'+f:null;},menu:window.mnuItem||window.mnuMain,checked:[],
     done:function(){[].forEach.call(el.querySelectorAll('input'),function(k){if(k.node)return;var n=k.node=q.shift();
       if(n.getAttribute('type')=='q'){k.style.display='none';return;}
