@@ -1,4 +1,4 @@
-Class OpenExplorer
+Public Class OpenExplorer
     Inherits System.Web.UI.Page
 
 #Region " Fields "

@@ -9,6 +9,12 @@ Namespace SyvonixCommon
             Return Values.ElementAt(index)
         End Function
 
+        Default Public Overloads ReadOnly Property Item(ByVal index As Integer) As Object
+            Get
+                Return V(index)
+            End Get
+        End Property
+
         Public Function GetKey(ByVal index As Integer) As String
             Return Keys.ElementAt(index)
         End Function
