@@ -670,3 +670,5 @@ INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaptio
 ALTER TABLE AV_Survey_Profiles ADD COLUMN Questions TEXT;
 ALTER TABLE AV_Portfolios ADD COLUMN ExportOptions TEXT;
 CREATE TABLE AV_Portfolio_Items(PortfolioItemId INTEGER PRIMARY KEY AUTOINCREMENT,PortfolioId INT DEFAULT 0,Name TEXT,ItemOrder INT DEFAULT 0,LoadingOptions TEXT,isDeleted INT DEFAULT 0,DeletionDate DOUBLE DEFAULT 0);
+INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES
+('mnuMyView',2057,'My view',1),('mnuProfiles',2057,'Profiles',1),('mnuResults',2057,'Results',1),('mnuSaveToPortfolio',2057,'Save in a folder',1),('mnuSearch',2057,'Search',1),('mnuVariables',2057,'Variables',1);
