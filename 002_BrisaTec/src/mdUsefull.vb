@@ -127,14 +127,12 @@ Public Module mdUsefull
         Return CType(SyvonixCommon.Converter.ToInt(doc.DocumentElement.GetAttribute("state")), SyvonixCommon.Constants.eUpdateState)
     End Function
 
-    ''' <summary>Removes the folders that a former update left in ServerResources; the files stay.</summary>
+    ''' <summary>Removes the folders that a former update left in ServerResources (created when missing); the files stay.</summary>
     Public Sub cleanServerResources()
         Dim folder As String = SyvonixCommon.AppSettings.GetInstance()(SyvonixCommon.AppSettings.eKey.eServerRootPath) & "ServerResources"
-        If IO.Directory.Exists(folder) Then
-            For Each subFolder As String In IO.Directory.GetDirectories(folder)
-                IO.Directory.Delete(subFolder, True)
-            Next
-        End If
+        For Each subFolder As IO.DirectoryInfo In IO.Directory.CreateDirectory(folder).GetDirectories()
+            subFolder.Delete(True)
+        Next
     End Sub
 
 End Module
