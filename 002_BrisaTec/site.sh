@@ -5,7 +5,8 @@ R=$(cd "$(dirname "$0")/.." && pwd); I=$R/install; S=$I/site; SRC=$R/002_BrisaTe
 stop() {
   [ -f "$I/nginx.pid" ] && kill "$(cat "$I/nginx.pid")" 2>/dev/null
   [ -f "$I/fcgi.pid" ] && kill "$(cat "$I/fcgi.pid")" 2>/dev/null
-  rm -f "$I/nginx.pid" "$I/fcgi.pid"; return 0
+  [ -f "$I/avs.pid" ] && kill "$(cat "$I/avs.pid")" 2>/dev/null
+  rm -f "$I/nginx.pid" "$I/fcgi.pid" "$I/avs.pid"; return 0
 }
 start() {
   set -e; stop
@@ -13,6 +14,7 @@ start() {
   mkdir -p "$S/bin" "$I/nginx"
   tar -C "$SRC" --exclude='*.vb' --exclude='*.vbproj' --exclude=./bin --exclude=./obj --exclude=./Databases -cf - . | tar -C "$S" -xf -
   cp /usr/lib/mono/4.5/Mono.Data.Sqlite.dll "$S/bin/"; cp "$SRC"/bin/Debug/net452/*.{dll,pdb} "$S/bin/"
+  mkdir -p "$I/Surveys"; cp -n "$R"/stubs/SurveyData/*.qes "$I/Surveys/"
   [ -f "$I/Databases/BrisaTec.mdb" ] || python3 "$SRC/Databases/create_databases.py" "$I/Databases/"
   cat > "$I/nginx.conf" <<END
 user $(id -un);
@@ -40,6 +42,8 @@ END
     /socket=tcp:127.0.0.1:9088 /logfile="$I/fcgi.log" /loglevels=Standard >"$I/fcgi.out" 2>&1 </dev/null &
   echo $! > "$I/fcgi.pid"
   nginx -p "$I" -c "$I/nginx.conf" -e "$I/nginx/error.log"
+  BRISATEC_SETTINGS=$R/BrisaTec.settings.xml setsid python3 "$R/stubs/BrisaTecServer.py" >"$I/avs.log" 2>&1 </dev/null &
+  echo $! > "$I/avs.pid"
   echo "http://127.0.0.1:8088/ (login admin / admin)"
 }
 case "$1" in start) start ;; stop) stop ;; *) echo "usage: $0 start|stop"; exit 1 ;; esac

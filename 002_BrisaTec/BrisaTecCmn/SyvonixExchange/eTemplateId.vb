@@ -1,6 +1,5 @@
 Namespace SyvonixExchange
 
-    ''' <summary>Ids of the mail templates that the code sends.</summary>
     Public Enum eTemplateId
         EmailPasswordReset = 1
         EmailNewUserAccount = 2
