@@ -109,7 +109,7 @@ Partial Public Class UserProperties
     Private Sub LoadUser()
 
         Dim nUserId As Integer = 0
-        If Request.QueryString("UserId") <> String.Empty Then
+        If Request.QueryString("UserId") <> String.Empty And Not (m_nActionId = eActionId.Delete And m_nErrorId = 0) Then
             nUserId = CInt(Request.QueryString("UserId"))
         End If
         If Request.Params("nUserId") <> String.Empty Then
