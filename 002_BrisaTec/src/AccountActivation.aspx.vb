@@ -30,6 +30,7 @@ Public Class AccountActivation
         Dim iUserId As Integer = CInt(sParameters(0))
 
         m_MyUser = New SyvonixUsers.User(iUserId)
+        UserInfo.User = m_MyUser
 
         If Request.Params("chkAgreement") <> String.Empty Then
             If SaveUser() Then
@@ -38,7 +39,6 @@ Public Class AccountActivation
             End If
         End If
 
-        UserInfo.User = m_MyUser
         UserInfo.IsActualPasswordRequired = False
         UserInfo.PasswordMode = UserAccountControl.ePasswordMode.InForm
 
@@ -65,13 +65,13 @@ Public Class AccountActivation
             End If
 
             For nLanguageIdx = 0 To oXMLDoc.DocumentElement.ChildNodes.Count - 1
-                If Not IsNothing(oXMLDoc.DocumentElement.ChildNodes(nLanguageIdx).Attributes.Item("lg")) Then
+                If Not IsNothing(oXMLDoc.DocumentElement.ChildNodes(nLanguageIdx).Attributes("lg")) Then
                     If nLanguageId = 2057 Then
-                        If CInt(oXMLDoc.DocumentElement.ChildNodes(nLanguageIdx).Attributes.Item("lg").Value) = 2057 Then _
+                        If CInt(oXMLDoc.DocumentElement.ChildNodes(nLanguageIdx).Attributes("lg").Value) = 2057 Then _
                             sDefaultLicenceAgreement = oXMLDoc.DocumentElement.ChildNodes(nLanguageIdx).InnerXml
                     End If
 
-                    If CInt(oXMLDoc.DocumentElement.ChildNodes(nLanguageIdx).Attributes.Item("lg").Value) = nLanguageId Then _
+                    If CInt(oXMLDoc.DocumentElement.ChildNodes(nLanguageIdx).Attributes("lg").Value) = nLanguageId Then _
                         m_strLicenceAgreement = oXMLDoc.DocumentElement.ChildNodes(nLanguageIdx).InnerXml
                 End If
             Next

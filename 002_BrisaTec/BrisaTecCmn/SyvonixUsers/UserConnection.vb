@@ -20,13 +20,11 @@ Namespace SyvonixUsers
 
         Private ReadOnly _landingUrl As String
         Private ReadOnly _translation As Translation
-        Private ReadOnly _pathToRoot As String
         Public ReadOnly Property LastException As Exception
 
         Public Sub New(ByVal landingUrl As String, ByVal translation As Translation, ByVal relPathToRoot As String)
             _landingUrl = landingUrl
             _translation = translation
-            _pathToRoot = relPathToRoot
         End Sub
 
         ''' <summary>Signs in with a login and a password; force closes the user's other sessions.</summary>
@@ -72,7 +70,7 @@ Namespace SyvonixUsers
             response.Cookies.Add(New HttpCookie("SryCook", sryToken & ""))
             response.Cookies.Add(New HttpCookie(WebAppHelper.CSRF_NAME, Guid.NewGuid().ToString("N")))
             RaiseEvent OnConnection(Me, EventArgs.Empty)
-            response.Redirect(_pathToRoot & _landingUrl, False)
+            response.Redirect(_landingUrl, False)
         End Sub
 
         ''' <summary>A posted form must carry the token of the __AntiCsrfToken cookie; before that cookie exists nothing is checked.</summary>
