@@ -88,7 +88,7 @@ Public Class ManualUpdateIFrame
         If Not (MyHttpFile Is Nothing) And m_nIndex > 0 Then
             Dim MyPostedFile As System.Web.HttpPostedFile = MyHttpFile.PostedFile
             Dim nfileSize As Integer = MyPostedFile.ContentLength
-            Dim FileContent(nfileSize) As Byte
+            Dim FileContent(nfileSize - 1) As Byte
             If MyHttpFile.Value <> "" Then
                 Dim MyAppSettings As SyvonixCommon.AppSettings = SyvonixCommon.AppSettings.GetInstance
                 MyPostedFile.InputStream.Read(FileContent, 0, nfileSize)

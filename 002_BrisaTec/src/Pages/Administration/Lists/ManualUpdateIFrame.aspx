@@ -4,7 +4,7 @@
 <body style="font:12px sans-serif"><h4><%= m_strActionTitle %></h4>
 <form id="Form1" runat="server" enctype="multipart/form-data" onsubmit="components()"><%= AppHelper.GetCsrfInput() %>
 <input type="hidden" name="Action" id="Action" value="<%= (int)m_nAction == 0 ? 1 : (int)m_nAction == 2 ? 3 : 1 %>">
-<input type="hidden" name="arrComponent" id="arrComponent" value="<%= m_strSelComponent %>"><input type="hidden" name="nFileIndex" value="<%= m_nIndex %>">
+<input type="hidden" id="arrComponent" value="<%= m_strSelComponent %>"><input type="hidden" name="nFileIndex" value="<%= m_nIndex %>">
 <div style="display:<%= m_arrVisible[0] %>">
 <% string[] labels = {"chkBrisaTecWebSite","chkDatabases","chkControls","chkUpdaterControl"}; for (int i = 0; i < 4; i++) { %>
 <p><label><input type="checkbox" class="component" value="<%= i %>"> <%= m_MyTranslation[labels[i]] %></label></p><% } %></div>
@@ -15,6 +15,9 @@
 <% if ((int)m_nAction != 3) { %><input type="submit" value="OK"><% } else { %><a href="LiveUpdateState.aspx?isManualUpdate=1">LiveUpdateState</a><% } %>
 </form>
 <p style="color:red"><%= m_strErrorDescription %></p>
-<script>function components(){var c=document.querySelectorAll('.component:checked');if(document.getElementById('Action').value=='1'&&c.length)
-  document.getElementById('arrComponent').value=[].map.call(c,function(k){return k.value+';';}).join('');}</script>
+<script>
+// The components go in the address: the multipart reader of this host cuts form values at ";".
+function components(){var c=document.querySelectorAll('.component:checked'),a=document.getElementById('arrComponent');
+  if(document.getElementById('Action').value=='1'&&c.length)a.value=[].map.call(c,function(k){return k.value+';';}).join('');
+  document.forms[0].action='ManualUpdateIFrame.aspx?arrComponent='+encodeURIComponent(a.value);}</script>
 </body></html>
