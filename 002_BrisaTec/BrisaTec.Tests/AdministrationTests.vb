@@ -105,4 +105,19 @@ Public Class AdministrationTests
         Assert.Equal(0, LicenseFactory.GetLicense().MaxUsers)
     End Sub
 
+    <Fact>
+    Public Sub TabStylesAreSharedByTheirSaveLevel()
+        Dim style As SyvonixStyleSheet.ITabStyle = SyvonixStyleSheet.TabStyleFactory.GetTabStyle()
+        style.Name = "Analysts' style"
+        style.ApplyTo = 2
+        Assert.True(style.Save())
+        QueryFactory.GetQuery().Execute("UPDATE AV_TabStyles SET UserId=2 WHERE TabStyleId=?", style.Id)
+        Dim ids = Function(c As SyvonixStyleSheet.ITabStyleCollection) c.Select(Function(s) s.Id).ToList()
+        Assert.Contains(style.Id, ids(SyvonixStyleSheet.TabStyleFactory.GetCollection(New Group(2))))
+        Assert.DoesNotContain(style.Id, ids(SyvonixStyleSheet.TabStyleFactory.GetCollection(New User(1))))
+        Assert.Contains(1, ids(SyvonixStyleSheet.TabStyleFactory.GetCollection(New User(1))))
+        Assert.True(style.Delete())
+        Assert.DoesNotContain(style.Id, ids(SyvonixStyleSheet.TabStyleFactory.GetCollection(New Group(2))))
+    End Sub
+
 End Class
