@@ -77,7 +77,28 @@ Namespace SyvonixExchange
             End Function
         End Class
 
+        Private Shared _listening As Boolean
+
+        ''' <summary>The session service; in the site, it also takes the Admin commands on Port_Admin (RemoveSession of the
+        ''' sessIdx-th open session, ReloadSettings, RestartSessionManager: every session closes).</summary>
         Public Shared Function GetClientSession() As ISessionCom
+            If Not _listening AndAlso Web.HttpContext.Current IsNot Nothing AndAlso Converter.ToInt(AppSettings.GetInstance().GetValue("Port_Admin")) <> 0 Then
+                _listening = True
+                Dim listener As IRemoteListener = RemoteFactory.GetRemoteListener(eRemoteService.Admin)
+                AddHandler listener.OnReceipt, Sub(socket, message, parameters)
+                                                   Dim sessions As List(Of AppContext.UserSession) = AppContext.GetSessions()
+                                                   Select Case message
+                                                       Case "RemoveSession"
+                                                           Dim index As Integer = Converter.ToInt(parameters("sessIdx"))
+                                                           If index >= 0 AndAlso index < sessions.Count Then AppContext.RemoveSession(sessions(index).Id)
+                                                       Case "ReloadSettings"
+                                                           AppSettings.GetInstance().Reload()
+                                                       Case "RestartSessionManager"
+                                                           sessions.ForEach(Sub(session) AppContext.RemoveSession(session.Id))
+                                                   End Select
+                                               End Sub
+                listener.Start()
+            End If
             Return New SessionCom()
         End Function
 
