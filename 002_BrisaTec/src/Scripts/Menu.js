@@ -67,7 +67,7 @@ function XmlList(el,url,o,p){
     function sel(){if(o.selEl)o.selEl.className='';o.sel=n;o.selEl=r;r.className='sel';}
     r.onclick=sel;r.ondblclick=function(){sel();if(o.open)o.open(n);};
     r.oncontextmenu=function(e){sel();if(o.menu)o.menu.popup(e.pageX,e.pageY);return false;};
-    r.ondragstart=function(){o.drag=n;};r.ondragover=function(e){e.preventDefault();};r.ondrop=function(e){e.preventDefault();o.drop(o.drag,n);};
+    r.ondragstart=function(){o.drag=n;};r.ondragover=function(e){e.preventDefault();};r.ondrop=function(e){e.preventDefault();if(o.drop)o.drop(o.drag,n);};
     el.appendChild(d);});if(o.done)o.done();};
   x.send();
 }
