@@ -1,2 +1,2 @@
 <%@ Control Language="C#" Inherits="BrisaTec.VBaseline" AutoEventWireup="false" %>
-<div class="baseline"><img src="<%= m_strIconSrc %>" alt="" <%= m_strIsIconVisible %> /><b><%= m_strTitle %></b><div><%= m_strDescription %></div></div>
+<table class="baseline"><tr><td><img src="<%= m_strIconSrc %>" <%= m_strIsIconVisible %> alt="" /></td><td><b><%= m_strTitle %></b><br /><%= m_strDescription %></td></tr></table>

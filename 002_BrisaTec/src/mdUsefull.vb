@@ -29,6 +29,19 @@ Public Module mdUsefull
         Return ""
     End Function
 
+    ''' <summary>The file name of path, without its extension unless withoutExtension is False.</summary>
+    Public Function GetFileName(ByVal path As String, Optional ByVal withoutExtension As Boolean = True) As String
+        Return If(withoutExtension, IO.Path.GetFileNameWithoutExtension(path.Replace("\", "/")), IO.Path.GetFileName(path.Replace("\", "/")))
+    End Function
+
+    Public Function FormatNumberToString(ByVal number As Integer, ByVal width As Integer) As String
+        Return number.ToString().PadLeft(width, "0"c)
+    End Function
+
+    Public Function DecryptValue(ByVal value As String) As String
+        Return New SyvonixSecurity.Cryptography.CryptographyEngine(SyvonixSecurity.Cryptography.CryptographyEngine.AlgorithmType.Rijndael).Decrypt(value, ENCRYPTION_KEY_HASH)
+    End Function
+
     ''' <summary>Records an event of the signed-in user in the report database.</summary>
     Public Sub TraceInReport(ByVal type As csReportEvent.eEventType, Optional ByVal surveyId As Integer = 0, Optional ByVal itemId1 As Integer = 0, Optional ByVal itemId2 As Integer = 0, Optional ByVal itemId3 As Integer = 0)
         Dim user As SyvonixUsers.User = SyvonixCommon.AppContext.GetUser()
