@@ -23,6 +23,7 @@ Public Class PlugInAndTaskListTests
     <Fact>
     Public Sub TaskOneIsNeverDeletedAndChainsAreCut()
         Dim q As Query = QueryFactory.GetQuery()
+        q.Execute("DELETE FROM AV_Tasks WHERE TaskId=1 OR UserId=1")
         q.Execute("INSERT INTO AV_Tasks (TaskId, Name, UserId) VALUES (1, 'first', 1)")
         q.Execute("INSERT INTO AV_Tasks (Name, UserId, TaskIdWhenTaskSuccess) VALUES ('chained', 1, 1)")
         Assert.False(New csTasks(1).Delete())
