@@ -82,11 +82,22 @@ Public Class LanguageMailTests
     End Sub
 
     <Fact>
-    Public Sub DeletedTemplateLeavesTheList()
-        Assert.True(QueryFactory.GetQuery().Execute("INSERT INTO AV_Emails (EmailId,Name,Description) VALUES (?,?,?)", New Object() {50, "Temp", "x"}))
-        Assert.Contains(MailFactory.GetMailTemplateCollection(), Function(t) t.Id = 50 AndAlso t.Name = "Temp")
-        Assert.True(MailFactory.GetMailTemplate(50).Delete())
-        Assert.DoesNotContain(MailFactory.GetMailTemplateCollection(), Function(t) t.Id = 50)
+    Public Sub TemplateIsCreatedEditedAndDeleted()
+        Dim template As IMailTemplate = MailFactory.GetMailTemplate()
+        template.Name = "Temp"
+        Dim text As IMailTemplateTranslation = MailFactory.GetMailTemplateTranslation(eLanguageId.fra_fr)
+        text.Subject = "Bonjour"
+        template.Translations.Update(text)
+        Assert.True(template.Save())
+        template = MailFactory.GetMailTemplate(template.Id)
+        template.Translations.GetFromUniqueIdentifier("1036").Body = "Salut ??UserName??"
+        template.Description = "edited"
+        Assert.True(template.Save())
+        template = MailFactory.GetMailTemplate(template.Id)
+        Assert.Equal("edited", template.Description)
+        Assert.Equal("Salut ??UserName??", template.Translations.GetFromUniqueIdentifier("1036").Body)
+        Assert.True(template.Delete())
+        Assert.DoesNotContain(MailFactory.GetMailTemplateCollection(), Function(t) t.Name = "Temp")
     End Sub
 
 End Class

@@ -28,6 +28,22 @@ Namespace SyvonixExchange
                     Return _translations
                 End Get
             End Property
+            ''' <summary>Stores name, description and the texts read or updated; a new template gets its id.</summary>
+            Public Function Save() As Boolean Implements IMailTemplate.Save
+                Dim query As Query = QueryFactory.GetQuery()
+                If Id = 0 Then
+                    If Not query.Execute("INSERT INTO AV_Emails (Name,Description) VALUES (?,?)", New Object() {Name, Description}) Then Return False
+                    Dim dr As IDataReader = query.GetReader("SELECT MAX(EmailId) FROM AV_Emails")
+                    If dr.Read() Then Id = CInt(dr(0))
+                ElseIf Not query.Execute("UPDATE AV_Emails SET Name=?,Description=? WHERE EmailId=?", New Object() {Name, Description, Id}) Then
+                    Return False
+                End If
+                For Each text As IMailTemplateTranslation In If(_translations, New TranslationCollection()).Values
+                    If Not query.Execute("DELETE FROM AV_Email_Translation WHERE EmailId=? AND LanguageId=?", New Object() {Id, text.LanguageId}) OrElse
+                       Not query.Execute("INSERT INTO AV_Email_Translation (EmailId,LanguageId,Subject,Body,Attachments) VALUES (?,?,?,?,?)", New Object() {Id, text.LanguageId, text.Subject, text.Body, text.Attachments & ""}) Then Return False
+                Next
+                Return True
+            End Function
             Public Function Delete() As Boolean Implements IMailTemplate.Delete
                 Dim query As Query = QueryFactory.GetQuery()
                 Return query.Execute("DELETE FROM AV_Email_Translation WHERE EmailId=?", Id) AndAlso query.Execute("DELETE FROM AV_Emails WHERE EmailId=?", Id)
@@ -129,6 +145,15 @@ Namespace SyvonixExchange
                 template.Description = dr(1) & ""
             End If
             Return template
+        End Function
+
+        Public Shared Function GetMailTemplate() As IMailTemplate
+            Return New MailTemplate()
+        End Function
+
+        ''' <summary>A new, empty text of a template in that language (to Translations.Update).</summary>
+        Public Shared Function GetMailTemplateTranslation(ByVal languageId As Integer) As IMailTemplateTranslation
+            Return New MailTemplateTranslation With {.LanguageId = languageId, .Subject = "", .Body = ""}
         End Function
 
         Public Shared Function GetMailSender() As IMailSender

@@ -637,3 +637,5 @@ INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaptio
 ('lblSmtpServer',2057,'SMTP server',1),('lblSmtpPort',2057,'SMTP port',1),('lblSmtpUserName',2057,'SMTP user name',1),('lblSmtpPassword',2057,'SMTP password',1),
 ('lblSenderDisplayName',2057,'Sender name',1),('lblSenderAddress',2057,'Sender address',1),('lblEmailTemplate',2057,'E-mail template',1),('lblRecipients',2057,'Recipients',1),
 ('MsgNoRecipient',2057,'Choose at least one recipient and a template.',1),('MsgEmailingStarted',2057,'The e-mailing has started.',1);
+INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES
+('lblDescription',2057,'Description',1),('lblSubject',2057,'Subject',1),('lblBody',2057,'Text',1),('MsgCannotSave',2057,'The template could not be saved.',1);

@@ -9,8 +9,8 @@ function ManageTabWithMenu() { for (var i = 0; i < 2; i++) document.getElementBy
 function setTabs(v) { mnuTab0.checked = mnuTab1.checked = v; ManageTabWithMenu(); }
 function OpenAllTab() { setTabs(true); }
 function CloseAllTab() { setTabs(false); }
-function NewEmail() { }
-function ShowProperties() { }
+function NewEmail() { window.open("../../Dialogs/EmailProperties.aspx", "EmailProperties", "width=560,height=480"); }
+function ShowProperties() { if (lst().value) window.open("../../Dialogs/EmailProperties.aspx?EmailId=" + lst().value, "EmailProperties", "width=560,height=480"); }
 function DeleteEmail() { if (lst().value && confirm(lst().options[lst().selectedIndex].text)) { var f = document.forms[0]; f.nAction.value = 2; f.EmailId.value = lst().value; f.submit(); } }
 function sendEmail() { if (lst().value) window.open("../../Dialogs/SendEmail.aspx?type=-1&id=" + lst().value, "SendEmail", "width=640,height=520"); }
 function loadList() {
