@@ -10,6 +10,8 @@ Public Class LanguageMailTests
     <Fact>
     Public Sub LanguageIsAddedRenamedAndDisabled()
         Dim language As ILanguage = LanguageFactory.GetLanguage(1031)
+        Assert.Equal(0, language.Id)
+        language.SetLCID(1031)
         language.Name = "German"
         Assert.True(language.Save())
         language = LanguageFactory.GetLanguage(1031)
@@ -20,7 +22,7 @@ Public Class LanguageMailTests
         Assert.Contains(LanguageFactory.GetEntireLanguageCollection(), Function(l) l.Id = 1031)
         Assert.DoesNotContain(LanguageFactory.GetLanguageCollection(), Function(l) l.Id = 1031)
         Assert.True(LanguageFactory.GetLanguage(1031).Delete())
-        Assert.DoesNotContain(LanguageFactory.GetEntireLanguageCollection(), Function(l) l.Id = 1031)
+        Assert.Equal(0, LanguageFactory.GetLanguage(1031).Id)
     End Sub
 
     <Fact>

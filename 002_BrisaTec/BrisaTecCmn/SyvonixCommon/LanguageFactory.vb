@@ -91,15 +91,15 @@ Namespace SyvonixCommon
             Return languages
         End Function
 
-        ''' <summary>The language with that LCID; a new left-to-right language of that id when none is recorded.</summary>
+        ''' <summary>The language with that LCID; a new one with Id 0 (not stored) when none is recorded.</summary>
         Public Shared Function GetLanguage(ByVal lcid As Integer) As ILanguage
             For Each language As ILanguage In GetEntireLanguageCollection()
                 If language.Id = lcid Then Return language
             Next
-            Return New Language With {.LanguageId = lcid, .Caption = ""}
+            Return GetLanguage()
         End Function
 
-        ''' <summary>A new language, without id until SetLCID.</summary>
+        ''' <summary>A new left-to-right language, without id until SetLCID.</summary>
         Public Shared Function GetLanguage() As ILanguage
             Return New Language With {.Caption = ""}
         End Function
