@@ -19,6 +19,9 @@ void Declare(BrisaTec.csJSMenu m) {
 <script>
 function go(u){p_wndMain.location=u;}
 function showAbout(){go('About.aspx');}
+function showAdministration(){go('Administration/AMainSelection.aspx');}
+function showAccount(){go('Account/UserAccountMain.aspx');}
+function showTasksList(){go('Analyse/Tasks/TasksList.aspx');}
 function disconnect(){location='../Authentificate.aspx?quit=1';}
 </script></head>
 <body style="margin:0"><div id="bar"></div><iframe name="p_wndMain" style="border:0;width:100%;height:calc(100vh - 30px)"></iframe>
