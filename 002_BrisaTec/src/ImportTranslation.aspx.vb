@@ -62,13 +62,13 @@ Public Class LanguageImportation
         Dim fullFileName As System.Web.HttpPostedFile = Me.MyTranslatedFile.PostedFile
         Dim FileImage() As Byte = Nothing
 
-        ReDim FileImage(CType(fullFileName.ContentLength, Integer))
+        ReDim FileImage(CType(fullFileName.ContentLength, Integer) - 1)
         fullFileName.InputStream.Read(FileImage, 0, CType(fullFileName.ContentLength, Integer))
 
         Dim strFilePath As String = SyvonixCommon.AppContext.GetTempFile(".xls")
         Dim objError As csError = mdUsefull.SaveUploadedFile(strFilePath, FileImage)
 
-        If objError.ErrorType <> csError.eCustomError.eSUCCESS Then
+        If objError.ErrorType <> csError.eCustomError.e_No_Error Then
             Me.m_nErrorId = -1
             Me.m_strErrorDescription = objError.MessageForJS
             Return String.Empty

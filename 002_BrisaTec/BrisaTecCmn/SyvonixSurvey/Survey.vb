@@ -109,6 +109,13 @@ Namespace SyvonixSurvey
             End SyncLock
         End Function
 
+        ''' <summary>In the recycle bin, or not stored at all.</summary>
+        Public ReadOnly Property IsDeleted As Boolean Implements ISurvey.IsDeleted
+            Get
+                Return _isDeleted OrElse _notFound IsNot Nothing
+            End Get
+        End Property
+
         Public ReadOnly Property IsHierarchyFile As Boolean Implements ISurvey.IsHierarchyFile
             Get
                 Return Data() IsNot Nothing AndAlso Data().IsHierarchy

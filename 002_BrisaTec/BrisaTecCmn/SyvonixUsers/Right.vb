@@ -42,7 +42,7 @@ Namespace SyvonixUsers
                 If items Is Nothing Then Continue For
                 For Each item As Xml.XmlElement In category.GetElementsByTagName("Item")
                     items.Add(item.GetAttribute("Name"), New RightItem With {.Visible = Converter.ToBoolean(item.GetAttribute("Visible")),
-                        .Level = CType(Converter.ToInt(item.GetAttribute("Level")), eLevel), .Collection = items})
+                        .Level = CType(Converter.ToInt(item.GetAttribute("Level")), eLevel), .MaxUnits = Converter.ToInt(item.GetAttribute("MaxUnits")), .Collection = items})
                 Next
             Next
         End Sub

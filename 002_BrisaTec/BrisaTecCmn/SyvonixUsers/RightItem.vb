@@ -4,6 +4,7 @@ Namespace SyvonixUsers
     Public Class RightItem
         Public Property Visible As Boolean
         Public Property Level As Right.eLevel
+        Public Property MaxUnits As Integer
         Friend Collection As RightItemCollection
 
         ''' <summary>A sub-item (the definition's nested items are kept with the category's).</summary>

@@ -1,0 +1,55 @@
+Imports BrisaTec
+
+Public Class PlugInAndTaskListTests
+
+    Private Shared ReadOnly Folder As String = TestDatabase.Folder
+
+    <Fact>
+    Public Sub PlugInSavedWithItsParameters()
+        Dim p As New csPlugIn()
+        p.Name = "Viewer"
+        p.Url = "http://127.0.0.1/viewer"
+        p.AccessType = csPlugIn.eAccessType.eAllGroups_AllSurveys
+        Assert.True(p.Save())
+        Dim saved As New csPlugIn(p.Id)
+        Assert.Equal(3, saved.ParametersCount)
+        saved(2).isOnPlugIn = True
+        saved.SaveParameters()
+        Dim again As New csPlugIn(p.Id)
+        Assert.Equal({"Viewer", "Application"}, {again.Name, again(2).Name})
+        Assert.Equal({False, False, True}, {again(0).isOnPlugIn, again(1).isOnPlugIn, again(2).isOnPlugIn})
+    End Sub
+
+    <Fact>
+    Public Sub TaskOneIsNeverDeletedAndChainsAreCut()
+        Dim q As Query = QueryFactory.GetQuery()
+        q.Execute("INSERT INTO AV_Tasks (TaskId, Name, UserId) VALUES (1, 'first', 1)")
+        q.Execute("INSERT INTO AV_Tasks (Name, UserId, TaskIdWhenTaskSuccess) VALUES ('chained', 1, 1)")
+        Assert.False(New csTasks(1).Delete())
+        Dim chained As New csTasksCollection(1) ' by name: "chained", "first"
+        Dim last As csTasks = chained(0)
+        q.Execute("UPDATE AV_Tasks SET TaskIdWhenTaskAbort=? WHERE TaskId=1", last.Id)
+        Assert.True(New csTasks(last.Id).Delete())
+        Assert.Equal({"first", "0"}, {New csTasks(1).Name, New csTasks(1).TaskIdWhenFailed.ToString()})
+    End Sub
+
+    <Fact>
+    Public Sub AuditReportFiltersByDate()
+        Dim q As Query = QueryFactory.GetQuery(Folder & "BrisaTecReport.mdb")
+        For Each d As Date In {#1/10/2026#, #1/11/2026 9:00:00 AM#, #1/12/2026#}
+            q.Execute("INSERT INTO Events (EventType, EventDate) VALUES (77, ?)", d.ToOADate())
+        Next
+        Dim c As New csReportCondition()
+        c.AddCondition(csReportCondition.eOperator.eEqual, csReportCondition.eConditionType.Type, 77)
+        c.isDateAfter = True
+        c.DateAfter = #1/11/2026#.ToOADate()
+        c.isDateBefore = True
+        c.DateBefore = #1/12/2026#.ToOADate()
+        Using dr As IDataReader = q.GetReader("SELECT EventDate FROM Events WHERE " & c.GetConditionWHERE())
+            Assert.True(dr.Read())
+            Assert.Equal(#1/11/2026 9:00:00 AM#, Date.FromOADate(CDbl(dr(0))))
+            Assert.False(dr.Read())
+        End Using
+    End Sub
+
+End Class
