@@ -2,17 +2,7 @@ Imports SyvonixDAL
 
 Namespace SyvonixUsers
 
-    ''' <summary>What the survey pages need of a user.</summary>
     Partial Public Class User
-
-        ''' <summary>The user's own survey folder; "" for the common one.</summary>
-        Public ReadOnly Property SurveyDirectory As String
-            Get
-                Dim reader As IDataReader = QueryFactory.GetQuery().GetReader("SELECT SurveyDirectory FROM AV_Users WHERE UserId=?", Id)
-                Dim folder As String = If(reader IsNot Nothing AndAlso reader.Read(), reader(0) & "", "")
-                Return folder
-            End Get
-        End Property
 
         ''' <summary>Gives all this user's data (sub-populations, profiles, folders, tasks, calculated questions,
         ''' portfolios, own survey settings) to another user.</summary>

@@ -2,27 +2,38 @@ Imports SyvonixDAL
 
 Namespace SyvonixUsers
 
-    Public Class UserCollection
+    ''' <summary>Users not deleted, by name.</summary>
+    Partial Public Class UserCollection
         Inherits List(Of User)
 
-        ''' <summary>Fills the list with the users whose ids the query gives.</summary>
-        Friend Sub Load(ByVal sql As String, ByVal ParamArray values() As Object)
-            Clear()
-            Dim reader As IDataReader = QueryFactory.GetQuery().GetReader(sql, values)
+        Public Sub New()
+            Me.New("")
+        End Sub
+
+        Friend Sub New(ByVal where As String, ByVal ParamArray values() As Object)
+            Dim reader As IDataReader = QueryFactory.GetQuery().GetReader(User.SELECT_SQL & " WHERE AV_Users.isDeleted=0" & where & " ORDER BY UserName", values)
             If reader Is Nothing Then Return
             While reader.Read()
-                Add(New User(CInt(reader(0))))
+                Dim item As New User()
+                item.Load(reader)
+                Add(item)
             End While
             reader.Close()
         End Sub
 
-        Public Function GetObjectById(ByVal id As Integer) As Object
-            Return If(Find(Function(u) u.Id = id), New User(id))
+        ''' <summary>The user with that id, Nothing when none.</summary>
+        Public Function GetObjectById(ByVal id As Integer) As User
+            Return Find(Function(u) u.Id = id)
         End Function
 
-        ''' <summary>Users and their survey settings are read from the database at each use: nothing to refresh.</summary>
+        ''' <summary>Reloads the users of the open sessions, so that they see what was saved.</summary>
         Public Shared Sub ReloadUsersInformations()
+            For Each session As SyvonixCommon.AppContext.UserSession In SyvonixCommon.AppContext.GetSessions()
+                session.User = New User(session.User.Id)
+                session.Right = New Right(session.User.RightId)
+            Next
         End Sub
+
     End Class
 
 End Namespace

@@ -645,6 +645,7 @@ INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,Translat
 ('lblAllowSort',2057,'Allow sort',1),('lblCaptionInProfile',2057,'Caption in profile',1),('lblCaptionInTree',2057,'Caption in tree',1),
 ('lblDataStorage',2057,'Data storage',1),('lblDescription',2057,'Description',1),('lblServer',2057,'Server',1),
 ('lblShowCompletedOnly',2057,'Completed interviews only',1),('lblUseInvertData',2057,'Use inverted data',1),('lblValue',2057,'Value',1);
+UPDATE AV_Servers SET AVTPort=8110 WHERE ServerId=1;
 INSERT INTO AV_TaskType VALUES(10,'lblTasks10',3,5,0,0),(11,'lblTasks11',3,5,0,0),(12,'lblTasks12',3,5,0,0),(13,'lblTasks13',3,5,0,0),(14,'lblTasks14',3,5,0,0);
 INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('lblTasks10',2057,'Launch after mapping',1),('lblTasks11',2057,'Launch before mapping',1),('lblTasks12',2057,'Launch acquisition',1),('lblTasks13',2057,'Inverse survey',1),('lblTasks14',2057,'Backup survey',1);
 UPDATE AV_Translation SET TranslationCaption='Sunday,Monday,Tuesday,Wednesday,Thursday,Friday,Saturday' WHERE TranslationKey='optWeekDays' AND LanguageId=2057;
@@ -652,6 +653,12 @@ INSERT INTO AV_Parameters VALUES(1,1,'UserLanguage','2057','prmUserLanguage'),(2
 INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('prmUserLanguage',2057,'Language of the user',1),('prmSurveyId',2057,'Survey',1),('prmApplication',2057,'Application',1);
 ALTER TABLE AV_Language ADD COLUMN DecimalSymbol TEXT DEFAULT '.';
 ALTER TABLE AV_Language ADD COLUMN ThousandSeparator TEXT DEFAULT ',';
+CREATE TABLE AV_TabStyles(TabStyleId INTEGER PRIMARY KEY AUTOINCREMENT,Name TEXT,Definition TEXT,ApplyTo INT DEFAULT 1,UserId INT DEFAULT 0,isDeleted INT DEFAULT 0);
+INSERT INTO AV_TabStyles(TabStyleId,Name,Definition,ApplyTo,UserId) VALUES(1,'Default','',4,1);
+INSERT INTO AV_Rights(RightId,RightName,Definition,Authorizations) VALUES(2,'Analyst','<Right><Administration><Item Name="Administration" Visible="0" Level="0"/></Administration><Analyse><Item Name="Profiles" Visible="1" Level="1" MaxUnits="100"/><Item Name="SubPopulation" Visible="1" Level="1" MaxUnits="100"/><Item Name="TabStyle" Visible="1" Level="1" MaxUnits="100"/><Item Name="Chart" Visible="1" Level="1" MaxUnits="100"/></Analyse><Authentication><Item Name="DisableEulaOnActivation" Visible="0" Level="0"/><Item Name="PasswordQuality" Visible="1" Level="3"/></Authentication></Right>','');
+INSERT INTO AV_Companies(CompanyId,CompanyName,CreatedBy) VALUES(2,'Client company',1);
+INSERT INTO AV_Groups(GroupId,GroupName,CompanyId) VALUES(2,'Analysts',2),(3,'Managers',2);
+INSERT INTO AV_Users(UserId,UserName,UserLogin,UserPassword,Email,LanguageId,RightId,GroupId,DateOfPasswordChange) VALUES(2,'Analyst','analyst','05D5C5DFB743A5BD8FD7494FDC9BDB00','analyst@localhost',2057,2,2,45658),(3,'Manager','manager','1D0258C2440A8D19E716292B231E3190','manager@localhost',2057,2,3,45658);
 INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('lblLogin',2057,'Login',1),('lblPassword',2057,'Password',1),('lblRememberMe',2057,'Remember me',1),('cmdConnect',2057,'Sign in',1);
 INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES
 ('lblName',2057,'Name',1),('cmdOk',2057,'OK',1),('cmdCancel',2057,'Cancel',1),('cmdSend',2057,'Send',1),
