@@ -9,10 +9,10 @@ Namespace SyvonixCommon
             Dim doc As New Xml.XmlDocument()
             doc.AppendChild(doc.CreateElement("ROOT"))
             For Each item As XmlListItem In Me
-                Dim node As Xml.XmlElement = doc.CreateElement("i")
+                Dim node As Xml.XmlElement = doc.CreateElement("node")
                 node.SetAttribute("id", item.Id)
-                node.SetAttribute("c", item.Caption)
-                node.SetAttribute("t", item.Type)
+                node.SetAttribute("caption", item.Caption)
+                node.SetAttribute("type", item.Type)
                 For Each prop As KeyValuePair(Of String, Object) In item.AdditionalProps
                     node.SetAttribute(prop.Key, prop.Value & "")
                 Next

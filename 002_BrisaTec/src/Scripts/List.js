@@ -1,11 +1,11 @@
-// Lists drawn from the XML list files the pages write (<ROOT><i id c t .../></ROOT>): a row an item,
+// Lists drawn from the XML list files the pages write (<ROOT><node id caption type .../></ROOT>): a row an item,
 // click selects, double click opens, right click pops up a menu; check:true draws a check box a row.
 document.head.insertAdjacentHTML('beforeend','<style>.ListRow{padding:2px 4px;cursor:default;font:12px sans-serif}.ListSelected{background:#cde}</style>');
 function List(url,el,o){
   var self=this;this.el=el;this.o=o||{};this.rows=[];this.selected=null;
   var x=new XMLHttpRequest();x.open('GET',url,false);x.send();
   var d=x.responseXML||new DOMParser().parseFromString(x.responseText.replace(/^\ufeff/,''),'text/xml');
-  [].forEach.call(d.documentElement.getElementsByTagName('i'),function(n){self.add(n);});
+  [].forEach.call(d.documentElement.getElementsByTagName('node'),function(n){self.add(n);});
   el.oncontextmenu=function(e){if(self.o.menu){self.o.menu.popup(e.pageX,e.pageY);}return false;};
 }
 List.prototype.add=function(n){
@@ -15,7 +15,7 @@ List.prototype.add=function(n){
   r.ondblclick=function(){if(self.o.open)self.o.open(n);};
   this.rows.push(r);return r;
 };
-List.prototype.text=function(n){var s=document.createElement('span');s.textContent=n.getAttribute('c')+(this.o.extra?this.o.extra(n):'');return s.outerHTML;};
+List.prototype.text=function(n){var s=document.createElement('span');s.textContent=n.getAttribute('caption')+(this.o.extra?this.o.extra(n):'');return s.outerHTML;};
 List.prototype.select=function(r){if(this.selected)this.selected.className='ListRow';this.selected=r;if(r)r.className='ListRow ListSelected';};
 // The selected item's id, '' when none.
 List.prototype.id=function(){return this.selected?this.selected.node.getAttribute('id'):'';};

@@ -9,7 +9,7 @@ function edit(id,name,removed){
  document.getElementById('qs').innerHTML=questions.map(function(q){return '<label><input type="checkbox" value="'+q[0]+'"'+(removed.indexOf(q[0])<0?' checked':'')+'> '+q[1].replace(/</g,'&lt;')+'</label><br>';}).join('');
  document.getElementById('edit').style.display='block';}
 function AddPackage(){edit(0,'',[]);}
-function EditPackage(){var r=list.selected;if(r)edit(list.id(),r.node.getAttribute('c'),(removed[list.id()]||'').split('$'));}
+function EditPackage(){var r=list.selected;if(r)edit(list.id(),r.node.getAttribute('caption'),(removed[list.id()]||'').split('$'));}
 function DeletePackage(){if(list.id())post('IFrameSurveyPackages.aspx',{SurveyId:<%= m_nSurveyId %>,Action:2,PackageId:list.id()});}
 function ReloadPackage(){location='IFrameSurveyPackages.aspx?SurveyId=<%= m_nSurveyId %>';}
 function save(){var id=document.getElementById('PackageId').value,un=[].filter.call(document.querySelectorAll('#qs input'),function(c){return !c.checked;}).map(function(c){return c.value;});
