@@ -68,12 +68,6 @@ Namespace SyvonixSurvey
             _isDeleted = Int(row("isDeleted")) <> 0
         End Sub
 
-        Public ReadOnly Property IsDeleted As Boolean Implements ISurvey.IsDeleted
-            Get
-                Return _isDeleted
-            End Get
-        End Property
-
         Public ReadOnly Property Id As Integer Implements ISurvey.Id
             Get
                 Return _id
@@ -114,6 +108,13 @@ Namespace SyvonixSurvey
                 End Try
             End SyncLock
         End Function
+
+        ''' <summary>In the recycle bin, or not stored at all.</summary>
+        Public ReadOnly Property IsDeleted As Boolean Implements ISurvey.IsDeleted
+            Get
+                Return _isDeleted OrElse _notFound IsNot Nothing
+            End Get
+        End Property
 
         Public ReadOnly Property IsHierarchyFile As Boolean Implements ISurvey.IsHierarchyFile
             Get
