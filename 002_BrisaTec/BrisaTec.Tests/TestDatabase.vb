@@ -12,7 +12,9 @@ Public Module TestDatabase
             root = root.Parent
         End While
         Dim script As String = Path.Combine(root.FullName, "002_BrisaTec", "src", "Databases", "create_databases.py")
-        Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("python3", """" & script & """ """ & dir & """") With {.UseShellExecute = False}).WaitForExit()
+        Dim creation As Diagnostics.Process = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("python3", """" & script & """ """ & dir & """") With {.UseShellExecute = False})
+        creation.WaitForExit()
+        If creation.ExitCode <> 0 Then Throw New InvalidOperationException("The shipped SQL files do not create the databases.")
         File.WriteAllText(dir & "settings.xml", "<settings><add key=""DbFolder"" value=""" & dir & """/><add key=""ReportDb"" value=""" & dir & "BrisaTecReport.mdb""/>" &
             "<add key=""csReportQueryString"" value=""" & dir & "BrisaTecReport.mdb""/><add key=""NumberOfAttempts"" value=""3""/><add key=""LockDuration"" value=""10""/></settings>")
         Environment.SetEnvironmentVariable("BRISATEC_SETTINGS", dir & "settings.xml")
