@@ -206,4 +206,20 @@ Public Module mdUsefull
         Return Long.TryParse((text & "").Trim(), n)
     End Function
 
+    ''' <summary>Whether the administrator may see the company: he administers it or one of its groups.</summary>
+    Public Function IsAvailableCompany(ByVal admin As SyvonixUsers.AdministrateEntity, ByVal right As SyvonixUsers.Right, ByVal company As SyvonixUsers.Company) As Boolean
+        company.LoadGroups()
+        Return admin.Contains(company.Id, SyvonixUsers.AdministrateEntity.eEntityType.Company) OrElse company.Groups.Any(Function(g) IsAvailableGroup(admin, right, g))
+    End Function
+
+    ''' <summary>Whether the administrator may see the group: he administers it (or its company) or one of its users.</summary>
+    Public Function IsAvailableGroup(ByVal admin As SyvonixUsers.AdministrateEntity, ByVal right As SyvonixUsers.Right, ByVal group As SyvonixUsers.Group) As Boolean
+        group.LoadUsers()
+        Return admin.Contains(group.Id, SyvonixUsers.AdministrateEntity.eEntityType.Group) OrElse group.Users.Any(Function(u) IsAvailableUser(admin, right, u))
+    End Function
+
+    Public Function IsAvailableUser(ByVal admin As SyvonixUsers.AdministrateEntity, ByVal right As SyvonixUsers.Right, ByVal user As SyvonixUsers.User) As Boolean
+        Return admin.Contains(user.Id, SyvonixUsers.AdministrateEntity.eEntityType.User)
+    End Function
+
 End Module
