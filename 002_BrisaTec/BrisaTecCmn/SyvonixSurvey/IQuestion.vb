@@ -3,6 +3,7 @@ Namespace SyvonixSurvey
     Public Interface IQuestion
         ReadOnly Property Id As Integer
         ReadOnly Property UniqueIdentifier As String
+        ReadOnly Property Key As String
         ReadOnly Property Shortcut As String
         ReadOnly Property Caption As String
         ReadOnly Property Type As String
@@ -18,6 +19,7 @@ Namespace SyvonixSurvey
 
     Public Interface IResponse
         ReadOnly Property UniqueIdentifier As String
+        ReadOnly Property EntryCode As String
         Property Caption As String
         Property Value As String
         ReadOnly Property Settings As ResponseSettings
@@ -28,6 +30,7 @@ Namespace SyvonixSurvey
     Public Interface IResponseCollection
         Inherits IEnumerable(Of IResponse)
         Function GetFromUniqueIdentifier(ByVal key As String) As IResponse
+        Function GetResponsesToList() As IList(Of IResponse)
         Sub Update(ByVal response As IResponse)
     End Interface
 

@@ -25,6 +25,13 @@ Namespace SyvonixSurvey
             End Get
         End Property
 
+        ''' <summary>The key that packages keep for the question: its id.</summary>
+        Public ReadOnly Property Key As String Implements IQuestion.Key
+            Get
+                Return CStr(_item.Id)
+            End Get
+        End Property
+
         Public ReadOnly Property Shortcut As String Implements IQuestion.Shortcut
             Get
                 Return _item.Shortcut
@@ -67,6 +74,12 @@ Namespace SyvonixSurvey
         Public ReadOnly Property UniqueIdentifier As String Implements IResponse.UniqueIdentifier
         Public Property Caption As String = "" Implements IResponse.Caption
         Public Property Value As String = "" Implements IResponse.Value
+
+        Public ReadOnly Property EntryCode As String Implements IResponse.EntryCode
+            Get
+                Return Value
+            End Get
+        End Property
         Public ReadOnly Property Settings As New ResponseSettings() Implements IResponse.Settings
         Public Property Properties As New ItemProperties() Implements IResponse.Properties
         Public ReadOnly Property Formatting As New ResponseFormatting() Implements IResponse.Formatting
@@ -103,6 +116,10 @@ Namespace SyvonixSurvey
 
         Public Function GetFromUniqueIdentifier(ByVal key As String) As IResponse Implements IResponseCollection.GetFromUniqueIdentifier
             Return Find(key)
+        End Function
+
+        Public Function GetResponsesToList() As IList(Of IResponse) Implements IResponseCollection.GetResponsesToList
+            Return Me
         End Function
 
         Public Sub Update(ByVal response As IResponse) Implements IResponseCollection.Update

@@ -6,7 +6,7 @@ Namespace SyvonixSurvey
     ''' <summary>A survey of AV_Surveys. Its structure and interviews come from its data file, read once and
     ''' kept for every instance until reloaded.</summary>
     Friend Class Survey
-        Implements ISurvey
+        Implements ISurvey, SyvonixDAL.IDbObject
 
         Private Shared ReadOnly _data As New Dictionary(Of Integer, SurveyDataFile)
         Private Shared ReadOnly _states As New Dictionary(Of Integer, eSurveyGlobalState)
@@ -15,7 +15,8 @@ Namespace SyvonixSurvey
         Private _lastException As Exception
         Private ReadOnly _dataSource As New SurveyDataSource()
 
-        Public Property Name As String = "" Implements ISurvey.Name
+        Public Property Name As String = "" Implements ISurvey.Name, SyvonixDAL.IDbObject.Name
+        Public ReadOnly Property DeletionDate As Double Implements SyvonixDAL.IDbObject.DeletionDate
         Public Property Description As String = "" Implements ISurvey.Description
         Public Property CaptionInTree As eCaptionType Implements ISurvey.CaptionInTree
         Public Property CaptionInProfile As eCaptionType Implements ISurvey.CaptionInProfile
@@ -68,7 +69,7 @@ Namespace SyvonixSurvey
             _isDeleted = Int(row("isDeleted")) <> 0
         End Sub
 
-        Public ReadOnly Property Id As Integer Implements ISurvey.Id
+        Public ReadOnly Property Id As Integer Implements ISurvey.Id, SyvonixDAL.IDbObject.Id
             Get
                 Return _id
             End Get
@@ -152,7 +153,7 @@ Namespace SyvonixSurvey
         End Function
 
         ''' <summary>Inserts the survey (its data file must exist) or updates it.</summary>
-        Public Function Save() As Boolean Implements ISurvey.Save
+        Public Function Save() As Boolean Implements ISurvey.Save, SyvonixDAL.IDbObject.Save
             If NotFound() Then Return False
             Dim values As Object() = {Name, Description, ServerId, _dataSource.Path, _dataSource.Type, DefaultLanguageId, CaptionInTree, CaptionInProfile,
                 IsShowDK, IsShowNA, SelectDKByDefault, SelectNAByDefault, ShowCompletedOnly, UseInvertData, CCAServerId, CCASurveyId, DataStorageType}
@@ -173,7 +174,7 @@ Namespace SyvonixSurvey
         End Function
 
         ''' <summary>Sends the survey to the recycle bin.</summary>
-        Public Function Delete() As Boolean Implements ISurvey.Delete
+        Public Function Delete() As Boolean Implements ISurvey.Delete, SyvonixDAL.IDbObject.Delete
             If NotFound() Then Return False
             Try
                 Run("UPDATE AV_Surveys SET isDeleted=1, DeletionDate=? WHERE SurveyId=?", Date.Now.ToOADate(), _id)

@@ -1,0 +1,85 @@
+Imports SyvonixUsers
+
+''' <summary>The users workbook (csCompanyImportExport) as ExportCenter and ImportUser run it, through the xlsgen stand-in.</summary>
+Public Class WorkbookTests
+
+    Private Shared ReadOnly Folder As String = Prepare()
+
+    ''' <summary>The seeded sample survey (its package hides question 5) reads stubs/SurveyData/Sample.qes.</summary>
+    Private Shared Function Prepare() As String
+        Dim root As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While Not File.Exists(Path.Combine(root.FullName, "BrisaTec.sln"))
+            root = root.Parent
+        End While
+        File.Copy(Path.Combine(root.FullName, "stubs", "SurveyData", "Sample.qes"), TestDatabase.Folder & "Sample.qes", True)
+        SyvonixCommon.AppSettings.GetInstance()(SyvonixCommon.AppSettings.eKey.SurveyDirectory) = TestDatabase.Folder
+        Return TestDatabase.Folder
+    End Function
+
+    ''' <summary>An exported workbook whose Users sheet holds the administrators' company, group and administrator as named.</summary>
+    Private Shared Function Exported(ByVal userName As String) As String
+        Dim path As String = Folder & Guid.NewGuid().ToString("N") & ".xls"
+        Assert.True(New BrisaTec.csCompanyImportExport(path).Export())
+        Assert.True(File.Exists(path.Replace(".xls", ".zip")))
+        Dim book As xlsgen.IXlsWorkbook = New xlsgen.CoXlsEngineClass().Open(path, path)
+        Dim users As xlsgen.IXlsWorksheet = book.WorksheetByIndex(2)
+        users.Number(2, 1) = 1
+        users.Label(2, 2) = "Administration"
+        users.Number(3, 3) = 1
+        users.Label(3, 4) = "Administrators"
+        users.Number(4, 5) = 1
+        users.Label(4, 6) = userName
+        users.Label(4, 7) = "admin@localhost"
+        users.Label(4, 8) = "admin"
+        users.Number(4, 10) = 1
+        users.Number(4, 11) = 2057
+        book.Close()
+        Return path
+    End Function
+
+    <Fact>
+    Public Sub ExportedWorkbookWithARenamedUserIsImportedBack()
+        Dim path As String = Exported("Chief administrator")
+        Dim book As xlsgen.IXlsWorkbook = New xlsgen.CoXlsEngineClass().Open(path, path)
+        Assert.Equal(6, book.WorksheetCount)
+        Assert.Equal("1.3", book.WorksheetByIndex(1).Label(3, 2))
+        Dim import As New BrisaTec.csCompanyImportExport(path)
+        Assert.True(import.Import(), import.LastException?.Message)
+        Assert.Equal("Chief administrator", New User(1).Name)
+        Assert.True(New BrisaTec.csCompanyImportExport(Exported("Administrator")).Import())
+    End Sub
+
+    <Fact>
+    Public Sub WorkbookOfAnotherVersionOrWithABadRightIdIsRefused()
+        Dim path As String = Exported("Administrator")
+        Dim book As xlsgen.IXlsWorkbook = New xlsgen.CoXlsEngineClass().Open(path, path)
+        book.WorksheetByIndex(1).Label(3, 2) = "1.2"
+        book.Close()
+        Dim import As New BrisaTec.csCompanyImportExport(path)
+        Assert.False(import.Import())
+        Assert.Equal("The information of version is incorrect", import.LastException.Message)
+        path = Exported("Administrator")
+        book = New xlsgen.CoXlsEngineClass().Open(path, path)
+        book.WorksheetByIndex(3).Label(2, 1) = "x"
+        book.Close()
+        import = New BrisaTec.csCompanyImportExport(path)
+        Assert.False(import.Import())
+        Assert.Equal("Incorrect right id", import.LastException.Message)
+    End Sub
+
+    <Fact>
+    Public Sub UserRowOutsideAGroupIsRefused()
+        Dim path As String = Exported("Administrator")
+        Dim book As xlsgen.IXlsWorkbook = New xlsgen.CoXlsEngineClass().Open(path, path)
+        book.WorksheetByIndex(2).Label(3, 4) = ""
+        book.WorksheetByIndex(2).Label(3, 3) = ""
+        For Each cell As String() In {({"6", "Someone"}), ({"7", "someone@localhost"}), ({"8", "someone"}), ({"10", "1"}), ({"11", "2057"})}
+            book.WorksheetByIndex(2).Label(3, CInt(cell(0))) = cell(1)
+        Next
+        book.Close()
+        Dim import As New BrisaTec.csCompanyImportExport(path)
+        Assert.False(import.Import())
+        Assert.Equal("The user is not into company or group", import.LastException.Message)
+    End Sub
+
+End Class
