@@ -91,7 +91,7 @@ Public Class TasksTests
     <Fact>
     Public Sub RemoteCommandReachesTheListener()
         Dim settings As String = Environment.GetEnvironmentVariable("BRISATEC_SETTINGS")
-        File.WriteAllText(settings, File.ReadAllText(settings).Replace("</settings>", "<add key=""Port_Scheduler"" value=""18110""/></settings>"))
+        File.WriteAllText(settings, File.ReadAllText(settings).Replace("</settings>", "<add key=""Port_Scheduler"" value=""" & New Random().Next(20000, 30000) & """/></settings>"))
         AppSettings.GetInstance().Reload()
         Dim received As String = Nothing
         Dim done As New ManualResetEvent(False)

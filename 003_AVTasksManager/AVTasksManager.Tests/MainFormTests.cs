@@ -20,21 +20,26 @@ public class MainFormTests
     [Fact]
     public void CommandsAreLoggedAndTasksRun()
     {
+        int port = new Random().Next(20000, 30000);
         string dir = Path.Combine(Path.GetTempPath(), "avtasks-" + Guid.NewGuid().ToString("N")) + "/";
         var root = new DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory);
         while (!File.Exists(Path.Combine(root.FullName, "BrisaTec.sln"))) root = root.Parent;
         Process.Start(new ProcessStartInfo("python3", Path.Combine(root.FullName, "002_BrisaTec/src/Databases/create_databases.py") + " " + dir) { UseShellExecute = false }).WaitForExit();
         Directory.CreateDirectory(dir + "Logs");
         File.WriteAllText(dir + "settings.xml", "<settings><add key=\"DbFolder\" value=\"" + dir + "\"/><add key=\"csReportQueryString\" value=\"" + dir +
-            "BrisaTecReport.mdb\"/><add key=\"AppLogsDirectory\" value=\"" + dir + "\"/><add key=\"AppTasksDirectory\" value=\"" + dir + "\"/><add key=\"Port_AvTasksManager\" value=\"18111\"/></settings>");
+            "BrisaTecReport.mdb\"/><add key=\"AppLogsDirectory\" value=\"" + dir + "\"/><add key=\"AppTasksDirectory\" value=\"" + dir + "\"/><add key=\"Port_AvTasksManager\" value=\"" + port + "\"/></settings>");
         Environment.SetEnvironmentVariable("BRISATEC_SETTINGS", dir + "settings.xml");
         SyvonixCommon.AppContext.LoadDefaultContext("Tests", false);
         ITask task = SyvonixProcess.TasksFactory.GetTask(0);
         task.Name = "manual";
         Assert.True(task.Save());
 
-        var start = new ProcessStartInfo("setsid", "xvfb-run -a mono " + Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "AVTasksManager.exe")) { UseShellExecute = false };
+        string display = ":" + new Random().Next(200, 400);
+        Process xvfb = Process.Start(new ProcessStartInfo("Xvfb", display + " -nolisten tcp") { UseShellExecute = false });
+        var start = new ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "AVTasksManager.exe")) { UseShellExecute = false };
         start.EnvironmentVariables["MONO_IOMAP"] = "all";
+        start.EnvironmentVariables["DISPLAY"] = display;
+        Thread.Sleep(1000);
         Process program = Process.Start(start);
         try
         {
@@ -48,7 +53,8 @@ public class MainFormTests
         }
         finally
         {
-            Process.Start("kill", "-TERM -- -" + program.Id).WaitForExit();
+            program.Kill();
+            xvfb.Kill();
         }
     }
 }
