@@ -205,5 +205,4 @@ Public Module mdUsefull
         Dim n As Long
         Return Long.TryParse((text & "").Trim(), n)
     End Function
-
 End Module
