@@ -32,6 +32,7 @@ Public Class PlugInPropertiesAccessMode
         If Me.IsPostBack Then
             m_MyPlugIn.AccessType = CType(Request.Params("cmbAccessType"), csPlugIn.eAccessType)
             m_MyPlugIn.SaveGroupsAndSurveys(Request.Params("GroupIds"), Request.Params("SurveyIds"))
+            m_MyPlugIn.Save()
         End If
         Me.LoadGroups()
         Me.LoadSurveys()
