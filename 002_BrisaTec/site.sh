@@ -11,7 +11,7 @@ stop() {
 start() {
   set -e; stop
   dotnet build "$R/BrisaTec.sln" -nologo -v q -clp:ErrorsOnly
-  mkdir -p "$S/bin" "$I/nginx"
+  mkdir -p "$S/bin" "$S/Logs" "$I/nginx"
   tar -C "$SRC" --exclude='*.vb' --exclude='*.vbproj' --exclude=./bin --exclude=./obj --exclude=./Databases -cf - . | tar -C "$S" -xf -
   cp /usr/lib/mono/4.5/Mono.Data.Sqlite.dll "$S/bin/"; cp "$SRC"/bin/Debug/net452/*.{dll,pdb} "$S/bin/"
   mkdir -p "$I/Surveys"; cp -n "$R"/stubs/SurveyData/*.qes "$I/Surveys/"

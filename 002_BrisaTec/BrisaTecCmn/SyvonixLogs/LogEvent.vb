@@ -29,11 +29,13 @@ Namespace SyvonixLogs
         ''' <summary>Adds the entry, newest first, to the day's ClientDirectory\Logs\yyyyMMdd_TraceLog.xml that the site's
         ''' event viewer lists (the site's csLog layout; t: 0 information, 1 error, 2 warning).</summary>
         Private Shared Sub Trace(ByVal type As eType, ByVal title As String, ByVal description As String, ByVal source As String)
-            Dim folder As String = AppSettings.GetInstance()(AppSettings.eKey.ClientDirectory) & "Logs\"
-            If Not Directory.Exists(folder) Then Return
+            Dim folder As String = AppSettings.GetInstance()(AppSettings.eKey.ClientDirectory)
+            If folder = "" Then Return
+            folder &= "Logs\"
             Dim file As String = folder & Date.Now.ToString("yyyyMMdd") & "_TraceLog.xml"
             SyncLock GetType(LogEvent)
                 Try
+                    Directory.CreateDirectory(folder)
                     Dim doc As New Xml.XmlDocument()
                     If IO.File.Exists(file) Then doc.Load(file) Else doc.LoadXml("<root v=""1.0.0""/>")
                     Dim item As Xml.XmlElement = doc.CreateElement("item")
