@@ -35,7 +35,11 @@ Namespace SyvonixSurvey
     Friend Class SurveyState
         Implements ISurveyState
         Public Property State As eSurveyGlobalState Implements ISurveyState.State
-        Public Property InversionProgress As Integer Implements ISurveyState.InversionProgress
+        Public ReadOnly Property InversionProgress As Integer Implements ISurveyState.InversionProgress
+            Get
+                Return If(State = eSurveyGlobalState.eLoaded, 100, 0)
+            End Get
+        End Property
     End Class
 
     Friend Class SurveysEquivalenceMap
