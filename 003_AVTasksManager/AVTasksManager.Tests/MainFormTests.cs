@@ -12,7 +12,7 @@ public class MainFormTests
 {
     static string WaitForLine(string log, string text)
     {
-        for (int i = 0; i < 300; i++, Thread.Sleep(100))
+        for (int i = 0; i < 600; i++, Thread.Sleep(100))
             if (File.Exists(log) && File.ReadAllText(log).Contains(text)) return text;
         return File.Exists(log) ? File.ReadAllText(log) : "no log";
     }
@@ -34,12 +34,13 @@ public class MainFormTests
         task.Name = "manual";
         Assert.True(task.Save());
 
-        string display = ":" + new Random().Next(200, 400);
+        int screen = new Random().Next(200, 400);
+        string display = ":" + screen;
         Process xvfb = Process.Start(new ProcessStartInfo("Xvfb", display + " -nolisten tcp") { UseShellExecute = false });
         var start = new ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "AVTasksManager.exe")) { UseShellExecute = false };
         start.EnvironmentVariables["MONO_IOMAP"] = "all";
         start.EnvironmentVariables["DISPLAY"] = display;
-        Thread.Sleep(1000);
+        for (int i = 0; i < 100 && !File.Exists("/tmp/.X11-unix/X" + screen); i++) Thread.Sleep(100);
         Process program = Process.Start(start);
         try
         {
@@ -53,8 +54,8 @@ public class MainFormTests
         }
         finally
         {
-            program.Kill();
-            xvfb.Kill();
+            foreach (Process p in new[] { program, xvfb })
+                try { p.Kill(); } catch (InvalidOperationException) { }
         }
     }
 }
