@@ -3,15 +3,15 @@
 # the site on http://127.0.0.1:8088/ (nginx in front of fastcgi-mono-server4 on 127.0.0.1:9088).
 R=$(cd "$(dirname "$0")/.." && pwd); I=$R/install; S=$I/site; SRC=$R/002_BrisaTec/src
 stop() {
-  [ -f "$I/nginx.pid" ] && kill "$(cat "$I/nginx.pid")" 2>/dev/null
-  [ -f "$I/fcgi.pid" ] && kill "$(cat "$I/fcgi.pid")" 2>/dev/null
-  [ -f "$I/avs.pid" ] && kill "$(cat "$I/avs.pid")" 2>/dev/null
+  [ -f "$I/nginx.pid" ] && kill "$(cat "$I/nginx.pid")" 2>/dev/null || true
+  [ -f "$I/fcgi.pid" ] && kill "$(cat "$I/fcgi.pid")" 2>/dev/null || true
+  [ -f "$I/avs.pid" ] && kill "$(cat "$I/avs.pid")" 2>/dev/null || true
   rm -f "$I/nginx.pid" "$I/fcgi.pid" "$I/avs.pid"; return 0
 }
 start() {
   set -e; stop
   dotnet build "$R/BrisaTec.sln" -nologo -v q -clp:ErrorsOnly
-  mkdir -p "$S/bin" "$S/Logs" "$I/nginx"
+  mkdir -p "$S/bin" "$S/Logs" "$I/nginx" "$I/Vista/Logs"
   tar -C "$SRC" --exclude='*.vb' --exclude='*.vbproj' --exclude=./bin --exclude=./obj --exclude=./Databases -cf - . | tar -C "$S" -xf -
   cp /usr/lib/mono/4.5/Mono.Data.Sqlite.dll "$S/bin/"; cp "$SRC"/bin/Debug/net452/*.{dll,pdb} "$S/bin/"
   mkdir -p "$I/Surveys"; cp -n "$R"/stubs/SurveyData/*.qes "$I/Surveys/"

@@ -103,7 +103,7 @@ Public Class [Global]
         Catch
         End Try
 
-        Dim strWhereToGo As String = "PageError.htm"
+        Dim strWhereToGo As String = "~/PageError.htm"
         Server.Transfer(strWhereToGo, False)
 
     End Sub
