@@ -2,7 +2,6 @@ Imports SyvonixDAL
 
 Namespace SyvonixUsers
 
-    ''' <summary>What the survey pages need of a user.</summary>
     Partial Public Class User
 
         ''' <summary>Gives all this user's data (sub-populations, profiles, folders, tasks, calculated questions,
