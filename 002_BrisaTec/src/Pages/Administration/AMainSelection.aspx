@@ -8,7 +8,7 @@
 var p_wndMain=top;
 function add(caption,url){var a=document.createElement('a');a.textContent=caption;a.href=url;a.target='p_wndList';a.style.marginRight='12px';document.getElementById('entries').appendChild(a);}
 <%= m_isShowUsers %>add('<%= m_MyTranslation["lblUsers"] %>','Lists/AdminSelUsers.aspx');
-<%= m_isShowSurveys %>add('<%= m_MyTranslation["lblSurveys"] %>','Surveys/AdminSelSurveys.aspx');
+<%= m_isShowSurveys %>add('<%= m_MyTranslation["lblSurveys"] %>','Lists/AdminSelSurveys.aspx');
 <%= m_isShowRights %>add('<%= m_MyTranslation["lblRights"] %>','Lists/AdminSelRights.aspx');
 <%= m_isShowConfig %>add('<%= m_MyTranslation["lblConfiguration"] %>','Lists/AdminSelConfiguration.aspx');
 </script></body></html>

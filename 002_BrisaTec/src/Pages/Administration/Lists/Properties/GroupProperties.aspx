@@ -20,7 +20,7 @@
 <input type="hidden" name="cmbDefaultSurvey" value="<%= m_MyGroup.DefaultSurvey %>"></p>
 </fieldset>
 <fieldset id="tab1" style="display:<%= m_strIsSurveysOfGroup == "true" ? "block" : "none" %>"><legend><%= m_MyTranslation["tabSurveysOfGroup"] %></legend>
-<iframe style="border:0;width:100%" src="<%= m_MyGroup.Id == 0 ? "about:blank" : "../../Surveys/Properties/IFrameSurveySettings.aspx?t=0&iId=" + m_MyGroup.Id %>"></iframe></fieldset>
+<iframe style="border:0;width:100%" src="<%= m_MyGroup.Id == 0 ? "about:blank" : "IFrameSurveySettings.aspx?t=0&iId=" + m_MyGroup.Id %>"></iframe></fieldset>
 <input type="submit" value="<%= m_MyTranslation["cmdSave"] %>"<%= m_strIsDisabled %>>
 </form>
 <p style="color:red"><%= HttpUtility.HtmlEncode(m_strErrorDescription) %></p>

@@ -21,7 +21,7 @@
 <fieldset id="tab1"><legend><%= m_MyTranslation["tabSurveysOfUser"] %></legend>
 <p><select name="defaultSurvey"><%= m_strDefaultSurveyOptions %></select> <input type="hidden" name="uiPreferences" value="<%= HttpUtility.HtmlAttributeEncode(m_strUiPreferences) %>">
 <input type="submit" value="<%= m_MyTranslation["cmdSave"] %>" onclick="act(6)"></p>
-<iframe style="border:0;width:100%" src="<%= m_MyUser.Id == 0 ? "about:blank" : "../../Surveys/Properties/IFrameSurveySettings.aspx?t=1&iId=" + m_MyUser.Id %>"></iframe></fieldset>
+<iframe style="border:0;width:100%" src="<%= m_MyUser.Id == 0 ? "about:blank" : "IFrameSurveySettings.aspx?t=1&iId=" + m_MyUser.Id %>"></iframe></fieldset>
 <fieldset id="tab2"><legend>Manageable users</legend><input type="hidden" name="administrateAll">
 <div id="admin"></div><input type="hidden" name="administrateComp"><input type="hidden" name="administrateGroup"><input type="hidden" name="administrateUser">
 <input type="submit" value="<%= m_MyTranslation["cmdSave"] %>" onclick="act(4)"></fieldset>
