@@ -140,14 +140,12 @@ Public Module mdUsefull
         Return CType(SyvonixCommon.Converter.ToInt(doc.DocumentElement.GetAttribute("state")), SyvonixCommon.Constants.eUpdateState)
     End Function
 
-    ''' <summary>Removes the folders that a former update left in ServerResources; the files stay.</summary>
+    ''' <summary>Removes the folders that a former update left in ServerResources (created when missing); the files stay.</summary>
     Public Sub cleanServerResources()
         Dim folder As String = SyvonixCommon.AppSettings.GetInstance()(SyvonixCommon.AppSettings.eKey.eServerRootPath) & "ServerResources"
-        If IO.Directory.Exists(folder) Then
-            For Each subFolder As String In IO.Directory.GetDirectories(folder)
-                IO.Directory.Delete(subFolder, True)
-            Next
-        End If
+        For Each subFolder As IO.DirectoryInfo In IO.Directory.CreateDirectory(folder).GetDirectories()
+            subFolder.Delete(True)
+        Next
     End Sub
 
     ''' <summary>Writes the server tree into &lt;Temp&gt;srvList\Servers.xml: roots with their mirrors. A root's id is
@@ -224,4 +222,20 @@ Public Module mdUsefull
         Catch ex As Exception When silent
         End Try
     End Sub
+    ''' <summary>Whether the administrator may see the company: he administers it or one of its groups.</summary>
+    Public Function IsAvailableCompany(ByVal admin As SyvonixUsers.AdministrateEntity, ByVal right As SyvonixUsers.Right, ByVal company As SyvonixUsers.Company) As Boolean
+        company.LoadGroups()
+        Return admin.Contains(company.Id, SyvonixUsers.AdministrateEntity.eEntityType.Company) OrElse company.Groups.Any(Function(g) IsAvailableGroup(admin, right, g))
+    End Function
+
+    ''' <summary>Whether the administrator may see the group: he administers it (or its company) or one of its users.</summary>
+    Public Function IsAvailableGroup(ByVal admin As SyvonixUsers.AdministrateEntity, ByVal right As SyvonixUsers.Right, ByVal group As SyvonixUsers.Group) As Boolean
+        group.LoadUsers()
+        Return admin.Contains(group.Id, SyvonixUsers.AdministrateEntity.eEntityType.Group) OrElse group.Users.Any(Function(u) IsAvailableUser(admin, right, u))
+    End Function
+
+    Public Function IsAvailableUser(ByVal admin As SyvonixUsers.AdministrateEntity, ByVal right As SyvonixUsers.Right, ByVal user As SyvonixUsers.User) As Boolean
+        Return admin.Contains(user.Id, SyvonixUsers.AdministrateEntity.eEntityType.User)
+    End Function
+
 End Module

@@ -65,6 +65,7 @@ Namespace SyvonixSurvey
     Public Interface IResponseCollection
         Inherits IEnumerable(Of IResponse)
         Function GetFromUniqueIdentifier(ByVal key As String) As IResponse
+        Function GetResponsesToList() As IList(Of IResponse)
         Sub Update(ByVal response As IResponse)
         ReadOnly Property Count As Integer
         Default ReadOnly Property Item(ByVal index As Integer) As IResponse

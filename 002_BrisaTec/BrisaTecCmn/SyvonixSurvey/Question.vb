@@ -2,8 +2,8 @@ Imports SyvonixSurvey.Data
 
 Namespace SyvonixSurvey
 
-    ''' <summary>A question of the data file, Key "Q&lt;id&gt;"; its responses are "Q&lt;id&gt;R&lt;value&gt;". In a tree its
-    ''' UniqueIdentifier may differ from Key ("Key~suffix"); blank questions load by Key from the open survey.</summary>
+    ''' <summary>A question of the data file ("Q&lt;id&gt;", Key the id that packages keep); its responses are "Q&lt;id&gt;R&lt;value&gt;", their
+    ''' entry code the value. In a tree its UniqueIdentifier may be "Q&lt;id&gt;~suffix"; blank questions load by Key ("Q&lt;id&gt;" or the id).</summary>
     <Serializable> Friend Class Question
         Implements IQuestion
 
@@ -25,7 +25,7 @@ Namespace SyvonixSurvey
             _shortcut = item.Shortcut
             _caption = item.Name
             _type = item.Type
-            If Key = "" Then Key = "Q" & item.Id
+            If Key = "" Then Key = CStr(item.Id)
             If ShortCaption Is Nothing Then ShortCaption = item.Name
         End Sub
 
@@ -40,7 +40,7 @@ Namespace SyvonixSurvey
 
         Public ReadOnly Property UniqueIdentifier As String Implements IQuestion.UniqueIdentifier
             Get
-                Return If(_uid, Key)
+                Return If(_uid, "Q" & _id)
             End Get
         End Property
 
@@ -89,7 +89,7 @@ Namespace SyvonixSurvey
             If _item Is Nothing AndAlso _type Is Nothing Then
                 Dim survey As Survey = TryCast(SyvonixCommon.AppContext.GetSurvey(), Survey)
                 Dim data As SurveyDataFile = If(survey Is Nothing, Nothing, survey.Data())
-                Dim item As DataItem = If(data Is Nothing, Nothing, data.Questions.FirstOrDefault(Function(q) "Q" & q.Id = Key))
+                Dim item As DataItem = If(data Is Nothing, Nothing, data.Questions.FirstOrDefault(Function(q) "Q" & q.Id = Key OrElse CStr(q.Id) = Key))
                 If item IsNot Nothing Then Fill(item)
             End If
             If _responses Is Nothing Then
@@ -101,7 +101,7 @@ Namespace SyvonixSurvey
         Friend Function DataResponses() As IEnumerable(Of IResponse)
             If _item Is Nothing Then Refresh()
             If _item Is Nothing Then Return New IResponse() {}
-            Return _item.Responses.Select(Function(r) New Response(Key & "R" & r.Id) With {.Caption = r.Name, .Value = CStr(r.Id), .Id = r.Id})
+            Return _item.Responses.Select(Function(r) New Response("Q" & _id & "R", CStr(r.Id)) With {.Caption = r.Name, .Value = CStr(r.Id), .Id = r.Id})
         End Function
 
         ''' <summary>A deep copy (responses and ids included).</summary>
@@ -116,17 +116,19 @@ Namespace SyvonixSurvey
     <Serializable> Friend Class Response
         Implements IResponse
 
-        Friend Sub New(ByVal key As String)
-            EntryCode = key
+        Friend Sub New(ByVal prefix As String, ByVal entryCode As String)
+            _prefix = prefix
+            Me.EntryCode = entryCode
             _responses = New ResponseCollection(Me)
         End Sub
 
+        Private ReadOnly _prefix As String
         Private _responses As IResponseCollection
 
-        ''' <summary>The entry code: the value of a data response, the client's id of a group.</summary>
+        ''' <summary>"Q&lt;id&gt;R" and the entry code (the value) for a data response; the entry code alone for others (groups).</summary>
         Public ReadOnly Property UniqueIdentifier As String Implements IResponse.UniqueIdentifier
             Get
-                Return EntryCode
+                Return _prefix & EntryCode
             End Get
         End Property
         Public Property EntryCode As String Implements IResponse.EntryCode
@@ -225,10 +227,14 @@ Namespace SyvonixSurvey
         ''' <summary>Searches the groups too.</summary>
         Public Function GetFromUniqueIdentifier(ByVal key As String) As IResponse Implements IResponseCollection.GetFromUniqueIdentifier
             For Each r As IResponse In Items
-                Dim found As IResponse = If(KeyOf(r) = key, r, r.Responses.GetFromUniqueIdentifier(key))
+                Dim found As IResponse = If(KeyOf(r) = key OrElse r.EntryCode = key, r, r.Responses.GetFromUniqueIdentifier(key))
                 If found IsNot Nothing Then Return found
             Next
             Return Nothing
+        End Function
+
+        Public Function GetResponsesToList() As IList(Of IResponse) Implements IResponseCollection.GetResponsesToList
+            Return Items
         End Function
 
         Public Sub Update(ByVal response As IResponse) Implements IResponseCollection.Update
@@ -339,7 +345,7 @@ Namespace SyvonixSurvey
         End Sub
     End Class
 
-    Public Class QuestionFactory
+    Partial Public Class QuestionFactory
         Public Shared Function GetCollection() As IQuestionCollection
             Return New QuestionCollection(Nothing)
         End Function
@@ -349,7 +355,7 @@ Namespace SyvonixSurvey
         End Function
 
         Public Shared Function GetResponse() As IResponse
-            Return New Response("")
+            Return New Response("", "")
         End Function
 
         Public Shared Function GetResponseCollection() As IResponseCollection

@@ -630,6 +630,43 @@ INSERT INTO AV_Rights(RightId,RightName,Definition,Authorizations) VALUES(2,'Ana
 INSERT INTO AV_Companies(CompanyId,CompanyName,CreatedBy) VALUES(2,'Client company',1);
 INSERT INTO AV_Groups(GroupId,GroupName,CompanyId) VALUES(2,'Analysts',2),(3,'Managers',2);
 INSERT INTO AV_Users(UserId,UserName,UserLogin,UserPassword,Email,LanguageId,RightId,GroupId,DateOfPasswordChange) VALUES(2,'Analyst','analyst','05D5C5DFB743A5BD8FD7494FDC9BDB00','analyst@localhost',2057,2,2,45658),(3,'Manager','manager','1D0258C2440A8D19E716292B231E3190','manager@localhost',2057,2,3,45658);
+INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('lblLogin',2057,'Login',1),('lblPassword',2057,'Password',1),('lblRememberMe',2057,'Remember me',1),('cmdConnect',2057,'Sign in',1);
+INSERT INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES
+('lblName',2057,'Name',1),
+('lblDisableConcurrentUsers',2057,'Concurrent sessions of a user',1),
+('optNo',2057,'No',1),
+('optYes',2057,'Yes',1),
+('lblLicenceExpiration',2057,'Licence expires on',1),
+('lblDefaultPlugIn',2057,'Default plug-in',1),
+('lblRights',2057,'Rights',1),
+('lblConfiguration',2057,'Configuration',1),
+('mnuReport',2057,'Report',1),
+('mnuStats',2057,'Statistics',1),
+('mnuEventViewer',2057,'Event viewer',1),
+('mnuServers',2057,'Servers',1),
+('mnuServices',2057,'Services',1),
+('mnuSessions',2057,'Sessions',1),
+('mnuDatabases',2057,'Databases',1),
+('mnuStorageAndLinks',2057,'Storage and links',1),
+('mnuLanguages',2057,'Languages',1),
+('mnuEmails',2057,'E-mails',1),
+('mnuTasks',2057,'Scheduled tasks',1),
+('mnuLicence',2057,'Licence',1),
+('lblActualPassword',2057,'Current password',1),
+('lblNewPassword',2057,'New password',1),
+('lblConfirmPassword',2057,'Confirm the password',1),
+('cmdChangePassword',2057,'Change the password',1),
+('MsgPasswordsDiffer',2057,'The two passwords differ',1),
+('MsgPasswordChanged',2057,'The password is changed',1),
+('lblEmail',2057,'E-mail',1),
+('lblRight',2057,'Right',1),
+('lblSurveyDirectory',2057,'Survey folder',1),
+('lblSubPopulation',2057,'Sub-population',1),
+('lblVirtualUser',2057,'Virtual user',1),
+('lblDisabled',2057,'Disabled',1),
+('lblNewToken',2057,'New token',1),
+('lblAcceptAgreement',2057,'I accept the licence agreement',1),
+('cmdSend',2057,'Send',1);
 INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('lblLogin',2057,'Login',1),('lblPassword',2057,'Password',1),('lblRememberMe',2057,'Remember me',1),('cmdConnect',2057,'Sign in',1);
 INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES
 ('lblName',2057,'Name',1),('cmdOk',2057,'OK',1),('cmdCancel',2057,'Cancel',1),('cmdSend',2057,'Send',1),
@@ -637,6 +674,8 @@ INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaptio
 ('lblSmtpServer',2057,'SMTP server',1),('lblSmtpPort',2057,'SMTP port',1),('lblSmtpUserName',2057,'SMTP user name',1),('lblSmtpPassword',2057,'SMTP password',1),
 ('lblSenderDisplayName',2057,'Sender name',1),('lblSenderAddress',2057,'Sender address',1),('lblEmailTemplate',2057,'E-mail template',1),('lblRecipients',2057,'Recipients',1),
 ('MsgNoRecipient',2057,'Choose at least one recipient and a template.',1),('MsgEmailingStarted',2057,'The e-mailing has started.',1);
+INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES
+('lblDescription',2057,'Description',1),('lblSubject',2057,'Subject',1),('lblBody',2057,'Text',1),('MsgCannotSave',2057,'The template could not be saved.',1);
 ALTER TABLE AV_Surveys ADD COLUMN CaptionInTree INT DEFAULT 0;
 ALTER TABLE AV_Surveys ADD COLUMN CaptionInProfile INT DEFAULT 0;
 ALTER TABLE AV_Surveys ADD COLUMN IsShowDK INT DEFAULT 1;
@@ -665,7 +704,7 @@ INSERT INTO AV_Universes(Name,SurveyId,UserId,Script) VALUES('Wave 1',1,1,'wave=
 INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('lblLogin',2057,'Login',1),('lblPassword',2057,'Password',1),('lblRememberMe',2057,'Remember me',1),('cmdConnect',2057,'Sign in',1);
 INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES
 ('lblAllowSort',2057,'Allow sort',1),('lblCaptionInProfile',2057,'Caption in profile',1),('lblCaptionInTree',2057,'Caption in tree',1),
-('lblDataStorage',2057,'Data storage',1),('lblDescription',2057,'Description',1),('lblName',2057,'Name',1),('lblServer',2057,'Server',1),
+('lblDataStorage',2057,'Data storage',1),('lblDescription',2057,'Description',1),('lblServer',2057,'Server',1),
 ('lblShowCompletedOnly',2057,'Completed interviews only',1),('lblUseInvertData',2057,'Use inverted data',1),('lblValue',2057,'Value',1);
 ALTER TABLE AV_Survey_Profiles ADD COLUMN Questions TEXT;
 ALTER TABLE AV_Portfolios ADD COLUMN ExportOptions TEXT;
