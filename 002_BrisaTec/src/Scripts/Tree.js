@@ -24,10 +24,11 @@ function resp(n){return n.getAttribute('type')=='q'?'':enc(n.getAttribute('id'))
 function sendTo(t){var n=sel();tree({action:'add',tvw:t,tvwSrc:T.tvw,q:qId(n)});}
 function sendToRows(){sendTo('TvwRow');}function sendToCols(){sendTo('TvwCol');}function sendToEdges(){sendTo('TvwEdge');}
 function sendToMyView(){sendTo('TvwMyView');}function sendToProfile(){sendTo('TvwMyProfile');}
-function copyItem(done){var n=sel();T.copied=qId(n);tree({action:'cpy',tvwSrc:T.tvw,q:qId(n)},done);}
+// The copied question's id is kept for the panels of the tab (sessionStorage).
+function copyItem(done){var n=sel();sessionStorage.copied=qId(n);tree({action:'cpy',tvwSrc:T.tvw,q:qId(n)},done);}
 function cutItem(){copyItem(remove);}
-function pasteItem(){tree({action:'pst'},function(){location.reload();});}
-function pastePresentation(){tree({action:'pstPr',tvwSrc:'TvwClipBoard',prSrc:T.copied,q:qId(sel())});}
+function pasteItem(){tree({action:'pst',q:sessionStorage.copied,iQ:sessionStorage.copied},function(){location.reload();});}
+function pastePresentation(){tree({action:'pstPr',tvwSrc:'TvwClipBoard',prSrc:sessionStorage.copied,q:qId(sel())});}
 function rename(){var n=sel(),c=prompt('',n.getAttribute('caption'));if(c)tree({action:'rn',q:qId(n),r:resp(n),n:c},function(){T.o.selEl.textContent=c;});}
 function remove(){var n=sel();tree({action:'rmv',q:qId(n),r:resp(n)},function(){T.o.selEl.parentNode.remove();});}
 function removeAll(){tree({action:'rmv',q:'ALL'},function(){T.el.innerHTML='';});}

@@ -10,7 +10,8 @@
 // The profiles of the levels in ViewMode; double click opens one in the frame below.
 var el=document.getElementById('list'),modes=('<%= m_strViewMode %>').split(',');
 function list(){itemRows(el,items('<%= m_strFileName %>').filter(function(i){return modes.indexOf(i.getAttribute('al'))>=0;}),function(i){return i.getAttribute('c');},function(){act(1);});}
-function act(a){if(el.sel)document.getElementById('profile').src='SelProfilesIFrame.aspx?ActionId='+a+'&ProfileId='+el.sel.getAttribute('id');}
+function act(a){if(el.sel)document.getElementById('profile').src='SelProfilesIFrame.aspx?ActionId='+a+'&ProfileId='+el.sel.getAttribute('id')+'&ProfileName='+encodeURIComponent(el.sel.getAttribute('c'));}
+el.oncontextmenu=function(e){if(window.mnuApplyTo)mnuApplyTo.popup(e.pageX,e.pageY);return false;};
 function applyTo(l){var p=document.getElementById('profile').contentWindow;if(p.saveAs)p.saveAs(l);}
 function applyToUser(){applyTo(1);}function applyToGroup(){applyTo(2);}function applyToCompany(){applyTo(3);}
 function profileDone(a,e,m){if(e<0)alert(m);else if(a>1)document.forms[0].submit();}

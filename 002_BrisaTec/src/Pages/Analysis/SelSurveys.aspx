@@ -1,9 +1,9 @@
 <%@ Page Language="C#" Inherits="BrisaTec.SelSurveys" AutoEventWireup="false" %>
 <script runat="server">
-// Opens the survey named in the address, then writes its questions for the tree (Survey/Q.xml).
+// Opens the survey named in the address (with an empty clipboard tree), then writes its questions for the tree (Survey/Q.xml).
 string folder = "";
 protected override void OnLoad(EventArgs e) {
-  int id; if (int.TryParse(Request["SurveyId"], out id) && id != 0) SyvonixCommon.AppContext.OpenSurvey(id);
+  int id; if (int.TryParse(Request["SurveyId"], out id) && id != 0) { SyvonixCommon.AppContext.OpenSurvey(id); SyvonixCommon.WebCache.SetValue("TvwClipBoard", SyvonixSurvey.QuestionFactory.GetCollection()); }
   base.OnLoad(e);
   var s = SyvonixCommon.AppContext.GetSurvey(); if (s == null) return;
   string f = SyvonixCommon.AppContext.GetTempDirectory() + "Survey\\";
