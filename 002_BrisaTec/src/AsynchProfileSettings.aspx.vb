@@ -146,7 +146,7 @@ Public Class AsynchProfileSettings
     Private Sub ChangeSettings(Optional ByVal Settings As IXTabSettings = Nothing)
         Dim objSettings As IXTabSettings
 
-        objSettings = CType(IIf(IsNothing(Settings), GetSettings(), Settings), IXTabSettings)
+        objSettings = If(Settings, GetSettings())
 
         If Not IsNothing(objSettings) Then
             Dim strXml As String
@@ -186,6 +186,7 @@ Public Class AsynchProfileSettings
                     alternatives = XTabSettingsFactory.GetSettings(1)
                 End If
 
+                m_nSettingsId = alternatives.Id
                 ChangeSettings(alternatives)
 
             Else

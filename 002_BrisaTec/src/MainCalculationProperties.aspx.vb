@@ -1,4 +1,4 @@
-Imports BrisaTec.Analysis.XTab
+Imports Analysis.XTab
 Imports BrisaTec.Analysis.Variables
 Imports BrisaTec.Studies
 Public Class MainCalculationProperties

@@ -205,4 +205,9 @@ Public Module mdUsefull
         Dim n As Long
         Return Long.TryParse((text & "").Trim(), n)
     End Function
+
+    ''' <summary>The encoding of the files the site writes for the client.</summary>
+    Public Function getEncoding() As System.Text.Encoding
+        Return New System.Text.UTF8Encoding(False)
+    End Function
 End Module

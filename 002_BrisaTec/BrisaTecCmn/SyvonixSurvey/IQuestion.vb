@@ -20,6 +20,7 @@ Namespace SyvonixSurvey
         ReadOnly Property UniqueIdentifier As String
         Property Caption As String
         Property Value As String
+        Property Script As String
         ReadOnly Property Settings As ResponseSettings
         Property Properties As ItemProperties
         ReadOnly Property Formatting As ResponseFormatting

@@ -67,6 +67,7 @@ Namespace SyvonixSurvey
         Public ReadOnly Property UniqueIdentifier As String Implements IResponse.UniqueIdentifier
         Public Property Caption As String = "" Implements IResponse.Caption
         Public Property Value As String = "" Implements IResponse.Value
+        Public Property Script As String = "" Implements IResponse.Script
         Public ReadOnly Property Settings As New ResponseSettings() Implements IResponse.Settings
         Public Property Properties As New ItemProperties() Implements IResponse.Properties
         Public ReadOnly Property Formatting As New ResponseFormatting() Implements IResponse.Formatting

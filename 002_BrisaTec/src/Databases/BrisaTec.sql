@@ -667,3 +667,6 @@ INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaptio
 ('lblAllowSort',2057,'Allow sort',1),('lblCaptionInProfile',2057,'Caption in profile',1),('lblCaptionInTree',2057,'Caption in tree',1),
 ('lblDataStorage',2057,'Data storage',1),('lblDescription',2057,'Description',1),('lblName',2057,'Name',1),('lblServer',2057,'Server',1),
 ('lblShowCompletedOnly',2057,'Completed interviews only',1),('lblUseInvertData',2057,'Use inverted data',1),('lblValue',2057,'Value',1);
+CREATE TABLE AV_XTabSettings(XTabSettingsId INTEGER PRIMARY KEY AUTOINCREMENT,Name TEXT,SurveyId INT DEFAULT 0,UserId INT DEFAULT 0,ApplyTo INT DEFAULT 0,MergeOptions TEXT,Calculations TEXT);
+INSERT INTO AV_XTabSettings(XTabSettingsId,Name,UserId,ApplyTo,MergeOptions,Calculations) VALUES(1,'Default',1,4,'','');
+ALTER TABLE AV_Portfolios ADD COLUMN Settings TEXT;

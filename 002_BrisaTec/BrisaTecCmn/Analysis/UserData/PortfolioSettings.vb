@@ -1,0 +1,44 @@
+Imports System.Xml.Serialization
+Imports Analysis.XTab
+
+Namespace Analysis.UserData
+
+    Public Interface IPortfolioSettings
+        Property ExportOptions As IMergeOptionsExport
+    End Interface
+
+    Partial Public Interface IPortfolio
+        ReadOnly Property Settings As IPortfolioSettings
+    End Interface
+
+    Public Class PortfolioSettings
+        Implements IPortfolioSettings
+        Public Property ExportOptions As IMergeOptionsExport = New MergeOptionsExport() Implements IPortfolioSettings.ExportOptions
+    End Class
+
+    ''' <summary>The export options are kept as XML in the column Settings.</summary>
+    Partial Friend Class Portfolio
+        Public ReadOnly Property Settings As IPortfolioSettings = New PortfolioSettings() Implements IPortfolio.Settings
+
+        Protected Overrides Function Values() As Dictionary(Of String, Object)
+            Dim v As Dictionary(Of String, Object) = MyBase.Values()
+            Using w As New StringWriter()
+                Call New XmlSerializer(GetType(MergeOptionsExport)).Serialize(w, Settings.ExportOptions)
+                v("Settings") = w.ToString()
+            End Using
+            Return v
+        End Function
+
+        Friend Overrides Sub Fill(ByVal row As DataRow)
+            MyBase.Fill(row)
+            If row("Settings") & "" <> "" Then Settings.ExportOptions = CType(New XmlSerializer(GetType(MergeOptionsExport)).Deserialize(New StringReader(row("Settings"))), IMergeOptionsExport)
+        End Sub
+    End Class
+
+    Partial Public Class PortfolioFactory
+        Public Shared Function GetPortfolioSettings() As IPortfolioSettings
+            Return New PortfolioSettings()
+        End Function
+    End Class
+
+End Namespace

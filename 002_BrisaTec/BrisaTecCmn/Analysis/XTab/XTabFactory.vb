@@ -1,0 +1,135 @@
+Imports System.Runtime.Serialization.Formatters.Binary
+Imports SyvonixCommon
+Imports SyvonixSurvey
+
+Namespace Analysis.XTab
+
+    ''' <summary>A response of an axis: the interviews that gave Value, or those that its Script selects.</summary>
+    <Serializable> Public Class XTabResponse
+        Public Caption As String
+        Public Value As Double
+        Public Script As String = ""
+    End Class
+
+    <Serializable> Public Class XTabQuestion
+        Public Shortcut, Caption As String
+        Public Responses As New List(Of XTabResponse)
+    End Class
+
+    Public Interface IXTabDefinition
+        ReadOnly Property SurveyId As Integer
+        ReadOnly Property Rows As List(Of XTabQuestion)
+        ReadOnly Property Columns As List(Of XTabQuestion)
+        ReadOnly Property Calculations As List(Of ICalculation)
+        Property MergeOptions As IMergeOptions
+        Property SubPopulationId As Integer
+        Property WeightingId As Integer
+    End Interface
+
+    <Serializable> Public Class XTabDefinition
+        Implements IXTabDefinition
+        Public Property SurveyId As Integer Implements IXTabDefinition.SurveyId
+        Public ReadOnly Property Rows As New List(Of XTabQuestion) Implements IXTabDefinition.Rows
+        Public ReadOnly Property Columns As New List(Of XTabQuestion) Implements IXTabDefinition.Columns
+        Public ReadOnly Property Calculations As New List(Of ICalculation) Implements IXTabDefinition.Calculations
+        Public Property MergeOptions As IMergeOptions = New MergeOptions() Implements IXTabDefinition.MergeOptions
+        Public Property SubPopulationId As Integer = -1 Implements IXTabDefinition.SubPopulationId
+        Public Property WeightingId As Integer = -1 Implements IXTabDefinition.WeightingId
+    End Class
+
+    Public Interface IXTabResultPage
+        ReadOnly Property Output As String
+        Sub GenerateOutputs()
+    End Interface
+
+    Public Interface IXTabResults
+        Inherits IBasicList(Of IXTabResultPage)
+        ReadOnly Property InputKey As String
+        Property Name As String
+    End Interface
+
+    Public Interface IXTab
+        ReadOnly Property Results As IXTabResults
+        ReadOnly Property LastException As Exception
+        Function Execute() As Boolean
+    End Interface
+
+    <Serializable> Public Class XTabResults
+        Inherits BasicList(Of IXTabResultPage)
+        Implements IXTabResults
+        Public ReadOnly Property InputKey As String = Guid.NewGuid().ToString("N") Implements IXTabResults.InputKey
+        Public Property Name As String = "" Implements IXTabResults.Name
+    End Class
+
+    Friend Class XTab
+        Implements IXTab
+        Private ReadOnly _definition As IXTabDefinition
+        Public Property Results As IXTabResults Implements IXTab.Results
+        Public Property LastException As Exception Implements IXTab.LastException
+
+        Public Sub New(ByVal definition As IXTabDefinition)
+            _definition = definition
+        End Sub
+
+        ''' <summary>Computes the tables on the analysis engine and keeps them for GetResults.</summary>
+        Public Function Execute() As Boolean Implements IXTab.Execute
+            Try
+                Results = XTabEngine.Compute(_definition)
+                SyncLock XTabFactory.Cache
+                    XTabFactory.Cache(Results.InputKey) = Results
+                End SyncLock
+                Return True
+            Catch ex As Exception
+                LastException = ex
+                Return False
+            End Try
+        End Function
+    End Class
+
+    Public Class XTabFactory
+        Friend Shared ReadOnly Cache As New Dictionary(Of String, IXTabResults)
+
+        ''' <summary>The questions of the row and column panels crossed with the calculations and options of the session, on the user's sub-population and weighting.</summary>
+        Public Shared Function GetDefinitionFromWebCache() As IXTabDefinition
+            Dim survey As ISurvey = AppContext.GetSurvey()
+            Dim rows As IEnumerable(Of IQuestion) = TryCast(WebCache.GetValue("TvwRow"), IEnumerable(Of IQuestion))
+            Dim cols As IEnumerable(Of IQuestion) = TryCast(WebCache.GetValue("TvwCol"), IEnumerable(Of IQuestion))
+            If survey Is Nothing OrElse rows Is Nothing OrElse cols Is Nothing Then Return Nothing
+            Dim settings As ISurveySettings = SurveySettingsFactory.GetByUser(survey.Id, AppContext.GetUser())
+            Dim definition As New XTabDefinition With {.SurveyId = survey.Id, .SubPopulationId = settings.SubPopulationId, .WeightingId = settings.WeightingId}
+            If TypeOf WebCache.GetValue("MergeOptions") Is IMergeOptions Then definition.MergeOptions = CType(WebCache.GetValue("MergeOptions"), IMergeOptions)
+            definition.Calculations.AddRange(If(TryCast(WebCache.GetValue("Calculations"), ICalculationCollection), CalculationFactory.GetDefaultCollection()))
+            definition.Rows.AddRange(rows.Select(AddressOf GetQuestion).Where(Function(q) q.Responses.Count > 0))
+            definition.Columns.AddRange(cols.Select(AddressOf GetQuestion).Where(Function(q) q.Responses.Count > 0))
+            Return definition
+        End Function
+
+        Private Shared Function GetQuestion(ByVal question As IQuestion) As XTabQuestion
+            Dim result As New XTabQuestion With {.Shortcut = question.Shortcut, .Caption = question.Caption}
+            For Each r As IResponse In question.Responses
+                result.Responses.Add(New XTabResponse With {.Caption = r.Caption, .Value = Val(r.Value), .Script = r.Script & ""})
+            Next
+            Return result
+        End Function
+
+        Public Shared Function GetXTab(ByVal definition As IXTabDefinition) As IXTab
+            Return New XTab(definition)
+        End Function
+
+        Public Shared Sub SaveDefinition(ByVal definition As IXTabDefinition, ByVal filePath As String)
+            Using stream As New FileStream(filePath, FileMode.Create)
+                Call New BinaryFormatter().Serialize(stream, definition)
+            End Using
+        End Sub
+
+        ''' <summary>The results of a run of this application, or Nothing.</summary>
+        Public Shared Function GetResults(ByVal inputKey As String) As IXTabResults
+            Dim results As IXTabResults = Nothing
+            SyncLock Cache
+                Cache.TryGetValue(inputKey & "", results)
+            End SyncLock
+            Return results
+        End Function
+    End Class
+
+End Namespace

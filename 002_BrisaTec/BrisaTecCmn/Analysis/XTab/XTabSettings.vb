@@ -1,0 +1,84 @@
+Imports System.Runtime.Serialization.Formatters.Binary
+Imports SyvonixCommon
+Imports SyvonixSurvey
+Imports SyvonixUsers
+
+Namespace Analysis.XTab
+
+    ''' <summary>A named set of table options and calculations (AV_XTabSettings); set 1 is the default one.</summary>
+    Public Interface IXTabSettings
+        Inherits ISurveyObject, IExceptionnable
+        Property ApplyTo As Integer
+        ReadOnly Property CreatedBy As Integer
+        Property MergeOptions As IMergeOptions
+        Property Calculations As ICalculationCollection
+    End Interface
+
+    Public Interface IXTabSettingsCollection
+        Inherits IEnumerable(Of IXTabSettings)
+    End Interface
+
+    Friend Class XTabSettings
+        Inherits DbItem
+        Implements IXTabSettings
+
+        Protected Overrides ReadOnly Property Table As String = "AV_XTabSettings"
+        Protected Overrides ReadOnly Property Key As String = "XTabSettingsId"
+        Public Property ApplyTo As Integer Implements IXTabSettings.ApplyTo
+        Public Property CreatedBy As Integer = AppContext.GetUserId() Implements IXTabSettings.CreatedBy
+        Public Property MergeOptions As IMergeOptions = New MergeOptions() Implements IXTabSettings.MergeOptions
+        Public Property Calculations As ICalculationCollection = CalculationFactory.GetDefaultCollection() Implements IXTabSettings.Calculations
+
+        Protected Overrides Function Values() As Dictionary(Of String, Object)
+            Dim v As Dictionary(Of String, Object) = MyBase.Values()
+            v("UserId") = CreatedBy
+            v("ApplyTo") = ApplyTo
+            v("MergeOptions") = MergeOptions.ToXml()
+            Using stream As New MemoryStream()
+                Call New BinaryFormatter().Serialize(stream, Calculations)
+                v("Calculations") = Convert.ToBase64String(stream.ToArray())
+            End Using
+            Return v
+        End Function
+
+        Friend Overrides Sub Fill(ByVal row As DataRow)
+            MyBase.Fill(row)
+            CreatedBy = Int(row("UserId"))
+            ApplyTo = Int(row("ApplyTo"))
+            If row("MergeOptions") & "" <> "" Then
+                Dim doc As New Xml.XmlDocument()
+                doc.LoadXml(row("MergeOptions"))
+                MergeOptions = MergeOptionsFactory.GetMergeOptions(doc.DocumentElement)
+            End If
+            If row("Calculations") & "" <> "" Then Calculations = CType(New BinaryFormatter().Deserialize(New MemoryStream(Convert.FromBase64String(row("Calculations")))), ICalculationCollection)
+        End Sub
+    End Class
+
+    Public Class XTabSettingsFactory
+        Private Class XTabSettingsCollection
+            Inherits List(Of IXTabSettings)
+            Implements IXTabSettingsCollection
+        End Class
+
+        ''' <summary>The saved set, a new one for id 0, Nothing when unknown.</summary>
+        Public Shared Function GetSettings(ByVal id As Integer) As IXTabSettings
+            Return If(id = 0, New XTabSettings(), DbItem.LoadOne(Of XTabSettings)(id))
+        End Function
+
+        ''' <summary>The default set, the user's own sets and those shared with others.</summary>
+        Public Shared Function GetCollection(ByVal user As User) As IXTabSettingsCollection
+            Return Collection("XTabSettingsId=1 OR UserId=? OR ApplyTo>1", user.Id)
+        End Function
+
+        Public Shared Function GetCollection(ByVal group As Group) As IXTabSettingsCollection
+            Return Collection("XTabSettingsId=1 OR ApplyTo>1 OR UserId IN (SELECT UserId FROM AV_Users WHERE GroupId=?)", group.Id)
+        End Function
+
+        Private Shared Function Collection(ByVal where As String, ByVal id As Integer) As IXTabSettingsCollection
+            Dim list As New XTabSettingsCollection()
+            list.AddRange(DbItem.Load(Of XTabSettings)(where, id))
+            Return list
+        End Function
+    End Class
+
+End Namespace
