@@ -95,8 +95,12 @@ Namespace Analysis.XTab
             Dim rows As IEnumerable(Of IQuestion) = TryCast(WebCache.GetValue("TvwRow"), IEnumerable(Of IQuestion))
             Dim cols As IEnumerable(Of IQuestion) = TryCast(WebCache.GetValue("TvwCol"), IEnumerable(Of IQuestion))
             If survey Is Nothing OrElse rows Is Nothing OrElse cols Is Nothing Then Return Nothing
-            Dim settings As ISurveySettings = SurveySettingsFactory.GetByUser(survey.Id, AppContext.GetUser())
-            Dim definition As New XTabDefinition With {.SurveyId = survey.Id, .SubPopulationId = settings.SubPopulationId, .WeightingId = settings.WeightingId}
+            Dim definition As New XTabDefinition With {.SurveyId = survey.Id}
+            If AppContext.GetUser() IsNot Nothing Then
+                Dim settings As ISurveySettings = SurveySettingsFactory.GetByUser(survey.Id, AppContext.GetUser())
+                definition.SubPopulationId = settings.SubPopulationId
+                definition.WeightingId = settings.WeightingId
+            End If
             If TypeOf WebCache.GetValue("MergeOptions") Is IMergeOptions Then definition.MergeOptions = CType(WebCache.GetValue("MergeOptions"), IMergeOptions)
             definition.Calculations.AddRange(If(TryCast(WebCache.GetValue("Calculations"), ICalculationCollection), CalculationFactory.GetDefaultCollection()))
             definition.Rows.AddRange(rows.Select(AddressOf GetQuestion).Where(Function(q) q.Responses.Count > 0))

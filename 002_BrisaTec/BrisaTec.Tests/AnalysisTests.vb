@@ -1,0 +1,78 @@
+Imports Analysis.XTab
+Imports SyvonixCommon
+Imports SyvonixScripting
+Imports SyvonixSurvey
+
+''' <summary>Cross-tabs and scripts on the sample survey (counts made by hand from stubs/SurveyData/Sample.qes).</summary>
+Public Class AnalysisTests
+
+    Shared Sub New()
+        Dim root As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While Not File.Exists(Path.Combine(root.FullName, "BrisaTec.sln"))
+            root = root.Parent
+        End While
+        File.Copy(Path.Combine(root.FullName, "stubs", "SurveyData", "Sample.qes"), TestDatabase.Folder & "Sample.qes", True)
+        AppSettings.GetInstance()(AppSettings.eKey.SurveyDirectory) = TestDatabase.Folder
+        AppContext.OpenSurvey(1)
+    End Sub
+
+    ''' <summary>Gender (rows) by region (columns) with the given calculations; the first page's values.</summary>
+    Private Shared Function Run(ByVal calculations As ICalculationCollection) As XTabResultPage
+        Dim questions As IQuestionCollection = SurveyFactory.GetSurvey(1).Questions
+        WebCache.SetValue("TvwRow", New List(Of IQuestion) From {questions.GetFromUniqueIdentifier("Q1")})
+        WebCache.SetValue("TvwCol", New List(Of IQuestion) From {questions.GetFromUniqueIdentifier("Q2")})
+        WebCache.SetValue("Calculations", calculations)
+        Dim xtab As IXTab = XTabFactory.GetXTab(XTabFactory.GetDefinitionFromWebCache())
+        Assert.True(xtab.Execute())
+        Assert.Same(xtab.Results, XTabFactory.GetResults(xtab.Results.InputKey))
+        Return CType(xtab.Results(0), XTabResultPage)
+    End Function
+
+    <Fact>
+    Public Sub CrossTabCountsMatchTheDataFile()
+        Dim page As XTabResultPage = Run(CalculationFactory.GetDefaultCollection())
+        Assert.Equal({"Male", "Female", "Total"}, page.RowCaptions)
+        Assert.Equal({6.0, 4, 3, 13, 6, 9, 8, 23, 12, 13, 11, 36}, page.Values(0).Cast(Of Double)())
+        Assert.Equal(50.0, page.Values(1)(0, 0))
+        page.GenerateOutputs()
+        Assert.Contains("<td>50.0%</td>", page.Output)
+    End Sub
+
+    <Fact>
+    Public Sub SubPopulationAndTotalInChangeTheCounts()
+        Dim calculations As ICalculationCollection = CalculationFactory.GetDefaultCollection()
+        calculations(0)(eSubCalculationIndex.CALC).Properties.SubPopulationId = 1
+        calculations(1)(eSubCalculationIndex.CALC).CalculationCode = 9
+        calculations(1)(eSubCalculationIndex.TotalIn).Properties.SubPopulationId = 1
+        Dim page As XTabResultPage = Run(calculations)
+        Assert.Equal({0.0, 0, 0, 0, 6, 9, 8, 23, 6, 9, 8, 23}, page.Values(0).Cast(Of Double)())
+        Assert.Equal(600 / 23, page.Values(1)(0, 0), 6)
+    End Sub
+
+    <Fact>
+    Public Sub ScriptErrorTellsItsPosition()
+        Dim compiler As IScriptCompiler = ScriptCompilerFactory.GetDefaultSyvonixScriptCompiler(1)
+        Assert.True(compiler.Compile("age > 40 AND NOT (brands = 2;3)"))
+        Assert.Equal(5, compiler.Result)
+        Assert.False(compiler.Compile("gender=2 AND colour=1"))
+        Assert.Equal(13, compiler.LastException.Start)
+        Assert.Equal(6, compiler.LastException.Length)
+        Assert.False(compiler.Compile("(gender=2"))
+        Assert.Equal(9, compiler.LastException.Start)
+    End Sub
+
+    <Fact>
+    Public Sub SettingsSetIsSavedLoadedAndDeleted()
+        Dim settings As IXTabSettings = XTabSettingsFactory.GetSettings(0)
+        settings.Name = "Mine"
+        settings.MergeOptions.Totals.Row.Caption = "All"
+        settings.Calculations = CalculationFactory.GetStandardCollection()
+        Assert.True(settings.Save())
+        Dim loaded As IXTabSettings = XTabSettingsFactory.GetSettings(settings.Id)
+        Assert.Equal("All", loaded.MergeOptions.Totals.Row.Caption)
+        Assert.Equal(9, loaded.Calculations.Count)
+        Assert.True(loaded.Delete())
+        Assert.Null(XTabSettingsFactory.GetSettings(settings.Id))
+    End Sub
+
+End Class
