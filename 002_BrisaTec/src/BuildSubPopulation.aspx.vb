@@ -75,29 +75,29 @@ Public Class BuildSubPopulation
     End Sub
 
     Private Sub CreateContextualMenu()
-        Dim contextMenuLevel As SyvonixWebUserControls.csJSMenu = New SyvonixWebUserControls.csJSMenu(SyvonixWebUserControls.csJSMenu.eItemMenu.Menu, "mnuRoot", "mnuRoot")
+        Dim contextMenuLevel As csJSMenu = New csJSMenu(csJSMenu.eItemMenu.Menu, "mnuRoot", "mnuRoot")
         contextMenuLevel.MenuBarName = "MyContextMenu"
 
         Dim myRight As Right = AppContext.GetRight
-        If myRight.Analyse.Item("SubPopulation").Level > eRightLevel.eNoRight Then
+        If myRight.Analyse.Item("SubPopulation").Level > Right.eLevel.NoAccess Then
             m_nRightForSave = myRight.Analyse.Item("SubPopulation").Level
             If m_MyUser.IsVirtual And m_nRightForSave Then
-                m_nRightForSave = eRightLevel.eReadWith
+                m_nRightForSave = Right.eLevel.OwnerOnly
             End If
-            contextMenuLevel.Add(New SyvonixWebUserControls.csJSMenu(SyvonixWebUserControls.csJSMenu.eItemMenu.Item, "mnuUser", m_MyTranslation("mnuSaveLevelUser")))
+            contextMenuLevel.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuUser", m_MyTranslation("mnuSaveLevelUser")))
             contextMenuLevel.Item("mnuUser").IconSrc = "../../../styles/images/Icon16x/User.png"
             contextMenuLevel.Item("mnuUser").Action = "function(){setLevel(1);}"
-            If m_nRightForSave > eRightLevel.eReadWith Then
-                contextMenuLevel.Add(New SyvonixWebUserControls.csJSMenu(SyvonixWebUserControls.csJSMenu.eItemMenu.Item, "mnuGroup", m_MyTranslation("mnuSaveLevelGroup")))
+            If m_nRightForSave > Right.eLevel.OwnerOnly Then
+                contextMenuLevel.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuGroup", m_MyTranslation("mnuSaveLevelGroup")))
                 contextMenuLevel.Item("mnuGroup").IconSrc = "../../../styles/images/Icon16x/Group.png"
                 contextMenuLevel.Item("mnuGroup").Action = "function(){setLevel(2);}"
-                If m_nRightForSave > eRightLevel.eRead Then
-                    contextMenuLevel.Add(New SyvonixWebUserControls.csJSMenu(SyvonixWebUserControls.csJSMenu.eItemMenu.Item, "mnuCompany", m_MyTranslation("mnuSaveLevelCompany")))
+                If m_nRightForSave > Right.eLevel.OwnerGroup Then
+                    contextMenuLevel.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuCompany", m_MyTranslation("mnuSaveLevelCompany")))
                     contextMenuLevel.Item("mnuCompany").IconSrc = "../../../styles/images/Icon16x/Company.png"
                     contextMenuLevel.Item("mnuCompany").Action = "function(){setLevel(3);}"
-                    If m_nRightForSave = eRightLevel.eInherited Then
-                        contextMenuLevel.Add(New SyvonixWebUserControls.csJSMenu(SyvonixWebUserControls.csJSMenu.eItemMenu.Separator, "", ""))
-                        contextMenuLevel.Add(New SyvonixWebUserControls.csJSMenu(SyvonixWebUserControls.csJSMenu.eItemMenu.Item, "mnuAll", m_MyTranslation("mnuSaveLevelAll")))
+                    If m_nRightForSave = Right.eLevel.FullAccess Then
+                        contextMenuLevel.Add(New csJSMenu(csJSMenu.eItemMenu.Separator, "", ""))
+                        contextMenuLevel.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuAll", m_MyTranslation("mnuSaveLevelAll")))
                         contextMenuLevel.Item("mnuAll").IconSrc = "../../../styles/images/Icon16x/SaveForAll.png"
                         contextMenuLevel.Item("mnuAll").Action = "function(){setLevel(4);}"
                     End If

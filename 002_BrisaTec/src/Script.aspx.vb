@@ -70,7 +70,7 @@ Public Class AsynchVariable
         If IsNothing(MyCalculatedQuestion) Then
             MyCalculatedQuestion = GetCalculatedQuestion()
         End If
-        Dim MyScriptCompiler As IScriptCompiler = ScriptCompilerFactory.GetDefaultSyvonixScriptCompiler(MyCalculatedQuestion.Id)
+        Dim MyScriptCompiler As IScriptCompiler = ScriptCompilerFactory.GetDefaultSyvonixScriptCompiler(CInt(Request.Params("SurveyId")))
 
         If MyCalculatedQuestion.Type = eCalculatedQuestionType.Numeric Then
             If MyScriptCompiler.Compile(MyCalculatedQuestion.Script) Then

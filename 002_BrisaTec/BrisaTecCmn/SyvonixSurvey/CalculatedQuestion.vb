@@ -33,7 +33,7 @@ Namespace SyvonixSurvey
     Public Class CalculatedQuestionFactory
 
         Public Shared Function GetCalculatedQuestion(ByVal id As Integer, ByVal flag As Boolean) As ICalculatedQuestion
-            Return DbItem.LoadOne(Of CalculatedQuestion)(id)
+            Return If(id = 0, New CalculatedQuestion(), DbItem.LoadOne(Of CalculatedQuestion)(id))
         End Function
 
         Public Shared Function GetCollection(ByVal surveyId As Integer, ByVal user As User) As ICalculatedQuestionCollection

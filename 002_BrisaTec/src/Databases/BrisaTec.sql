@@ -670,3 +670,9 @@ INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaptio
 CREATE TABLE AV_XTabSettings(XTabSettingsId INTEGER PRIMARY KEY AUTOINCREMENT,Name TEXT,SurveyId INT DEFAULT 0,UserId INT DEFAULT 0,ApplyTo INT DEFAULT 0,MergeOptions TEXT,Calculations TEXT);
 INSERT INTO AV_XTabSettings(XTabSettingsId,Name,UserId,ApplyTo,MergeOptions,Calculations) VALUES(1,'Default',1,4,'','');
 ALTER TABLE AV_Portfolios ADD COLUMN Settings TEXT;
+ALTER TABLE AV_CalculatedQuestions ADD COLUMN Type INT DEFAULT 0;
+ALTER TABLE AV_CalculatedQuestions ADD COLUMN ApplyTo INT DEFAULT 0;
+ALTER TABLE AV_CalculatedQuestions ADD COLUMN LevelId INT DEFAULT 0;
+ALTER TABLE AV_Survey_SubPopulations ADD COLUMN Description TEXT;
+ALTER TABLE AV_Survey_SubPopulations ADD COLUMN Type INT DEFAULT 1;
+ALTER TABLE AV_Survey_SubPopulations ADD COLUMN GUIDefinition TEXT;
