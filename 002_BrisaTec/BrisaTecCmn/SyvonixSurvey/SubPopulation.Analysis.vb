@@ -104,7 +104,7 @@ Namespace SyvonixSurvey
     ''' <summary>A sub-population by GUI keeps its conditions (XML) and, as its Script, the script they make.</summary>
     Partial Friend Class SubPopulation
         Public Property Description As String = "" Implements ISubPopulation.Description
-        Public Property Type As eSubPopulationType Implements ISubPopulation.Type
+        Public Property Type As eSubPopulationType = eSubPopulationType.Script Implements ISubPopulation.Type
         Public Property ApplyTo As Integer Implements ISubPopulation.ApplyTo
         Private _gui As New SubPopulationGUIDefinition()
 
