@@ -25,6 +25,13 @@ Namespace SyvonixSurvey
             End Get
         End Property
 
+        ''' <summary>The key that packages keep for the question: its id.</summary>
+        Public ReadOnly Property Key As String Implements IQuestion.Key
+            Get
+                Return CStr(_item.Id)
+            End Get
+        End Property
+
         Public ReadOnly Property Shortcut As String Implements IQuestion.Shortcut
             Get
                 Return _item.Shortcut
@@ -68,6 +75,12 @@ Namespace SyvonixSurvey
         Public Property Caption As String = "" Implements IResponse.Caption
         Public Property Value As String = "" Implements IResponse.Value
         Public Property Script As String = "" Implements IResponse.Script
+
+        Public ReadOnly Property EntryCode As String Implements IResponse.EntryCode
+            Get
+                Return Value
+            End Get
+        End Property
         Public ReadOnly Property Settings As New ResponseSettings() Implements IResponse.Settings
         Public Property Properties As New ItemProperties() Implements IResponse.Properties
         Public ReadOnly Property Formatting As New ResponseFormatting() Implements IResponse.Formatting
@@ -104,6 +117,10 @@ Namespace SyvonixSurvey
 
         Public Function GetFromUniqueIdentifier(ByVal key As String) As IResponse Implements IResponseCollection.GetFromUniqueIdentifier
             Return Find(key)
+        End Function
+
+        Public Function GetResponsesToList() As IList(Of IResponse) Implements IResponseCollection.GetResponsesToList
+            Return Me
         End Function
 
         Public Sub Update(ByVal response As IResponse) Implements IResponseCollection.Update

@@ -637,6 +637,8 @@ INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaptio
 ('lblSmtpServer',2057,'SMTP server',1),('lblSmtpPort',2057,'SMTP port',1),('lblSmtpUserName',2057,'SMTP user name',1),('lblSmtpPassword',2057,'SMTP password',1),
 ('lblSenderDisplayName',2057,'Sender name',1),('lblSenderAddress',2057,'Sender address',1),('lblEmailTemplate',2057,'E-mail template',1),('lblRecipients',2057,'Recipients',1),
 ('MsgNoRecipient',2057,'Choose at least one recipient and a template.',1),('MsgEmailingStarted',2057,'The e-mailing has started.',1);
+INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES
+('lblDescription',2057,'Description',1),('lblSubject',2057,'Subject',1),('lblBody',2057,'Text',1),('MsgCannotSave',2057,'The template could not be saved.',1);
 ALTER TABLE AV_Surveys ADD COLUMN CaptionInTree INT DEFAULT 0;
 ALTER TABLE AV_Surveys ADD COLUMN CaptionInProfile INT DEFAULT 0;
 ALTER TABLE AV_Surveys ADD COLUMN IsShowDK INT DEFAULT 1;
@@ -665,7 +667,7 @@ INSERT INTO AV_Universes(Name,SurveyId,UserId,Script) VALUES('Wave 1',1,1,'wave=
 INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('lblLogin',2057,'Login',1),('lblPassword',2057,'Password',1),('lblRememberMe',2057,'Remember me',1),('cmdConnect',2057,'Sign in',1);
 INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES
 ('lblAllowSort',2057,'Allow sort',1),('lblCaptionInProfile',2057,'Caption in profile',1),('lblCaptionInTree',2057,'Caption in tree',1),
-('lblDataStorage',2057,'Data storage',1),('lblDescription',2057,'Description',1),('lblName',2057,'Name',1),('lblServer',2057,'Server',1),
+('lblDataStorage',2057,'Data storage',1),('lblDescription',2057,'Description',1),('lblServer',2057,'Server',1),
 ('lblShowCompletedOnly',2057,'Completed interviews only',1),('lblUseInvertData',2057,'Use inverted data',1),('lblValue',2057,'Value',1);
 CREATE TABLE AV_XTabSettings(XTabSettingsId INTEGER PRIMARY KEY AUTOINCREMENT,Name TEXT,SurveyId INT DEFAULT 0,UserId INT DEFAULT 0,ApplyTo INT DEFAULT 0,MergeOptions TEXT,Calculations TEXT);
 INSERT INTO AV_XTabSettings(XTabSettingsId,Name,UserId,ApplyTo,MergeOptions,Calculations) VALUES(1,'Default',1,4,'','');
