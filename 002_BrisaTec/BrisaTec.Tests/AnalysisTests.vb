@@ -16,10 +16,10 @@ Public Class AnalysisTests
         AppContext.OpenSurvey(1)
     End Sub
 
-    ''' <summary>Gender (rows) by region (columns) with the given calculations; the first page's values.</summary>
-    Private Shared Function Run(ByVal calculations As ICalculationCollection) As XTabResultPage
+    ''' <summary>Gender (or the given row) by region with the given calculations; the first page's values.</summary>
+    Private Shared Function Run(ByVal calculations As ICalculationCollection, Optional ByVal row As Object = Nothing) As XTabResultPage
         Dim questions As IQuestionCollection = SurveyFactory.GetSurvey(1).Questions
-        WebCache.SetValue("TvwRow", New List(Of IQuestion) From {questions.GetFromUniqueIdentifier("Q1")})
+        WebCache.SetValue("TvwRow", New List(Of Object) From {If(row, questions.GetFromUniqueIdentifier("Q1"))})
         WebCache.SetValue("TvwCol", New List(Of IQuestion) From {questions.GetFromUniqueIdentifier("Q2")})
         WebCache.SetValue("Calculations", calculations)
         Dim xtab As IXTab = XTabFactory.GetXTab(XTabFactory.GetDefinitionFromWebCache())
@@ -47,6 +47,50 @@ Public Class AnalysisTests
         Dim page As XTabResultPage = Run(calculations)
         Assert.Equal({0.0, 0, 0, 0, 6, 9, 8, 23, 6, 9, 8, 23}, page.Values(0).Cast(Of Double)())
         Assert.Equal(600 / 23, page.Values(1)(0, 0), 6)
+    End Sub
+
+    <Fact>
+    Public Sub SubPopulationsByGuiAndByScriptFilterTheCounts()
+        Dim gui As ISubPopulation = SubPopulationFactory.GetSubPopulation()
+        gui.SurveyId = 1
+        gui.Type = eSubPopulationType.GUI
+        gui.GUIDefinition(0).QuestionId = 3
+        gui.GUIDefinition(0).SetSelections("0", "1")
+        gui.GUIDefinition(1).QuestionId = 1
+        gui.GUIDefinition(1).SetSelections("1", "2")
+        Assert.Equal("(brands=1 AND gender=2)", gui.GUIDefinition.ToScript())
+        Assert.Equal("Gender = Female", gui.GUIDefinition(1).ToString())
+        Assert.True(gui.Save(eSubPopulationSaveMethod.ForceInsert))
+        Dim script As ISubPopulation = SubPopulationFactory.GetSubPopulation()
+        script.SurveyId = 1
+        script.Script = "NOT region=1 AND age<=40"
+        Assert.True(script.Save(eSubPopulationSaveMethod.Save))
+        Dim calculations As ICalculationCollection = CalculationFactory.GetDefaultCollection()
+        calculations(0)(eSubCalculationIndex.CALC).Properties.SubPopulationId = gui.Id
+        calculations(1)(eSubCalculationIndex.CALC).CalculationCode = 1
+        calculations(1)(eSubCalculationIndex.CALC).Properties.SubPopulationId = script.Id
+        Dim page As XTabResultPage = Run(calculations)
+        Assert.Equal({0.0, 0, 0, 0, 4, 7, 6, 17, 4, 7, 6, 17}, page.Values(0).Cast(Of Double)())
+        Assert.Equal({0.0, 3, 1, 4, 0, 4, 5, 9, 0, 7, 6, 13}, page.Values(1).Cast(Of Double)())
+    End Sub
+
+    <Fact>
+    Public Sub CalculatedQuestionAndResponseAreCrossed()
+        Dim question As ICalculatedQuestion = CalculatedQuestionFactory.GetCalculatedQuestion()
+        question.Name = "Age band"
+        question.SurveyId = 1
+        question.Type = eCalculatedQuestionType.Multiple
+        question.Responses.Add(CalculatedQuestionFactory.GetResponse("Up to 40", "age<=40"))
+        question.Responses.Add(CalculatedQuestionFactory.GetResponse("Over 40", "age>40"))
+        Assert.True(question.Save())
+        Dim page As XTabResultPage = Run(CalculationFactory.GetDefaultCollection(), CalculatedQuestionFactory.GetCalculatedQuestion(question.Id, False))
+        Assert.Equal({"Up to 40", "Over 40", "Total"}, page.RowCaptions)
+        Assert.Equal({4.0, 7, 6, 17, 8, 6, 5, 19, 12, 13, 11, 36}, page.Values(0).Cast(Of Double)())
+        Dim definition As IXTabDefinition = XTabFactory.GetDefinitionFromWebCache()
+        definition.Columns(0).Responses.Add(New XTabResponse With {.Caption = "North or South", .Script = "region=1;2"})
+        Dim xtab As IXTab = XTabFactory.GetXTab(definition)
+        Assert.True(xtab.Execute())
+        Assert.Equal(14.0, CType(xtab.Results(0), XTabResultPage).Values(0)(1, 3))
     End Sub
 
     <Fact>

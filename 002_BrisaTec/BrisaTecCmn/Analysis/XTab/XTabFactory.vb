@@ -92,8 +92,8 @@ Namespace Analysis.XTab
         ''' <summary>The questions of the row and column panels crossed with the calculations and options of the session, on the user's sub-population and weighting.</summary>
         Public Shared Function GetDefinitionFromWebCache() As IXTabDefinition
             Dim survey As ISurvey = AppContext.GetSurvey()
-            Dim rows As IEnumerable(Of IQuestion) = TryCast(WebCache.GetValue("TvwRow"), IEnumerable(Of IQuestion))
-            Dim cols As IEnumerable(Of IQuestion) = TryCast(WebCache.GetValue("TvwCol"), IEnumerable(Of IQuestion))
+            Dim rows As IEnumerable = TryCast(WebCache.GetValue("TvwRow"), IEnumerable)
+            Dim cols As IEnumerable = TryCast(WebCache.GetValue("TvwCol"), IEnumerable)
             If survey Is Nothing OrElse rows Is Nothing OrElse cols Is Nothing Then Return Nothing
             Dim definition As New XTabDefinition With {.SurveyId = survey.Id}
             If AppContext.GetUser() IsNot Nothing Then
@@ -103,17 +103,22 @@ Namespace Analysis.XTab
             End If
             If TypeOf WebCache.GetValue("MergeOptions") Is IMergeOptions Then definition.MergeOptions = CType(WebCache.GetValue("MergeOptions"), IMergeOptions)
             definition.Calculations.AddRange(If(TryCast(WebCache.GetValue("Calculations"), ICalculationCollection), CalculationFactory.GetDefaultCollection()))
-            definition.Rows.AddRange(rows.Select(AddressOf GetQuestion).Where(Function(q) q.Responses.Count > 0))
-            definition.Columns.AddRange(cols.Select(AddressOf GetQuestion).Where(Function(q) q.Responses.Count > 0))
+            definition.Rows.AddRange(rows.Cast(Of Object)().Select(AddressOf GetQuestion).Where(Function(q) q.Responses.Count > 0))
+            definition.Columns.AddRange(cols.Cast(Of Object)().Select(AddressOf GetQuestion).Where(Function(q) q.Responses.Count > 0))
             Return definition
         End Function
 
-        Private Shared Function GetQuestion(ByVal question As IQuestion) As XTabQuestion
-            Dim result As New XTabQuestion With {.Shortcut = question.Shortcut, .Caption = question.Caption}
-            For Each r As IResponse In question.Responses
-                result.Responses.Add(New XTabResponse With {.Caption = r.Caption, .Value = Val(r.Value), .Script = r.Script & ""})
-            Next
-            Return result
+        ''' <summary>A question of the survey, or a calculated question whose responses are scripts.</summary>
+        Private Shared Function GetQuestion(ByVal item As Object) As XTabQuestion
+            Dim calculated As ICalculatedQuestion = TryCast(item, ICalculatedQuestion)
+            If calculated IsNot Nothing Then
+                Dim result As New XTabQuestion With {.Shortcut = "", .Caption = calculated.Name}
+                result.Responses.AddRange(calculated.Responses.Select(Function(r) New XTabResponse With {.Caption = r.Caption, .Script = r.Script}))
+                Return result
+            End If
+            Dim question As IQuestion = CType(item, IQuestion)
+            Return New XTabQuestion With {.Shortcut = question.Shortcut, .Caption = question.Caption,
+                .Responses = question.Responses.Select(Function(r) New XTabResponse With {.Caption = r.Caption, .Value = Val(r.Value), .Script = r.Script & ""}).ToList()}
         End Function
 
         Public Shared Function GetXTab(ByVal definition As IXTabDefinition) As IXTab
