@@ -111,7 +111,7 @@ Partial Public Class ConditionalFormatting
         Dim aCondition() As String = Param.Split(CChar(SEPARATOR_PROPERTIES))
 
         'Check if condition array has the right length
-        If (aCondition.Length < 4) Then
+        If (aCondition.Length < 5) Then
             Return newCondition
         End If
 
@@ -135,7 +135,7 @@ Partial Public Class ConditionalFormatting
         End If
 
         Dim i As Integer
-        For i = 3 To aCondition.Length - 1
+        For i = 5 To aCondition.Length - 1
             If (aCondition(i) = "b") Then
                 newCondition.Formatting.isBold = True
             ElseIf (aCondition(i) = "i") Then

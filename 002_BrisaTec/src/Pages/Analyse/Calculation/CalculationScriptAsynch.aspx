@@ -1,0 +1,1 @@
+<%@ Page Language="C#" Inherits="BrisaTec.CalculationScriptAsynch" AutoEventWireup="false" ContentType="text/xml" %><r act="<%= (int)m_nAction %>" id="<%= m_nErrorId %>" start="<%= m_nErrorStart %>" length="<%= m_nErrorLength %>"><%= HttpUtility.HtmlEncode(m_strErrorDescription) %></r>

@@ -1,0 +1,1 @@
+<%@ Page Language="C#" Inherits="BrisaTec.ProfileAsynch" AutoEventWireup="false" ContentType="text/xml" %><r act="<%= (int)m_nAction %>" id="<%= m_nErrorId %>" k="<%= m_strInputKey %>"><%= HttpUtility.HtmlEncode(m_strErrorDescription) %></r>

@@ -1,0 +1,6 @@
+<%@ Page Language="C#" Inherits="BrisaTec.ProfileSize" AutoEventWireup="false" %>
+<!DOCTYPE html>
+<html><head><meta charset="utf-8"><script src="../../../Scripts/Analyse.js"></script></head>
+<body style="font:12px sans-serif" onload="if(parent.fillTab)parent.fillTab(document.forms[0])">
+<form id="Form1" runat="server">nMarginLeft <input name="nMarginLeft"/><br/>nMarginRight <input name="nMarginRight"/><br/>nMarginTop <input name="nMarginTop"/><br/>nMarginBottom <input name="nMarginBottom"/><br/><label><input type="checkbox" name="isShowTitle"/>isShowTitle</label><br/>nTitleTop <input name="nTitleTop"/><br/>nTitleAlign <input name="nTitleAlign"/><br/>nMinDefaultCellHeight <input name="nMinDefaultCellHeight"/><br/>nMaxDefaultCellHeight <input name="nMaxDefaultCellHeight"/><br/>nMinDefaultCellWidth <input name="nMinDefaultCellWidth"/><br/>nMaxDefaultCellWidth <input name="nMaxDefaultCellWidth"/><br/>nMinTitleCellHeight <input name="nMinTitleCellHeight"/><br/>nMaxTitleCellHeight <input name="nMaxTitleCellHeight"/><br/>nMinTitleCellWidth <input name="nMinTitleCellWidth"/><br/>nMaxTitleCellWidth <input name="nMaxTitleCellWidth"/><br/><label><input type="checkbox" name="isColsSameWidth"/>isColsSameWidth</label><br/><label><input type="checkbox" name="isRowsSameHeight"/>isRowsSameHeight</label><br/></form>
+</body></html>
