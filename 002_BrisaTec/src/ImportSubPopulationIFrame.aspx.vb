@@ -82,8 +82,8 @@ Public Class ImportSubPopulationIFrame
                             strMsg &= oSubPopulation.Name & "  ~ " & m_MyTranslation.GetValue("lblSPImport") & " -<br>"
                         Else
                             strMsg &= oSubPopulation.Name & "  ~ " & m_MyTranslation.GetValue("lblSPNonImport") & " -<br>"
+                            nCountFailed += 1
                         End If
-                        nCountFailed += 1
                     End If
                 End If
             Next

@@ -1,0 +1,1 @@
+<%@ Page Language="C#" Inherits="BrisaTec.AsynchSubPopulation" AutoEventWireup="false" ContentType="text/xml" %><r act="<%= (int)m_nAction %>" id="<%= m_nErrorId %>" sp="<%= m_nSubPopulationId %>" n="<%= HttpUtility.HtmlAttributeEncode(m_strSubPopulationName) %>" start="<%= m_nErrorStart %>" length="<%= m_nErrorLength %>"><%= HttpUtility.HtmlEncode(m_strErrorDescription) %></r>

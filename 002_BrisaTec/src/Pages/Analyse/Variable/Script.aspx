@@ -1,0 +1,1 @@
+<%@ Page Language="C#" Inherits="BrisaTec.AsynchVariable" AutoEventWireup="false" ContentType="text/xml" %><r act="<%= (int)m_nAction %>" id="<%= m_nErrorId %>" var="<%= m_nVariableId %>" type="<%= m_nType %>" mods="<%= m_nNumberOfMod %>" mod="<%= m_nErrorInMod %>" start="<%= m_nErrorStart %>" length="<%= m_nErrorLength %>"><%= HttpUtility.HtmlEncode(m_strErrorDescription) %></r>
