@@ -678,3 +678,7 @@ ALTER TABLE AV_CalculatedQuestions ADD COLUMN LevelId INT DEFAULT 0;
 ALTER TABLE AV_Survey_SubPopulations ADD COLUMN Description TEXT;
 ALTER TABLE AV_Survey_SubPopulations ADD COLUMN Type INT DEFAULT 1;
 ALTER TABLE AV_Survey_SubPopulations ADD COLUMN GUIDefinition TEXT;
+UPDATE AV_Translation SET TranslationCaption='[q1] interviews in the sub-population' WHERE TranslationKey='MsgInterviewsInSubPopulation' AND LanguageId=2057;
+UPDATE AV_Translation SET TranslationCaption='[q1] interviews have a value' WHERE TranslationKey='MsgInterviewsInNumVar' AND LanguageId=2057;
+UPDATE AV_Translation SET TranslationCaption='[q2]: [q1] interviews' WHERE TranslationKey='MsgInterviewsInModVar' AND LanguageId=2057;
+UPDATE AV_Translation SET TranslationCaption='[q1] sub-populations imported, [q2] not imported' WHERE TranslationKey='MsgXSubPopulationImported' AND LanguageId=2057;

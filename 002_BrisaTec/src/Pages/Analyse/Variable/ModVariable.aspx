@@ -4,7 +4,7 @@
 <html><head><meta charset="utf-8"><script src="../../../Scripts/Analyse.js"></script>
 <script>// Compiles (3) or saves (1) the calculated question through Script.aspx; a script error is selected in the editor.
 function CompileScript(a){var f=document.getElementById('Form1'),p=parent,l=p.document.getElementById('LoopLevel');
-ajax('Script.aspx',{Action:a||3,VariableId:document.getElementById('VarId').value,Type:1,SaveLevel:p.m_nSaveLevel||<%= m_nApplyTo %>||1,Caption:f.Caption.value,LoopLevel:l&&l.value||<%= m_nLoopLevel %>,SurveyId:<%= m_nSurveyId %>,
+ajax('Script.aspx',{Action:a||3,VariableId:document.getElementById('VarId').value,Type:1,SaveLevel:p.m_nSaveLevel||<%= m_nApplyTo %>||1,Caption:f.Caption.value,LoopLevel:l&&l.value||<%= m_nLoopLevel %>,SurveyId:p.surveyId,
 Script:ResponsesXml(),DefaultScriptSeparator:f.DefaultScriptSeparator.value,isUseBreakLine:f.isUseBreakLine.checked},function(t,x){var r=x.documentElement;
 document.getElementById('msg').innerHTML=r.textContent;if(+r.getAttribute('var')>0)document.getElementById('VarId').value=r.getAttribute('var');showError(document.getElementById('EditScript'),+r.getAttribute('start'),+r.getAttribute('length'));});}</script></head>
 <body style="font:12px sans-serif"><form id="Form1" runat="server"><%= AppHelper.GetCsrfInput() %><input type="hidden" id="VarId" value="<%= m_nVariableId %>"/>
