@@ -4,7 +4,7 @@ Imports SyvonixScripting
 Imports SyvonixSurvey
 
 ''' <summary>Cross-tabs and scripts on the sample survey (counts made by hand from stubs/SurveyData/Sample.qes).</summary>
-Public Class AnalysisTests
+Public Class CrossTabTests
 
     Shared Sub New()
         Dim root As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
@@ -34,7 +34,7 @@ Public Class AnalysisTests
         Assert.Equal({"Male", "Female", "Total"}, page.RowCaptions)
         Assert.Equal({6.0, 4, 3, 13, 6, 9, 8, 23, 12, 13, 11, 36}, page.Values(0).Cast(Of Double)())
         Assert.Equal(50.0, page.Values(1)(0, 0))
-        page.GenerateOutputs()
+        Assert.True(page.GenerateOutputs())
         Assert.Contains("<td>50.0%</td>", page.Output)
     End Sub
 

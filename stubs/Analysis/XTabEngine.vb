@@ -18,8 +18,10 @@ Namespace Analysis.XTab
         ''' <summary>Values(calculation)(row, column), Total last.</summary>
         Public Values As New List(Of Double(,))
         Public Property Output As String = "" Implements IXTabResultPage.Output
+        Public ReadOnly Property Type As eXTabResultType Implements IXTabResultPage.Type
+        Public Property Context As IXTabResultContext Implements IXTabResultPage.Context
 
-        Public Sub GenerateOutputs() Implements IXTabResultPage.GenerateOutputs
+        Public Function GenerateOutputs() As Boolean Implements IXTabResultPage.GenerateOutputs
             Dim html As New Text.StringBuilder("<table class=""XTab""><tr><th>" & Web.HttpUtility.HtmlEncode(RowCaption) & " / " & Web.HttpUtility.HtmlEncode(ColumnCaption) & "</th><th></th>")
             For Each c As String In ColumnCaptions
                 html.Append("<th>" & Web.HttpUtility.HtmlEncode(c) & "</th>")
@@ -34,7 +36,8 @@ Namespace Analysis.XTab
                 Next
             Next
             Output = html.Append("</table>").ToString()
-        End Sub
+            Return True
+        End Function
     End Class
 
     Public Class XTabEngine
@@ -46,7 +49,7 @@ Namespace Analysis.XTab
             Dim results As New XTabResults()
             For Each row As XTabQuestion In definition.Rows
                 For Each col As XTabQuestion In definition.Columns
-                    Dim page As New XTabResultPage With {.RowCaption = row.Caption, .ColumnCaption = col.Caption,
+                    Dim page As New XTabResultPage With {.RowCaption = row.Caption, .ColumnCaption = col.Caption, .Context = New XTabResultContext With {.CurrentPage = results.Count + 1, .Title = row.Caption & " / " & col.Caption},
                         .RowCaptions = row.Responses.Select(Function(r) r.Caption).Concat({options.Totals.Row.Caption}).ToList(),
                         .ColumnCaptions = col.Responses.Select(Function(r) r.Caption).Concat({options.Totals.Column.Caption}).ToList()}
                     Dim rowTests As List(Of Func(Of String(), Boolean)) = Tests(engine, data, row)

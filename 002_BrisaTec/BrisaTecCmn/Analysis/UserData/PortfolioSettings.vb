@@ -1,4 +1,3 @@
-Imports System.Xml.Serialization
 Imports Analysis.XTab
 
 Namespace Analysis.UserData
@@ -22,16 +21,13 @@ Namespace Analysis.UserData
 
         Protected Overrides Function Values() As Dictionary(Of String, Object)
             Dim v As Dictionary(Of String, Object) = MyBase.Values()
-            Using w As New StringWriter()
-                Call New XmlSerializer(GetType(MergeOptionsExport)).Serialize(w, Settings.ExportOptions)
-                v("Settings") = w.ToString()
-            End Using
+            v("Settings") = Settings.ExportOptions.ToXml()
             Return v
         End Function
 
         Friend Overrides Sub Fill(ByVal row As DataRow)
             MyBase.Fill(row)
-            If row("Settings") & "" <> "" Then Settings.ExportOptions = CType(New XmlSerializer(GetType(MergeOptionsExport)).Deserialize(New StringReader(row("Settings"))), IMergeOptionsExport)
+            If row("Settings") & "" <> "" Then Settings.ExportOptions = MergeOptionsFactory.GetExportOptions(MergeOptionsFactory.ToElement(row("Settings")))
         End Sub
     End Class
 

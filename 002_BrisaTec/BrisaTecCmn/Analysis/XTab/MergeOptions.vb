@@ -119,6 +119,7 @@ Namespace Analysis.XTab
         Property SummaryNumeralPage As String
         ReadOnly Property SummaryHeader As HeaderOptions
         ReadOnly Property SummaryFooter As HeaderOptions
+        Function ToXml() As String
     End Interface
 
     <Serializable> Public Class MergeOptionsExport
@@ -131,6 +132,10 @@ Namespace Analysis.XTab
         Public Property SummaryNumeralPage As String = "" Implements IMergeOptionsExport.SummaryNumeralPage
         Public Property SummaryHeader As New HeaderOptions() Implements IMergeOptionsExport.SummaryHeader
         Public Property SummaryFooter As New HeaderOptions() Implements IMergeOptionsExport.SummaryFooter
+
+        Public Function ToXml() As String Implements IMergeOptionsExport.ToXml
+            Return MergeOptionsFactory.Serialize(Me)
+        End Function
     End Class
 
     Public Interface IMergeOptions
@@ -171,12 +176,7 @@ Namespace Analysis.XTab
         End Property
 
         Public Function ToXml() As String Implements IMergeOptions.ToXml
-            Using w As New StringWriter()
-                Dim ns As New XmlSerializerNamespaces()
-                ns.Add("", "")
-                Call New XmlSerializer(GetType(MergeOptions)).Serialize(w, Me, ns)
-                Return w.ToString()
-            End Using
+            Return MergeOptionsFactory.Serialize(Me)
         End Function
     End Class
 
@@ -187,6 +187,26 @@ Namespace Analysis.XTab
 
         Public Shared Function GetMergeOptions(ByVal node As Xml.XmlElement) As IMergeOptions
             Return CType(New XmlSerializer(GetType(MergeOptions)).Deserialize(New Xml.XmlNodeReader(node)), IMergeOptions)
+        End Function
+
+        ''' <summary>The export options that ToXml wrote (element MergeOptionsExport).</summary>
+        Public Shared Function GetExportOptions(ByVal node As Xml.XmlElement) As IMergeOptionsExport
+            Return CType(New XmlSerializer(GetType(MergeOptionsExport)).Deserialize(New Xml.XmlNodeReader(node)), IMergeOptionsExport)
+        End Function
+
+        Friend Shared Function ToElement(ByVal xml As String) As Xml.XmlElement
+            Dim doc As New Xml.XmlDocument()
+            doc.LoadXml(xml)
+            Return doc.DocumentElement
+        End Function
+
+        Friend Shared Function Serialize(ByVal options As Object) As String
+            Using w As New StringWriter()
+                Dim ns As New XmlSerializerNamespaces()
+                ns.Add("", "")
+                Call New XmlSerializer(options.GetType()).Serialize(w, options, ns)
+                Return w.ToString()
+            End Using
         End Function
     End Class
 

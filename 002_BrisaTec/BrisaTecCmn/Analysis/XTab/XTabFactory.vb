@@ -37,14 +37,34 @@ Namespace Analysis.XTab
         Public Property WeightingId As Integer = -1 Implements IXTabDefinition.WeightingId
     End Class
 
+    Public Enum eXTabResultType
+        e_XTabListing = 0
+        e_XTabChart = 1
+    End Enum
+
+    Public Interface IXTabResultContext
+        ReadOnly Property CurrentPage As Integer
+        ReadOnly Property Title As String
+    End Interface
+
+    <Serializable> Public Class XTabResultContext
+        Implements IXTabResultContext
+        Public Property CurrentPage As Integer Implements IXTabResultContext.CurrentPage
+        Public Property Title As String Implements IXTabResultContext.Title
+    End Class
+
+    ''' <summary>A page of results (a table or a chart).</summary>
     Public Interface IXTabResultPage
+        ReadOnly Property Type As eXTabResultType
+        ReadOnly Property Context As IXTabResultContext
         ReadOnly Property Output As String
-        Sub GenerateOutputs()
+        Function GenerateOutputs() As Boolean
     End Interface
 
     Public Interface IXTabResults
         Inherits IBasicList(Of IXTabResultPage)
         ReadOnly Property InputKey As String
+        ReadOnly Property OutputKey As String
         Property Name As String
     End Interface
 
@@ -59,6 +79,12 @@ Namespace Analysis.XTab
         Implements IXTabResults
         Public ReadOnly Property InputKey As String = Guid.NewGuid().ToString("N") Implements IXTabResults.InputKey
         Public Property Name As String = "" Implements IXTabResults.Name
+
+        Public ReadOnly Property OutputKey As String Implements IXTabResults.OutputKey
+            Get
+                Return InputKey
+            End Get
+        End Property
     End Class
 
     Friend Class XTab
