@@ -11,5 +11,5 @@ Partial Public Class BuildCalculatedResponse
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents VBaselineVariable As Global.VBaseline
+    Protected WithEvents VBaselineVariable As Global.BrisaTec.VBaseline
 End Class

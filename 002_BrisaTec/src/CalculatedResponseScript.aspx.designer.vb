@@ -11,5 +11,5 @@ Partial Public Class CalculatedResponseScript
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents ScriptToolBar As Global.ScriptToolBar
+    Protected WithEvents ScriptToolBar As Global.BrisaTec.ScriptToolBar
 End Class

@@ -15,7 +15,7 @@ Namespace Analysis.UserData
         Public Property ExportOptions As IMergeOptionsExport = New MergeOptionsExport() Implements IPortfolioSettings.ExportOptions
     End Class
 
-    ''' <summary>The export options are kept as XML in the column Settings.</summary>
+    ''' <summary>The export options are kept as XML in the column Settings (until the analysis session part brings its own portfolio settings).</summary>
     Partial Friend Class Portfolio
         Public ReadOnly Property Settings As IPortfolioSettings = New PortfolioSettings() Implements IPortfolio.Settings
 
@@ -31,10 +31,5 @@ Namespace Analysis.UserData
         End Sub
     End Class
 
-    Partial Public Class PortfolioFactory
-        Public Shared Function GetPortfolioSettings() As IPortfolioSettings
-            Return New PortfolioSettings()
-        End Function
-    End Class
 
 End Namespace
