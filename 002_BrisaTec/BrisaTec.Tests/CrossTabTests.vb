@@ -94,6 +94,38 @@ Public Class CrossTabTests
     End Sub
 
     <Fact>
+    Public Sub WeightingGivesEachResponseOfItsQuestionAnEqualShare()
+        Dim calculations As ICalculationCollection = CalculationFactory.GetDefaultCollection()
+        calculations(0)(eSubCalculationIndex.CALC).Properties.WeightingId = 1
+        Dim page As XTabResultPage = Run(calculations)
+        Assert.Equal(18.0, page.Values(0)(0, 3), 6)
+        Assert.Equal(18.0, page.Values(0)(1, 3), 6)
+        Assert.Equal(6 * 18 / 13.0, page.Values(0)(0, 0), 6)
+    End Sub
+
+    <Fact>
+    Public Sub CalculationsAndOptionsKeepTheirRules()
+        Dim calculations As ICalculationCollection = CalculationFactory.GetDefaultCollection()
+        Dim added As ICalculation = CalculationFactory.GetCalculation(eCalculationStructure.Cross)
+        calculations.Insert(calculations(1), added)
+        Assert.Same(added, calculations(1))
+        Dim copy As ICalculation = CalculationFactory.GetCalculation(eCalculationStructure.Flat)
+        calculations.Update(copy)
+        Assert.Equal(4, calculations.Count)
+        Assert.Same(added, calculations.GetFromUniqueIdentifier(added.UniqueIdentifier))
+        Dim options As New MergeOptions()
+        options.NumberFormattings.Count.EnableZeroReplacement = True
+        options.Headers.TopLeft = "Top"
+        Dim doc As New Xml.XmlDocument()
+        doc.LoadXml(options.ToXml())
+        Dim copied As IMergeOptions = MergeOptionsFactory.GetMergeOptions(doc.DocumentElement)
+        Assert.Equal("Top", copied.Headers.TopLeft)
+        Assert.Equal("-", copied.NumberFormattings.Count.Format(0))
+        Assert.Equal("(12.35%)", New NumberFormatOptions With {.Digits = 2, .ShowPercentageSign = True, .WrapTextWithParenthesis = True}.Format(12.345))
+        Assert.Equal("*", New NumberFormatOptions With {.EnableSmallReplacement = True, .ReplaceSmallThreshold = 5}.Format(3))
+    End Sub
+
+    <Fact>
     Public Sub ScriptErrorTellsItsPosition()
         Dim compiler As IScriptCompiler = ScriptCompilerFactory.GetDefaultSyvonixScriptCompiler(1)
         Assert.True(compiler.Compile("age > 40 AND NOT (brands = 2;3)"))
