@@ -91,6 +91,8 @@ Public Class CrossTabTests
         Dim xtab As IXTab = XTabFactory.GetXTab(definition)
         Assert.True(xtab.Execute())
         Assert.Equal(14.0, CType(xtab.Results(0), XTabResultPage).Values(0)(1, 3))
+        XTabFactory.SaveDefinition(definition, TestDatabase.Folder & "xDef.bin")
+        Assert.True(New FileInfo(TestDatabase.Folder & "xDef.bin").Length > 0)
     End Sub
 
     <Fact>
