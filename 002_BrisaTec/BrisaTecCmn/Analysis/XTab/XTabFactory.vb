@@ -75,8 +75,20 @@ Namespace Analysis.XTab
     End Interface
 
     <Serializable> Public Class XTabResults
-        Inherits BasicList(Of IXTabResultPage)
+        Inherits List(Of IXTabResultPage)
         Implements IXTabResults
+
+        Private ReadOnly Property CountOf As Integer Implements IBasicList(Of IXTabResultPage).Count
+            Get
+                Return Count
+            End Get
+        End Property
+
+        Private ReadOnly Property ItemAt(ByVal index As Integer) As IXTabResultPage Implements IBasicList(Of IXTabResultPage).Item
+            Get
+                Return Me(index)
+            End Get
+        End Property
         Public ReadOnly Property InputKey As String = Guid.NewGuid().ToString("N") Implements IXTabResults.InputKey
         Public Property Name As String = "" Implements IXTabResults.Name
 
