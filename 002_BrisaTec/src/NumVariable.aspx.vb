@@ -49,7 +49,7 @@ Public Class NumVariable
 
     Private Sub LoadVariableScript()
         If m_nVariableId = 0 Then
-            m_nType = eCalculatedQuestionType.Multiple
+            m_nType = eCalculatedQuestionType.Numeric
             m_strCaption = m_MyTranslation.GetMyString("txtNew")
             Exit Sub
         End If
