@@ -61,6 +61,10 @@ Public Class CrossTabTests
         Assert.Equal("(brands=1 AND gender=2)", gui.GUIDefinition.ToScript())
         Assert.Equal("Gender = Female", gui.GUIDefinition(1).ToString())
         Assert.True(gui.Save(eSubPopulationSaveMethod.ForceInsert))
+        Dim loaded As ISubPopulation = SubPopulationFactory.GetSubPopulation(gui.Id, False)
+        Assert.Equal(eSubPopulationType.GUI, loaded.Type)
+        Assert.Equal("2", loaded.GUIDefinition(1).GetEntryCodesSelection())
+        Assert.Equal("(brands=1 AND gender=2)", loaded.Script)
         Dim script As ISubPopulation = SubPopulationFactory.GetSubPopulation()
         script.SurveyId = 1
         script.Script = "NOT region=1 AND age<=40"
