@@ -44,7 +44,9 @@ Public Class CrossTabTests
         calculations(0)(eSubCalculationIndex.CALC).Properties.SubPopulationId = 1
         calculations(1)(eSubCalculationIndex.CALC).CalculationCode = 9
         calculations(1)(eSubCalculationIndex.TotalIn).Properties.SubPopulationId = 1
+        calculations.Update(New Calculation("Over 40", 1, eCalculationType.eQualitative) With {.Script = "age>40"})
         Dim page As XTabResultPage = Run(calculations)
+        Assert.Equal(19.0, page.Values(2)(2, 3))
         Assert.Equal({0.0, 0, 0, 0, 6, 9, 8, 23, 6, 9, 8, 23}, page.Values(0).Cast(Of Double)())
         Assert.Equal(600 / 23, page.Values(1)(0, 0), 6)
     End Sub

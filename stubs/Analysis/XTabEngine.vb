@@ -1,6 +1,7 @@
 ' Stands in for the analysis server (BrisaTecServer.exe): computes the cross-tabs of a definition from the survey's
 ' interviews (SurveyDataFile): per calculation the counts, column, row and total percentages and "total in"
-' percentages, with the sub-population and universe (their scripts), the weighting and the totals applied.
+' percentages, on the interviews that the calculation's script (if any), sub-population and universe select, with the
+' weighting and the totals applied.
 ' The data files hold no weights: a weighting "... by <question>" gives each response of that question an equal share.
 Imports SyvonixScripting
 Imports SyvonixSurvey
@@ -55,7 +56,7 @@ Namespace Analysis.XTab
                     Dim rowTests As List(Of Func(Of String(), Boolean)) = Tests(engine, data, row)
                     Dim colTests As List(Of Func(Of String(), Boolean)) = Tests(engine, data, col)
                     For Each calc As ICalculation In definition.Calculations.Where(Function(c) c.IsCrossTab AndAlso Not c.IsHidden)
-                        Dim counts As Double(,) = CountsOf(data, engine, definition, calc(eSubCalculationIndex.CALC).Properties, rowTests, colTests)
+                        Dim counts As Double(,) = CountsOf(data, engine, definition, calc(eSubCalculationIndex.CALC).Properties, rowTests, colTests, calc.Script)
                         Dim code As Integer = calc(eSubCalculationIndex.CALC).CalculationCode
                         Dim baseTotal As Double = If(code = 9, CountsOf(data, engine, definition, calc(eSubCalculationIndex.TotalIn).Properties, rowTests, colTests)(rowTests.Count - 1, colTests.Count - 1), 0)
                         Dim values(rowTests.Count - 1, colTests.Count - 1) As Double
@@ -97,8 +98,9 @@ Namespace Analysis.XTab
 
         ''' <summary>The weighted counts of the interviews in each row response and column response.</summary>
         Private Shared Function CountsOf(ByVal data As SurveyDataFile, ByVal engine As ScriptEngine, ByVal definition As IXTabDefinition, ByVal properties As CalculationProperties,
-                                       ByVal rows As List(Of Func(Of String(), Boolean)), ByVal cols As List(Of Func(Of String(), Boolean))) As Double(,)
+                                       ByVal rows As List(Of Func(Of String(), Boolean)), ByVal cols As List(Of Func(Of String(), Boolean)), Optional ByVal script As String = "") As Double(,)
             Dim filters As New List(Of Func(Of String(), Object))
+            If script <> "" Then filters.Add(engine.Parse(script))
             For Each id As Integer In {If(properties.SubPopulationId > 0, properties.SubPopulationId, definition.SubPopulationId)}.Where(Function(x) x > 0)
                 Dim subPopulation As ISubPopulation = SubPopulationFactory.GetSubPopulation(id, False)
                 If subPopulation IsNot Nothing Then filters.Add(engine.Parse(subPopulation.Script))
