@@ -21,6 +21,8 @@ Namespace Analysis.XTab
         Public Property Output As String = "" Implements IXTabResultPage.Output
         Public ReadOnly Property Type As eXTabResultType Implements IXTabResultPage.Type
         Public Property Context As IXTabResultContext Implements IXTabResultPage.Context
+        ''' <summary>The output key of the results: GenerateOutputs writes the page to temp\{key}\{index}.html.</summary>
+        Public Key As String
 
         Public Function GenerateOutputs() As Boolean Implements IXTabResultPage.GenerateOutputs
             Dim html As New Text.StringBuilder("<table class=""XTab""><tr><th>" & Web.HttpUtility.HtmlEncode(RowCaption) & " / " & Web.HttpUtility.HtmlEncode(ColumnCaption) & "</th><th></th>")
@@ -37,6 +39,9 @@ Namespace Analysis.XTab
                 Next
             Next
             Output = html.Append("</table>").ToString()
+            Dim folder As String = (SyvonixCommon.AppContext.GetTempDirectory() & Key & "\").Replace("\"c, Path.DirectorySeparatorChar)
+            Directory.CreateDirectory(folder)
+            File.WriteAllText(folder & (Context.CurrentPage - 1) & ".html", "<meta charset=""utf-8"">" & Output)
             Return True
         End Function
     End Class
@@ -50,7 +55,7 @@ Namespace Analysis.XTab
             Dim results As New XTabResults()
             For Each row As XTabQuestion In definition.Rows
                 For Each col As XTabQuestion In definition.Columns
-                    Dim page As New XTabResultPage With {.RowCaption = row.Caption, .ColumnCaption = col.Caption, .Context = New XTabResultContext With {.CurrentPage = results.Count + 1, .Title = row.Caption & " / " & col.Caption},
+                    Dim page As New XTabResultPage With {.Key = results.OutputKey, .RowCaption = row.Caption, .ColumnCaption = col.Caption, .Context = New XTabResultContext With {.CurrentPage = results.Count + 1, .Title = row.Caption & " / " & col.Caption},
                         .RowCaptions = row.Responses.Select(Function(r) r.Caption).Concat({options.Totals.Row.Caption}).ToList(),
                         .ColumnCaptions = col.Responses.Select(Function(r) r.Caption).Concat({options.Totals.Column.Caption}).ToList()}
                     Dim rowTests As List(Of Func(Of String(), Boolean)) = Tests(engine, data, row)

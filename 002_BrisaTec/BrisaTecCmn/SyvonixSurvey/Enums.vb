@@ -36,6 +36,14 @@ Namespace SyvonixSurvey
         SQL = 4
     End Enum
 
+    ''' <summary>The types of the data file's questions.</summary>
+    Public Enum eQuestionType
+        [Single] = 0
+        Multiple = 1
+        Numeric = 2
+        Open = 3
+    End Enum
+
     Public Enum eFiltredQuestionsMode
         Include = 0
         Exclude = 1

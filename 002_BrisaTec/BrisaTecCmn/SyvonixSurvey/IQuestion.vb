@@ -1,11 +1,11 @@
 Namespace SyvonixSurvey
 
     Public Interface IQuestion
-        ReadOnly Property Id As Integer
+        Property Id As Integer
         ReadOnly Property UniqueIdentifier As String
         ReadOnly Property Shortcut As String
         ReadOnly Property Caption As String
-        ReadOnly Property Type As String
+        ReadOnly Property Type As eQuestionType
         Property Responses As IResponseCollection
         Sub Refresh()
         Property Key As String

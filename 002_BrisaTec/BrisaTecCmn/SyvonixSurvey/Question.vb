@@ -32,10 +32,13 @@ Namespace SyvonixSurvey
         Public Property Key As String = "" Implements IQuestion.Key
         Public Property ShortCaption As String Implements IQuestion.ShortCaption
 
-        Public ReadOnly Property Id As Integer Implements IQuestion.Id
+        Public Property Id As Integer Implements IQuestion.Id
             Get
                 Return _id
             End Get
+            Set(ByVal value As Integer)
+                _id = value
+            End Set
         End Property
 
         Public ReadOnly Property UniqueIdentifier As String Implements IQuestion.UniqueIdentifier
@@ -61,9 +64,9 @@ Namespace SyvonixSurvey
         End Property
 
         ''' <summary>single, multiple, numeric or open.</summary>
-        Public ReadOnly Property Type As String Implements IQuestion.Type
+        Public ReadOnly Property Type As eQuestionType Implements IQuestion.Type
             Get
-                Return _type
+                Return [Enum].Parse(GetType(eQuestionType), _type, True)
             End Get
         End Property
 
@@ -84,12 +87,12 @@ Namespace SyvonixSurvey
             End Set
         End Property
 
-        ''' <summary>Finds the data of a blank question by Key in the open survey, and builds the responses when not built yet.</summary>
+        ''' <summary>Finds the data of a blank question by Key (or Id) in the open survey, and builds the responses when not built yet.</summary>
         Public Sub Refresh() Implements IQuestion.Refresh
             If _item Is Nothing AndAlso _type Is Nothing Then
                 Dim survey As Survey = TryCast(SyvonixCommon.AppContext.GetSurvey(), Survey)
                 Dim data As SurveyDataFile = If(survey Is Nothing, Nothing, survey.Data())
-                Dim item As DataItem = If(data Is Nothing, Nothing, data.Questions.FirstOrDefault(Function(q) "Q" & q.Id = Key OrElse CStr(q.Id) = Key))
+                Dim item As DataItem = If(data Is Nothing, Nothing, data.Questions.FirstOrDefault(Function(q) "Q" & q.Id = Key OrElse CStr(q.Id) = Key OrElse q.Id = _id))
                 If item IsNot Nothing Then Fill(item)
             End If
             If _responses Is Nothing Then

@@ -31,7 +31,7 @@ Namespace SyvonixSurvey
                     q.SetAttribute("id", question.UniqueIdentifier)
                     q.SetAttribute("shortcut", question.Shortcut)
                     q.SetAttribute("caption", question.Caption)
-                    q.SetAttribute("type", question.Type)
+                    q.SetAttribute("type", question.Type.ToString().ToLower())
                     For Each response As IResponse In question.Responses
                         Dim r As Xml.XmlElement = doc.CreateElement("r")
                         r.SetAttribute("id", response.UniqueIdentifier)

@@ -1,7 +1,7 @@
 <%@ Page Language="C#" Inherits="BrisaTec.MainProfile" AutoEventWireup="false" %>
 <!DOCTYPE html>
 <html><head><meta charset="utf-8"><title><%= m_MyTranslation["frmProfile"] %></title><script src="../../../Scripts/Analyse.js"></script>
-<script>function run(){ajax('ProfileAsynch.aspx',{act:1},function(t,x){var r=x.documentElement;document.getElementById('msg').textContent=r.getAttribute('id')=='0'?r.getAttribute('k'):r.textContent;});}
+<script>function run(){ajax('ProfileAsynch.aspx',{act:1},function(t,x){var r=x.documentElement;if(r.getAttribute('id')=='0')location='../../Analysis/SelProfileResultIndex.aspx?iKey='+r.getAttribute('k');else document.getElementById('msg').textContent=r.textContent;});}
 function dlg(u){window.open(u,'_blank','width=640,height=520');}</script></head>
 <body style="font:12px sans-serif"><%= AppHelper.GetCsrfInput() %>
 <button onclick="run()"><%= m_MyTranslation["mnuRun"] %></button> <button onclick="dlg('MainProfileSettings.aspx')"><%= m_MyTranslation["lblSettings"] %></button>
