@@ -24,6 +24,8 @@ function showBin(){go('Analysis/Bin.aspx');}
 function showAdministration(){go('Administration/AMainSelection.aspx');}
 function showAccount(){go('Account/UserAccountMain.aspx');}
 function showTasksList(){go('Analyse/Tasks/TasksList.aspx');}
+function showCreateVariable(){go('Analyse/Variable/ProfileScripting.aspx?VarId=0&SurveyId='+(window.surveyId||0)+'&lg=0');}
+function showCreateSubPop(){go('Analyse/SubPopulation/BuildSubPopulation.aspx?SurveyId='+(window.surveyId||0));}
 function disconnect(){location='../Authentificate.aspx?quit=1';}
 </script></head>
 <body style="margin:0"><div id="bar"></div><iframe name="p_wndMain" style="border:0;width:100%;height:calc(100vh - 30px)"></iframe>

@@ -1,11 +1,12 @@
 <%@ Page Language="C#" Inherits="BrisaTec.SelSurveys" AutoEventWireup="false" %>
 <script runat="server">
-// Opens the survey named in the address (with an empty clipboard tree), then writes its questions for the tree (Survey/Q.xml).
-string folder = "";
+// Opens the survey named in the address (with an empty clipboard tree and the default table settings), then writes its questions for the tree (Survey/Q.xml).
+string folder = ""; int sid;
 protected override void OnLoad(EventArgs e) {
-  int id; if (int.TryParse(Request["SurveyId"], out id) && id != 0) { SyvonixCommon.AppContext.OpenSurvey(id); SyvonixCommon.WebCache.SetValue("TvwClipBoard", SyvonixSurvey.QuestionFactory.GetCollection()); }
+  int id; if (int.TryParse(Request["SurveyId"], out id) && id != 0) { SyvonixCommon.AppContext.OpenSurvey(id); SyvonixCommon.WebCache.SetValue("TvwClipBoard", SyvonixSurvey.QuestionFactory.GetCollection());
+    var d = Analysis.XTab.XTabSettingsFactory.GetSettings(1); SyvonixCommon.WebCache.SetValue("MergeOptions", d.MergeOptions); SyvonixCommon.WebCache.SetValue("Calculations", d.Calculations); }
   base.OnLoad(e);
-  var s = SyvonixCommon.AppContext.GetSurvey(); if (s == null) return;
+  var s = SyvonixCommon.AppContext.GetSurvey(); if (s == null) return; sid = s.Id;
   string f = SyvonixCommon.AppContext.GetTempDirectory() + "Survey\\";
   SyvonixSurvey.SurveyStructure.GenerateXml(s.Questions, f);
   folder = "../.." + SyvonixCommon.AppContext.GetPathAsUrl(f);
@@ -18,9 +19,10 @@ protected override void OnLoad(EventArgs e) {
 <a href="SelProfiles.aspx?SurveyId=<%= Request["SurveyId"] %>" target="side"><%= m_MyTranslation["mnuProfiles"] %></a> |
 <a href="SelSearchs.aspx?SurveyId=<%= Request["SurveyId"] %>" target="side"><%= m_MyTranslation["mnuSearch"] %></a> |
 <a href="SelMyView.aspx" target="side"><%= m_MyTranslation["mnuMyView"] %></a> |
-<a href="SelVariables.aspx" target="side"><%= m_MyTranslation["mnuVariables"] %></a></div>
+<a href="SelVariables.aspx" target="side"><%= m_MyTranslation["mnuVariables"] %></a> |
+<a href="../Analyse/Profile/MainProfile.aspx" target="side"><%= m_MyTranslation["frmProfile"] %></a></div>
 <div id="tree" style="float:left;width:40%;height:90vh;overflow:auto"></div>
 <iframe name="side" style="border:0;width:58%;height:90vh"></iframe>
 <script><%= m_strContextualMenu %>
-var packageId=<%= m_nPackageId %>;tree({action:'loadDefaultQ'});<% if (folder != "") { %>qTree(document.getElementById('tree'),'<%= folder %>','TvwMain');<% } %></script>
+top.surveyId=<%= sid %>;var packageId=<%= m_nPackageId %>;tree({action:'loadDefaultQ'});<% if (folder != "") { %>qTree(document.getElementById('tree'),'<%= folder %>','TvwMain');<% } %></script>
 </body></html>

@@ -6,6 +6,6 @@ function dlg(u){window.open(u,'_blank','width=640,height=520');}</script></head>
 <body style="font:12px sans-serif"><%= AppHelper.GetCsrfInput() %>
 <button onclick="run()"><%= m_MyTranslation["mnuRun"] %></button> <button onclick="dlg('MainProfileSettings.aspx')"><%= m_MyTranslation["lblSettings"] %></button>
 <button onclick="dlg('../Calculation/MainCalculationProperties.aspx?k=nC')"><%= m_MyTranslation["frmCalculationProperties"] %></button>
-<button onclick="dlg('../SubPopulation/BuildSubPopulation.aspx?SurveyId=0')"><%= m_MyTranslation["lblSubPop"] %></button>
-<button onclick="dlg('../Variable/ProfileScripting.aspx?VarId=0&SurveyId=0&lg=0')"><%= m_MyTranslation["mnuCreateVariable"] %></button> <span id="msg"></span>
+<button onclick="dlg('../SubPopulation/BuildSubPopulation.aspx?SurveyId=<%= SyvonixCommon.AppContext.GetSurvey() == null ? 0 : SyvonixCommon.AppContext.GetSurvey().Id %>')"><%= m_MyTranslation["lblSubPop"] %></button>
+<button onclick="dlg('../Variable/ProfileScripting.aspx?VarId=0&SurveyId=<%= SyvonixCommon.AppContext.GetSurvey() == null ? 0 : SyvonixCommon.AppContext.GetSurvey().Id %>&lg=0')"><%= m_MyTranslation["mnuCreateVariable"] %></button> <span id="msg"></span>
 </body></html>
