@@ -159,4 +159,28 @@ Public Class CrossTabTests
         Assert.Null(XTabSettingsFactory.GetSettings(settings.Id))
     End Sub
 
+    ''' <summary>The site's flow: a survey opened with the default table settings, questions sent to the row and column trees, the run found by the result index and its page written where the index shows it.</summary>
+    <Fact>
+    Public Sub OpenedSurveyRunsTheTreesQuestionsIntoTheResultIndex()
+        AppContext.OpenSurvey(1)
+        Dim defaults As IXTabSettings = XTabSettingsFactory.GetSettings(1)
+        WebCache.SetValue("MergeOptions", defaults.MergeOptions)
+        WebCache.SetValue("Calculations", defaults.Calculations)
+        For Each tree As String() In {New String() {"TvwRow", "1"}, New String() {"TvwCol", "2"}}
+            Dim question As IQuestion = QuestionFactory.GetQuestion()
+            question.Id = CInt(tree(1))
+            question.Refresh()
+            Dim questions As IQuestionCollection = QuestionFactory.GetCollection()
+            questions.Add(question)
+            WebCache.SetValue(tree(0), questions)
+        Next
+        Assert.Equal(eQuestionType.Single, CType(WebCache.GetValue("TvwCol"), IQuestionCollection)(0).Type)
+        Dim xtab As IXTab = XTabFactory.GetXTab(XTabFactory.GetDefinitionFromWebCache())
+        Assert.True(xtab.Execute())
+        Dim results As IXTabResults = XTabFactory.GetResults(xtab.Results.InputKey)
+        Assert.Equal(1, results.Count)
+        Assert.True(results.Item(0).GenerateOutputs())
+        Assert.Contains("<td>6</td><td>4</td><td>3</td><td>13</td>", File.ReadAllText((AppContext.GetTempDirectory() & results.OutputKey & "\0.html").Replace("\"c, Path.DirectorySeparatorChar)))
+    End Sub
+
 End Class
