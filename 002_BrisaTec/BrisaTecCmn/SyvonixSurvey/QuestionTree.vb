@@ -24,7 +24,7 @@ Namespace SyvonixSurvey
             Dim nodes As New Text.StringBuilder()
             For i As Integer = 0 To questions.Count - 1
                 Dim q As IQuestion = questions(i)
-                nodes.Append(Node(q.UniqueIdentifier, If(q.ShortCaption, q.Caption), "q", name & "_" & i & ".xml", ""))
+                nodes.Append(Node(q.UniqueIdentifier, If(q.ShortCaption, q.Caption), "q", name & "_" & i & ".xml", If(q.IsClosed, "", " open=""1""")))
                 WriteResponses(q.Responses, folder, name & "_" & i)
             Next
             Save(folder & name & ".xml", nodes.ToString())

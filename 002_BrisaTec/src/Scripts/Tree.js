@@ -1,9 +1,9 @@
 // Question trees of the analysis panels: drawn with XmlList from the files SurveyStructure writes (Q.xml, a node's f = file of its
-// children, sel = response selected), edited through Tree.aspx (<r id="0|1">message</r>). qTree(el, folder, tvw) draws the cached tree tvw.
+// children, sel = response selected, open = question without responses: menu mnuOpenQuestion), edited through Tree.aspx (<r id="0|1">message</r>). qTree(el, folder, tvw) draws the cached tree tvw.
 var T={};
 function qTree(el,folder,tvw,name){
   el.innerHTML='';T.el=el;T.tvw=tvw;var q=[];folder=folder.replace(/\/$/,'');
-  T.o={child:function(n){q.push(n);var f=n.getAttribute('f');return f?folder+'/'+f:null;},menu:window.mnuItem||window.mnuMain,checked:[],
+  T.o={child:function(n){q.push(n);var f=n.getAttribute('f');return f?folder+'/'+f:null;},get menu(){var n=T.o.sel;return n&&n.getAttribute('open')&&window.mnuOpenQuestion||window.mnuItem||window.mnuMain;},checked:[],
     done:function(){[].forEach.call(el.querySelectorAll('input'),function(k){if(k.node)return;var n=k.node=q.shift();
       if(n.getAttribute('type')=='q'){k.style.display='none';return;}
       k.checked=n.getAttribute('sel')=='1';k.onclick=function(){tree({action:'chk',q:qId(n),r:enc(n.getAttribute('id')),chkV:k.checked});};});}};
@@ -42,7 +42,8 @@ function checkedAll(){checkAll(true);}function uncheckedAll(){checkAll(false);}
 function dkna(a,v){tree({action:a,q:qId(sel()),chkV:v});}
 function removeDKNA(){dkna('chkDKNA',false);}function removeDK(){dkna('chkDK',false);}function removeNA(){dkna('chkNA',false);}
 function addDKNA(){dkna('chkDKNA',true);}function addDK(){dkna('chkDK',true);}function addNA(){dkna('chkNA',true);}
-var selectAll,sortAll,unsortAll,addCalcResponse,editCalcResponse,displayProperties,openClose,showOpenResponses;
+var selectAll,sortAll,unsortAll,addCalcResponse,editCalcResponse,displayProperties,openClose;
+function showOpenResponses(){window.open('../Analyse/OpenResponses/OpenResponses.aspx?sp=0&q='+encodeURIComponent(qNode(sel()).getAttribute('id')),'_blank','width=640,height=520');}
 // The <item> elements of a list file that a page wrote (<root><item id c .../></root>).
 function items(u){var x=new XMLHttpRequest();x.open('GET',u,false);x.send();return [].slice.call(new DOMParser().parseFromString(x.responseText.replace(/^\ufeff/,''),'text/xml').getElementsByTagName('item'));}
 // Draws the items as rows of el (text: f(item)); click selects (el.sel), double click runs open(item).
