@@ -183,4 +183,21 @@ Public Class CrossTabTests
         Assert.Contains("<td>6</td><td>4</td><td>3</td><td>13</td>", File.ReadAllText((AppContext.GetTempDirectory() & results.OutputKey & "\0.html").Replace("\"c, Path.DirectorySeparatorChar)))
     End Sub
 
+    ''' <summary>The open answers of the sample's comment question (32 interviews answered it): a page of the template and the zip.</summary>
+    <Fact>
+    Public Sub OpenAnswersArePagedIntoTheTemplateAndZipped()
+        Dim question As IQuestion = QuestionFactory.GetQuestion()
+        question.Key = "Q5"
+        question.Refresh()
+        Assert.Equal(eQuestionType.Open, question.Type)
+        Dim folder As String = Path.Combine(TestDatabase.Folder, "open") & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(folder)
+        Dim generator As Analysis.OpenEnded.IOpenEndedGenerator = Analysis.OpenEnded.OpenEndedGeneratorFactory.GetHTMLGenerator(question, -1, folder, 20, "<h1>[TITLE]</h1>[BODY]")
+        Assert.True(generator.Generate())
+        Assert.Equal(32, generator.ResponseCount)
+        Assert.StartsWith("<h1>Comment</h1><table><tr><td>Too long</td></tr>", File.ReadAllText(folder & "o0.htm"))
+        Assert.Contains("<a href=""o0.htm"">1</a> 2", File.ReadAllText(folder & "o1.htm"))
+        Assert.True(File.Exists(folder & "comment.zip"))
+    End Sub
+
 End Class
