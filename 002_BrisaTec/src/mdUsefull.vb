@@ -205,4 +205,15 @@ Public Module mdUsefull
         Dim n As Long
         Return Long.TryParse((text & "").Trim(), n)
     End Function
+    ''' <summary>Font styles of the chart dialogs (ChartFont.Style: 1 bold + 2 italic).</summary>
+    Public Enum eFontStyle
+        Standard = 0
+        Bold = 1
+        Italic = 2
+        BoldItalic = 3
+    End Enum
+
+    Public Function GetFontStyle(ByVal font As SyvonixChart.ChartFont) As eFontStyle
+        Return CType(font.Style And 3, eFontStyle)
+    End Function
 End Module

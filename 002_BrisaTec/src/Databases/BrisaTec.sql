@@ -667,3 +667,16 @@ INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaptio
 ('lblAllowSort',2057,'Allow sort',1),('lblCaptionInProfile',2057,'Caption in profile',1),('lblCaptionInTree',2057,'Caption in tree',1),
 ('lblDataStorage',2057,'Data storage',1),('lblDescription',2057,'Description',1),('lblName',2057,'Name',1),('lblServer',2057,'Server',1),
 ('lblShowCompletedOnly',2057,'Completed interviews only',1),('lblUseInvertData',2057,'Use inverted data',1),('lblValue',2057,'Value',1);
+CREATE TABLE AV_ChartTemplates(ChartTemplateId INTEGER PRIMARY KEY AUTOINCREMENT,Name TEXT,Definition TEXT,ApplyTo INT DEFAULT 1,TemplateType INT DEFAULT 0,ImageFormat INT DEFAULT 0,ChartEngine INT DEFAULT 0,CustomFile TEXT,UserId INT DEFAULT 0,isDeleted INT DEFAULT 0);
+INSERT INTO AV_ChartTemplates(ChartTemplateId,Name,Definition,ApplyTo,UserId) VALUES(1,'Default','',4,1);
+INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES
+('mnuInsert',2057,'Insert',1),('mnuRemove',2057,'Remove',1),('mnuUndo',2057,'Undo',1),('mnuCut',2057,'Cut',1),('mnuCopy',2057,'Copy',1),('mnuPaste',2057,'Paste',1),
+('mnuSelectAll',2057,'Select all',1),('mnuEmlKeyWords',2057,'Keywords',1),('lblChartFill',2057,'Fill',1),('lblChartSolid',2057,'Solid',1),('lblChartGradient',2057,'Gradient',1),
+('lblChartPredefined',2057,'Predefined gradient',1),('lblChartColor',2057,'Colour',1),('lblChartBorder',2057,'Border',1),('lblChartTransparency',2057,'Transparency (%)',1),
+('lblChartFont',2057,'Font',1),('lblChartTitle',2057,'Title',1),('lblChartAxisX',2057,'X axis',1),('lblChartAxisY',2057,'Y axis',1),('lblChartAutoScale',2057,'Automatic scale',1),
+('lblChartGraduation',2057,'Graduations',1),('lblChartUnits',2057,'Units / sub-units',1),('lblChartLines',2057,'Axis, unit and sub-unit lines',1),('lblChartLegend',2057,'Legend',1),
+('lblChartAnnotation',2057,'Annotation',1),('lblChartVisible',2057,'Visible',1),('lblChartHeader',2057,'Header',1),('lblChartFooter',2057,'Footer',1),('lblChartData',2057,'Data',1),
+('lblChartSeries',2057,'Series',1),('lblChartType',2057,'Type',1),('lblChartStyle',2057,'Style',1),('lblChartStack',2057,'Stacked',1),('lbl3D',2057,'3D view',1),
+('lblChartImageFormat',2057,'Image format',1),('lblChartCustom',2057,'Custom',1),('lblChartImportFile',2057,'Engine template file',1),('btnApply',2057,'Apply',1),
+('btnSave',2057,'Save',1),('btnDelete',2057,'Delete',1),('btnNew',2057,'New',1),('btnOk',2057,'OK',1),('lblChartPreview',2057,'Preview',1),('lblStyleEditor',2057,'Style editor',1),
+('lblCss',2057,'Style sheet',1),('lblApplyTo',2057,'Save level',1);
