@@ -3,7 +3,6 @@ Namespace SyvonixSurvey
     ''' <summary>A survey: its stored options, its data sources and the structure read from its data file.</summary>
     Public Interface ISurvey
         ReadOnly Property Id As Integer
-        ReadOnly Property IsDeleted As Boolean
         Property Name As String
         Property Description As String
         Property CaptionInTree As eCaptionType
@@ -22,6 +21,7 @@ Namespace SyvonixSurvey
         ReadOnly Property DataSource As ISurveyDataSource
         ReadOnly Property LastException As Exception
         ReadOnly Property IsHierarchyFile As Boolean
+        ReadOnly Property IsDeleted As Boolean
         ReadOnly Property Languages As ISurveyLanguageCollection
         ReadOnly Property Questions As IQuestionCollection
         Function GetSurveyState() As ISurveyState
@@ -40,6 +40,7 @@ Namespace SyvonixSurvey
 
     Public Interface ISurveyState
         ReadOnly Property State As eSurveyGlobalState
+        ''' <summary>How much of the data is inverted into its storage (0-100): the stand-in data loads at once.</summary>
         ReadOnly Property InversionProgress As Integer
     End Interface
 
