@@ -19,6 +19,11 @@ Namespace SyvonixUsers
         Public Property RightId As Integer
         Public Property GroupId As Integer
         Public Property CompanyId As Integer
+        Public ReadOnly Property CompanyInfo As Company
+            Get
+                Return New Company(CompanyId)
+            End Get
+        End Property
         Public Property IsVirtual As Boolean
         Public Property IsDisabled As Boolean
         Public ReadOnly Property IsDeleted As Boolean
