@@ -1,0 +1,41 @@
+Namespace Analysis.XTab
+    ' The least of issue 10's result types (cross-tab results) and of the export options that XTabResultController reads,
+    ' written before that issue lands: its own definitions replace this file.
+
+    Public Interface IMergeOptionsExport
+        Property IsOneTabPerSheet As Boolean
+        Function ToXml() As String
+    End Interface
+
+    Public Interface IXTabResultPage
+        ReadOnly Property Output As String
+        Sub GenerateOutputs()
+    End Interface
+
+    Public Interface IXTabResults
+        Inherits SyvonixCommon.IBasicList(Of IXTabResultPage)
+        ReadOnly Property InputKey As String
+        Property Name As String
+    End Interface
+
+    <Serializable> Public Class XTabResults
+        Inherits SyvonixCommon.BasicList(Of IXTabResultPage)
+        Implements IXTabResults
+        Public ReadOnly Property InputKey As String = Guid.NewGuid().ToString("N") Implements IXTabResults.InputKey
+        Public Property Name As String = "" Implements IXTabResults.Name
+    End Class
+
+    ''' <summary>One table: the responses of a row question (then Total) by those of a column question (then Total), per calculation.</summary>
+    <Serializable> Public Class XTabResultPage
+        Implements IXTabResultPage
+        Public RowCaption, ColumnCaption As String
+        Public RowCaptions, ColumnCaptions As List(Of String)
+        Public Calculations As New List(Of String)
+        ''' <summary>Values(calculation)(row, column), Total last.</summary>
+        Public Values As New List(Of Double(,))
+        Public Property Output As String = "" Implements IXTabResultPage.Output
+        Public Sub GenerateOutputs() Implements IXTabResultPage.GenerateOutputs
+        End Sub
+    End Class
+
+End Namespace
