@@ -682,3 +682,6 @@ INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaptio
 ('lblChartImageFormat',2057,'Image format',1),('lblChartCustom',2057,'Custom',1),('lblChartImportFile',2057,'Engine template file',1),('btnApply',2057,'Apply',1),
 ('btnSave',2057,'Save',1),('btnDelete',2057,'Delete',1),('btnNew',2057,'New',1),('btnOk',2057,'OK',1),('lblChartPreview',2057,'Preview',1),('lblStyleEditor',2057,'Style editor',1),
 ('lblCss',2057,'Style sheet',1),('lblApplyTo',2057,'Save level',1);
+ALTER TABLE AV_Portfolios ADD COLUMN ApplyTo INT DEFAULT 1;
+CREATE TABLE AV_Portfolio_Items(PortfolioItemId INTEGER PRIMARY KEY AUTOINCREMENT,PortfolioId INT DEFAULT 0,SurveyId INT DEFAULT 0,Name TEXT,ItemOrder INT DEFAULT 0,LoadingOptions TEXT,Definition TEXT,isDeleted INT DEFAULT 0,DeletionDate DOUBLE DEFAULT 0);
+UPDATE AV_Rights SET Definition=replace(Definition,'<Item Name="Chart" Visible="1" Level="1" MaxUnits="100"/>','<Item Name="Chart" Visible="1" Level="1" MaxUnits="100"/><Item Name="Portfolio" Visible="1" Level="1" MaxUnits="100"/>') WHERE RightId=2;

@@ -7,12 +7,16 @@ Namespace Analysis.UserData
     Public Enum ePortfolioItemLoadingType
         [Static] = 0
         Dynamic = 1
+        ePortfolioItemLoadingOptionsStatic = 0
+        ePortfolioItemLoadingOptionsDynamic = 1
     End Enum
 
     ''' <summary>How the items of a portfolio are loaded, by key ("XTabSettings"); XML &lt;o key="n"/&gt;.</summary>
     Public Interface IPortfolioItemLoadingOptions
+        Inherits IEnumerable(Of KeyValuePair(Of String, ePortfolioItemLoadingType))
         Default Property Item(ByVal key As String) As ePortfolioItemLoadingType
         Function ToXml() As String
+        Sub Update(ByVal key As String, ByVal value As ePortfolioItemLoadingType)
     End Interface
 
     ''' <summary>The text file that tells what an import did.</summary>
@@ -52,7 +56,19 @@ Namespace Analysis.UserData
 
         Private Class LoadingOptions
             Implements IPortfolioItemLoadingOptions
-            Public ReadOnly Values As New Dictionary(Of String, ePortfolioItemLoadingType)
+            Public ReadOnly Values As New Dictionary(Of String, ePortfolioItemLoadingType) From {{"XTabSettings", ePortfolioItemLoadingType.Dynamic}}
+
+            Public Sub Update(ByVal key As String, ByVal value As ePortfolioItemLoadingType) Implements IPortfolioItemLoadingOptions.Update
+                Values(key) = value
+            End Sub
+
+            Public Function GetEnumerator() As IEnumerator(Of KeyValuePair(Of String, ePortfolioItemLoadingType)) Implements IEnumerable(Of KeyValuePair(Of String, ePortfolioItemLoadingType)).GetEnumerator
+                Return Values.GetEnumerator()
+            End Function
+
+            Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+                Return Values.GetEnumerator()
+            End Function
 
             Default Public Property Item(ByVal key As String) As ePortfolioItemLoadingType Implements IPortfolioItemLoadingOptions.Item
                 Get

@@ -39,3 +39,14 @@ Namespace Analysis.XTab
     End Class
 
 End Namespace
+
+Namespace Analysis.XTab
+
+    Partial Public Class XTabFactory
+        ''' <summary>The cross-tab definition of the session (issue 10 builds it from the panels).</summary>
+        Public Shared Function GetDefinitionFromWebCache() As Object
+            Return SyvonixCommon.WebCache.GetValue("XTabDefinition")
+        End Function
+    End Class
+
+End Namespace

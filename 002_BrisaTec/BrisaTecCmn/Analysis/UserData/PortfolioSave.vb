@@ -1,0 +1,154 @@
+Imports System.Runtime.Serialization.Formatters.Binary
+Imports SyvonixCommon
+Imports SyvonixSurvey
+Imports SyvonixUsers
+
+Namespace Analysis.UserData
+    ' Portfolios saved at a level (ApplyTo) with their items (AV_Portfolio_Items), and portfolios imported from an analysis XML
+    ' <Portfolio><Item Name="" LoadingOptions="<o .../>" Definition="(base 64)"/>...</Portfolio>.
+
+    Partial Public Interface IPortfolio
+        Property ApplyTo As Integer
+        ReadOnly Property CreatedBy As Integer
+        ReadOnly Property LastException As Exception
+        ReadOnly Property Items As IBasicList(Of IPortfolioItem)
+        Overloads Function Save(ByVal user As User) As Boolean
+    End Interface
+
+    Partial Public Interface IPortfolioCollection
+        Sub Add(ByVal portfolio As IPortfolio)
+    End Interface
+
+    Partial Friend Class PortfolioCollection
+        Private Sub AddPortfolio(ByVal portfolio As IPortfolio) Implements IPortfolioCollection.Add
+            Add(portfolio)
+        End Sub
+    End Class
+
+    Public Interface IPortfolioItem
+        Inherits ISurveyObject
+        Property PortfolioId As Integer
+        Property Definition As Object
+        Property LoadingOptions As IPortfolioItemLoadingOptions
+        ReadOnly Property LastException As Exception
+        Overloads Function Save(ByVal context As XTab.IXTabDefinitionContext) As Boolean
+    End Interface
+
+    Partial Friend Class Portfolio
+        Public Property ApplyTo As Integer = 1 Implements IPortfolio.ApplyTo
+        Friend _items As BasicList(Of IPortfolioItem)
+
+        Protected Overrides Function Values() As Dictionary(Of String, Object)
+            Dim v As Dictionary(Of String, Object) = MyBase.Values()
+            If _id = 0 AndAlso UserId = 0 Then v("UserId") = AppContext.GetUserId()
+            v("ApplyTo") = ApplyTo
+            Return v
+        End Function
+
+        Friend Overrides Sub Fill(ByVal row As DataRow)
+            MyBase.Fill(row)
+            ApplyTo = Int(row("ApplyTo"))
+        End Sub
+
+        Public ReadOnly Property CreatedBy As Integer Implements IPortfolio.CreatedBy
+            Get
+                Return UserId
+            End Get
+        End Property
+
+        Private ReadOnly Property LastError As Exception Implements IPortfolio.LastException
+            Get
+                Return LastException
+            End Get
+        End Property
+
+        ''' <summary>The items of a saved portfolio, or those read from an imported XML.</summary>
+        Public ReadOnly Property Items As IBasicList(Of IPortfolioItem) Implements IPortfolio.Items
+            Get
+                If _items Is Nothing Then _items = New BasicList(Of IPortfolioItem)(DbItem.Load(Of PortfolioItem)("isDeleted=0 AND PortfolioId=?", Id))
+                Return _items
+            End Get
+        End Property
+
+        ''' <summary>Saves the portfolio as the user's.</summary>
+        Public Overloads Function Save(ByVal user As User) As Boolean Implements IPortfolio.Save
+            UserId = user.Id
+            Return Save()
+        End Function
+    End Class
+
+    Friend Class PortfolioItem
+        Inherits DbItem
+        Implements IPortfolioItem
+
+        Protected Overrides ReadOnly Property Table As String = "AV_Portfolio_Items"
+        Protected Overrides ReadOnly Property Key As String = "PortfolioItemId"
+        Public Property PortfolioId As Integer Implements IPortfolioItem.PortfolioId
+        Public Property Definition As Object Implements IPortfolioItem.Definition
+        Public Property LoadingOptions As IPortfolioItemLoadingOptions = PortfolioFactory.GetPortfolioItemLoadingOptions() Implements IPortfolioItem.LoadingOptions
+
+        Protected Overrides Function Values() As Dictionary(Of String, Object)
+            Dim v As Dictionary(Of String, Object) = MyBase.Values()
+            v("PortfolioId") = PortfolioId
+            v("LoadingOptions") = LoadingOptions.ToXml()
+            v("Definition") = PortfolioFactory.ToText(Definition)
+            Return v
+        End Function
+
+        Friend Overrides Sub Fill(ByVal row As DataRow)
+            MyBase.Fill(row)
+            PortfolioId = Int(row("PortfolioId"))
+            LoadingOptions = PortfolioFactory.GetPortfolioItemLoadingOptions(row("LoadingOptions") & "")
+            If row("Definition") & "" <> "" Then Definition = New BinaryFormatter().Deserialize(New MemoryStream(Convert.FromBase64String(row("Definition"))))
+        End Sub
+
+        Private ReadOnly Property LastError As Exception Implements IPortfolioItem.LastException
+            Get
+                Return LastException
+            End Get
+        End Property
+
+        ''' <summary>Saves the item in the survey of the context.</summary>
+        Public Overloads Function Save(ByVal context As XTab.IXTabDefinitionContext) As Boolean Implements IPortfolioItem.Save
+            SurveyId = context.SurveyId
+            Return Save()
+        End Function
+    End Class
+
+    Partial Public Class PortfolioFactory
+
+        Friend Shared Function ToText(ByVal definition As Object) As String
+            If definition Is Nothing Then Return ""
+            Using s As New MemoryStream()
+                Call New BinaryFormatter().Serialize(s, definition)
+                Return Convert.ToBase64String(s.ToArray())
+            End Using
+        End Function
+
+        ''' <summary>A new portfolio.</summary>
+        Public Shared Function GetPortfolio() As IPortfolio
+            Return New Portfolio()
+        End Function
+
+        ''' <summary>The item of that id, a new one for 0.</summary>
+        Public Shared Function GetPortfolioItem(ByVal id As Integer) As IPortfolioItem
+            If id = 0 Then Return New PortfolioItem()
+            Return DbItem.LoadOne(Of PortfolioItem)(id)
+        End Function
+
+        ''' <summary>An unsaved portfolio of the context's survey with the items of the XML; the report lists them.</summary>
+        Public Shared Function GetPorfolioFromAnalyseXml(ByVal xml As Xml.XmlDocument, ByVal context As XTab.IXTabDefinitionContext, ByVal report As IPortfolioReport) As IPortfolio
+            Dim result As New Portfolio() With {.Name = xml.DocumentElement.GetAttribute("Name"), .SurveyId = context.SurveyId, .ApplyTo = context.ApplyTo, .UserId = context.UserId}
+            result._items = New BasicList(Of IPortfolioItem)
+            For Each node As Xml.XmlElement In xml.DocumentElement.SelectNodes("Item")
+                Dim item As New PortfolioItem() With {.Name = node.GetAttribute("Name"), .SurveyId = context.SurveyId, .LoadingOptions = GetPortfolioItemLoadingOptions(node.GetAttribute("LoadingOptions"))}
+                If node.GetAttribute("Definition") <> "" Then item.Definition = New BinaryFormatter().Deserialize(New MemoryStream(Convert.FromBase64String(node.GetAttribute("Definition"))))
+                result._items.Add(item)
+                report.Add(item.Name)
+            Next
+            Return result
+        End Function
+
+    End Class
+
+End Namespace
