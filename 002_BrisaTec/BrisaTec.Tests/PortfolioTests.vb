@@ -47,4 +47,20 @@ Public Class PortfolioTests
         Assert.Contains("B", File.ReadAllText(report.FilePath))
     End Sub
 
+    <Fact>
+    Public Sub CachedResultsExpireWhenTheItemChanges()
+        SyvonixCommon.AppSettings.GetInstance()(SyvonixCommon.AppSettings.eKey.PhysicalAppPath) = Folder
+        Dim item As IPortfolioItem = PortfolioFactory.GetPortfolioItem(0)
+        item.Name = "Cached"
+        Assert.True(item.Save())
+        Dim cache As New CachePortfolio(7)
+        cache.Add(New CachePortfolioItem(7) With {.Id = item.Id, .Results = New XTabResults(), .ExpirationDate = Date.Now.AddMinutes(5).ToOADate(), .HashCode = CachePortfolioItem.GetHashCode(7, item.Id)})
+        CachePortfolio.SaveToDisk(cache)
+        Dim loaded As ICachePortfolio = CachePortfolio.LoadFromDisk()
+        Assert.False(loaded(loaded.IndexOf(item.Id)).IsExpire)
+        item.Name = "Changed"
+        Assert.True(item.Save())
+        Assert.True(loaded(loaded.IndexOf(item.Id)).IsExpire)
+    End Sub
+
 End Class

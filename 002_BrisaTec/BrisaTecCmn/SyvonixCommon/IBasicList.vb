@@ -8,7 +8,7 @@ Namespace SyvonixCommon
     End Interface
 
     ''' <summary>The list behind IBasicList and the library's typed collections.</summary>
-    Public Class BasicList(Of T)
+    <Serializable> Public Class BasicList(Of T)
         Inherits List(Of T)
         Implements IBasicList(Of T)
 

@@ -50,3 +50,28 @@ Namespace Analysis.XTab
     End Class
 
 End Namespace
+
+Namespace Analysis.XTab
+
+    Public Interface IXTab
+        ReadOnly Property Results As IXTabResults
+        ReadOnly Property LastException As Exception
+        Function Execute() As Boolean
+    End Interface
+
+    Partial Public Class XTabFactory
+        Private Class XTab
+            Implements IXTab
+            Public Property Results As IXTabResults = New XTabResults() Implements IXTab.Results
+            Public ReadOnly Property LastException As Exception = New NotSupportedException("Cross-tabs are computed by the analysis stand-in of issue 10") Implements IXTab.LastException
+            Public Function Execute() As Boolean Implements IXTab.Execute
+                Return False
+            End Function
+        End Class
+
+        Public Shared Function GetXTab(ByVal definition As Object) As IXTab
+            Return New XTab()
+        End Function
+    End Class
+
+End Namespace
