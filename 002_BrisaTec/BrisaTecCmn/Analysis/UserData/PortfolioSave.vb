@@ -13,6 +13,7 @@ Namespace Analysis.UserData
         ReadOnly Property LastException As Exception
         ReadOnly Property Items As IBasicList(Of IPortfolioItem)
         Overloads Function Save(ByVal user As User) As Boolean
+        Function ToTabsMLString() As String
     End Interface
 
     Partial Public Interface IPortfolioCollection
@@ -69,6 +70,28 @@ Namespace Analysis.UserData
                 Return _items
             End Get
         End Property
+
+        ''' <summary>The tables of every item, run now: &lt;TabsML name&gt;&lt;Tabs name&gt;&lt;Table&gt;&lt;Cell r c&gt;text or number...</summary>
+        Public Function ToTabsMLString() As String Implements IPortfolio.ToTabsMLString
+            Dim doc As New Xml.XmlDocument()
+            Dim root As Xml.XmlElement = CType(doc.AppendChild(doc.CreateElement("TabsML")), Xml.XmlElement)
+            root.SetAttribute("name", Name)
+            For Each item As IPortfolioItem In Items
+                Dim tabs As Xml.XmlElement = CType(root.AppendChild(doc.CreateElement("Tabs")), Xml.XmlElement)
+                tabs.SetAttribute("name", item.Name)
+                Dim run As XTab.IXTab = XTab.XTabFactory.GetXTab(item.Definition)
+                If Not run.Execute() Then tabs.SetAttribute("error", run.LastException.Message) : Continue For
+                For Each page As XTab.XTabResultPage In run.Results.OfType(Of XTab.XTabResultPage)()
+                    Dim table As Xml.XmlNode = tabs.AppendChild(doc.CreateElement("Table"))
+                    For Each cell As Tuple(Of Integer, Integer, Object) In XTab.XTabResultController.Cells(page)
+                        Dim e As Xml.XmlElement = CType(table.AppendChild(doc.CreateElement("Cell")), Xml.XmlElement)
+                        e.SetAttribute("r", cell.Item1) : e.SetAttribute("c", cell.Item2)
+                        e.InnerText = Convert.ToString(cell.Item3, Globalization.CultureInfo.InvariantCulture)
+                    Next
+                Next
+            Next
+            Return doc.OuterXml
+        End Function
 
         ''' <summary>Saves the portfolio as the user's.</summary>
         Public Overloads Function Save(ByVal user As User) As Boolean Implements IPortfolio.Save

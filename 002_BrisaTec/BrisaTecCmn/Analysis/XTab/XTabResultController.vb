@@ -50,6 +50,24 @@ Namespace Analysis.XTab
             Return Write(_results.Where(Function(r) r.InputKey = inputKey), pageIndex, options, outputName)
         End Function
 
+        ''' <summary>The cells of a table from (0, 0): caption, column responses, then per row response one line per calculation.</summary>
+        Friend Shared Iterator Function Cells(ByVal page As XTabResultPage) As IEnumerable(Of Tuple(Of Integer, Integer, Object))
+            Yield Tuple.Create(0, 0, CObj(page.RowCaption & " / " & page.ColumnCaption))
+            For c As Integer = 0 To page.ColumnCaptions.Count - 1
+                Yield Tuple.Create(1, c + 2, CObj(page.ColumnCaptions(c)))
+            Next
+            For r As Integer = 0 To page.RowCaptions.Count - 1
+                For k As Integer = 0 To page.Calculations.Count - 1
+                    Dim line As Integer = 2 + r * page.Calculations.Count + k
+                    If k = 0 Then Yield Tuple.Create(line, 0, CObj(page.RowCaptions(r)))
+                    Yield Tuple.Create(line, 1, CObj(page.Calculations(k)))
+                    For c As Integer = 0 To page.ColumnCaptions.Count - 1
+                        Yield Tuple.Create(line, c + 2, CObj(page.Values(k)(r, c)))
+                    Next
+                Next
+            Next
+        End Function
+
         Private Function Write(ByVal results As IEnumerable(Of IXTabResults), ByVal pageIndex As Integer, ByVal options As IMergeOptionsExport, ByVal outputName As String) As String
             Try
                 Dim name As String = String.Concat(If(outputName & "" = "", "Results", outputName).Select(Function(c) If(IO.Path.GetInvalidFileNameChars().Contains(c) OrElse c = "\"c, "_"c, c)))
@@ -67,22 +85,10 @@ Namespace Analysis.XTab
                         sheet = book.AddWorksheet("Table " & (book.WorksheetCount + 1))
                         row = 1
                     End If
-                    sheet.Label(row, 1) = page.RowCaption & " / " & page.ColumnCaption
-                    For c As Integer = 0 To page.ColumnCaptions.Count - 1
-                        sheet.Label(row + 1, c + 3) = page.ColumnCaptions(c)
+                    For Each cell As Tuple(Of Integer, Integer, Object) In Cells(page)
+                        If TypeOf cell.Item3 Is Double Then sheet.Float(row + cell.Item1, cell.Item2 + 1) = cell.Item3 Else sheet.Label(row + cell.Item1, cell.Item2 + 1) = cell.Item3
                     Next
-                    row += 2
-                    For r As Integer = 0 To page.RowCaptions.Count - 1
-                        For k As Integer = 0 To page.Calculations.Count - 1
-                            If k = 0 Then sheet.Label(row, 1) = page.RowCaptions(r)
-                            sheet.Label(row, 2) = page.Calculations(k)
-                            For c As Integer = 0 To page.ColumnCaptions.Count - 1
-                                sheet.Float(row, c + 3) = page.Values(k)(r, c)
-                            Next
-                            row += 1
-                        Next
-                    Next
-                    row += 1
+                    row += 3 + page.RowCaptions.Count * page.Calculations.Count
                 Next
                 If sheet Is Nothing Then book.AddWorksheet("Table 1")
                 book.Close()
