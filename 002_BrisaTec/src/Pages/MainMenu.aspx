@@ -19,6 +19,8 @@ void Declare(BrisaTec.csJSMenu m) {
 <script>
 function go(u){p_wndMain.location=u;}
 function showAbout(){go('About.aspx');}
+function showOpen(){go('Analysis/Open.aspx');}
+function showBin(){go('Analysis/Bin.aspx');}
 function showAdministration(){go('Administration/AMainSelection.aspx');}
 function showAccount(){go('Account/UserAccountMain.aspx');}
 function showTasksList(){go('Analyse/Tasks/TasksList.aspx');}

@@ -26,7 +26,10 @@ Namespace Analysis.UserData
     End Interface
 
     Public Interface IPortfolio
-        Inherits IScriptedObject
+        Inherits IScriptedObject, IExceptionnable
+        ReadOnly Property Items As IBasicList(Of IPortfolioItem)
+        ReadOnly Property Settings As IPortfolioSettings
+        Function GetKey() As String
         Function CopyTo(ByVal adaptor As SyvonixScripting.ISyvonixScriptAdapator, ByVal map As ISurveysEquivalenceMap, ByVal report As IPortfolioReport) As IPortfolio
     End Interface
 
@@ -44,6 +47,39 @@ Namespace Analysis.UserData
 
         Public Function CopyTo(ByVal adaptor As SyvonixScripting.ISyvonixScriptAdapator, ByVal map As ISurveysEquivalenceMap, ByVal report As IPortfolioReport) As IPortfolio Implements IPortfolio.CopyTo
             Return Copy(Of Portfolio)(adaptor, report)
+        End Function
+
+        Private ReadOnly _settings As New PortfolioSettings()
+        Public ReadOnly Property Settings As IPortfolioSettings Implements IPortfolio.Settings
+            Get
+                Return _settings
+            End Get
+        End Property
+
+        Protected Overrides Function Values() As Dictionary(Of String, Object)
+            Dim v As Dictionary(Of String, Object) = MyBase.Values()
+            v("ExportOptions") = _settings.ExportOptionsXml
+            If _id = 0 AndAlso UserId = 0 Then v("UserId") = AppContext.GetUserId()
+            v("ApplyTo") = ApplyTo
+            Return v
+        End Function
+
+        Friend Overrides Sub Fill(ByVal row As DataRow)
+            MyBase.Fill(row)
+            _settings.ExportOptionsXml = row("ExportOptions") & ""
+            ApplyTo = Int(row("ApplyTo"))
+        End Sub
+
+        '''<summary>The items of the folder, in their order.</summary>
+        Public ReadOnly Property Items As IBasicList(Of IPortfolioItem) Implements IPortfolio.Items
+            Get
+                If _items IsNot Nothing Then Return _items
+                Return New BasicList(Of IPortfolioItem)(DbItem.Load(Of PortfolioItem)("isDeleted=0 AND PortfolioId=?", Id).OrderBy(Function(i) i.ItemOrder))
+            End Get
+        End Property
+
+        Public Function GetKey() As String Implements IPortfolio.GetKey
+            Return CStr(Id)
         End Function
     End Class
 
@@ -89,6 +125,7 @@ Namespace Analysis.UserData
                 Next
                 Return node.OuterXml
             End Function
+
         End Class
 
         Private Class Report
@@ -125,6 +162,11 @@ Namespace Analysis.UserData
 
         Public Shared Function GetPortfolio(ByVal id As Integer) As IPortfolio
             Return DbItem.LoadOne(Of Portfolio)(id)
+        End Function
+
+        Public Shared Function GetPortfolioItem(ByVal id As Integer) As IPortfolioItem
+            If id = 0 Then Return New PortfolioItem()
+            Return DbItem.Load(Of PortfolioItem)("PortfolioItemId=?", id).FirstOrDefault()
         End Function
 
         Public Shared Function GetPorfolioReport() As IPortfolioReport

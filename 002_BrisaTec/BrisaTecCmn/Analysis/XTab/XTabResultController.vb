@@ -25,8 +25,8 @@ Namespace Analysis.XTab
         End Function
     End Class
 
-    ''' <summary>Writes the tables of results into an .xls of the session's temporary folder (through the xlsgen engine):
-    ''' caption, column responses, then per row response one line per calculation holding the computed numbers.</summary>
+    ''' <summary>Writes the tables of results into an .xls of the session's temporary folder (through the xlsgen engine), a sheet
+    ''' per table: caption, column responses, then per row response one line per calculation holding the computed numbers.</summary>
     Public Class XTabResultController
         Implements IXTabResultController
         Private ReadOnly _results As New List(Of IXTabResults)
@@ -79,18 +79,13 @@ Namespace Analysis.XTab
                 End While
                 Dim engine As New xlsgen.CoXlsEngineClass()
                 Dim book As xlsgen.IXlsWorkbook = engine.[New](path)
-                Dim sheet As xlsgen.IXlsWorksheet = Nothing, row As Integer = 1
                 For Each page As XTabResultPage In results.SelectMany(Function(r) r.Where(Function(p, i) pageIndex < 0 OrElse i = pageIndex)).OfType(Of XTabResultPage)()
-                    If sheet Is Nothing OrElse (options IsNot Nothing AndAlso options.IsOneTabPerSheet) Then
-                        sheet = book.AddWorksheet("Table " & (book.WorksheetCount + 1))
-                        row = 1
-                    End If
+                    Dim sheet As xlsgen.IXlsWorksheet = book.AddWorksheet("Table " & (book.WorksheetCount + 1))
                     For Each cell As Tuple(Of Integer, Integer, Object) In Cells(page)
-                        If TypeOf cell.Item3 Is Double Then sheet.Float(row + cell.Item1, cell.Item2 + 1) = cell.Item3 Else sheet.Label(row + cell.Item1, cell.Item2 + 1) = cell.Item3
+                        If TypeOf cell.Item3 Is Double Then sheet.Float(cell.Item1 + 1, cell.Item2 + 1) = cell.Item3 Else sheet.Label(cell.Item1 + 1, cell.Item2 + 1) = cell.Item3
                     Next
-                    row += 3 + page.RowCaptions.Count * page.Calculations.Count
                 Next
-                If sheet Is Nothing Then book.AddWorksheet("Table 1")
+                If book.WorksheetCount = 0 Then book.AddWorksheet("Table 1")
                 book.Close()
                 Return path
             Catch ex As Exception

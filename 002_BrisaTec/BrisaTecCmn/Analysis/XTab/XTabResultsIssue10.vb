@@ -1,28 +1,23 @@
 Namespace Analysis.XTab
-    ' The least of issue 10's result types (cross-tab results) and of the export options that XTabResultController reads,
-    ' written before that issue lands: its own definitions replace this file.
-
-    Public Interface IMergeOptionsExport
-        Property IsOneTabPerSheet As Boolean
-        Function ToXml() As String
-    End Interface
-
-    Public Interface IXTabResultPage
-        ReadOnly Property Output As String
-        Sub GenerateOutputs()
-    End Interface
-
-    Public Interface IXTabResults
-        Inherits SyvonixCommon.IBasicList(Of IXTabResultPage)
-        ReadOnly Property InputKey As String
-        Property Name As String
-    End Interface
+    ' The least of issue 10's cross-tab run (results of a run, a table page, IXTab) that the export and the portfolio
+    ' cache use, written before that issue lands: its own definitions replace this file.
 
     <Serializable> Public Class XTabResults
         Inherits SyvonixCommon.BasicList(Of IXTabResultPage)
         Implements IXTabResults
         Public ReadOnly Property InputKey As String = Guid.NewGuid().ToString("N") Implements IXTabResults.InputKey
+        Public ReadOnly Property OutputKey As String = Guid.NewGuid().ToString("N") Implements IXTabResults.OutputKey
         Public Property Name As String = "" Implements IXTabResults.Name
+        Private ReadOnly Property CountOf As Integer Implements IXTabResults.Count
+            Get
+                Return Count
+            End Get
+        End Property
+        Private ReadOnly Property ItemAt(ByVal index As Integer) As IXTabResultPage Implements IXTabResults.Item
+            Get
+                Return Me(index)
+            End Get
+        End Property
     End Class
 
     ''' <summary>One table: the responses of a row question (then Total) by those of a column question (then Total), per calculation.</summary>
@@ -33,25 +28,12 @@ Namespace Analysis.XTab
         Public Calculations As New List(Of String)
         ''' <summary>Values(calculation)(row, column), Total last.</summary>
         Public Values As New List(Of Double(,))
-        Public Property Output As String = "" Implements IXTabResultPage.Output
-        Public Sub GenerateOutputs() Implements IXTabResultPage.GenerateOutputs
-        End Sub
-    End Class
-
-End Namespace
-
-Namespace Analysis.XTab
-
-    Partial Public Class XTabFactory
-        ''' <summary>The cross-tab definition of the session (issue 10 builds it from the panels).</summary>
-        Public Shared Function GetDefinitionFromWebCache() As Object
-            Return SyvonixCommon.WebCache.GetValue("XTabDefinition")
+        Public ReadOnly Property Type As eXTabResultType Implements IXTabResultPage.Type
+        Public ReadOnly Property Context As IXTabResultContext Implements IXTabResultPage.Context
+        Public Function GenerateOutputs() As Boolean Implements IXTabResultPage.GenerateOutputs
+            Return True
         End Function
     End Class
-
-End Namespace
-
-Namespace Analysis.XTab
 
     Public Interface IXTab
         ReadOnly Property Results As IXTabResults
@@ -71,6 +53,11 @@ Namespace Analysis.XTab
 
         Public Shared Function GetXTab(ByVal definition As Object) As IXTab
             Return New XTab()
+        End Function
+
+        ''' <summary>The cross-tab definition of the session (issue 10 builds it from the panels).</summary>
+        Public Shared Function GetDefinitionFromWebCache() As Object
+            Return SyvonixCommon.WebCache.GetValue("XTabDefinition")
         End Function
     End Class
 
