@@ -190,6 +190,11 @@ Namespace SyvonixCommon
             If session Is Nothing Then _surveyId = surveyId Else session.SurveyId = surveyId
         End Sub
 
+        ''' <summary>The portfolio open in the session's context: no page opens one there, so 0 (none).</summary>
+        Public Shared Function GetPortfolioId() As Integer
+            Return 0
+        End Function
+
         ''' <summary>The current survey, Nothing when none is open.</summary>
         Public Shared Function GetSurvey() As SyvonixSurvey.ISurvey
             Dim session As UserSession = CurrentSession()

@@ -35,6 +35,10 @@ Namespace Analysis.XTab
         End Function
     End Class
 
+    Public Interface IMergeOptions
+        Property Export As IMergeOptionsExport
+    End Interface
+
     Public Interface IXTab
         ReadOnly Property Results As IXTabResults
         ReadOnly Property LastException As Exception
