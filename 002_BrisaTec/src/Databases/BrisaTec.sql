@@ -727,3 +727,17 @@ CREATE TABLE AV_Portfolio_Items(PortfolioItemId INTEGER PRIMARY KEY AUTOINCREMEN
 INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES
 ('mnuMyView',2057,'My view',1),('mnuProfiles',2057,'Profiles',1),('mnuResults',2057,'Results',1),('mnuSaveToPortfolio',2057,'Save in a folder',1),('mnuSearch',2057,'Search',1),('mnuVariables',2057,'Variables',1);
 ALTER TABLE AV_Portfolio_Items ADD COLUMN Definition TEXT;
+CREATE TABLE AV_XTabSettings(XTabSettingsId INTEGER PRIMARY KEY AUTOINCREMENT,Name TEXT,SurveyId INT DEFAULT 0,UserId INT DEFAULT 0,ApplyTo INT DEFAULT 0,MergeOptions TEXT,Calculations TEXT);
+INSERT INTO AV_XTabSettings(XTabSettingsId,Name,UserId,ApplyTo,MergeOptions,Calculations) VALUES(1,'Default',1,4,'','');
+ALTER TABLE AV_Portfolios ADD COLUMN Settings TEXT;
+ALTER TABLE AV_CalculatedQuestions ADD COLUMN Type INT DEFAULT 0;
+ALTER TABLE AV_CalculatedQuestions ADD COLUMN ApplyTo INT DEFAULT 0;
+ALTER TABLE AV_CalculatedQuestions ADD COLUMN LevelId INT DEFAULT 0;
+ALTER TABLE AV_Survey_SubPopulations ADD COLUMN Description TEXT;
+ALTER TABLE AV_Survey_SubPopulations ADD COLUMN Type INT DEFAULT 1;
+ALTER TABLE AV_Survey_SubPopulations ADD COLUMN GUIDefinition TEXT;
+UPDATE AV_Translation SET TranslationCaption='[q1] interviews in the sub-population' WHERE TranslationKey='MsgInterviewsInSubPopulation' AND LanguageId=2057;
+UPDATE AV_Translation SET TranslationCaption='[q1] interviews have a value' WHERE TranslationKey='MsgInterviewsInNumVar' AND LanguageId=2057;
+UPDATE AV_Translation SET TranslationCaption='[q2]: [q1] interviews' WHERE TranslationKey='MsgInterviewsInModVar' AND LanguageId=2057;
+UPDATE AV_Translation SET TranslationCaption='[q1] sub-populations imported, [q2] not imported' WHERE TranslationKey='MsgXSubPopulationImported' AND LanguageId=2057;
+INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('SettingsTotal',2057,'Totals',1),('SettingsSorting',2057,'Sorting',1),('SettingsBreaks',2057,'Breaks',1),('SettingsNumberFormat',2057,'Number format',1),('SettingsSize',2057,'Size',1),('SettingsHeaderFooter',2057,'Header and footer',1),('SettingsExport',2057,'Export',1),('SettingsChart',2057,'Chart',1),('frmProfile',2057,'Profile',1),('lblDecimals',2057,'Decimals',1),('lblSaveLevel',2057,'Save level',1),('mnuRun',2057,'Run',1);

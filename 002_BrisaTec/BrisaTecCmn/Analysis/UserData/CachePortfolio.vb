@@ -1,55 +1,26 @@
 Imports System.Runtime.Serialization.Formatters.Binary
-Imports SyvonixCommon
 Imports Analysis.XTab
+Imports SyvonixCommon
 
 Namespace Analysis.UserData
 
-    ''' <summary>The results of a portfolio item, valid until ExpirationDate (OLE date) while the item is unchanged (HashCode).</summary>
     Public Interface ICachePortfolioItem
         Property Id As Integer
         Property Name As String
         Property Results As IXTabResults
         Property ExpirationDate As Double
-        Property HashCode As String
         ReadOnly Property IsExpire As Boolean
+        Property HashCode As String
     End Interface
 
-    ''' <summary>The cached results of the portfolio items of a session, kept on disk in its temporary folder.</summary>
     Public Interface ICachePortfolio
-        Property IsRemovable As Boolean
-        Default Property Item(ByVal index As Integer) As ICachePortfolioItem
         Function IndexOf(ByVal portfolioItemId As Integer) As Integer
+        Default Property Item(ByVal index As Integer) As ICachePortfolioItem
         Sub Add(ByVal item As ICachePortfolioItem)
+        Property IsRemovable As Boolean
     End Interface
 
-    <Serializable> Public Class CachePortfolioItem
-        Implements ICachePortfolioItem
-        Private ReadOnly _portfolioId As Integer
-        Public Property Id As Integer Implements ICachePortfolioItem.Id
-        Public Property Name As String = "" Implements ICachePortfolioItem.Name
-        Public Property Results As IXTabResults Implements ICachePortfolioItem.Results
-        Public Property ExpirationDate As Double Implements ICachePortfolioItem.ExpirationDate
-        Public Property HashCode As String = "" Implements ICachePortfolioItem.HashCode
-
-        Public Sub New(ByVal portfolioId As Integer)
-            _portfolioId = portfolioId
-        End Sub
-
-        Public ReadOnly Property IsExpire As Boolean Implements ICachePortfolioItem.IsExpire
-            Get
-                Return Date.Now.ToOADate() > ExpirationDate OrElse HashCode <> GetHashCode(_portfolioId, Id)
-            End Get
-        End Property
-
-        ''' <summary>A digest of the saved item (name, loading options, definition): it changes when the item is saved again.</summary>
-        Public Overloads Shared Function GetHashCode(ByVal portfolioId As Integer, ByVal portfolioItemId As Integer) As String
-            Dim item As IPortfolioItem = PortfolioFactory.GetPortfolioItem(portfolioItemId)
-            If item Is Nothing Then Return ""
-            Dim key As String = portfolioId & "|" & item.Name & "|" & item.LoadingOptions.ToXml() & "|" & PortfolioFactory.ToText(item.Definition)
-            Return Convert.ToBase64String(Security.Cryptography.MD5.Create().ComputeHash(System.Text.Encoding.UTF8.GetBytes(key)))
-        End Function
-    End Class
-
+    ''' <summary>The results of a portfolio's items kept for the session (file Portfolio.cache of its temporary folder).</summary>
     <Serializable> Public Class CachePortfolio
         Implements ICachePortfolio
         Private ReadOnly _items As New List(Of ICachePortfolioItem)
@@ -60,6 +31,10 @@ Namespace Analysis.UserData
             Me.PortfolioId = portfolioId
         End Sub
 
+        Public Function IndexOf(ByVal portfolioItemId As Integer) As Integer Implements ICachePortfolio.IndexOf
+            Return _items.FindIndex(Function(i) i.Id = portfolioItemId)
+        End Function
+
         Default Public Property Item(ByVal index As Integer) As ICachePortfolioItem Implements ICachePortfolio.Item
             Get
                 Return _items(index)
@@ -69,10 +44,6 @@ Namespace Analysis.UserData
             End Set
         End Property
 
-        Public Function IndexOf(ByVal portfolioItemId As Integer) As Integer Implements ICachePortfolio.IndexOf
-            Return _items.FindIndex(Function(i) i.Id = portfolioItemId)
-        End Function
-
         Public Sub Add(ByVal item As ICachePortfolioItem) Implements ICachePortfolio.Add
             _items.Add(item)
         End Sub
@@ -81,22 +52,43 @@ Namespace Analysis.UserData
             Return AppContext.GetTempDirectory() & "Portfolio.cache"
         End Function
 
-        ''' <summary>The cache of the session, Nothing when there is none or it cannot be read.</summary>
+        ''' <summary>The cache of the session, Nothing when none was saved.</summary>
         Public Shared Function LoadFromDisk() As ICachePortfolio
-            Try
-                Using s As New FileStream(FilePath(), FileMode.Open)
-                    Return CType(New BinaryFormatter().Deserialize(s), ICachePortfolio)
-                End Using
-            Catch
-                Return Nothing
-            End Try
+            If Not File.Exists(FilePath()) Then Return Nothing
+            Using stream As New FileStream(FilePath(), FileMode.Open)
+                Return CType(New BinaryFormatter().Deserialize(stream), ICachePortfolio)
+            End Using
         End Function
 
         Public Shared Sub SaveToDisk(ByVal cache As ICachePortfolio)
-            Using s As New FileStream(FilePath(), FileMode.Create)
-                Call New BinaryFormatter().Serialize(s, cache)
+            Using stream As New FileStream(FilePath(), FileMode.Create)
+                Call New BinaryFormatter().Serialize(stream, cache)
             End Using
         End Sub
+    End Class
+
+    <Serializable> Public Class CachePortfolioItem
+        Implements ICachePortfolioItem
+        Public ReadOnly PortfolioId As Integer
+        Public Property Id As Integer Implements ICachePortfolioItem.Id
+        Public Property Name As String = "" Implements ICachePortfolioItem.Name
+        Public Property Results As IXTabResults Implements ICachePortfolioItem.Results
+        Public Property ExpirationDate As Double Implements ICachePortfolioItem.ExpirationDate
+        Public Property HashCode As String Implements ICachePortfolioItem.HashCode
+
+        Public Sub New(ByVal portfolioId As Integer)
+            Me.PortfolioId = portfolioId
+        End Sub
+
+        Public ReadOnly Property IsExpire As Boolean Implements ICachePortfolioItem.IsExpire
+            Get
+                Return Date.Now.ToOADate() > ExpirationDate
+            End Get
+        End Property
+
+        Public Overloads Shared Function GetHashCode(ByVal portfolioId As Integer, ByVal itemId As Integer) As String
+            Return portfolioId & ":" & itemId
+        End Function
     End Class
 
 End Namespace

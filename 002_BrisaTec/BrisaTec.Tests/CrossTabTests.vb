@@ -1,0 +1,162 @@
+Imports Analysis.XTab
+Imports SyvonixCommon
+Imports SyvonixScripting
+Imports SyvonixSurvey
+
+''' <summary>Cross-tabs and scripts on the sample survey (counts made by hand from stubs/SurveyData/Sample.qes).</summary>
+Public Class CrossTabTests
+
+    Shared Sub New()
+        Dim root As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While Not File.Exists(Path.Combine(root.FullName, "BrisaTec.sln"))
+            root = root.Parent
+        End While
+        File.Copy(Path.Combine(root.FullName, "stubs", "SurveyData", "Sample.qes"), TestDatabase.Folder & "Sample.qes", True)
+        AppSettings.GetInstance()(AppSettings.eKey.SurveyDirectory) = TestDatabase.Folder
+        AppContext.OpenSurvey(1)
+    End Sub
+
+    ''' <summary>Gender (or the given row) by region with the given calculations; the first page's values.</summary>
+    Private Shared Function Run(ByVal calculations As ICalculationCollection, Optional ByVal row As Object = Nothing) As XTabResultPage
+        Dim questions As IQuestionCollection = SurveyFactory.GetSurvey(1).Questions
+        WebCache.SetValue("TvwRow", New List(Of Object) From {If(row, questions.GetFromUniqueIdentifier("Q1"))})
+        WebCache.SetValue("TvwCol", New List(Of IQuestion) From {questions.GetFromUniqueIdentifier("Q2")})
+        WebCache.SetValue("Calculations", calculations)
+        Dim xtab As IXTab = XTabFactory.GetXTab(XTabFactory.GetDefinitionFromWebCache())
+        Assert.True(xtab.Execute())
+        Assert.Same(xtab.Results, XTabFactory.GetResults(xtab.Results.InputKey))
+        Return CType(xtab.Results(0), XTabResultPage)
+    End Function
+
+    <Fact>
+    Public Sub CrossTabCountsMatchTheDataFile()
+        Dim page As XTabResultPage = Run(CalculationFactory.GetDefaultCollection())
+        Assert.Equal({"Male", "Female", "Total"}, page.RowCaptions)
+        Assert.Equal({6.0, 4, 3, 13, 6, 9, 8, 23, 12, 13, 11, 36}, page.Values(0).Cast(Of Double)())
+        Assert.Equal(50.0, page.Values(1)(0, 0))
+        Assert.True(page.GenerateOutputs())
+        Assert.Contains("<td>50.0%</td>", page.Output)
+    End Sub
+
+    <Fact>
+    Public Sub SubPopulationAndTotalInChangeTheCounts()
+        Dim calculations As ICalculationCollection = CalculationFactory.GetDefaultCollection()
+        calculations(0)(eSubCalculationIndex.CALC).Properties.SubPopulationId = 1
+        calculations(1)(eSubCalculationIndex.CALC).CalculationCode = 9
+        calculations(1)(eSubCalculationIndex.TotalIn).Properties.SubPopulationId = 1
+        calculations.Update(New Calculation("Over 40", 1, eCalculationType.eQualitative) With {.Script = "age>40"})
+        Dim page As XTabResultPage = Run(calculations)
+        Assert.Equal(19.0, page.Values(2)(2, 3))
+        Assert.Equal({0.0, 0, 0, 0, 6, 9, 8, 23, 6, 9, 8, 23}, page.Values(0).Cast(Of Double)())
+        Assert.Equal(600 / 23, page.Values(1)(0, 0), 6)
+    End Sub
+
+    <Fact>
+    Public Sub SubPopulationsByGuiAndByScriptFilterTheCounts()
+        Dim gui As ISubPopulation = SubPopulationFactory.GetSubPopulation()
+        gui.SurveyId = 1
+        gui.Type = eSubPopulationType.GUI
+        gui.GUIDefinition(0).QuestionId = 3
+        gui.GUIDefinition(0).SetSelections("0", "1")
+        gui.GUIDefinition(1).QuestionId = 1
+        gui.GUIDefinition(1).SetSelections("1", "2")
+        Assert.Equal("(brands=1 AND gender=2)", gui.GUIDefinition.ToScript())
+        Assert.Equal("Gender = Female", gui.GUIDefinition(1).ToString())
+        Assert.True(gui.Save(eSubPopulationSaveMethod.ForceInsert))
+        Dim loaded As ISubPopulation = SubPopulationFactory.GetSubPopulation(gui.Id, False)
+        Assert.Equal(eSubPopulationType.GUI, loaded.Type)
+        Assert.Equal("2", loaded.GUIDefinition(1).GetEntryCodesSelection())
+        Assert.Equal("(brands=1 AND gender=2)", loaded.Script)
+        Dim script As ISubPopulation = SubPopulationFactory.GetSubPopulation()
+        script.SurveyId = 1
+        script.Script = "NOT region=1 AND age<=40"
+        Assert.True(script.Save(eSubPopulationSaveMethod.Save))
+        Dim calculations As ICalculationCollection = CalculationFactory.GetDefaultCollection()
+        calculations(0)(eSubCalculationIndex.CALC).Properties.SubPopulationId = gui.Id
+        calculations(1)(eSubCalculationIndex.CALC).CalculationCode = 1
+        calculations(1)(eSubCalculationIndex.CALC).Properties.SubPopulationId = script.Id
+        Dim page As XTabResultPage = Run(calculations)
+        Assert.Equal({0.0, 0, 0, 0, 4, 7, 6, 17, 4, 7, 6, 17}, page.Values(0).Cast(Of Double)())
+        Assert.Equal({0.0, 3, 1, 4, 0, 4, 5, 9, 0, 7, 6, 13}, page.Values(1).Cast(Of Double)())
+    End Sub
+
+    <Fact>
+    Public Sub CalculatedQuestionAndResponseAreCrossed()
+        Dim question As ICalculatedQuestion = CalculatedQuestionFactory.GetCalculatedQuestion()
+        question.Name = "Age band"
+        question.SurveyId = 1
+        question.Type = eCalculatedQuestionType.Multiple
+        question.Responses.Add(CalculatedQuestionFactory.GetResponse("Up to 40", "age<=40"))
+        question.Responses.Add(CalculatedQuestionFactory.GetResponse("Over 40", "age>40"))
+        Assert.True(question.Save())
+        Dim page As XTabResultPage = Run(CalculationFactory.GetDefaultCollection(), CalculatedQuestionFactory.GetCalculatedQuestion(question.Id, False))
+        Assert.Equal({"Up to 40", "Over 40", "Total"}, page.RowCaptions)
+        Assert.Equal({4.0, 7, 6, 17, 8, 6, 5, 19, 12, 13, 11, 36}, page.Values(0).Cast(Of Double)())
+        Dim definition As IXTabDefinition = XTabFactory.GetDefinitionFromWebCache()
+        definition.Columns(0).Responses.Add(New XTabResponse With {.Caption = "North or South", .Script = "region=1;2"})
+        Dim xtab As IXTab = XTabFactory.GetXTab(definition)
+        Assert.True(xtab.Execute())
+        Assert.Equal(14.0, CType(xtab.Results(0), XTabResultPage).Values(0)(1, 3))
+        XTabFactory.SaveDefinition(definition, TestDatabase.Folder & "xDef.bin")
+        Assert.True(New FileInfo(TestDatabase.Folder & "xDef.bin").Length > 0)
+    End Sub
+
+    <Fact>
+    Public Sub WeightingGivesEachResponseOfItsQuestionAnEqualShare()
+        Dim calculations As ICalculationCollection = CalculationFactory.GetDefaultCollection()
+        calculations(0)(eSubCalculationIndex.CALC).Properties.WeightingId = 1
+        Dim page As XTabResultPage = Run(calculations)
+        Assert.Equal(18.0, page.Values(0)(0, 3), 6)
+        Assert.Equal(18.0, page.Values(0)(1, 3), 6)
+        Assert.Equal(6 * 18 / 13.0, page.Values(0)(0, 0), 6)
+    End Sub
+
+    <Fact>
+    Public Sub CalculationsAndOptionsKeepTheirRules()
+        Dim calculations As ICalculationCollection = CalculationFactory.GetDefaultCollection()
+        Dim added As ICalculation = CalculationFactory.GetCalculation(eCalculationStructure.Cross)
+        calculations.Insert(calculations(1), added)
+        Assert.Same(added, calculations(1))
+        Dim copy As ICalculation = CalculationFactory.GetCalculation(eCalculationStructure.Flat)
+        calculations.Update(copy)
+        Assert.Equal(4, calculations.Count)
+        Assert.Same(added, calculations.GetFromUniqueIdentifier(added.UniqueIdentifier))
+        Dim options As New MergeOptions()
+        options.NumberFormattings.Count.EnableZeroReplacement = True
+        options.Headers.TopLeft = "Top"
+        Dim doc As New Xml.XmlDocument()
+        doc.LoadXml(options.ToXml())
+        Dim copied As IMergeOptions = MergeOptionsFactory.GetMergeOptions(doc.DocumentElement)
+        Assert.Equal("Top", copied.Headers.TopLeft)
+        Assert.Equal("-", copied.NumberFormattings.Count.Format(0))
+        Assert.Equal("(12.35%)", New NumberFormatOptions With {.Digits = 2, .ShowPercentageSign = True, .WrapTextWithParenthesis = True}.Format(12.345))
+        Assert.Equal("*", New NumberFormatOptions With {.EnableSmallReplacement = True, .ReplaceSmallThreshold = 5}.Format(3))
+    End Sub
+
+    <Fact>
+    Public Sub ScriptErrorTellsItsPosition()
+        Dim compiler As IScriptCompiler = ScriptCompilerFactory.GetDefaultSyvonixScriptCompiler(1)
+        Assert.True(compiler.Compile("age > 40 AND NOT (brands = 2;3)"))
+        Assert.Equal(5, compiler.Result)
+        Assert.False(compiler.Compile("gender=2 AND colour=1"))
+        Assert.Equal(13, compiler.LastException.Start)
+        Assert.Equal(6, compiler.LastException.Length)
+        Assert.False(compiler.Compile("(gender=2"))
+        Assert.Equal(9, compiler.LastException.Start)
+    End Sub
+
+    <Fact>
+    Public Sub SettingsSetIsSavedLoadedAndDeleted()
+        Dim settings As IXTabSettings = XTabSettingsFactory.GetSettings(0)
+        settings.Name = "Mine"
+        settings.MergeOptions.Totals.Row.Caption = "All"
+        settings.Calculations = CalculationFactory.GetStandardCollection()
+        Assert.True(settings.Save())
+        Dim loaded As IXTabSettings = XTabSettingsFactory.GetSettings(settings.Id)
+        Assert.Equal("All", loaded.MergeOptions.Totals.Row.Caption)
+        Assert.Equal(9, loaded.Calculations.Count)
+        Assert.True(loaded.Delete())
+        Assert.Null(XTabSettingsFactory.GetSettings(settings.Id))
+    End Sub
+
+End Class
