@@ -20,16 +20,17 @@ function chartPost(a,p,f){
 }
 // Picker dialogs: copy the named fields of el into the dialog, and back on OK.
 function dialog(url,el){window.dlgTarget=el;window.open(url,'dlg','width=420,height=360');}
-function dlgCopy(from,to){from.querySelectorAll('[name]').forEach(function(i){var o=to.querySelector('[name="'+i.name+'"]');if(!o||i.type=='radio'&&!i.checked)return;
+function dlgCopy(from,to,load){from.querySelectorAll('[name]').forEach(function(i){var o=to.querySelector('[name="'+i.name+'"]');if(!o||load&&o.type=='hidden'||i.type=='radio'&&!i.checked)return;
   var v=i.type=='color'&&o.type!='color'?i.value.substr(1).toUpperCase():o.type=='color'&&i.value[0]!='#'?'#'+i.value:i.value;
   if(o.type=='radio')to.querySelectorAll('[name="'+i.name+'"]').forEach(function(r){r.checked=r.value==v;});else o.value=v;});}
-function dlgLoad(){if(opener&&opener.dlgTarget)dlgCopy(opener.dlgTarget,document);}
-function dlgOk(){dlgCopy(document,opener.dlgTarget);close();}
+function dlgLoad(){if(opener&&opener.dlgTarget)dlgCopy(opener.dlgTarget,document,1);}
+function dlgOk(){var t=opener.dlgTarget;dlgCopy(document,t);t.dispatchEvent(new opener.Event('change',{bubbles:true}));close();}
 // data-font="name|size|style|colour|align" and data-line="type|colour|size" become the fields of a font or a line.
 function chartFields(){
   document.querySelectorAll('[data-font]').forEach(function(e){var v=e.dataset.font.split('|');
     ['n','sz','st','cr','al'].forEach(function(n,i){var h=e.appendChild(document.createElement('input'));h.type='hidden';h.name=n;h.value=v[i];});
-    var b=e.appendChild(document.createElement('button'));b.type='button';b.textContent=v[0]+' '+v[1];b.onclick=function(){dialog('FontSelection.aspx',e);};});
+    var b=e.appendChild(document.createElement('button'));b.type='button';b.textContent=v[0]+' '+v[1];b.onclick=function(){dialog('FontSelection.aspx',e);};
+    e.onchange=function(){b.textContent=e.querySelector('[name=n]').value+' '+e.querySelector('[name=sz]').value;};});
   document.querySelectorAll('[data-line]').forEach(function(e){var v=e.dataset.line.split('|');
     e.insertAdjacentHTML('beforeend','<select name="st"><option value="0">-</option><option value="1">&#9472;</option><option value="2">- -</option><option value="3">&middot;&middot;</option></select><input type="color" name="cr" value="#'+v[1]+'"><input type="number" name="sz" min="1" max="9" style="width:3em" value="'+v[2]+'">');
     e.querySelector('select').value=v[0];});
