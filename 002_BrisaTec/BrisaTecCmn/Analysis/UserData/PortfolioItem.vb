@@ -12,7 +12,7 @@ Namespace Analysis.UserData
         Friend Property ExportOptionsXml As String = ""
         Public Property ExportOptions As XTab.IMergeOptionsExport Implements IPortfolioSettings.ExportOptions
             Get
-                Return If(ExportOptionsXml = "", Nothing, XTab.MergeOptionsFactory.GetExportOptions(XTab.MergeOptionsFactory.ToElement(ExportOptionsXml)))
+                Return If(ExportOptionsXml = "", New XTab.MergeOptionsExport(), XTab.MergeOptionsFactory.GetExportOptions(XTab.MergeOptionsFactory.ToElement(ExportOptionsXml)))
             End Get
             Set(ByVal value As XTab.IMergeOptionsExport)
                 ExportOptionsXml = If(value Is Nothing, "", value.ToXml())
