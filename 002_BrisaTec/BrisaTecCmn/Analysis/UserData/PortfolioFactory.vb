@@ -7,10 +7,13 @@ Namespace Analysis.UserData
     Public Enum ePortfolioItemLoadingType
         [Static] = 0
         Dynamic = 1
+        ePortfolioItemLoadingOptionsStatic = 0
+        ePortfolioItemLoadingOptionsDynamic = 1
     End Enum
 
     ''' <summary>How the items of a portfolio are loaded, by key ("XTabSettings"); XML &lt;o key="n"/&gt;.</summary>
     Public Interface IPortfolioItemLoadingOptions
+        Inherits IEnumerable(Of KeyValuePair(Of String, ePortfolioItemLoadingType))
         Default Property Item(ByVal key As String) As ePortfolioItemLoadingType
         Function ToXml() As String
         Sub Update(ByVal key As String, ByVal value As ePortfolioItemLoadingType)
@@ -56,17 +59,21 @@ Namespace Analysis.UserData
         Protected Overrides Function Values() As Dictionary(Of String, Object)
             Dim v As Dictionary(Of String, Object) = MyBase.Values()
             v("ExportOptions") = _settings.ExportOptionsXml
+            If _id = 0 AndAlso UserId = 0 Then v("UserId") = AppContext.GetUserId()
+            v("ApplyTo") = ApplyTo
             Return v
         End Function
 
         Friend Overrides Sub Fill(ByVal row As DataRow)
             MyBase.Fill(row)
             _settings.ExportOptionsXml = row("ExportOptions") & ""
+            ApplyTo = Int(row("ApplyTo"))
         End Sub
 
         '''<summary>The items of the folder, in their order.</summary>
         Public ReadOnly Property Items As IBasicList(Of IPortfolioItem) Implements IPortfolio.Items
             Get
+                If _items IsNot Nothing Then Return _items
                 Return New BasicList(Of IPortfolioItem)(DbItem.Load(Of PortfolioItem)("isDeleted=0 AND PortfolioId=?", Id).OrderBy(Function(i) i.ItemOrder))
             End Get
         End Property
@@ -85,7 +92,19 @@ Namespace Analysis.UserData
 
         Private Class LoadingOptions
             Implements IPortfolioItemLoadingOptions
-            Public ReadOnly Values As New Dictionary(Of String, ePortfolioItemLoadingType)
+            Public ReadOnly Values As New Dictionary(Of String, ePortfolioItemLoadingType) From {{"XTabSettings", ePortfolioItemLoadingType.Dynamic}}
+
+            Public Sub Update(ByVal key As String, ByVal value As ePortfolioItemLoadingType) Implements IPortfolioItemLoadingOptions.Update
+                Values(key) = value
+            End Sub
+
+            Public Function GetEnumerator() As IEnumerator(Of KeyValuePair(Of String, ePortfolioItemLoadingType)) Implements IEnumerable(Of KeyValuePair(Of String, ePortfolioItemLoadingType)).GetEnumerator
+                Return Values.GetEnumerator()
+            End Function
+
+            Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+                Return Values.GetEnumerator()
+            End Function
 
             Default Public Property Item(ByVal key As String) As ePortfolioItemLoadingType Implements IPortfolioItemLoadingOptions.Item
                 Get
@@ -107,9 +126,6 @@ Namespace Analysis.UserData
                 Return node.OuterXml
             End Function
 
-            Public Sub Update(ByVal key As String, ByVal value As ePortfolioItemLoadingType) Implements IPortfolioItemLoadingOptions.Update
-                Values(key) = value
-            End Sub
         End Class
 
         Private Class Report
@@ -149,6 +165,7 @@ Namespace Analysis.UserData
         End Function
 
         Public Shared Function GetPortfolioItem(ByVal id As Integer) As IPortfolioItem
+            If id = 0 Then Return New PortfolioItem()
             Return DbItem.Load(Of PortfolioItem)("PortfolioItemId=?", id).FirstOrDefault()
         End Function
 

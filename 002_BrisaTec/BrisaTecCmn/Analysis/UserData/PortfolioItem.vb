@@ -12,7 +12,7 @@ Namespace Analysis.UserData
         Friend Property ExportOptionsXml As String = ""
         Public Property ExportOptions As XTab.IMergeOptionsExport Implements IPortfolioSettings.ExportOptions
             Get
-                Return If(ExportOptionsXml = "", Nothing, XTab.MergeOptionsFactory.GetExportOptions(XTab.MergeOptionsFactory.ToElement(ExportOptionsXml)))
+                Return If(ExportOptionsXml = "", New XTab.MergeOptionsExport(), XTab.MergeOptionsFactory.GetExportOptions(XTab.MergeOptionsFactory.ToElement(ExportOptionsXml)))
             End Get
             Set(ByVal value As XTab.IMergeOptionsExport)
                 ExportOptionsXml = If(value Is Nothing, "", value.ToXml())
@@ -23,9 +23,11 @@ Namespace Analysis.UserData
     ''' <summary>An item of a portfolio folder (AV_Portfolio_Items): a saved analysis, its place and loading options.</summary>
     Public Interface IPortfolioItem
         Inherits ISurveyObject, IExceptionnable
-        ReadOnly Property PortfolioId As Integer
-        ReadOnly Property LoadingOptions As IPortfolioItemLoadingOptions
+        Property PortfolioId As Integer
+        Property LoadingOptions As IPortfolioItemLoadingOptions
+        Property Definition As Object
         Sub ChangeOrder(ByVal order As Integer)
+        Overloads Function Save(ByVal context As XTab.IXTabDefinitionContext) As Boolean
     End Interface
 
     Friend Class PortfolioItem
@@ -40,7 +42,7 @@ Namespace Analysis.UserData
         Protected Overrides ReadOnly Property Key As String = "PortfolioItemId"
 
         Protected Overrides Function Values() As Dictionary(Of String, Object)
-            Return New Dictionary(Of String, Object) From {{"Name", Name}, {"PortfolioId", _portfolioId}, {"ItemOrder", ItemOrder}, {"LoadingOptions", _options.ToXml()}}
+            Return New Dictionary(Of String, Object) From {{"Name", Name}, {"PortfolioId", _portfolioId}, {"ItemOrder", ItemOrder}, {"LoadingOptions", _options.ToXml()}, {"Definition", PortfolioFactory.ToText(Definition)}}
         End Function
 
         Friend Overrides Sub Fill(ByVal row As DataRow)
@@ -49,18 +51,34 @@ Namespace Analysis.UserData
             _portfolioId = Int(row("PortfolioId"))
             ItemOrder = Int(row("ItemOrder"))
             _options = PortfolioFactory.GetPortfolioItemLoadingOptions(row("LoadingOptions") & "")
+            If row("Definition") & "" <> "" Then Definition = New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Deserialize(New MemoryStream(Convert.FromBase64String(row("Definition"))))
         End Sub
 
-        Public ReadOnly Property PortfolioId As Integer Implements IPortfolioItem.PortfolioId
+        ''' <summary>The saved cross-tab definition (kept serialised in the column Definition).</summary>
+        Public Property Definition As Object Implements IPortfolioItem.Definition
+
+        ''' <summary>Saves the item in the survey of the context.</summary>
+        Public Overloads Function Save(ByVal context As XTab.IXTabDefinitionContext) As Boolean Implements IPortfolioItem.Save
+            SurveyId = context.SurveyId
+            Return Save()
+        End Function
+
+        Public Property PortfolioId As Integer Implements IPortfolioItem.PortfolioId
             Get
                 Return _portfolioId
             End Get
+            Set(ByVal value As Integer)
+                _portfolioId = value
+            End Set
         End Property
 
-        Public ReadOnly Property LoadingOptions As IPortfolioItemLoadingOptions Implements IPortfolioItem.LoadingOptions
+        Public Property LoadingOptions As IPortfolioItemLoadingOptions Implements IPortfolioItem.LoadingOptions
             Get
                 Return _options
             End Get
+            Set(ByVal value As IPortfolioItemLoadingOptions)
+                _options = value
+            End Set
         End Property
 
         Public Sub ChangeOrder(ByVal order As Integer) Implements IPortfolioItem.ChangeOrder
