@@ -1,4 +1,3 @@
-Imports SyvonixExchange
 
 ''' <summary>
 ''' Dialog of one e-mail template (EmailsManagement's New and Properties): name, description, and subject and body
@@ -9,17 +8,17 @@ Public Class EmailProperties
 
     Protected m_MyTranslation As SyvonixCommon.Translation = SyvonixCommon.AppContext.GetTranslation
     Protected AppHelper As SyvonixCommon.WebAppHelper = SyvonixCommon.WebAppHelper.GetInstance()
-    Protected m_MyTemplate As IMailTemplate
-    Protected m_MyText As IMailTemplateTranslation
+    Protected m_MyTemplate As SyvonixExchange.IMailTemplate
+    Protected m_MyText As SyvonixExchange.IMailTemplateTranslation
     Protected m_nLanguageId As Integer
     Protected m_strLanguageOption As String = String.Empty
     Protected m_nActionId As Integer = 0
     Protected m_nErrorId As Integer = 0
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        m_MyTemplate = If(Request.Params("EmailId") <> "", MailFactory.GetMailTemplate(CInt(Request.Params("EmailId"))), MailFactory.GetMailTemplate())
+        m_MyTemplate = If(Request.Params("EmailId") <> "", SyvonixExchange.MailFactory.GetMailTemplate(CInt(Request.Params("EmailId"))), SyvonixExchange.MailFactory.GetMailTemplate())
         m_nLanguageId = If(Request.Params("LanguageId") <> "", CInt(Request.Params("LanguageId")), m_MyTranslation.LanguageId)
-        m_MyText = If(m_MyTemplate.Translations.GetFromUniqueIdentifier(CStr(m_nLanguageId)), MailFactory.GetMailTemplateTranslation(m_nLanguageId))
+        m_MyText = If(m_MyTemplate.Translations.GetFromUniqueIdentifier(CStr(m_nLanguageId)), SyvonixExchange.MailFactory.GetMailTemplateTranslation(m_nLanguageId))
 
         If Request.Params("Action") = "1" Then
             m_nActionId = 1

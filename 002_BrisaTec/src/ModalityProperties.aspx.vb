@@ -1,4 +1,3 @@
-Imports SyvonixCommon
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
 

@@ -1,5 +1,3 @@
-Imports System.Globalization
-
 ''' <summary>Helpers shared by the site's pages.</summary>
 Public Module mdUsefull
 
@@ -24,8 +22,8 @@ Public Module mdUsefull
     Public Function TransformDateToString(ByVal value As Object, ByVal format As String) As String
         Dim text As String = (value & "").Trim()
         Dim oaDate As Double, result As Date
-        If Double.TryParse(text, NumberStyles.Float, CultureInfo.InvariantCulture, oaDate) Then Return Date.FromOADate(oaDate).ToString(format)
-        If Date.TryParseExact(text, New String() {"dd/MM/yyyy HH:mm:ss", "dd/MM/yyyy"}, CultureInfo.InvariantCulture, DateTimeStyles.None, result) Then Return result.ToString(format)
+        If Double.TryParse(text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, oaDate) Then Return Date.FromOADate(oaDate).ToString(format)
+        If Date.TryParseExact(text, New String() {"dd/MM/yyyy HH:mm:ss", "dd/MM/yyyy"}, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, result) Then Return result.ToString(format)
         Return ""
     End Function
 
@@ -97,7 +95,7 @@ Public Module mdUsefull
     End Function
 
     Public Function ToDate(ByVal text As String) As Date
-        Return Date.ParseExact(text.Trim(), "dd/MM/yyyy", CultureInfo.InvariantCulture)
+        Return Date.ParseExact(text.Trim(), "dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
     End Function
 
     ''' <summary>True when password is the signed-in user's.</summary>
