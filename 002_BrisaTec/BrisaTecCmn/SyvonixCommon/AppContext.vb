@@ -111,11 +111,11 @@ Namespace SyvonixCommon
         ''' <summary>The session with that id, or with that connection key; Nothing when none.</summary>
         Public Shared Function FindSession(ByVal key As String, Optional ByVal byConnectionKey As Boolean = False) As UserSession
             SyncLock _sessions
-                For Each session As UserSession In _sessions.Values
-                    If key = If(byConnectionKey, session.ConnectionKey, session.Id) Then Return session
-                Next
+                If byConnectionKey Then Return _sessions.Values.FirstOrDefault(Function(s) s.ConnectionKey = key)
+                Dim session As UserSession = Nothing
+                _sessions.TryGetValue(If(key, ""), session)
+                Return session
             End SyncLock
-            Return Nothing
         End Function
 
         ''' <summary>The open sessions.</summary>
