@@ -116,7 +116,7 @@ Namespace SyvonixCommon
                 Return GetValue(key.ToString())
             End Get
             Set(ByVal value As String)
-                _values(key.ToString()) = value
+                SetValue(key.ToString(), value)
             End Set
         End Property
 
@@ -125,7 +125,7 @@ Namespace SyvonixCommon
                 Return GetValue(key.ToString())
             End Get
             Set(ByVal value As String)
-                _values(key.ToString()) = value
+                SetValue(key.ToString(), value)
             End Set
         End Property
 
@@ -153,6 +153,11 @@ Namespace SyvonixCommon
             If _values.TryGetValue(name, value) Then Return value
             Return ""
         End Function
+
+        ''' <summary>Sets a value that no eKey names (e.g. the port of a remote service); Save stores it.</summary>
+        Public Sub SetValue(ByVal name As String, ByVal value As String)
+            _values(name) = value
+        End Sub
 
         ''' <summary>The path of the settings file, "" when there is none.</summary>
         Public Shared Function GetSyvonixConfigPath() As String
