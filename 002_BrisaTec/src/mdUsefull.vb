@@ -6,7 +6,7 @@ Public Module mdUsefull
     End Function
 
     Public Function HtmlEncode(ByVal text As String) As String
-        Return HttpUtility.HtmlEncode(text & "")
+        Return SyvonixCommon.Converter.HTMLEncode(text)
     End Function
 
     ''' <summary>True for True, a non-zero number, "true" and "-1"; False for anything else.</summary>
