@@ -8,37 +8,56 @@ Public Class AdministrationTests
     Private Shared ReadOnly Folder As String = TestDatabase.Folder
 
     <Fact>
-    Public Sub CompanyGroupAndUserAreAddedRenamedMovedAndDeleted()
+    Public Sub NewUserGroupAndCompanyStopAtTheLicenceWhileEditsPass()
         Dim company As New Company(0) With {.Name = "Acme"}
-        Assert.True(company.Save())
-        Dim group As New Group() With {.Name = "Sales", .CompanyId = company.Id}
-        Assert.True(group.Save())
-        Dim user As New User() With {.Name = "Bob", .Login = "bob", .GroupId = group.Id, .RightId = 2, .Password = PasswordPolicy.Generate()}
-        Assert.True(user.Save())
-        Dim loaded As New User(user.Id)
+        Dim group As New Group() With {.Name = "Sales", .CompanyId = 2}
+        Dim user As New User() With {.Name = "Bob", .Login = "bob", .GroupId = 2, .RightId = 2, .Password = PasswordPolicy.Generate()}
+        Dim count As Integer = New UserCollection().Count
+        For Each saved As Boolean In {company.Save(), group.Save(), user.Save()}
+            Assert.False(saved)
+        Next
+        For Each refused As Exception In {company.LastException, group.LastException, user.LastException}
+            Assert.Equal("Cannot adduser licence reached", refused.Message)
+        Next
+        Assert.Equal(0, user.Id)
+        Assert.Equal(count, New UserCollection().Count)
+        Assert.Equal(0, User.FindByLogin("bob"))
+        Assert.DoesNotContain(New GroupCollection(), Function(g) g.Name = "Sales")
+        Dim manager As New User(3) With {.Email = "boss@localhost"}
+        Assert.True(manager.Save())
+        Assert.Equal("boss@localhost", New User(3).Email)
+    End Sub
+
+    <Fact>
+    Public Sub CompanyGroupAndUserAreRenamedMovedAndDeleted()
+        Dim q As Query = QueryFactory.GetQuery()
+        Assert.True(q.Execute("INSERT INTO AV_Companies(CompanyId,CompanyName) VALUES(50,'Acme')"))
+        Assert.True(q.Execute("INSERT INTO AV_Groups(GroupId,GroupName,CompanyId) VALUES(50,'Sales',50)"))
+        Assert.True(q.Execute("INSERT INTO AV_Users(UserId,UserName,UserLogin,RightId,GroupId) VALUES(50,'Bob','bob',2,50)"))
+        Dim company As New Company(50), group As New Group(50), loaded As New User(50)
         Assert.Equal(company.Id, loaded.CompanyId)
         loaded.Name = "Robert"
         loaded.GroupId = 3
         Assert.True(loaded.Save())
-        Assert.Equal("Robert", New UserCollection().GetObjectById(user.Id).Name)
-        Assert.Equal(2, New User(user.Id).CompanyId)
+        Assert.Equal("Robert", New UserCollection().GetObjectById(50).Name)
+        Assert.Equal(2, New User(50).CompanyId)
         loaded.GroupId = group.Id
         Assert.True(loaded.Save())
         group.Name = "Sales team"
         Assert.True(group.Save())
         Assert.True(company.Delete())
-        Assert.Null(New UserCollection().GetObjectById(user.Id))
-        Assert.True(New User(user.Id).IsDeleted)
+        Assert.Null(New UserCollection().GetObjectById(50))
+        Assert.True(New User(50).IsDeleted)
         Assert.Null(New GroupCollection().GetObjectById(group.Id))
         Assert.Null(New CompanyCollection().GetObjectById(company.Id))
     End Sub
 
     <Fact>
     Public Sub EmptyNameIsRefused()
-        Dim user As New User() With {.Name = " ", .Login = "nameless"}
+        Dim user As New User(3) With {.Name = " "}
         Assert.False(user.Save())
         Assert.Equal("The name cannot be empty.", user.LastException.Message)
-        Assert.Equal(0, user.Id)
+        Assert.Equal("Manager", New User(3).Name)
     End Sub
 
     <Fact>

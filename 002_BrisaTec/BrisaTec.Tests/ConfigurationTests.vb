@@ -18,6 +18,11 @@ Public Class ConfigurationTests
         Assert.False(licence.Save())
         Assert.Equal(0, licence.MaxUsers)
         Assert.False(BrisaTec.mdUsefull.GetBoolean(licence(eLicenceInfo.DundasActivation)))
+        Dim request As String = licence.GenerateLicenceKey()
+        Assert.Contains("<MachineName>" & MachineInfo.GetName() & "</MachineName><ServerCount>" & ServerFactory.GetServerCount() & "</ServerCount>", File.ReadAllText(request))
+        LicenseFactory.UpdateLicense(request)
+        Assert.Equal(eLicenceState.eNotValid, licence.GetState())
+        Assert.Equal(0, licence.MaxSurveys)
     End Sub
 
     <Fact>

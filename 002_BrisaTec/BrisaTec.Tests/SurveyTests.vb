@@ -34,18 +34,23 @@ Public Class SurveyTests
     End Sub
 
     <Fact>
-    Public Sub AddedSurveyIsListedThenGoesToTheBin()
+    Public Sub NewSurveyStopsAtTheLicence()
+        Dim count As Integer = SurveyFactory.GetSurveyCount()
         Dim survey As ISurvey = SurveyFactory.GetSurvey()
         survey.Name = "Copy"
         Assert.True(survey.AddDataSource(Folder & "Sample.qes", eDataSourceType.eQes))
-        Assert.True(survey.Save())
-        Assert.Contains(SurveyFactory.GetCollection(), Function(s) s.Id = survey.Id)
-        Assert.True(survey.Delete())
-        Assert.DoesNotContain(SurveyFactory.GetCollection(), Function(s) s.Id = survey.Id)
-        Dim missing As ISurvey = SurveyFactory.GetSurvey()
-        Assert.True(missing.AddDataSource(Folder & "None.qes", eDataSourceType.eQes))
-        Assert.False(missing.Save())
-        Assert.IsType(Of FileNotFoundException)(missing.LastException)
+        Assert.False(survey.Save())
+        Assert.Equal("Cannot addsurvey licence reached", survey.LastException.Message)
+        Assert.Equal(0, survey.Id)
+        Assert.Equal(count, SurveyFactory.GetSurveyCount())
+    End Sub
+
+    <Fact>
+    Public Sub ListedSurveyGoesToTheBin()
+        Assert.True(SyvonixDAL.QueryFactory.GetQuery().Execute("INSERT INTO AV_Surveys(SurveyId,Name,ServerId,DataSource,DataSourceType) VALUES(50,'Copy',1,'Sample.qes',0)"))
+        Assert.Contains(SurveyFactory.GetCollection(), Function(s) s.Id = 50)
+        Assert.True(SurveyFactory.GetSurvey(50).Delete())
+        Assert.DoesNotContain(SurveyFactory.GetCollection(), Function(s) s.Id = 50)
     End Sub
 
     <Fact>
@@ -128,11 +133,8 @@ Public Class SurveyTests
     End Sub
 
     <Fact>
-    Public Sub SubPopulationCopiesIntoAnotherSurvey()
-        Dim target As ISurvey = SurveyFactory.GetSurvey()
-        target.Name = "Target"
-        target.AddDataSource("Sample.qes", eDataSourceType.eQes)
-        Assert.True(target.Save())
+    Public Sub SubPopulationCopiesIntoTheTargetSurvey()
+        Dim target As ISurvey = SurveyFactory.GetSurvey(1)
         Dim report As Analysis.UserData.IPortfolioReport = Analysis.UserData.PortfolioFactory.GetPorfolioReport()
         Dim copy As ISubPopulation = SubPopulationFactory.GetSubPopulation(1, False).CopyTo(SyvonixScripting.SyvonixScriptAdaptorFactory.GetAdaptor(SurveyFactory.GetSurvey(1), target), report)
         Assert.True(copy.Id > 1)

@@ -15,9 +15,17 @@ Namespace SyvonixCommon
                 Return eLicenceState.eNotValid
             End Function
 
-            ''' <summary>No key is made: there is no key file to link to.</summary>
+            ''' <summary>Writes this server's licence request (its machine name and the count of servers) for the licence's
+            ''' maker and gives its path. It is no key: nothing here accepts it.</summary>
             Public Function GenerateLicenceKey() As String Implements ILicense.GenerateLicenceKey
-                Return ""
+                Dim path As String = AppContext.GetTempDirectory() & "LicenceRequest.xml"
+                Using w As Xml.XmlWriter = Xml.XmlWriter.Create(path)
+                    w.WriteStartElement("LicenceRequest")
+                    w.WriteElementString("MachineName", MachineInfo.GetName())
+                    w.WriteElementString("ServerCount", CStr(SyvonixExchange.ServerFactory.GetServerCount()))
+                    w.WriteEndElement()
+                End Using
+                Return path
             End Function
 
             Public ReadOnly Property CompanyName As String Implements ILicense.CompanyName

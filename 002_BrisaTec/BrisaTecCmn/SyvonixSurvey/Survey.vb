@@ -160,6 +160,7 @@ Namespace SyvonixSurvey
             Const COLUMNS As String = "Name,Description,ServerId,DataSource,DataSourceType,DefaultLanguageId,CaptionInTree,CaptionInProfile,IsShowDK,IsShowNA,SelectDKByDefault,SelectNAByDefault,ShowCompletedOnly,UseInvertData,CCAServerId,CCASurveyId,DataStorageType"
             Try
                 If _id = 0 Then
+                    If LicenseFactory.GetLicense().MaxSurveys <= SurveyFactory.GetSurveyCount() Then Throw New InvalidOperationException(AppContext.GetTranslation()("err-99011"))
                     If Not IO.File.Exists(FullPath(_dataSource.Path)) Then Throw New IO.FileNotFoundException("Survey data file not found: " & _dataSource.Path)
                     Run("INSERT INTO AV_Surveys (" & COLUMNS & ") VALUES (" & String.Join(",", values.Select(Function(v) "?")) & ")", values)
                     _id = Int(Rows("SELECT MAX(SurveyId) FROM AV_Surveys")(0)(0))

@@ -44,6 +44,7 @@ Namespace SyvonixUsers
         End Sub
 
         Public Function Save() As Boolean Implements IDbObject.Save
+            If Id = 0 AndAlso EntityStore.UserLicenceRefuses(_LastException) Then Return False
             If Id = 0 Then _CreatedBy = AppContext.GetUserId()
             Dim newId As Integer = EntityStore.SaveRow("AV_Companies", "CompanyId", Id, "CompanyName,CreatedBy", _LastException, Name, CreatedBy)
             If newId <> 0 Then _Id = newId

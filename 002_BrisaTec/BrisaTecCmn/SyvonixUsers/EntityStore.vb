@@ -24,6 +24,14 @@ Namespace SyvonixUsers
             Return If(id <> 0, id, Scalar("SELECT MAX(" & key & ") FROM " & table))
         End Function
 
+        ''' <summary>True, with the reason in ex, when the licence allows no more users: AdminSelUsers' rule for adding
+        ''' users, companies and groups.</summary>
+        Function UserLicenceRefuses(ByRef ex As Exception) As Boolean
+            If SyvonixCommon.LicenseFactory.GetLicense().MaxUsers > New UserCollection().Count Then Return False
+            ex = New InvalidOperationException(SyvonixCommon.AppContext.GetTranslation()("err-99010"))
+            Return True
+        End Function
+
         ''' <summary>Marks the rows of table that match where (with values) as deleted now.</summary>
         Function DeleteRows(ByVal table As String, ByVal where As String, ByRef ex As Exception, ByVal ParamArray values() As Object) As Boolean
             Dim q As Query = QueryFactory.GetQuery()

@@ -54,6 +54,7 @@ Namespace SyvonixUsers
         End Sub
 
         Public Function Save() As Boolean Implements IDbObject.Save
+            If Id = 0 AndAlso EntityStore.UserLicenceRefuses(_LastException) Then Return False
             Dim newId As Integer = EntityStore.SaveRow("AV_Groups", "GroupId", Id, "GroupName,CompanyId,LicenceExpiration,LicenceEmail,LicenceSendAlertTo,DisableConcurrentUsers,DefaultTabStyle,DefaultPlugIn,DefaultSurvey",
                 _LastException, Name, CompanyId, LicenceExpiration, LicenceEmail, LicenceSendAlertTo, DisableConcurrentUsers, DefaultTabStyle, DefaultPlugIn, DefaultSurvey)
             If newId <> 0 Then _Id = newId

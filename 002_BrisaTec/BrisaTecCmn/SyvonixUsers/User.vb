@@ -89,6 +89,7 @@ Namespace SyvonixUsers
         End Function
 
         Public Function Save() As Boolean Implements IDbObject.Save
+            If Id = 0 AndAlso EntityStore.UserLicenceRefuses(_LastException) Then Return False
             Dim columns As String = "UserName,UserLogin,Email,SAMAccountName,LanguageId,RightId,GroupId,IsVirtual,isDisabled,LastSubPopulationMode,ProfileDefinitionViewMode,DefaultSurveyId,UIPreferences,SurveyDirectory,LastKeywordSeparator,IsBreakLine"
             Dim values As New List(Of Object) From {Name, Login, Email, SAMAccountName, LanguageId, RightId, GroupId, Query.FormatBoolean(IsVirtual), Query.FormatBoolean(IsDisabled),
                 LastSubPopulationMode, CInt(ProfileDefinitionViewMode), DefaultSurveyId, UIPreferences, SurveyDirectory, LastKeywordSeparator, Query.FormatBoolean(IsBreakLine)}

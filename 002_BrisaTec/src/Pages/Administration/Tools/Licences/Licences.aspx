@@ -15,7 +15,7 @@ function checkFile(f){var n=f.licence.value.toLowerCase();return n.endsWith('<%=
 <tr><td><%= m_MyTranslation["lblSurveys"] %></td><td><%= m_strCurrentSurveyCount %> / <%= m_strAvailableSurveyCount %></td></tr>
 <tr><td>Servers</td><td><%= m_strCurrentServerCount %> / <%= m_strAvailableServerCount %></td></tr>
 <tr><td>Dundas</td><td><%= m_strIsDundas %></td></tr>
-<tr><td colspan="2"><a href="<%= m_strKeyFileName %>">Licence key file</a></td></tr></table></fieldset>
+<tr><td colspan="2"><a href="<%= m_strKeyFileName %>" download>Licence key file</a></td></tr></table></fieldset>
 <form id="tab1" method="post" enctype="multipart/form-data" action="Licences.aspx" onsubmit="return checkFile(this)"><fieldset><legend><%= m_MyTranslation["tabLicenceUpgrade"] %></legend>
 <%= AppHelper.GetCsrfInput() %><input type="hidden" name="nAction" value="1"><input type="file" name="licence"> <input type="submit" value="OK"></fieldset></form>
 <form id="tab2" method="post" action="Licences.aspx"><fieldset><legend><%= m_MyTranslation["tabAlertLicence"] %></legend>
