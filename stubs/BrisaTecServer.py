@@ -25,6 +25,7 @@ def start_avt():
     global avt
     if not answers(cfg.get('Port_AvTasksManager')) and cfg.get('AVTasksManagerCommand'):
         avt = subprocess.Popen(shlex.split(cfg['AVTasksManagerCommand']), start_new_session=True, stdout=subprocess.DEVNULL, stderr=subprocess.DEVNULL)
+        avt.port = cfg.get('Port_AvTasksManager')
         for _ in range(30):
             if answers(cfg.get('Port_AvTasksManager')): break
             time.sleep(0.5)
@@ -34,6 +35,9 @@ def stop_avt():
     if avt and avt.poll() is None:
         os.killpg(avt.pid, signal.SIGTERM)
         avt.wait()
+        for _ in range(60):  # the program ends after the group's leader (xvfb-run): wait until its port is free
+            if not answers(avt.port): break
+            time.sleep(0.25)
     avt = None
 
 def forward(line):
@@ -48,7 +52,7 @@ def handle(cmd, *params):
     elif cmd == 'StopAVS': avs = False
     elif cmd == 'StartAVTasks': start_avt()
     elif cmd == 'StopAVTasks': stop_avt()
-    elif cmd == 'RestartAVTasks': stop_avt(); start_avt()
+    elif cmd == 'RestartAVTasks': stop_avt(); load(); start_avt()
     elif cmd == 'ReloadSettings': load(); forward(cmd)
     elif cmd == 'DwndManifest':
         folder = os.path.join(cfg.get('UploadDirectory', ''), 'ServerResources')

@@ -27,10 +27,7 @@ Public Class SurveyTests
         Assert.Equal(5, survey.Questions.Count())
         Assert.Equal("Female", survey.Questions.GetFromUniqueIdentifier("Q1").Responses.GetFromUniqueIdentifier("Q1R2").Caption)
         Assert.Equal(18, WaveFactory.GetCollection(1)(0).InterviewCount)
-        Dim missing As ISurvey = SurveyFactory.GetSurvey(0)
-        Assert.False(missing.Reload())
-        Assert.Equal("Survey 0 not found", missing.LastException.Message)
-        Assert.False(missing.AddDataSource("Sample.qes", eDataSourceType.Path))
+        Assert.Null(SurveyFactory.GetSurvey(0)) ' so that the callers' own not-found branches run
     End Sub
 
     <Fact>

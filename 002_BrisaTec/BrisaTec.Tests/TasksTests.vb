@@ -30,15 +30,52 @@ Public Class TasksTests
         Assert.Equal(Now, NextOf(eTaskFrequence.EveryHour, Nothing))
     End Sub
 
-    Private Shared Function NewTask(ByVal name As String, ByVal type As eTaskType, ByVal parameters As String, Optional ByVal failTaskId As Integer = 0) As ITask
+    ''' <summary>A saved task; program is the command line of a launch task, which only the database holds.</summary>
+    Private Shared Function NewTask(ByVal name As String, ByVal type As eTaskType, ByVal parameters As String, Optional ByVal failTaskId As Integer = 0, Optional ByVal program As String = "") As ITask
         Dim t As ITask = TasksFactory.GetTask(0)
         t.Name = name
         t.Type = type
         t.Parameters = parameters
         t.FailTaskId = failTaskId
         Assert.True(t.Save())
-        Return t
+        QueryFactory.GetQuery().Execute("UPDATE AV_Tasks SET ProgramPath=? WHERE TaskId=?", program, t.Id)
+        Return TasksFactory.GetTask(t.Id)
     End Function
+
+    ''' <summary>Starts the task by hand and gives "success" or its report once its run has ended; whileRunning runs meanwhile.</summary>
+    Private Shared Function RunByHand(ByVal t As ITask, Optional ByVal whileRunning As Action = Nothing) As String
+        Dim result As String = Nothing
+        Dim done As New ManualResetEvent(False)
+        Dim pool As ITasksPool = TasksFactory.GetPool()
+        Dim onSuccess As TaskEventHandler = Sub(x) If x.Id = t.Id Then result = "success"
+        Dim onError As TaskEventHandler = Sub(x) If x.Id = t.Id Then result = x.Report.ToString()
+        Dim onStop As TaskEventHandler = Sub(x) If x.Id = t.Id Then done.Set()
+        AddHandler pool.OnSuccess, onSuccess
+        AddHandler pool.OnError, onError
+        AddHandler pool.OnStop, onStop
+        pool.StartTask(t)
+        If whileRunning IsNot Nothing Then whileRunning()
+        Assert.True(done.WaitOne(20000))
+        RemoveHandler pool.OnSuccess, onSuccess
+        RemoveHandler pool.OnError, onError
+        RemoveHandler pool.OnStop, onStop
+        Return result
+    End Function
+
+    ''' <summary>Runs action in a web request, signed in as login unless it is "" (the site's folder lets System.Web read its settings).</summary>
+    Private Shared Sub InRequest(ByVal login As String, ByVal action As Action)
+        AppDomain.CurrentDomain.SetData(".appVPath", "/")
+        AppDomain.CurrentDomain.SetData(".appPath", Folder)
+        System.Web.HttpContext.Current = New System.Web.HttpContext(New System.Web.HttpRequest("", "http://127.0.0.1/", ""), New System.Web.HttpResponse(TextWriter.Null))
+        Dim session As AppContext.UserSession = If(login = "", Nothing, AppContext.CreateSession(New SyvonixUsers.User(SyvonixUsers.User.FindByLogin(login))))
+        If session IsNot Nothing Then System.Web.HttpContext.Current.Request.Cookies.Add(New System.Web.HttpCookie(AppContext.SESSION_COOKIE, session.Id))
+        Try
+            action()
+        Finally
+            System.Web.HttpContext.Current = Nothing
+            If session IsNot Nothing Then AppContext.RemoveSession(session.Id)
+        End Try
+    End Sub
 
     <Fact>
     Public Sub TaskSavedLoadedAndDeleted()
@@ -61,7 +98,7 @@ Public Class TasksTests
     Public Sub FailedTaskIsRetriedThenChainsItsFailTask()
         QueryFactory.GetQuery().Execute("UPDATE AV_TaskType SET MaxTryCount=2, TryTime=0 WHERE TaskTypeId=12")
         Dim onFail As ITask = NewTask("on fail", eTaskType.None, "")
-        Dim t As ITask = NewTask("failing", eTaskType.LaunchAcquisition, "/bin/false", onFail.Id)
+        Dim t As ITask = NewTask("failing", eTaskType.LaunchAcquisition, "", onFail.Id, "/bin/false")
         Dim events As New List(Of String)
         Dim done As New ManualResetEvent(False)
         Dim pool As ITasksPool = TasksFactory.GetPool()
@@ -107,12 +144,65 @@ Public Class TasksTests
     End Sub
 
     <Fact>
-    Public Sub EventOfAProgramIsLogged()
+    Public Sub LaunchTaskSavedAgainByItsPageKeepsItsProgram()
+        Dim t As ITask = NewTask("launch", eTaskType.LaunchAfterMapping, "", program:="/bin/sh -c ""exit 3""")
+        t.Parameters = "" ' what TaskPropertiesIFrame saves for a type whose parameters TaskProperties does not show
+        Assert.True(t.Save())
+        Assert.Equal("/bin/sh ended with the code 3", RunByHand(TasksFactory.GetTask(t.Id)))
+    End Sub
+
+    <Fact>
+    Public Sub TaskPageTicksTheStoredBins()
+        Dim t As ITask = NewTask("purge", eTaskType.AdministrativTask, "Survey;Right")
+        Dim page As New BrisaTec.TaskProperties()
+        Dim field As Func(Of String, Reflection.FieldInfo) = Function(name) GetType(BrisaTec.TaskProperties).GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        InRequest("", Sub()
+                          field("m_nTaskId").SetValue(page, t.Id)
+                          GetType(BrisaTec.TaskProperties).GetMethod("LoadTask", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(page, Nothing)
+                      End Sub)
+        Assert.Equal({"", " checked", " checked"}, {"m_strEmptyCompanies", "m_strEmptySurveys", "m_strEmptyRights"}.Select(Function(n) field(n).GetValue(page)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub RunningStateIsRecordedInTheTaskRow()
+        Dim t As ITask = NewTask("long", eTaskType.LaunchBeforeMapping, "", program:="/bin/sleep 1")
+        Dim recorded As Object = Nothing
+        Assert.Equal("success", RunByHand(t, Sub()
+                                                 Using dr As IDataReader = QueryFactory.GetQuery().GetReader("SELECT isRunning FROM AV_Tasks WHERE TaskId=?", t.Id)
+                                                     dr.Read()
+                                                     recorded = dr(0)
+                                                 End Using
+                                             End Sub))
+        Assert.Equal(-1, recorded)
+        Assert.False(TasksFactory.GetTask(t.Id).IsRunning)
+        QueryFactory.GetQuery().Execute("UPDATE AV_Tasks SET isRunning=-1 WHERE TaskId=?", t.Id) ' as AVTasksManager's pool records it
+        Assert.True(TasksFactory.GetTask(t.Id).IsRunning)
+    End Sub
+
+    <Fact>
+    Public Sub NewTaskStopsAtTheRightsTaskLimit()
+        Dim refused As ITask = TasksFactory.GetTask(0), saved As ITask = TasksFactory.GetTask(0)
+        InRequest("analyst", Sub() Assert.False(refused.Save())) ' the analyst's right allows no scheduled task
+        Assert.Equal({"Max tasks save reached", "0"}, {refused.LastException.Message, refused.Id.ToString()})
+        InRequest("admin", Sub() Assert.True(saved.Save()))
+    End Sub
+
+    <Fact>
+    Public Sub ProgramEventGoesToTheEventViewerNotTheAuditReport()
+        AppSettings.GetInstance()(AppSettings.eKey.ClientDirectory) = Folder
+        Dim count As Func(Of Object) = Function()
+                                           Using dr As IDataReader = QueryFactory.GetQuery(Folder & "BrisaTecReport.mdb").GetReader("SELECT COUNT(*) FROM Events")
+                                               dr.Read()
+                                               Return dr(0)
+                                           End Using
+                                       End Function
+        Dim before As Object = count()
         SyvonixLogs.LogEvent.AddEvent(SyvonixLogs.LogEvent.eType.Warning, "title", "text", "source", 0, "AVTasksManager")
-        Using dr As IDataReader = QueryFactory.GetQuery(Folder & "BrisaTecReport.mdb").GetReader("SELECT EventType, Source FROM Events ORDER BY EventId DESC")
-            Assert.True(dr.Read())
-            Assert.Equal({"1001", "AVTasksManager: source"}, {dr(0).ToString(), dr(1).ToString()})
-        End Using
+        Assert.Equal(before, count())
+        Dim log As New Xml.XmlDocument()
+        log.Load(Folder & "Logs/" & Date.Now.ToString("yyyyMMdd") & "_TraceLog.xml")
+        Dim item As Xml.XmlElement = CType(log.DocumentElement.FirstChild, Xml.XmlElement)
+        Assert.Equal({"title", "2", "AVTasksManager: source"}, {item.GetAttribute("c"), item.GetAttribute("t"), item.GetAttribute("s")})
     End Sub
 
 End Class

@@ -94,6 +94,7 @@ Public Class TaskProperties
         LoadEmail(MyTask)
         LoadSurvey(MyTask)
         LoadInvertAndReload(MyTask)
+        LoadRecycleBins(MyTask)
     End Sub
 
     Private Sub LoadType(ByVal MyTask As SyvonixProcess.ITask)
@@ -234,6 +235,14 @@ Public Class TaskProperties
             m_strSurvey &= csFormatting.GetSelectOption(Survey.Id, Survey.Name, Survey.Id = MyTask.SurveyId, "")
             Survey = Nothing
         Next
+    End Sub
+
+    Private Sub LoadRecycleBins(ByVal MyTask As SyvonixProcess.ITask)
+        If MyTask.Id = 0 Or MyTask.Type <> SyvonixProcess.eTaskType.AdministrativTask Then Exit Sub
+        Dim arrBins() As String = Split(MyTask.Parameters, ";")
+        m_strEmptyCompanies = IIf(Array.IndexOf(arrBins, "Company") >= 0, " checked", "")
+        m_strEmptySurveys = IIf(Array.IndexOf(arrBins, "Survey") >= 0, " checked", "")
+        m_strEmptyRights = IIf(Array.IndexOf(arrBins, "Right") >= 0, " checked", "")
     End Sub
 
     Private Sub LoadInvertAndReload(ByVal MyTask As SyvonixProcess.ITask)

@@ -49,8 +49,10 @@ public class MainFormTests
             IRemoteCall call = RemoteFactory.GetRemoteCall(eRemoteService.AvTasksManager);
             call.Call("StartEmailing", new HashList { { "emailing", "1#2#3" } });
             call.Call("StartTask", new HashList { { "taskId", task.Id } });
+            call.Call("GenerateSurveyStructure", new HashList { { "sryId", 999 } });
             Assert.Equal("[Exception] Bad emailing info", WaitForLine(log, "[Exception] Bad emailing info"));
             Assert.Equal("The task 'manual' was succesfully done", WaitForLine(log, "The task 'manual' was succesfully done"));
+            Assert.Equal("Cannot found the survey with id '999'", WaitForLine(log, "Cannot found the survey with id '999'"));
         }
         finally
         {

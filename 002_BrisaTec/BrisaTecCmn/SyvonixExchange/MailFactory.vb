@@ -111,7 +111,8 @@ Namespace SyvonixExchange
             End Function
         End Class
 
-        ''' <summary>Queued mails: a user id and the template id; Start sends them all and logs each failure.</summary>
+        ''' <summary>Queued mails: a user id and the template id; Start sends them all and traces each result in the day's
+        ''' TracesDir\Logs\yyyyMMdd_TraceEmail.xml, the event viewer's e-mailing log (as the site's csEmailPool).</summary>
         Private Class MailPool
             Implements IMailPool
             Private ReadOnly _queue As New List(Of KeyValuePair(Of String, Integer))
@@ -121,9 +122,17 @@ Namespace SyvonixExchange
             Public Sub Start() Implements IMailPool.Start
                 Dim sender As IMailSender = GetMailSender()
                 For Each item As KeyValuePair(Of String, Integer) In _queue
-                    If Not sender.Send(GetMailTemplate(item.Value), New User(CInt(item.Key))) Then SyvonixLogs.LogEvent.AddEvent(sender.LastException)
+                    Dim template As IMailTemplate = GetMailTemplate(item.Value), user As New User(CInt(item.Key))
+                    If sender.Send(template, user) Then
+                        Trace(SyvonixLogs.LogEvent.eType.Information, "Email '" & template.Name & "'  successfully sent to " & user.Name, "{" & user.Email & "}")
+                    Else
+                        Trace(SyvonixLogs.LogEvent.eType.Warning, "Cannot send the email '" & template.Name & "' to " & user.Name, "{" & user.Email & "}" & vbCrLf & sender.LastException.Message)
+                    End If
                 Next
                 _queue.Clear()
+            End Sub
+            Private Shared Sub Trace(ByVal type As SyvonixLogs.LogEvent.eType, ByVal title As String, ByVal description As String)
+                SyvonixLogs.LogEvent.Trace(AppSettings.eKey.TracesDir, "_TraceEmail.xml", type, title, title & description, "SyvonixExchange.MailPool.Start()")
             End Sub
         End Class
 

@@ -1,13 +1,10 @@
 Imports SyvonixCommon
-Imports SyvonixDAL
 
 Namespace SyvonixLogs
 
-    ''' <summary>The event log: rows of the report database's Events table.</summary>
+    ''' <summary>The event log of the programs: the site's trace files that its event viewer lists (the audit events of the
+    ''' report database's Events table are the site's csReportEvent).</summary>
     Public Class LogEvent
-
-        ''' <summary>Log entries take EventType 1000 + eType, apart from the audit events of the report.</summary>
-        Public Const LOG_EVENT_TYPE As Integer = 1000
 
         Public Enum eType
             Information = 0
@@ -18,21 +15,18 @@ Namespace SyvonixLogs
             e_ErrorException = 3
         End Enum
 
+        ''' <summary>Adds the entry to the day's ClientDirectory\Logs\yyyyMMdd_TraceLog.xml.</summary>
         Public Shared Sub AddEvent(ByVal type As eType, ByVal title As String, ByVal description As String, ByVal source As String)
-            Dim query As Query = QueryFactory.GetQuery(AppSettings.GetInstance()(AppSettings.eKey.csReportQueryString))
-            If query Is Nothing Then Return
-            query.Execute("INSERT INTO Events (EventType, UserId, IPAddress, EventDate, Title, Description, Source) VALUES (?, ?, ?, ?, ?, ?, ?)",
-                LOG_EVENT_TYPE + CInt(type), AppContext.GetUserId(), AppContext.GetIPAddress(), Date.Now.ToOADate(), title & "", description & "", source & "")
-            Trace(type, title, description, source)
+            Trace(AppSettings.eKey.ClientDirectory, "_TraceLog.xml", type, title, description, source)
         End Sub
 
-        ''' <summary>Adds the entry, newest first, to the day's ClientDirectory\Logs\yyyyMMdd_TraceLog.xml that the site's
-        ''' event viewer lists (the site's csLog layout; t: 0 information, 1 error, 2 warning).</summary>
-        Private Shared Sub Trace(ByVal type As eType, ByVal title As String, ByVal description As String, ByVal source As String)
-            Dim folder As String = AppSettings.GetInstance()(AppSettings.eKey.ClientDirectory)
+        ''' <summary>Adds the entry, newest first, to the day's file (yyyyMMdd &amp; name) in the Logs folder of the folder setting,
+        ''' which the site's event viewer lists (the site's csLog layout; t: 0 information, 1 error, 2 warning).</summary>
+        Friend Shared Sub Trace(ByVal folderKey As AppSettings.eKey, ByVal name As String, ByVal type As eType, ByVal title As String, ByVal description As String, ByVal source As String)
+            Dim folder As String = AppSettings.GetInstance()(folderKey)
             If folder = "" Then Return
             folder &= "Logs\"
-            Dim file As String = folder & Date.Now.ToString("yyyyMMdd") & "_TraceLog.xml"
+            Dim file As String = folder & Date.Now.ToString("yyyyMMdd") & name
             SyncLock GetType(LogEvent)
                 Try
                     Directory.CreateDirectory(folder)

@@ -4,13 +4,16 @@ Imports SyvonixDAL
 Namespace SyvonixProcess
 
     ''' <summary>An AV_Tasks row: StartHour holds Hour:Minute as a day fraction, EveryValue the day of the month or
-    ''' of the week, ApplyTo the inversion type, LatestStarting the last scheduled run.</summary>
+    ''' of the week, ApplyTo the inversion type, LatestStarting the last scheduled run, ProgramPath the command line of a
+    ''' launch task (the task page neither shows nor posts it), isRunning whether the pool runs it now.</summary>
     Friend Class Task
         Implements ITask
 
         Private _id As Integer
         Private _lastExecution As Double
         Private _lastException As Exception
+        Private _isRunning As Boolean
+        Friend ProgramPath As String = ""
         Private ReadOnly _periodicity As New Periodicity()
         Friend Attempt As Integer
         Friend ReportText As String = ""
@@ -45,6 +48,8 @@ Namespace SyvonixProcess
             Type = CType(Converter.ToInt(dr("Type")), eTaskType)
             IsDisabled = Converter.ToBoolean(dr("isDisabled"))
             _lastExecution = Converter.ToDouble(dr("LatestStarting"))
+            _isRunning = Converter.ToBoolean(dr("isRunning"))
+            ProgramPath = dr("ProgramPath") & ""
             _periodicity.Frequence = CType(Converter.ToInt(dr("EveryType")), eTaskFrequence)
             Dim minutes As Integer = CInt(Converter.ToDouble(dr("StartHour")) * 1440)
             _periodicity.Hour = minutes \ 60
@@ -79,7 +84,7 @@ Namespace SyvonixProcess
 
         Public ReadOnly Property IsRunning As Boolean Implements ITask.IsRunning
             Get
-                Return TasksPool.IsRunning(_id)
+                Return _isRunning
             End Get
         End Property
 
@@ -117,6 +122,7 @@ Namespace SyvonixProcess
             Dim values() As Object = {Name, CInt(Type), Description, (p.Hour * 60 + p.Minute) / 1440.0, CInt(p.Frequence), everyValue, If(IsDisabled, -1, 0),
                 EmailId, SurveyId, CInt(InversionType), Parameters, SuccessTaskId, FailTaskId, If(_id = 0, AppContext.GetUserId(), _id)}
             Dim ok As Boolean
+            If _id = 0 AndAlso MaxTasksReached(q) Then Return False
             If _id = 0 Then
                 ok = q.Execute("INSERT INTO AV_Tasks (Name,Type,Description,StartHour,EveryType,EveryValue,isDisabled,EmailId,SurveyId,ApplyTo,Parameters,TaskIdWhenTaskSuccess,TaskIdWhenTaskAbort,UserId) VALUES (?,?,?,?,?,?,?,?,?,?,?,?,?,?)", values)
                 If ok Then
@@ -130,6 +136,18 @@ Namespace SyvonixProcess
             End If
             If Not ok Then _lastException = q.LastException
             Return ok
+        End Function
+
+        ''' <summary>True, with the reason in LastException, when the signed-in user has his right's "ScheduledTasks"
+        ''' MaxUnits tasks already (csTasks.Save's rule); a task saved by no user is not counted.</summary>
+        Private Function MaxTasksReached(ByVal q As Query) As Boolean
+            Dim userId As Integer = AppContext.GetUserId()
+            If userId = 0 Then Return False
+            Using dr As IDataReader = q.GetReader("SELECT COUNT(TaskId) FROM AV_Tasks WHERE UserId=?", userId)
+                If dr Is Nothing OrElse Not dr.Read() OrElse Converter.ToInt(dr(0)) < AppContext.GetRight().Analyse("ScheduledTasks").MaxUnits Then Return False
+            End Using
+            _lastException = New InvalidOperationException(AppContext.GetTranslation()("err-80016"))
+            Return True
         End Function
 
         Public Function Delete() As Boolean Implements ITask.Delete

@@ -20,13 +20,14 @@ Namespace SyvonixProcess
         Public Event OnSuccess As TaskEventHandler Implements ITasksPool.OnSuccess
         Public Event OnError As TaskEventHandler Implements ITasksPool.OnError
 
-        Friend Shared Function IsRunning(ByVal id As Integer) As Boolean
-            SyncLock _running
-                Return _running.Contains(id)
-            End SyncLock
-        End Function
+        ''' <summary>Records in AV_Tasks.isRunning whether the task runs, for the site's task pages.</summary>
+        Private Shared Sub SetRunning(ByVal id As Integer, ByVal running As Boolean)
+            QueryFactory.GetQuery().Execute("UPDATE AV_Tasks SET isRunning=? WHERE TaskId=?", If(running, -1, 0), id)
+        End Sub
 
+        ''' <summary>Starts the scheduling; no task runs yet, whatever a stopped pool left recorded.</summary>
         Public Sub StartPool() Implements ITasksPool.StartPool
+            QueryFactory.GetQuery().Execute("UPDATE AV_Tasks SET isRunning=0")
             _timer = New Timer(AddressOf Tick, Nothing, 0, 5000)
         End Sub
 
@@ -57,6 +58,7 @@ Namespace SyvonixProcess
             SyncLock _running
                 If Not _running.Add(t.Id) Then Return
             End SyncLock
+            SetRunning(t.Id, True)
             If t.Attempt = 0 Then t.Attempt = 1
             If Not isManual AndAlso t.Attempt = 1 Then t.SetLastExecution(Date.Now.ToOADate())
             Dim th As New Thread(Sub() Execute(t))
@@ -93,6 +95,7 @@ Namespace SyvonixProcess
             SyncLock _running
                 _running.Remove(t.Id)
             End SyncLock
+            SetRunning(t.Id, False)
             RaiseEvent OnStop(t)
             If chained <> 0 Then Run(New Task(chained), True)
         End Sub
@@ -107,10 +110,9 @@ Namespace SyvonixProcess
                 Case eTaskType.ReloadData, eTaskType.BackupSurvey
                     Return ReloadSurvey(t)
                 Case eTaskType.AnalyseData, eTaskType.InverseSurvey
-                    Return RunProgram(t, AppSettings.GetInstance()(AppSettings.eKey.BIN_PATH) & "DataInverter.exe",
-                        """" & t.Parameters & """ /invert /type:" & CInt(t.InversionType) & " /surveyId:" & t.SurveyId) AndAlso ReloadSurvey(t)
+                    Return ReloadSurvey(t, True)
             End Select
-            Dim m As Match = Regex.Match(t.Parameters & "", "^\s*(""[^""]*""|\S+)\s*(.*)$")
+            Dim m As Match = Regex.Match(t.ProgramPath, "^\s*(""[^""]*""|\S+)\s*(.*)$")
             If Not m.Success Then
                 t.ReportText = "No program to start"
                 Return False
@@ -125,27 +127,36 @@ Namespace SyvonixProcess
             Return False
         End Function
 
-        Private Shared Function ReloadSurvey(ByVal t As Task) As Boolean
+        ''' <summary>Reloads the task's survey; inverting runs BIN_PATH\DataInverter.exe on its data file first and waits for
+        ''' its end ("file" /invert /type:N, the SQL type adding the task's survey and its Parameters as the connection).</summary>
+        Private Shared Function ReloadSurvey(ByVal t As Task, Optional ByVal invert As Boolean = False) As Boolean
             Dim survey As SyvonixSurvey.ISurvey = SyvonixSurvey.SurveyFactory.GetSurvey(t.SurveyId)
             If survey Is Nothing Then
                 t.ReportText = "The survey " & t.SurveyId & " does not exist"
-            ElseIf survey.Reload() Then
-                Return True
-            Else
-                t.ReportText = survey.LastException.Message
+                Return False
             End If
+            If invert Then
+                Dim arguments As String = """" & SyvonixSurvey.FullPath(survey.DataSource.Path) & """ /invert /type:" & CInt(t.InversionType)
+                If t.InversionType = SyvonixSurvey.eInversionType.SQL Then arguments &= " /surveyId:" & t.SurveyId & " /surveyConnection:""" & t.Parameters & """"
+                If Not RunProgram(t, AppSettings.GetInstance()(AppSettings.eKey.BIN_PATH) & "DataInverter.exe", arguments) Then Return False
+            End If
+            If survey.Reload() Then Return True
+            t.ReportText = survey.LastException.Message
             Return False
         End Function
 
-        ''' <summary>Purges the deleted rows of the bins that Parameters names (Company;Survey;Right;User;Group).</summary>
+        ''' <summary>Purges the deleted rows of the bins that Parameters names as the task page writes them (Company;Survey;Right):
+        ''' Company, Group or User is the bin of users, groups and companies.</summary>
         Private Shared Function EmptyRecycleBin(ByVal t As Task) As Boolean
             Dim q As Query = QueryFactory.GetQuery()
             For Each bin As String In (t.Parameters & "").Split(";"c)
-                Dim table As String = "AV_" & If(bin = "Company", "Companies", bin & "s")
-                If {"Company", "Survey", "Right", "User", "Group"}.Contains(bin) AndAlso Not q.Execute("DELETE FROM " & table & " WHERE isDeleted<>0") Then
-                    t.ReportText = q.LastException.Message
-                    Return False
-                End If
+                Dim tables As String() = If({"Company", "Group", "User"}.Contains(bin), {"AV_Users", "AV_Groups", "AV_Companies"}, If({"Survey", "Right"}.Contains(bin), {"AV_" & bin & "s"}, {}))
+                For Each table As String In tables
+                    If Not q.Execute("DELETE FROM " & table & " WHERE isDeleted<>0") Then
+                        t.ReportText = q.LastException.Message
+                        Return False
+                    End If
+                Next
             Next
             Return True
         End Function

@@ -32,20 +32,8 @@ Namespace SyvonixSurvey
         Public Property CCASurveyId As Integer Implements ISurvey.CCASurveyId
         Public Property DataStorageType As eDataStorageType Implements ISurvey.DataStorageType
 
-        Private _notFound As Exception
-
         Friend Sub New()
         End Sub
-
-        ''' <summary>A survey that is not stored: every operation fails with "not found".</summary>
-        Friend Sub New(ByVal missingId As Integer)
-            _notFound = New ArgumentException("Survey " & missingId & " not found")
-        End Sub
-
-        Private Function NotFound() As Boolean
-            _lastException = _notFound
-            Return _notFound IsNot Nothing
-        End Function
 
         Friend Sub New(ByVal row As DataRow)
             _id = Int(row("SurveyId"))
@@ -110,10 +98,10 @@ Namespace SyvonixSurvey
             End SyncLock
         End Function
 
-        ''' <summary>In the recycle bin, or not stored at all.</summary>
+        ''' <summary>In the recycle bin.</summary>
         Public ReadOnly Property IsDeleted As Boolean Implements ISurvey.IsDeleted
             Get
-                Return _isDeleted OrElse _notFound IsNot Nothing
+                Return _isDeleted
             End Get
         End Property
 
@@ -154,7 +142,6 @@ Namespace SyvonixSurvey
 
         ''' <summary>Inserts the survey (its data file must exist) or updates it.</summary>
         Public Function Save() As Boolean Implements ISurvey.Save, SyvonixDAL.IDbObject.Save
-            If NotFound() Then Return False
             Dim values As Object() = {Name, Description, ServerId, _dataSource.Path, _dataSource.Type, DefaultLanguageId, CaptionInTree, CaptionInProfile,
                 IsShowDK, IsShowNA, SelectDKByDefault, SelectNAByDefault, ShowCompletedOnly, UseInvertData, CCAServerId, CCASurveyId, DataStorageType}
             Const COLUMNS As String = "Name,Description,ServerId,DataSource,DataSourceType,DefaultLanguageId,CaptionInTree,CaptionInProfile,IsShowDK,IsShowNA,SelectDKByDefault,SelectNAByDefault,ShowCompletedOnly,UseInvertData,CCAServerId,CCASurveyId,DataStorageType"
@@ -176,7 +163,6 @@ Namespace SyvonixSurvey
 
         ''' <summary>Sends the survey to the recycle bin.</summary>
         Public Function Delete() As Boolean Implements ISurvey.Delete, SyvonixDAL.IDbObject.Delete
-            If NotFound() Then Return False
             Try
                 Run("UPDATE AV_Surveys SET isDeleted=1, DeletionDate=? WHERE SurveyId=?", Date.Now.ToOADate(), _id)
                 _isDeleted = True
@@ -189,7 +175,6 @@ Namespace SyvonixSurvey
 
         ''' <summary>Reads the stored options and the data file again.</summary>
         Public Function Reload() As Boolean Implements ISurvey.Reload
-            If NotFound() Then Return False
             Dim found As DataRowCollection = Rows("SELECT * FROM AV_Surveys WHERE SurveyId=?", _id)
             If found.Count = 0 Then
                 _lastException = New ArgumentException("Survey " & _id & " not found")
@@ -206,13 +191,11 @@ Namespace SyvonixSurvey
         End Function
 
         Public Function ReloadData() As Boolean Implements ISurvey.ReloadData
-            If NotFound() Then Return False
             Return LoadData()
         End Function
 
         ''' <summary>A new survey takes the path as its data file; a saved one adds it as a category.</summary>
         Public Function AddDataSource(ByVal path As String, ByVal type As eDataSourceType) As Boolean Implements ISurvey.AddDataSource
-            If NotFound() Then Return False
             If _id = 0 Then
                 _dataSource.Path = path
                 _dataSource.Type = type
@@ -229,7 +212,6 @@ Namespace SyvonixSurvey
         End Function
 
         Public Function RemoveDataSource(ByVal id As Integer) As Boolean Implements ISurvey.RemoveDataSource
-            If NotFound() Then Return False
             Try
                 If Rows("SELECT 1 FROM AV_Survey_DataSources WHERE DataSourceId=? AND SurveyId=?", id, _id).Count = 0 Then Throw New ArgumentException("Category " & id & " not found")
                 Run("DELETE FROM AV_Survey_DataSources WHERE DataSourceId=?", id)
@@ -242,7 +224,6 @@ Namespace SyvonixSurvey
 
         ''' <summary>Orders the categories as the ids given ("3;1;2").</summary>
         Public Function SetDataSourcesOrder(ByVal ids As String) As Boolean Implements ISurvey.SetDataSourcesOrder
-            If NotFound() Then Return False
             Try
                 Dim order As Integer = 1
                 For Each id As String In (ids & "").Split(";"c, ","c).Where(Function(s) s <> "")

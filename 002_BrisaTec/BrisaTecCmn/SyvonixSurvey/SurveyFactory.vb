@@ -28,10 +28,10 @@ Namespace SyvonixSurvey
             Return New Survey()
         End Function
 
-        ''' <summary>The survey; when there is none with that id, one whose operations fail with "not found".</summary>
+        ''' <summary>The survey, Nothing when there is none with that id.</summary>
         Public Shared Function GetSurvey(ByVal id As Integer) As ISurvey
             Dim found As DataRowCollection = Rows("SELECT * FROM AV_Surveys WHERE SurveyId=?", id)
-            Return If(found.Count = 0, New Survey(id), New Survey(found(0)))
+            Return If(found.Count = 0, Nothing, New Survey(found(0)))
         End Function
 
         Public Shared Function GetSurveyCount() As Integer
@@ -60,6 +60,7 @@ Namespace SyvonixSurvey
         Public Shared Function GetSurveyDataSources(ByVal surveyId As Integer) As IBasicList(Of ISurveyDataSource)
             Dim list As New BasicList(Of ISurveyDataSource)
             Dim survey As ISurvey = GetSurvey(surveyId)
+            If survey Is Nothing Then Return list
             list.Add(survey.DataSource)
             For Each row As DataRow In Rows("SELECT * FROM AV_Survey_DataSources WHERE SurveyId=? ORDER BY SortOrder, DataSourceId", surveyId)
                 list.Add(New SurveyDataSource With {.Id = Int(row("DataSourceId")), .Path = row("Path") & "", .Type = CType(Int(row("Type")), eDataSourceType)})
