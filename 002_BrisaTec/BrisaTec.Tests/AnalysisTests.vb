@@ -148,7 +148,7 @@ Public Class AnalysisTests
     Public Sub FolderItemsKeepTheirOrderAndGoToTheBin()
         Dim q As Query = QueryFactory.GetQuery()
         Dim folder As Integer
-        Assert.True(q.Execute("INSERT INTO AV_Portfolios (Name,SurveyId,UserId) VALUES ('Folder',1,1)", folder, "AV_Portfolios", "PortfolioId"))
+        Assert.True(q.Execute("INSERT INTO AV_Folders (Name,SurveyId,UserId) VALUES ('Folder',1,1)", folder, "AV_Folders", "FolderId"))
         Assert.True(q.Execute("INSERT INTO AV_Portfolio_Items (PortfolioId,Name,ItemOrder) VALUES (?,'A',0),(?,'B',1)", folder, folder))
         Dim items As IPortfolioItem() = PortfolioFactory.GetPortfolio(folder).Items.ToArray()
         items(1).ChangeOrder(0)

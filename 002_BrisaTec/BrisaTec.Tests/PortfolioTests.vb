@@ -1,5 +1,9 @@
+Imports System.Reflection
+Imports System.Text.RegularExpressions
+Imports System.Web
 Imports Analysis.UserData
 Imports Analysis.XTab
+Imports SyvonixCommon
 Imports SyvonixUsers
 
 ''' <summary>Portfolios saved at a level with their items and loading options, and portfolios imported for another user.</summary>
@@ -30,10 +34,14 @@ Public Class PortfolioTests
     Public Sub PortfolioIsImportedForAnotherUser()
         SyvonixCommon.AppSettings.GetInstance()(SyvonixCommon.AppSettings.eKey.PhysicalAppPath) = Folder
         Dim xml As New Xml.XmlDocument()
-        xml.LoadXml("<Portfolio><Item Name=""A""/><Item Name=""B"" LoadingOptions=""&lt;o XTabSettings='0'/&gt;""/></Portfolio>")
+        ' A serialised object (here a string) uploaded in a Definition attribute is not deserialised
+        Dim payload As New MemoryStream()
+        Call New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(payload, "payload")
+        xml.LoadXml("<Portfolio><Item Name=""A"" Definition=""" & Convert.ToBase64String(payload.ToArray()) & """/><Item Name=""B"" LoadingOptions=""&lt;o XTabSettings='0'/&gt;""/></Portfolio>")
         Dim context As IXTabDefinitionContext = XTabFactory.GetDefinitionContext(1, 2, 1)
         Dim report As IPortfolioReport = PortfolioFactory.GetPorfolioReport()
         Dim portfolio As IPortfolio = PortfolioFactory.GetPorfolioFromAnalyseXml(xml, context, report)
+        Assert.Null(portfolio.Items(0).Definition)
         portfolio.Name = "Imported"
         Assert.True(portfolio.Save(New User(2)))
         For Each item As IPortfolioItem In portfolio.Items
@@ -45,6 +53,54 @@ Public Class PortfolioTests
         Assert.Equal({"A", "B"}, saved.Items.Select(Function(i) i.Name))
         Assert.Equal(ePortfolioItemLoadingType.Static, saved.Items(1).LoadingOptions("XTabSettings"))
         Assert.Contains("B", File.ReadAllText(report.FilePath))
+    End Sub
+
+    <Fact>
+    Public Sub ImportFormSendsTheSurveyOnce()
+        ' ImportPortfolio.aspx opens the upload form with ?surveyId=, and the form posts back to that address: Request.Params joins both
+        Dim pages As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "src", "Pages", "Analysis"))
+        Dim frame As String = Regex.Match(File.ReadAllText(Path.Combine(pages, "ImportPortfolio.aspx")), "src=""ImportPortfolioIFrame\.aspx\?([^""]*)""").Groups(1).Value
+        Dim params As Specialized.NameValueCollection = HttpUtility.ParseQueryString(frame.Replace("<%= m_nSurveyId %>", "1"))
+        For Each field As Match In Regex.Matches(File.ReadAllText(Path.Combine(pages, "ImportPortfolioIFrame.aspx")), "<(?:input|select)[^>]* name=""(\w+)""")
+            params.Add(field.Groups(1).Value, "2")
+        Next
+        Assert.Equal({"1", "2", "2", "2"}, {params("surveyId"), params("userId"), params("levelId"), params("txtName")})
+    End Sub
+
+    <Fact>
+    Public Sub FolderSavedWithoutUserIsTheSignedInUsersAndListed()
+        ' SaveToPortFolioIFrame saves the "Default" folder of a first visit with Save(), adds that object to the list and lists the folders whose CreatedBy is the user
+        Dim session As AppContext.UserSession = AppContext.CreateSession(New User(3))
+        Dim request As New HttpRequest("", "http://127.0.0.1/", "")
+        request.Cookies.Add(New HttpCookie(AppContext.SESSION_COOKIE, session.Id))
+        HttpContext.Current = New HttpContext(request, New HttpResponse(TextWriter.Null))
+        Try
+            Dim folder As IPortfolio = PortfolioFactory.GetPortfolio()
+            folder.Name = "Default"
+            folder.SurveyId = 1
+            Assert.True(folder.Save())
+            Assert.Equal(3, folder.CreatedBy)
+            Assert.Contains(PortfolioFactory.GetCollection(1, New User(3)), Function(p) p.Id = folder.Id AndAlso p.CreatedBy = 3)
+        Finally
+            HttpContext.Current = Nothing
+            AppContext.RemoveSession(session.Id)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ImportPastTheRightsPortfolioLimitIsRefused()
+        ' ImportPortfolioIFrame counts the user's portfolios of the survey in AV_Folders, where they are saved
+        Dim q As Query = QueryFactory.GetQuery()
+        Assert.True(q.Execute("INSERT INTO AV_Rights(RightId,RightName,Definition) VALUES(60,'One folder','<Right><Analyse><Item Name=""Portfolio"" Visible=""1"" Level=""1"" MaxUnits=""1""/></Analyse></Right>')"))
+        Assert.True(q.Execute("INSERT INTO AV_Users(UserId,UserName,UserLogin,RightId,GroupId) VALUES(60,'Limited','limited',60,2)"))
+        Dim page As New BrisaTec.ImportPortfolioIFrame()
+        Dim check As Func(Of Boolean) = Function() CBool(page.GetType().GetMethod("CheckMaxPortfolio", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(page, {New Right(New User(60).RightId), 1, 60}))
+        Assert.True(check())
+        Dim portfolio As IPortfolio = PortfolioFactory.GetPortfolio()
+        portfolio.SurveyId = 1
+        Assert.True(portfolio.Save(New User(60)))
+        Assert.False(check())
+        Assert.Contains("Max folder save reached", CStr(page.GetType().GetField("m_strErrorMessage", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(page)))
     End Sub
 
 End Class

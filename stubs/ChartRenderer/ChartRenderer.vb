@@ -43,8 +43,15 @@ Namespace SyvonixChart
 
         Private Shared Sub Text(ByVal g As Graphics, ByVal s As String, ByVal f As ChartFont, ByVal r As RectangleF, ByVal align As StringAlignment, Optional ByVal vertical As Boolean = False)
             Using sf As New StringFormat() With {.Alignment = align, .LineAlignment = StringAlignment.Center}
-                If vertical Then sf.FormatFlags = StringFormatFlags.DirectionVertical
+                Dim state As GraphicsState = g.Save()
+                If vertical Then
+                    ' Turned a quarter left about the box's centre: Mono ignores StringFormatFlags.DirectionVertical
+                    g.TranslateTransform(r.X + r.Width / 2, r.Y + r.Height / 2)
+                    g.RotateTransform(-90)
+                    r = New RectangleF(-r.Height / 2, -r.Width / 2, r.Height, r.Width)
+                End If
                 g.DrawString(s, Face(f), New SolidBrush(Col(f.HexaColor)), r, sf)
+                g.Restore(state)
             End Using
         End Sub
 

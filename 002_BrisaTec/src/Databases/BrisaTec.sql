@@ -693,7 +693,7 @@ CREATE TABLE AV_Survey_Settings(SurveyId INT,GroupId INT DEFAULT 0,UserId INT DE
 CREATE TABLE AV_Weightings(WeightingId INTEGER PRIMARY KEY AUTOINCREMENT,Name TEXT,SurveyId INT DEFAULT 0,IdFromSurveyFile INT DEFAULT 0);
 CREATE TABLE AV_CalculatedQuestions(CalculatedQuestionId INTEGER PRIMARY KEY AUTOINCREMENT,Name TEXT,SurveyId INT DEFAULT 0,UserId INT DEFAULT 0,Script TEXT);
 CREATE TABLE AV_Universes(UniverseId INTEGER PRIMARY KEY AUTOINCREMENT,Name TEXT,SurveyId INT DEFAULT 0,UserId INT DEFAULT 0,Script TEXT);
-CREATE TABLE AV_Portfolios(PortfolioId INTEGER PRIMARY KEY AUTOINCREMENT,Name TEXT,SurveyId INT DEFAULT 0,UserId INT DEFAULT 0,Script TEXT);
+ALTER TABLE AV_Folders ADD COLUMN Script TEXT;
 CREATE TABLE AV_HierarchicalScripts(UserId INT PRIMARY KEY,Script TEXT);
 INSERT INTO AV_Surveys(SurveyId,Name,Description,ServerId,DataSource,DataSourceType) VALUES(1,'Sample','Sample survey shipped for tries and tests',1,'Sample.qes',0);
 INSERT INTO AV_Survey_Settings(SurveyId,GroupId,UserId,Settings) VALUES(1,1,0,'');
@@ -719,17 +719,16 @@ INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaptio
 ('lblChartImageFormat',2057,'Image format',1),('lblChartCustom',2057,'Custom',1),('lblChartImportFile',2057,'Engine template file',1),('btnApply',2057,'Apply',1),
 ('btnSave',2057,'Save',1),('btnDelete',2057,'Delete',1),('btnNew',2057,'New',1),('btnOk',2057,'OK',1),('lblChartPreview',2057,'Preview',1),('lblStyleEditor',2057,'Style editor',1),
 ('lblCss',2057,'Style sheet',1),('lblApplyTo',2057,'Save level',1);
-ALTER TABLE AV_Portfolios ADD COLUMN ApplyTo INT DEFAULT 1;
 UPDATE AV_Rights SET Definition=replace(Definition,'<Item Name="Chart" Visible="1" Level="1" MaxUnits="100"/>','<Item Name="Chart" Visible="1" Level="1" MaxUnits="100"/><Item Name="Portfolio" Visible="1" Level="1" MaxUnits="100"/>') WHERE RightId=2;
 ALTER TABLE AV_Survey_Profiles ADD COLUMN Questions TEXT;
-ALTER TABLE AV_Portfolios ADD COLUMN ExportOptions TEXT;
+ALTER TABLE AV_Folders ADD COLUMN ExportOptions TEXT;
 CREATE TABLE AV_Portfolio_Items(PortfolioItemId INTEGER PRIMARY KEY AUTOINCREMENT,PortfolioId INT DEFAULT 0,Name TEXT,ItemOrder INT DEFAULT 0,LoadingOptions TEXT,isDeleted INT DEFAULT 0,DeletionDate DOUBLE DEFAULT 0);
 INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES
 ('mnuMyView',2057,'My view',1),('mnuProfiles',2057,'Profiles',1),('mnuResults',2057,'Results',1),('mnuSaveToPortfolio',2057,'Save in a folder',1),('mnuSearch',2057,'Search',1),('mnuVariables',2057,'Variables',1);
 ALTER TABLE AV_Portfolio_Items ADD COLUMN Definition TEXT;
 CREATE TABLE AV_XTabSettings(XTabSettingsId INTEGER PRIMARY KEY AUTOINCREMENT,Name TEXT,SurveyId INT DEFAULT 0,UserId INT DEFAULT 0,ApplyTo INT DEFAULT 0,MergeOptions TEXT,Calculations TEXT);
 INSERT INTO AV_XTabSettings(XTabSettingsId,Name,UserId,ApplyTo,MergeOptions,Calculations) VALUES(1,'Default',1,4,'','');
-ALTER TABLE AV_Portfolios ADD COLUMN Settings TEXT;
+ALTER TABLE AV_Folders ADD COLUMN Settings TEXT;
 ALTER TABLE AV_CalculatedQuestions ADD COLUMN Type INT DEFAULT 0;
 ALTER TABLE AV_CalculatedQuestions ADD COLUMN ApplyTo INT DEFAULT 0;
 ALTER TABLE AV_CalculatedQuestions ADD COLUMN LevelId INT DEFAULT 0;

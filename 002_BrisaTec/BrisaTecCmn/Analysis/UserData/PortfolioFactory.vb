@@ -37,13 +37,13 @@ Namespace Analysis.UserData
         Inherits IBasicList(Of IPortfolio)
     End Interface
 
-    ''' <summary>A portfolio of AV_Portfolios; its definition is kept in Script.</summary>
+    ''' <summary>A portfolio (folder) of AV_Folders; its definition is kept in Script.</summary>
     Friend Class Portfolio
         Inherits ScriptedItem
         Implements IPortfolio
 
-        Protected Overrides ReadOnly Property Table As String = "AV_Portfolios"
-        Protected Overrides ReadOnly Property Key As String = "PortfolioId"
+        Protected Overrides ReadOnly Property Table As String = "AV_Folders"
+        Protected Overrides ReadOnly Property Key As String = "FolderId"
 
         Public Function CopyTo(ByVal adaptor As SyvonixScripting.ISyvonixScriptAdapator, ByVal map As ISurveysEquivalenceMap, ByVal report As IPortfolioReport) As IPortfolio Implements IPortfolio.CopyTo
             Return Copy(Of Portfolio)(adaptor, report)
@@ -57,9 +57,9 @@ Namespace Analysis.UserData
         End Property
 
         Protected Overrides Function Values() As Dictionary(Of String, Object)
+            If _id = 0 AndAlso UserId = 0 Then UserId = AppContext.GetUserId()
             Dim v As Dictionary(Of String, Object) = MyBase.Values()
             v("ExportOptions") = _settings.ExportOptionsXml
-            If _id = 0 AndAlso UserId = 0 Then v("UserId") = AppContext.GetUserId()
             v("ApplyTo") = ApplyTo
             Return v
         End Function

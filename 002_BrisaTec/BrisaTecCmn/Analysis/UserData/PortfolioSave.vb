@@ -5,7 +5,7 @@ Imports SyvonixUsers
 
 Namespace Analysis.UserData
     ' Portfolios saved at a level (ApplyTo) with their items (AV_Portfolio_Items), and portfolios imported from an analysis XML
-    ' <Portfolio><Item Name="" LoadingOptions="<o .../>" Definition="(base 64)"/>...</Portfolio>.
+    ' <Portfolio><Item Name="" LoadingOptions="<o .../>"/>...</Portfolio>.
 
     Partial Public Interface IPortfolio
         Property ApplyTo As Integer
@@ -84,7 +84,6 @@ Namespace Analysis.UserData
             result._items = New BasicList(Of IPortfolioItem)
             For Each node As Xml.XmlElement In xml.DocumentElement.SelectNodes("Item")
                 Dim item As New PortfolioItem() With {.Name = node.GetAttribute("Name"), .SurveyId = context.SurveyId, .LoadingOptions = GetPortfolioItemLoadingOptions(node.GetAttribute("LoadingOptions"))}
-                If node.GetAttribute("Definition") <> "" Then item.Definition = New BinaryFormatter().Deserialize(New MemoryStream(Convert.FromBase64String(node.GetAttribute("Definition"))))
                 result._items.Add(item)
                 report.Add(item.Name)
             Next

@@ -2,7 +2,7 @@
 <!DOCTYPE html>
 <html><head><meta charset="utf-8"></head>
 <body><form id="Form1" runat="server" enctype="multipart/form-data"><%= AppHelper.GetCsrfInput() %>
-<input type="hidden" name="userId" value="<%= Request.Params["userId"] %>" /><input type="hidden" name="surveyId" value="<%= Request.Params["surveyId"] %>" />
+<input type="hidden" name="userId" value="<%= Request.Params["userId"] %>" />
 <b id="user"></b> <select name="levelId"><option value="1"><%= m_MyTranslation["mnuSaveLevelUser"] %></option><option value="2"><%= m_MyTranslation["mnuSaveLevelGroup"] %></option><option value="3"><%= m_MyTranslation["mnuSaveLevelCompany"] %></option><option value="4"><%= m_MyTranslation["mnuSaveLevelAll"] %></option></select><br />
 <%= m_MyTranslation["lblName"] %> <input name="txtName" /> <input type="file" id="MyPortfolio" runat="server" accept=".xml" /> <button type="submit" id="go" disabled><%= m_MyTranslation["mnuImport"] %></button>
 <% if (m_nAction == 1) { %><p class="error"><%= m_strErrorMessage %></p><% if (m_strReport != "") { %><a href="<%= m_strReport %>" target="_blank">report</a><% } %><% } %>

@@ -4,7 +4,7 @@
 <body><form id="Form1" runat="server" action="ChartCustom.aspx" enctype="multipart/form-data"><%= AppHelper.GetCsrfInput() %>
 <input type="hidden" name="action" value="1" />
 <fieldset><legend><%= m_MyTranslation["lblChartCustom"] %></legend>
-<%= m_MyTranslation["lblChartImportFile"] %> <input type="file" id="MyInputFile" runat="server" accept="<%= m_strFileExt %>" /> <button type="submit"><%= m_MyTranslation["mnuImport"] %></button><br />
+<%= m_MyTranslation["lblChartImportFile"] %> <% MyInputFile.Attributes["accept"] = m_strFileExt; %><input type="file" id="MyInputFile" runat="server" /> <button type="submit"><%= m_MyTranslation["mnuImport"] %></button><br />
 <%= m_MyTranslation["lblChartImageFormat"] %> <select name="ImageFormat" onchange="chartPost(15,{imgType:this.value})"><%= m_strImageFormatOptions %></select></fieldset>
 <p class="error"><%= m_nErrorId != 0 ? m_strErrorDescription : "" %></p>
 </form><script><% if (m_nAction == BrisaTec.ChartCustom.eAction.Import && m_nErrorId == 0) { %>chartPost(5,{});<% } %></script></body></html>

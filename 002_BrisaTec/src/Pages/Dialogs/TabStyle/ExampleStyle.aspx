@@ -5,7 +5,8 @@
 <input type="hidden" name="Action" value="1" /><input type="hidden" name="TabStyleId" value="<%= m_nTabStyleId %>" />
 <p class="error"><%= m_nErrorId != 0 || m_strErrorDescription != "" ? HttpUtility.HtmlEncode(m_strErrorDescription) : "" %></p>
 <%= m_MyTranslation["lblName"] %> <input name="StyleName" value="<%= HttpUtility.HtmlAttributeEncode(m_strName) %>" />
-<%= m_MyTranslation["lblApplyTo"] %> <select name="ApplyTo"><option value="1"><%= m_MyTranslation["mnuSaveLevelUser"] %></option><option value="2"><%= m_MyTranslation["mnuSaveLevelGroup"] %></option><option value="3"><%= m_MyTranslation["mnuSaveLevelCompany"] %></option><option value="4"><%= m_MyTranslation["mnuSaveLevelAll"] %></option></select>
+<%= m_MyTranslation["lblApplyTo"] %> <select name="ApplyTo"><% int level = m_nTabStyleId == 0 ? 1 : SyvonixStyleSheet.TabStyleFactory.GetTabStyle(m_nTabStyleId).ApplyTo; string[] levels = {"mnuSaveLevelUser", "mnuSaveLevelGroup", "mnuSaveLevelCompany", "mnuSaveLevelAll"};
+for (int i = 1; i <= 4; i++) { %><option value="<%= i %>"<%= i == level ? " selected" : "" %>><%= m_MyTranslation[levels[i - 1]] %></option><% } %></select>
 <button type="submit"><%= m_MyTranslation["btnSave"] %></button> <button type="submit" onclick="this.form.Action.value=2"><%= m_MyTranslation["btnDelete"] %></button><br />
 <textarea name="cssText" id="cssText" rows="8" cols="70" oninput="document.getElementById('live').textContent=this.value"></textarea>
 <asp:Xml id="MyResult" runat="server" />
