@@ -13,6 +13,8 @@ start() {
   dotnet build "$R/BrisaTec.sln" -nologo -v q -clp:ErrorsOnly
   mkdir -p "$S/bin" "$S/Logs" "$I/nginx" "$I/Vista/Logs"
   tar -C "$SRC" --exclude='*.vb' --exclude='*.vbproj' --exclude=./bin --exclude=./obj --exclude=./Databases -cf - . | tar -C "$S" -xf -
+  # the code also names styles/, images/ and icon32x/ in lower case: links for those spellings; csLog writes in BasePath\Logs
+  ln -sfn Styles "$S/styles"; ln -sfn Images "$S/Styles/images"; ln -sfn Icon32x "$S/Styles/Images/icon32x"; mkdir -p "$I/Logs"
   cp /usr/lib/mono/4.5/Mono.Data.Sqlite.dll "$S/bin/"; cp "$SRC"/bin/Debug/net452/*.{dll,pdb} "$S/bin/"
   mkdir -p "$I/Surveys"; cp -n "$R"/stubs/SurveyData/*.qes "$I/Surveys/"
   [ -f "$I/Databases/BrisaTec.mdb" ] || python3 "$SRC/Databases/create_databases.py" "$I/Databases/"
