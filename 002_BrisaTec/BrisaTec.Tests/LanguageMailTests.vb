@@ -2,7 +2,7 @@ Imports System.Net.Sockets
 Imports SyvonixCommon
 Imports SyvonixExchange
 
-''' <summary>Languages, translation files and e-mailing as LanguagesManagement, Export/ImportTranslation, EmailsManagement and AVTasksManager run them.</summary>
+''' <summary>Languages, translation files and e-mailing (with the first-time-login link that Authentificate.aspx decrypts) as LanguagesManagement, Export/ImportTranslation, EmailsManagement and AVTasksManager run them.</summary>
 Public Class LanguageMailTests
 
     Private Shared ReadOnly Folder As String = TestDatabase.Folder
@@ -60,6 +60,7 @@ Public Class LanguageMailTests
             settings(AppSettings.eKey.SmtpServer) = "127.0.0.1"
             settings(AppSettings.eKey.SmtpPort) = CStr(port)
             settings(AppSettings.eKey.Sender_Address) = "brisatec@localhost"
+            settings(AppSettings.eKey.URLOfApplication) = "http://127.0.0.1:8088/Authentificate.aspx"
             For n As Integer = 1 To 50
                 Try
                     Using New TcpClient("127.0.0.1", port)
@@ -77,6 +78,9 @@ Public Class LanguageMailTests
             Dim text As String = File.ReadAllText(files(0))
             Assert.Contains("Hello Administrator,", text)
             Assert.Contains("Your login is admin.", text)
+            Dim link As String = System.Text.RegularExpressions.Regex.Match(text, "http://127\.0\.0\.1:8088/Authentificate\.aspx\?FTL=(\S+)").Groups(1).Value
+            Dim crypto As New SyvonixSecurity.Cryptography.CryptographyEngine(SyvonixSecurity.Cryptography.CryptographyEngine.AlgorithmType.Triples)
+            Assert.StartsWith("1;", crypto.Decrypt(Web.HttpUtility.UrlDecode(link), crypto.Encrypt("FTL_KEY_PLACEHOLDER", "CRYPTO_KEY_PLACEHOLDER")))
             Assert.False(MailFactory.GetMailSender().Send(MailFactory.GetMailTemplate(99), New SyvonixUsers.User(1)))
         Finally
             sink.Kill()

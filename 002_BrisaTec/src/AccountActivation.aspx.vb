@@ -24,13 +24,20 @@ Public Class AccountActivation
         UserInfo.RelUrlPathToRoot = "../"
 
         Dim sCipheredParameters As String = Request.QueryString.Item("FTL")
-        Dim oCrypto As New CryptographyEngine(CryptographyEngine.AlgorithmType.Transposition)
-        Dim sKey As String = oCrypto.Encrypt("<activation-key-seed>", "<activation-key>")
+        Dim oCrypto As New CryptographyEngine(CryptographyEngine.AlgorithmType.Triples)
+        Dim sKey As String = oCrypto.Encrypt("FTL_KEY_PLACEHOLDER", "CRYPTO_KEY_PLACEHOLDER")
         Dim sParameters() As String = oCrypto.Decrypt(sCipheredParameters, sKey).Split(";"c)
         Dim iUserId As Integer = CInt(sParameters(0))
 
         m_MyUser = New SyvonixUsers.User(iUserId)
         UserInfo.User = m_MyUser
+
+        ' The link stands for a sign-in: its visitor gets the anti-forgery token that his posts (password, activation) carry.
+        If Request.Cookies(WebAppHelper.CSRF_NAME) Is Nothing OrElse Request.Cookies(WebAppHelper.CSRF_NAME).Value = "" Then
+            Dim oToken As New HttpCookie(WebAppHelper.CSRF_NAME, Guid.NewGuid().ToString("N"))
+            Response.Cookies.Set(oToken)
+            Request.Cookies.Set(oToken)
+        End If
 
         If Request.Params("chkAgreement") <> String.Empty Then
             If SaveUser() Then

@@ -110,6 +110,9 @@ Public Class [Global]
 
     Sub Session_Start(ByVal sender As Object, ByVal e As System.EventArgs)
         ' Fires when the session is started
+        ' The web session lasts SessionTimeOut idle minutes (sessions management); the sign-in's own time-outs are AppContext's.
+        Dim nTimeOut As Integer = Converter.ToInt(AppSettings.GetInstance()(AppSettings.eAJAXKey.SessionTimeOut))
+        If nTimeOut > 0 Then Session.Timeout = nTimeOut
     End Sub
 
     Sub Application_BeginRequest(sender As Object, e As EventArgs) Handles Me.BeginRequest

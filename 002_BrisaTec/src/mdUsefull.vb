@@ -18,8 +18,9 @@ Public Module mdUsefull
         End Try
     End Function
 
-    ''' <summary>A date given as an OLE Automation number or as dd/MM/yyyy text, written in format; "" when it is no date.</summary>
+    ''' <summary>A Date, or a date given as an OLE Automation number or as dd/MM/yyyy text, written in format; "" when it is no date.</summary>
     Public Function TransformDateToString(ByVal value As Object, ByVal format As String) As String
+        If TypeOf value Is Date Then Return CDate(value).ToString(format)
         Dim text As String = (value & "").Trim()
         Dim oaDate As Double, result As Date
         If Double.TryParse(text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, oaDate) Then Return Date.FromOADate(oaDate).ToString(format)

@@ -25,6 +25,8 @@ Namespace SyvonixCommon
             Public Right As Right
             Public LastActivity As Date
             Public SurveyId As Integer
+            ''' <summary>The sign-in and the latest request of the session.</summary>
+            Public Created, LastContact As Date
         End Class
 
         Private Shared _surveyId As Integer
@@ -95,7 +97,7 @@ Namespace SyvonixCommon
         ''' <summary>Opens a session of that id for a user.</summary>
         Public Shared Function CreateSession(ByVal sessionId As String, ByVal user As User) As UserSession
             Dim session As New UserSession With {.Id = sessionId, .ConnectionKey = Guid.NewGuid().ToString("N"),
-                .User = user, .Right = New Right(user.RightId), .LastActivity = Date.Now}
+                .User = user, .Right = New Right(user.RightId), .LastActivity = Date.Now, .Created = Date.Now, .LastContact = Date.Now}
             SyncLock _sessions
                 _sessions(session.Id) = session
             End SyncLock
@@ -108,9 +110,21 @@ Namespace SyvonixCommon
             End SyncLock
         End Sub
 
+        ''' <summary>Signs out (with _sessions locked) the sessions idle for ActivityTimeOut minutes, without a request for
+        ''' ConnexionTimeOut minutes or open for MaxSessionTimeOut minutes; 0 or no setting is no limit.</summary>
+        Private Shared Sub RemoveExpiredSessions()
+            Dim settings As AppSettings = AppSettings.GetInstance()
+            Dim isOver = Function(since As Date, key As AppSettings.eKey) Converter.ToDouble(settings(key)) > 0 AndAlso Date.Now > since.AddMinutes(Converter.ToDouble(settings(key)))
+            For Each session As UserSession In _sessions.Values.ToList()
+                If isOver(session.LastActivity, AppSettings.eKey.ActivityTimeOut) OrElse isOver(session.LastContact, AppSettings.eKey.ConnexionTimeOut) OrElse
+                   isOver(session.Created, AppSettings.eKey.MaxSessionTimeOut) Then _sessions.Remove(session.Id)
+            Next
+        End Sub
+
         ''' <summary>The session with that id, or with that connection key; Nothing when none.</summary>
         Public Shared Function FindSession(ByVal key As String, Optional ByVal byConnectionKey As Boolean = False) As UserSession
             SyncLock _sessions
+                RemoveExpiredSessions()
                 If byConnectionKey Then Return _sessions.Values.FirstOrDefault(Function(s) s.ConnectionKey = key)
                 Dim session As UserSession = Nothing
                 _sessions.TryGetValue(If(key, ""), session)
@@ -121,12 +135,14 @@ Namespace SyvonixCommon
         ''' <summary>The open sessions.</summary>
         Public Shared Function GetSessions() As List(Of UserSession)
             SyncLock _sessions
+                RemoveExpiredSessions()
                 Return _sessions.Values.ToList()
             End SyncLock
         End Function
 
         Public Shared Function FindSessionOfUser(ByVal userId As Integer) As UserSession
             SyncLock _sessions
+                RemoveExpiredSessions()
                 Return _sessions.Values.FirstOrDefault(Function(s) s.User.Id = userId)
             End SyncLock
         End Function
@@ -135,7 +151,9 @@ Namespace SyvonixCommon
             If HttpContext.Current Is Nothing Then Return Nothing
             Dim cookie As HttpCookie = HttpContext.Current.Request.Cookies(SESSION_COOKIE)
             If cookie Is Nothing OrElse cookie.Value = "" Then Return Nothing
-            Return FindSession(cookie.Value)
+            Dim session As UserSession = FindSession(cookie.Value)
+            If session IsNot Nothing Then session.LastContact = Date.Now
+            Return session
         End Function
 
         ''' <summary>The current session's id, "" when no user is signed in.</summary>

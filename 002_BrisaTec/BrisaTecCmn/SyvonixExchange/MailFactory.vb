@@ -2,12 +2,13 @@ Imports System.Net
 Imports System.Net.Mail
 Imports SyvonixCommon
 Imports SyvonixDAL
+Imports SyvonixSecurity.Cryptography
 Imports SyvonixUsers
 
 Namespace SyvonixExchange
 
     ''' <summary>Mail templates (AV_Emails, texts per language in AV_Email_Translation) and their sending through the
-    ''' SMTP server of the settings. "??UserName??", "??UserLogin??", "??UserEmail??", "??FirstTimeLoginLink??" take the user's values.</summary>
+    ''' SMTP server of the settings. "??UserName??", "??UserLogin??", "??UserEmail??" take the user's values, "??FirstTimeLoginLink??" his first-time-login link.</summary>
     Public Class MailFactory
 
         Private Class MailTemplate
@@ -107,7 +108,16 @@ Namespace SyvonixExchange
 
             Private Shared Function Fill(ByVal text As String, ByVal user As User) As String
                 Return (text & "").Replace("??UserName??", user.Name).Replace("??UserLogin??", user.Login).Replace("??UserEmail??", user.Email) _
-                    .Replace("??FirstTimeLoginLink??", AppSettings.GetInstance()(AppSettings.eKey.GENERAL_UrlOfCompany))
+                    .Replace("??FirstTimeLoginLink??", FirstTimeLoginLink(user))
+            End Function
+
+            ''' <summary>The sign-in page's (URLOfApplication) first-time-login link of the user: "userId;date" in the scheme
+            ''' that Authentificate.aspx and AccountActivation.aspx decrypt it with.</summary>
+            Private Shared Function FirstTimeLoginLink(ByVal user As User) As String
+                Dim crypto As New CryptographyEngine(CryptographyEngine.AlgorithmType.Triples)
+                Dim plain As String = user.Id & ";" & Date.Now.ToOADate().ToString(Globalization.CultureInfo.InvariantCulture)
+                Return AppSettings.GetInstance()(AppSettings.eKey.URLOfApplication) & "?FTL=" &
+                    Web.HttpUtility.UrlEncode(crypto.Encrypt(plain, crypto.Encrypt("FTL_KEY_PLACEHOLDER", "CRYPTO_KEY_PLACEHOLDER")))
             End Function
         End Class
 

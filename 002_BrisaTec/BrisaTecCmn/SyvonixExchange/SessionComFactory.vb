@@ -5,7 +5,7 @@ Imports SyvonixUsers
 Namespace SyvonixExchange
 
     ''' <summary>
-    ''' The session service, in the site's process: it checks logins, locks an account for
+    ''' The session service, in the site's process: it checks logins (a disabled account is refused), locks an account for
     ''' LockDuration minutes after NumberOfAttempts wrong passwords, and keeps sessions active.
     ''' </summary>
     Public Class SessionComFactory
@@ -33,7 +33,7 @@ Namespace SyvonixExchange
                         Return False
                     End If
                     Dim user As New User(User.FindByLogin(login))
-                    If user.Id = 0 Then
+                    If user.Id = 0 OrElse user.IsDisabled Then
                         _exceptionNumber = Errors.eErrorCode.Role_UnknownUser
                         Return False
                     End If

@@ -27,7 +27,7 @@ Namespace SyvonixUsers
             _translation = translation
         End Sub
 
-        ''' <summary>Signs in with a login and a password; force closes the user's other sessions.</summary>
+        ''' <summary>Signs in with a login and a password; force closes the user's other sessions, which DisallowConcurrentUsers otherwise refuses.</summary>
         Public Function Connect(ByVal login As String, ByVal password As String, ByVal force As Boolean) As Boolean
             Dim sessionCom As ISessionCom = SessionComFactory.GetClientSession()
             If Not sessionCom.CanConnectUser(login, password) Then
@@ -36,25 +36,32 @@ Namespace SyvonixUsers
                 Return False
             End If
             Dim user As New User(User.FindByLogin(login))
-            If force Then
-                Dim other As AppContext.UserSession = AppContext.FindSessionOfUser(user.Id)
-                While other IsNot Nothing
-                    AppContext.RemoveSession(other.Id)
-                    other = AppContext.FindSessionOfUser(user.Id)
-                End While
-            End If
+            If Not CloseOtherSessions(user.Id, "", force) Then Return False
             Open(AppContext.CreateSession(user), "")
             Return True
         End Function
 
-        ''' <summary>Joins an open session, found by its id or by its connection key.</summary>
+        ''' <summary>Joins an open session, found by its id or by its connection key; forceLogout closes the user's other sessions.</summary>
         Public Function Connect(ByVal type As ConnectionType, ByVal key As String, ByVal forceLogout As Boolean, ByVal sryToken As String) As Boolean
             Dim session As AppContext.UserSession = AppContext.FindSession(key, type = ConnectionType.ConnectionKey)
             If session Is Nothing Then
                 _LastException = New Exception(_translation("MsgSessionExpired"))
                 Return False
             End If
+            If Not CloseOtherSessions(session.User.Id, session.Id, forceLogout) Then Return False
             Open(session, sryToken)
+            Return True
+        End Function
+
+        ''' <summary>Forced, closes the user's sessions but keepId; else, with DisallowConcurrentUsers, refuses a user who has one.</summary>
+        Private Function CloseOtherSessions(ByVal userId As Integer, ByVal keepId As String, ByVal force As Boolean) As Boolean
+            Dim others As List(Of AppContext.UserSession) = AppContext.GetSessions().FindAll(Function(s) s.User.Id = userId AndAlso s.Id <> keepId)
+            If force Then
+                others.ForEach(Sub(s) AppContext.RemoveSession(s.Id))
+            ElseIf others.Count > 0 AndAlso Converter.ToBoolean(AppSettings.GetInstance()(AppSettings.eAJAXKey.DisallowConcurrentUsers)) Then
+                _LastException = New Exception(_translation("MsgUserAlreadyConnected"))
+                Return False
+            End If
             Return True
         End Function
 
@@ -73,12 +80,11 @@ Namespace SyvonixUsers
             response.Redirect(_landingUrl, False)
         End Sub
 
-        ''' <summary>A posted form must carry the token of the __AntiCsrfToken cookie; before that cookie exists nothing is checked.</summary>
+        ''' <summary>A posted form must carry the token of the __AntiCsrfToken cookie; a post without that cookie is refused too.</summary>
         Public Shared Sub ValidateCSRF()
             Dim request As HttpRequest = HttpContext.Current.Request
             Dim cookie As HttpCookie = request.Cookies(WebAppHelper.CSRF_NAME)
-            If cookie Is Nothing OrElse cookie.Value = "" Then Return
-            If request.Form(WebAppHelper.CSRF_NAME) <> cookie.Value Then
+            If cookie Is Nothing OrElse cookie.Value = "" OrElse request.Form(WebAppHelper.CSRF_NAME) <> cookie.Value Then
                 Throw New HttpException(403, "The anti-forgery token of the form is missing or wrong.")
             End If
         End Sub

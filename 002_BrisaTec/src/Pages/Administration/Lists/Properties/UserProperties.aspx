@@ -4,7 +4,7 @@
 <html><head><meta charset="utf-8"><title><%= HttpUtility.HtmlEncode(m_MyUser.Name) %></title>
 <link rel="stylesheet" href="../../../../Styles/css/MenuXp.css"><script src="../../../../Scripts/Menu.js"></script></head>
 <body style="font:12px sans-serif"><div id="bar"></div>
-<form id="Form1" runat="server"><%= AppHelper.GetCsrfInput() %>
+<form id="Form1" runat="server">
 <input type="hidden" name="ActionId" id="ActionId" value="1"><input type="hidden" name="nUserId" value="<%= m_MyUser.Id %>"><input type="hidden" name="nGroupId" value="<%= m_MyUser.GroupId %>">
 <fieldset id="tab0"><legend><%= m_MyTranslation["tabGeneral"] %></legend>
 <bt:Account id="MyUserInfo" runat="server" />

@@ -11,7 +11,7 @@
 <label>MaxSessionTimeOut <input name="txtMaxSessionDuration" value="<%= m_nMaxTimeOut %>"></label></p>
 <p><label>NumberOfAttempts <input name="txtAttemptsBeforeLock" value="<%= m_nNumberOfAttempts %>"></label> <label>LockDuration <input name="txtLockDuration" value="<%= m_nLockDuration %>"></label>
 <label>SessionTimeOut V6 <input name="txtSessionTimeoutV6" value="<%= m_strSessionTimeoutV6 %>"></label> <label><input type="checkbox" name="chkDisableConcurrentUsers" value="1" <%= m_strDisallowConcurrentUsersV6 %>> DisallowConcurrentUsers</label></p>
-<input type="submit" value="<%= m_MyTranslation["cmdSave"] %>">
+<input type="submit" value="<%= m_MyTranslation["cmdSave"] %>"> <input type="button" id="restart" value="<%= m_MyTranslation["cmdRestartSessionManager"] %>" onclick="restartManager()">
 <bt:Tab id="FlatTabSessions" runat="server" />
 <table id="sessions"><% int i = 0; foreach (var s in SyvonixExchange.SessionComFactory.GetClientSession().GetSessions()) { %>
 <tr data-index="<%= i++ %>" data-name="<%= HttpUtility.HtmlAttributeEncode(s.User.Name) %>"><td><%= HttpUtility.HtmlEncode(s.User.Name) %></td><td><%= s.User.Login %></td><td><%= s.LastActivity %></td></tr><% } %></table>
@@ -25,4 +25,6 @@ var selected=null;
 function disconnectSession(){if(!selected)return;var p=prompt('<%= m_MyTranslation["lblPassword"] %>');if(!p)return;
   document.getElementById('action').value=1;document.getElementById('password').value=p;document.getElementById('sessionindex').value=selected.getAttribute('data-index');
   document.getElementById('sessionUsrName').value=selected.getAttribute('data-name');document.forms[0].submit();}
+function restartManager(){var p=prompt('<%= m_MyTranslation["lblPassword"] %>');if(!p)return;
+  document.getElementById('action').value=3;document.getElementById('password').value=p;document.forms[0].submit();}
 </script></body></html>
