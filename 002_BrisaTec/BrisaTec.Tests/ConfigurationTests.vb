@@ -10,6 +10,7 @@ Public Class ConfigurationTests
 
     <Fact>
     Public Sub LicenceStaysNotValidAndRefusesAnUploadedFile()
+        AppSettings.GetInstance()(AppSettings.eKey.PhysicalAppPath) = Folder
         Dim licence As ILicense = LicenseFactory.GetLicense()
         LicenseFactory.UpdateLicense(Folder & "new.avlic")
         Assert.Same(licence, LicenseFactory.GetLicense())
