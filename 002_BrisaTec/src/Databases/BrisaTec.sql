@@ -75,7 +75,7 @@ INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaptio
 ('MsgUserLocked',2057,'This account is locked for a while',1),
 ('MsgSessionExpired',2057,'The session has expired',1),
 ('MsgBadPassword',2057,'Bad password',1),
-('MsgBadPasswordQuality',2057,'Bad password quality',1),
+('MsgBadPasswordQuality',2057,'The password is too weak: it must be at least {0}',1),
 ('MsgCannotSendEmailUnknownError',2057,'Cannot send email unknown error',1),
 ('MsgCompact&RepairSuccess',2057,'Compact and repair done',1),
 ('MsgConfirmReplaceProfile',2057,'Confirm replace profile',1),
@@ -244,7 +244,7 @@ INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaptio
 ('grpGeneral',2057,'General',1),
 ('grpRights',2057,'Rights',1),
 ('lblAllInterviewEqual',2057,'All interview equal',1),
-('lblAllMirroringServerOf',2057,'All mirroring server of',1),
+('lblAllMirroringServerOf',2057,'{0} and all its mirroring servers',1),
 ('lblCalculationType',2057,'Calculation type',1),
 ('lblChartBuilderDescription',2057,'Chart builder description',1),
 ('lblChartTemplate',2057,'Chart template',1),
@@ -253,7 +253,7 @@ INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaptio
 ('lblChartTypeLine',2057,'Chart type line',1),
 ('lblChartTypePie',2057,'Chart type pie',1),
 ('lblCounts',2057,'Counts',1),
-('lblCurrentServer',2057,'Current server',1),
+('lblCurrentServer',2057,'{0} (current server)',1),
 ('lblDBDriver',2057,'DB driver',1),
 ('lblDays',2057,'Days',1),
 ('lblDefaultQuestionsInColumn',2057,'Default questions in column',1),
@@ -266,7 +266,7 @@ INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaptio
 ('lblIrreversibleOperation',2057,'Irreversible operation',1),
 ('lblLanguage',2057,'Language',1),
 ('lblLevel',2057,'Level',1),
-('lblLicenseGrantedAt',2057,'License granted at',1),
+('lblLicenseGrantedAt',2057,'Licence granted to {0}',1),
 ('lblLoadOptXTabSettings',2057,'Table settings',1),
 ('lblLoadingOptions',2057,'Loading options',1),
 ('lblMediocre',2057,'Mediocre',1),
@@ -286,8 +286,8 @@ INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaptio
 ('lblSPImport',2057,'SP import',1),
 ('lblSPNonImport',2057,'SP non import',1),
 ('lblSaveQuestionsIn',2057,'Save questions in',1),
-('lblSelectUserToReAffectData',2057,'Select user to re affect data',1),
-('lblServersWithXLiveServers',2057,'Servers with x live servers',1),
+('lblSelectUserToReAffectData',2057,'Choose the user who receives the data of {0}',1),
+('lblServersWithXLiveServers',2057,'servers, {0} of them live',1),
 ('lblSettings',2057,'Settings',1),
 ('lblSubPop',2057,'Sub pop',1),
 ('lblSubPopFormDescription',2057,'Sub pop form description',1),
@@ -741,3 +741,11 @@ UPDATE AV_Translation SET TranslationCaption='[q1] interviews have a value' WHER
 UPDATE AV_Translation SET TranslationCaption='[q2]: [q1] interviews' WHERE TranslationKey='MsgInterviewsInModVar' AND LanguageId=2057;
 UPDATE AV_Translation SET TranslationCaption='[q1] sub-populations imported, [q2] not imported' WHERE TranslationKey='MsgXSubPopulationImported' AND LanguageId=2057;
 INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES('SettingsTotal',2057,'Totals',1),('SettingsSorting',2057,'Sorting',1),('SettingsBreaks',2057,'Breaks',1),('SettingsNumberFormat',2057,'Number format',1),('SettingsSize',2057,'Size',1),('SettingsHeaderFooter',2057,'Header and footer',1),('SettingsExport',2057,'Export',1),('SettingsChart',2057,'Chart',1),('frmProfile',2057,'Profile',1),('lblDecimals',2057,'Decimals',1),('lblSaveLevel',2057,'Save level',1),('mnuRun',2057,'Run',1);
+INSERT OR IGNORE INTO AV_Translation(TranslationKey,LanguageId,TranslationCaption,TranslationGroupId) VALUES
+('lblEnable',2057,'Enable the new users',1),('mnuRoot',2057,'Menu',1),('calcCount',2057,'Count',1),('calcColumnPercent',2057,'Column %',1),('calcRowPercent',2057,'Row %',1),
+('calcTotalPercent',2057,'Total %',1),('calcTotalIn',2057,'Total in',1),('calcMean',2057,'Mean',1),('calcStdDev',2057,'Standard deviation',1),('calcMin',2057,'Minimum',1),('calcMax',2057,'Maximum',1),
+('lblEnable',1036,'Activer les nouveaux utilisateurs',1),('mnuRoot',1036,'Menu',1),('calcCount',1036,'Effectifs',1),('calcColumnPercent',1036,'% colonne',1),('calcRowPercent',1036,'% ligne',1),
+('calcTotalPercent',1036,'% total',1),('calcTotalIn',1036,'Total dans',1),('calcMean',1036,'Moyenne',1),('calcStdDev',1036,'Écart type',1),('calcMin',1036,'Minimum',1),('calcMax',1036,'Maximum',1),
+('MsgBadPasswordQuality',1036,'Le mot de passe est trop faible : il doit être au moins {0}',1),('lblAllMirroringServerOf',1036,'{0} et tous ses serveurs miroirs',1),
+('lblCurrentServer',1036,'{0} (serveur actuel)',1),('lblLicenseGrantedAt',1036,'Licence accordée à {0}',1),('lblSelectUserToReAffectData',1036,'Choisissez l''utilisateur qui reçoit les données de {0}',1),
+('lblServersWithXLiveServers',1036,'serveurs, dont {0} en production',1);

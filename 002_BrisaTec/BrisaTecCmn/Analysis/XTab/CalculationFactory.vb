@@ -209,11 +209,12 @@ Namespace Analysis.XTab
 
     Public Class CalculationFactory
 
-        ''' <summary>The standard calculations (names are translation keys).</summary>
+        ''' <summary>The standard calculations, named by the captions of their translation keys (the key when none).</summary>
         Public Shared Function GetStandardCollection() As ICalculationCollection
             Dim list As New CalculationCollection()
+            Dim captions As Translation = AppContext.GetTranslation()
             For Each c As String() In "calcCount:1:0 calcColumnPercent:2:0 calcRowPercent:3:0 calcTotalPercent:4:0 calcTotalIn:9:0 calcMean:5:1 calcStdDev:6:1 calcMin:7:1 calcMax:8:1".Split(" "c).Select(Function(x) x.Split(":"c))
-                list.Add(New Calculation(c(0), CInt(c(1)), CType(CInt(c(2)), eCalculationType)))
+                list.Add(New Calculation(If(captions(c(0)) = "", c(0), captions(c(0))), CInt(c(1)), CType(CInt(c(2)), eCalculationType)))
             Next
             Return list
         End Function
