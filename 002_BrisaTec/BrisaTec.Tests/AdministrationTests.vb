@@ -120,4 +120,16 @@ Public Class AdministrationTests
         Assert.DoesNotContain(style.Id, ids(SyvonixStyleSheet.TabStyleFactory.GetCollection(New Group(2))))
     End Sub
 
+    <Fact>
+    Public Sub DeletingAnUnknownUserFailsAndAnEmptyGroupIsDeleted()
+        Dim user As New User(999)
+        Assert.False(user.Delete())
+        Assert.Equal("No row of AV_Users to delete.", user.LastException.Message)
+        Assert.False(New Company(999).Delete())
+        Dim group As New Group() With {.Name = "Nobody here", .CompanyId = 2}
+        Assert.True(group.Save())
+        Assert.True(group.Delete())
+        Assert.Null(New GroupCollection().GetObjectById(group.Id))
+    End Sub
+
 End Class

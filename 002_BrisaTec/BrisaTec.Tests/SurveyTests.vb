@@ -169,4 +169,33 @@ Public Class SurveyTests
         Assert.False(New SyvonixUsers.User(1).ReAssignData(999))
     End Sub
 
+    <Fact>
+    Public Sub UnknownPackageWeightingOrSubPopulationFailsInsteadOfBeingNothing()
+        Dim package As ISurveyPackage = SurveyPackageFactory.GetPackage(999)
+        Assert.Equal("", package.Name)
+        Assert.False(package.Delete())
+        Assert.Equal("No item 999 in AV_Packages.", CType(package, IExceptionnable).LastException.Message)
+        package.Name = "Ghost"
+        Assert.False(package.Save())
+        Assert.DoesNotContain(SurveyPackageFactory.GetCollection(0), Function(p) p.Name = "Ghost")
+        Dim weighting As IWeighting = WeightingFactory.GetWeighting(999)
+        Assert.Equal("", weighting.Name)
+        Assert.False(weighting.Delete())
+        Assert.Equal("", SubPopulationFactory.GetSubPopulation(999, False).Name)
+        Assert.Null(SubPopulationFactory.GetSubPopulation(0, False))
+    End Sub
+
+    <Fact>
+    Public Sub ListNodeNamesAreEncodedOnce()
+        For Each caption As String In {"Second & r4", BrisaTec.mdUsefull.HtmlEncode("Second & r4")}
+            Dim node As String = BrisaTec.mdUsefull.GetXmlNodeListAsString("2", caption, "1", "")
+            Assert.Contains("caption=""Second &amp; r4""", node)
+        Next
+        Dim doc As New Xml.XmlDocument()
+        doc.LoadXml(BrisaTec.mdUsefull.GetXmlNodeListAsString("3", BrisaTec.mdUsefull.HtmlEncode("O'Brien <b>"), "1", ""))
+        Assert.Equal("O'Brien <b>", doc.DocumentElement.GetAttribute("caption"))
+        doc.LoadXml(BrisaTec.mdUsefull.GetXmlNodeListAsString("4", "Tom & Jerry's <b>", "1", ""))
+        Assert.Equal("Tom & Jerry's <b>", doc.DocumentElement.GetAttribute("caption"))
+    End Sub
+
 End Class

@@ -55,9 +55,15 @@ Public Module mdUsefull
         ev.Save()
     End Sub
 
-    ''' <summary>One node of an XML list file: id, caption, node type and further attributes (a="v").</summary>
+    ''' <summary>One node of an XML list file: id, caption, node type and further attributes (a="v"). Id and caption come
+    ''' out encoded once, whether the caller hands them in plain or already encoded.</summary>
     Public Function GetXmlNodeListAsString(ByVal id As String, ByVal caption As String, ByVal type As String, ByVal extraAttributes As String) As String
-        Return "<node id=""" & Security.SecurityElement.Escape(id & "") & """ caption=""" & Security.SecurityElement.Escape(caption & "") & """ type=""" & type & """ " & extraAttributes & "/>"
+        Return "<node id=""" & EncodeOnce(id) & """ caption=""" & EncodeOnce(caption) & """ type=""" & type & """ " & extraAttributes & "/>"
+    End Function
+
+    ''' <summary>text escaped for an XML attribute; an entity that it already holds ("&amp;", "&#39;") stays as it is.</summary>
+    Private Function EncodeOnce(ByVal text As String) As String
+        Return Regex.Replace(text & "", "&(?!(?:amp|lt|gt|quot|apos|#\d+|#x[0-9a-fA-F]+);)|[<>""']", Function(m) Security.SecurityElement.Escape(m.Value))
     End Function
 
     ''' <summary>Writes the tree of companies, groups and users into the temporary folder: root.xml (companies, after

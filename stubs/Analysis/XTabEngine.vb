@@ -108,7 +108,7 @@ Namespace Analysis.XTab
             If script <> "" Then filters.Add(engine.Parse(script))
             For Each id As Integer In {If(properties.SubPopulationId > 0, properties.SubPopulationId, definition.SubPopulationId)}.Where(Function(x) x > 0)
                 Dim subPopulation As ISubPopulation = SubPopulationFactory.GetSubPopulation(id, False)
-                If subPopulation IsNot Nothing Then filters.Add(engine.Parse(subPopulation.Script))
+                If subPopulation IsNot Nothing AndAlso subPopulation.Script <> "" Then filters.Add(engine.Parse(subPopulation.Script))
             Next
             Dim universe As String = If(properties.UniverseId > 0, UniverseFactoty.GetUniverse(properties.UniverseId).Script, "")
             If universe <> "" Then filters.Add(engine.Parse(universe))

@@ -56,6 +56,7 @@ Namespace SyvonixSurvey
                     Run("INSERT INTO " & Table & " (" & String.Join(",", v.Keys) & ") VALUES (" & String.Join(",", v.Keys.Select(Function(k) "?")) & ")", v.Values.ToArray())
                     _id = Int(Rows("SELECT MAX(" & Key & ") FROM " & Table)(0)(0))
                 Else
+                    CheckSaved()
                     Run("UPDATE " & Table & " SET " & String.Join(",", v.Keys.Select(Function(k) k & "=?")) & " WHERE " & Key & "=?", v.Values.Concat({_id}).ToArray())
                 End If
                 Return True
@@ -67,7 +68,7 @@ Namespace SyvonixSurvey
 
         Public Overridable Function Delete() As Boolean Implements IDbObject.Delete
             Try
-                If _id = 0 Then Throw New InvalidOperationException(Name & " is not saved")
+                CheckSaved()
                 Run("DELETE FROM " & Table & " WHERE " & Key & "=?", _id)
                 Return True
             Catch ex As Exception
@@ -88,10 +89,18 @@ Namespace SyvonixSurvey
             Return list
         End Function
 
-        Friend Shared Function LoadOne(Of T As {DbItem, New})(ByVal id As Integer) As T
+        ''' <summary>The saved item; for an unknown id Nothing, or when orUnsaved an item that bears the id, named "",
+        ''' whose Save and Delete fail.</summary>
+        Friend Shared Function LoadOne(Of T As {DbItem, New})(ByVal id As Integer, Optional ByVal orUnsaved As Boolean = False) As T
             Dim item As New T()
-            Return Load(Of T)(item.Key & "=?", id).FirstOrDefault()
+            item.SetId(id)
+            Return If(Load(Of T)(item.Key & "=?", id).FirstOrDefault(), If(orUnsaved, item, Nothing))
         End Function
+
+        ''' <summary>Throws when no row bears the item's id.</summary>
+        Private Sub CheckSaved()
+            If Rows("SELECT " & Key & " FROM " & Table & " WHERE " & Key & "=?", _id).Count = 0 Then Throw New InvalidOperationException("No item " & _id & " in " & Table & ".")
+        End Sub
     End Class
 
 End Namespace

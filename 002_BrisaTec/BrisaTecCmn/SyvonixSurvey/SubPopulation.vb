@@ -66,8 +66,9 @@ Namespace SyvonixSurvey
 
     Public Class SubPopulationFactory
 
+        ''' <summary>The sub-population; Nothing for an id below 1, an unsaved one that bears an unknown id.</summary>
         Public Shared Function GetSubPopulation(ByVal id As Integer, ByVal flag As Boolean) As ISubPopulation
-            Return DbItem.LoadOne(Of SubPopulation)(id)
+            Return DbItem.LoadOne(Of SubPopulation)(id, id > 0)
         End Function
 
         ''' <summary>"All interviews" (Id -1) then the user's own and shared sub-populations.</summary>

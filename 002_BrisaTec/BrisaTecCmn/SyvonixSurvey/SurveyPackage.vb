@@ -30,9 +30,9 @@ Namespace SyvonixSurvey
 
     Public Class SurveyPackageFactory
 
-        ''' <summary>The package; a new one for id 0.</summary>
+        ''' <summary>The package; a new one for id 0, an unsaved one that bears an unknown id.</summary>
         Public Shared Function GetPackage(ByVal id As Integer) As ISurveyPackage
-            Return If(id = 0, New SurveyPackage(), DbItem.LoadOne(Of SurveyPackage)(id))
+            Return If(id = 0, New SurveyPackage(), DbItem.LoadOne(Of SurveyPackage)(id, True))
         End Function
 
         Public Shared Function GetCollection(ByVal surveyId As Integer) As IBasicList(Of ISurveyPackage)

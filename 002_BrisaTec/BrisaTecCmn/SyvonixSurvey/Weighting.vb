@@ -47,7 +47,7 @@ Namespace SyvonixSurvey
         End Function
 
         Public Shared Function GetWeighting(ByVal id As Integer) As IWeighting
-            Return DbItem.LoadOne(Of Weighting)(id)
+            Return DbItem.LoadOne(Of Weighting)(id, True)
         End Function
 
         ''' <summary>"No weighting" (Id -1) then the survey's weightings.</summary>

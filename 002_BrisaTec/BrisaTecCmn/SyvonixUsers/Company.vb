@@ -52,8 +52,8 @@ Namespace SyvonixUsers
 
         ''' <summary>Moves the company, its groups and their users to the recycle bin.</summary>
         Public Function Delete() As Boolean Implements IDbObject.Delete
-            Return EntityStore.DeleteRows("AV_Users", "isDeleted=0 AND GroupId IN (SELECT GroupId FROM AV_Groups WHERE CompanyId=? AND isDeleted=0)", _LastException, Id) AndAlso
-                EntityStore.DeleteRows("AV_Groups", "CompanyId=? AND isDeleted=0", _LastException, Id) AndAlso EntityStore.DeleteRows("AV_Companies", "CompanyId=?", _LastException, Id)
+            Return EntityStore.DeleteDependentRows("AV_Users", "isDeleted=0 AND GroupId IN (SELECT GroupId FROM AV_Groups WHERE CompanyId=? AND isDeleted=0)", _LastException, Id) AndAlso
+                EntityStore.DeleteDependentRows("AV_Groups", "CompanyId=? AND isDeleted=0", _LastException, Id) AndAlso EntityStore.DeleteRows("AV_Companies", "CompanyId=?", _LastException, Id)
         End Function
 
     End Class

@@ -15,8 +15,8 @@ Namespace SyvonixUsers
             Dim names() As String = columns.Split(","c)
             Dim q As Query = QueryFactory.GetQuery()
             Dim sql As String = If(id = 0, "INSERT INTO " & table & "(" & columns & ") VALUES(" & String.Join(",", names.Select(Function(n) "?")) & ")",
-                "UPDATE " & table & " SET " & String.Join(",", names.Select(Function(n) n & "=?")) & " WHERE " & key & "=" & id)
-            If Not q.Execute(sql, values) Then
+                "UPDATE " & table & " SET " & String.Join(",", names.Select(Function(n) n & "=?")) & " WHERE " & key & "=?")
+            If Not q.Execute(sql, If(id = 0, values, values.Concat({id}).ToArray())) Then
                 ex = q.LastException
                 Return 0
             End If
@@ -24,8 +24,18 @@ Namespace SyvonixUsers
             Return If(id <> 0, id, Scalar("SELECT MAX(" & key & ") FROM " & table))
         End Function
 
-        ''' <summary>Marks the rows of table that match where (with values) as deleted now.</summary>
+        ''' <summary>Marks the rows of table that match where (with values) as deleted now; fails when no row matches.</summary>
         Function DeleteRows(ByVal table As String, ByVal where As String, ByRef ex As Exception, ByVal ParamArray values() As Object) As Boolean
+            If Scalar("SELECT COUNT(*) FROM " & table & " WHERE " & where, values) = 0 Then
+                ex = New ArgumentException("No row of " & table & " to delete.")
+                Return False
+            End If
+            Return DeleteDependentRows(table, where, ex, values)
+        End Function
+
+        ''' <summary>Marks the rows of table that match where as deleted now, none being fine: the rows that hang on a
+        ''' deleted one.</summary>
+        Function DeleteDependentRows(ByVal table As String, ByVal where As String, ByRef ex As Exception, ByVal ParamArray values() As Object) As Boolean
             Dim q As Query = QueryFactory.GetQuery()
             Dim args As New List(Of Object) From {Date.Now.ToOADate()}
             args.AddRange(values)

@@ -62,7 +62,7 @@ Namespace SyvonixUsers
 
         ''' <summary>Moves the group and its users to the recycle bin.</summary>
         Public Function Delete() As Boolean Implements IDbObject.Delete
-            Return EntityStore.DeleteRows("AV_Groups", "GroupId=?", _LastException, Id) AndAlso EntityStore.DeleteRows("AV_Users", "GroupId=? AND isDeleted=0", _LastException, Id)
+            Return EntityStore.DeleteRows("AV_Groups", "GroupId=?", _LastException, Id) AndAlso EntityStore.DeleteDependentRows("AV_Users", "GroupId=? AND isDeleted=0", _LastException, Id)
         End Function
 
     End Class

@@ -10,7 +10,7 @@ function addChecked(){var ids=[].filter.call(document.querySelectorAll('#add inp
 function setSurveyOnLine(){if(sel)send(4,{sry:sel,v:0});}
 function setSurveyOffLine(){if(sel)send(4,{sry:sel,v:1});}
 function resetOfflineState(){if(sel)send(4,{sry:sel,v:-9999});}
-function deleteSurvey(){if(sel)send(3,{sry:sel+';'});}
+function deleteSurvey(){if(sel)send(3,{sry:sel});}
 function refresh(){location='IFrameSurveySettings.aspx?t='+t+'&iId='+iId;}
 function showSurveySettings(){if(sel)window.open('../SurveyOfGroupProperties.aspx?aTo='+t+'&iId='+iId+'&sryId='+sel,'sog','width=640,height=700');}
 </script><script><%= m_strContextualMenu %></script></head>
@@ -24,7 +24,7 @@ var d=new DOMParser().parseFromString('<%= m_strXml %>','text/xml');
   r.onmousedown=function(){[].forEach.call(r.parentNode.rows,function(x){x.className='';});r.className='sel';sel=a('id');};r.ondblclick=showSurveySettings;
   [a('n'),a('off')=='0'?'Online':a('off')=='-9999'?'':'Offline','','','','',''].forEach(function(v){r.insertCell(-1).textContent=v;});
   var x=new XMLHttpRequest();x.open('GET','IFrameSurveySettings.aspx?asynch=1&id='+a('id')+'&s='+a('s')+'&w='+a('w')+'&u='+a('u')+'&p='+a('p')+'&lg='+a('lg'));
-  x.onload=function(){var c=x.responseXML&&x.responseXML.documentElement;if(c)['s','w','u','p','lg'].forEach(function(k,i){r.cells[i+2].textContent=c.getAttribute(k);});};x.send();
+  x.overrideMimeType('text/xml');x.onload=function(){var c=x.responseXML&&x.responseXML.documentElement;if(c)['s','w','u','p','lg'].forEach(function(k,i){r.cells[i+2].textContent=c.getAttribute(k);});};x.send();
 });
 if('<%= BrisaTec.csFormatting.JavaScriptEncode(m_strErrorDescrption) %>')alert('<%= BrisaTec.csFormatting.JavaScriptEncode(m_strErrorDescrption) %>');
 </script></body></html>
