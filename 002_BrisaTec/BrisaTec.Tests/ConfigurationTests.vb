@@ -95,4 +95,54 @@ Public Class ConfigurationTests
         End Using
     End Sub
 
+    ''' <summary>The page run as the site runs it for one request with the query given.</summary>
+    Private Shared Sub Run(ByVal page As Web.UI.Page, ByVal query As String)
+        page.ProcessRequest(New Web.HttpContext(New Web.HttpRequest("", "http://127.0.0.1:8088/page.aspx", query), New Web.HttpResponse(New StringWriter())))
+    End Sub
+
+    Private Class BackupPage
+        Inherits BrisaTec.DatabasesManagementIFrame
+        Public Function Listed() As ArrayList
+            MyRepeater = New Web.UI.WebControls.Repeater()
+            Run(Me, "db=0")
+            Return CType(MyRepeater.DataSource, ArrayList)
+        End Function
+        Public ReadOnly Property Latest As String
+            Get
+                Return m_strLatestBackup
+            End Get
+        End Property
+    End Class
+
+    Private Class LogPage
+        Inherits BrisaTec.LogEvent
+        Public Function DefaultDeletionDate() As String
+            Run(Me, "")
+            Return m_strDateMin
+        End Function
+    End Class
+
+    ''' <summary>Files named by date in folder, made in no order of their names.</summary>
+    Private Shared Sub MakeDated(ByVal folder As String, ByVal format As String)
+        Directory.CreateDirectory(folder)
+        For Each day As String In {"20990101", "20990301", "20990201"}
+            File.WriteAllText(folder & String.Format(format, day), "")
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub LatestBackupAndDefaultLogDeletionDateAreTheNewestFiles()
+        Dim settings As AppSettings = AppSettings.GetInstance()
+        settings(AppSettings.eKey.InstallRoot) = Folder & "install/"
+        MakeDated(Folder & "install/ServerResources/DbBackup/", "BrisaTec_{0}120000.mdb")
+        Dim page As New BackupPage()
+        Dim listed As ArrayList = page.Listed()
+        Assert.Equal(3, listed.Count)
+        Assert.Equal("BrisaTec_20990301120000.mdb", CType(listed(2), Hashtable)("FileName"))
+        Assert.Equal(CType(listed(2), Hashtable)("CreationDate"), page.Latest)
+        settings(AppSettings.eKey.ClientDirectory) = Folder & "client/"
+        MakeDated(Folder & "client/Logs/", "{0}_TraceLog.xml")
+        Assert.Equal("01/03/2099", New LogPage().DefaultDeletionDate())
+    End Sub
+
 End Class

@@ -82,4 +82,21 @@ Public Class WorkbookTests
         Assert.Equal("The user is not into company or group", import.LastException.Message)
     End Sub
 
+    <Fact>
+    Public Sub ImportedRightAloneChangesTheUsersRight()
+        Dim path As String = Exported("Administrator")
+        Dim book As xlsgen.IXlsWorkbook = New xlsgen.CoXlsEngineClass().Open(path, path)
+        Dim users As xlsgen.IXlsWorksheet = book.WorksheetByIndex(2)
+        For Each cell As String() In {({"5", "1", "2"}), ({"5", "2", "Client company"}), ({"6", "3", "2"}), ({"6", "4", "Analysts"}), ({"7", "5", "2"}), ({"7", "6", "Analyst"}),
+                                      ({"7", "7", "analyst@localhost"}), ({"7", "8", "analyst"}), ({"7", "10", "1"}), ({"7", "11", "2057"})}
+            users.Label(CInt(cell(0)), CInt(cell(1))) = cell(2)
+        Next
+        book.Close()
+        Dim import As New BrisaTec.csCompanyImportExport(path)
+        Assert.True(import.Import(), import.LastException?.Message)
+        Assert.Equal(1, New User(2).RightId)
+        Dim user As New User(2) With {.RightId = 2}
+        Assert.True(user.Save())
+    End Sub
+
 End Class

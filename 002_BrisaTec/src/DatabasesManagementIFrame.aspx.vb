@@ -84,7 +84,7 @@ Public Class DatabasesManagementIFrame
         Dim oHh As Hashtable
 
         ' Stays "-" when no file matches; otherwise it ends as the creation time of the last
-        ' matching file visited after the reverse.
+        ' matching file in name order, the newest backup (names end in yyyyMMddHHmmss).
         m_strLatestBackup = "-"
         strBackupFolder = AppSettings(SyvonixCommon.AppSettings.eKey.InstallRoot) & "ServerResources\DbBackup\"
         CreateFolder(strBackupFolder)
@@ -94,7 +94,7 @@ Public Class DatabasesManagementIFrame
         strPrefix = CType(IIf(m_nDbType = eDbType.eMainDb, "BrisaTec_", "BrisaTecReport_"), String)
 
         aFiles = System.IO.Directory.GetFiles(strBackupFolder)
-        Array.Reverse(aFiles)
+        Array.Sort(aFiles)
 
         For i = 0 To aFiles.Length - 1
             fInfo = New System.IO.FileInfo(aFiles(i))

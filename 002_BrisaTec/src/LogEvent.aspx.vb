@@ -82,6 +82,7 @@ Public Class LogEvent
         Try
             Dim numberOfFiles As Integer = 0
             ' Reverse the order to put last log file in first
+            System.Array.Sort(Logs)
             System.Array.Reverse(Logs)
 
             For numberOfFiles = 0 To UBound(Logs)

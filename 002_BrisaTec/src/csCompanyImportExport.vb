@@ -1119,7 +1119,7 @@ Public Class csCompanyImportExport
         Else
             userId = CInt(id)
             Dim u As User = CType(m_MyUserCollection.GetObjectById(userId), User)
-            If u.Name <> name Or u.CompanyId <> CompanyId Or u.GroupId <> GroupId Or u.LanguageId <> languageId Then
+            If u.Name <> name Or u.CompanyId <> CompanyId Or u.GroupId <> GroupId Or u.LanguageId <> languageId Or u.RightId <> rightId Then
                 myUser = CType(m_MyUserCollection.GetObjectById(userId), User)
             End If
         End If

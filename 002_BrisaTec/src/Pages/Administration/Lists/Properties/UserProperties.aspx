@@ -34,13 +34,16 @@
 <%= m_strContextualMenu %>
 MyContextMenu.write(document.getElementById('bar'));
 function act(a){var f=document.forms[0];document.getElementById('ActionId').value=a;
-  ['Comp','Group','User'].forEach(function(t,i){f['administrate'+t].value=checkedIds(document.getElementById('admin'),'cgu'[i]);f['contact'+t].value=checkedIds(document.getElementById('contact'),'c'+'cgu'[i]);});
+  ['Comp','Group','User'].forEach(function(t,i){f['administrate'+t].value=kept('admin','cgu'[i]);f['contact'+t].value=kept('contact','c'+'cgu'[i]);});
   f.administrateAll.value=checkedIds(document.getElementById('admin'),'a')?'1':'';f.contactAll.value=checkedIds(document.getElementById('contact'),'ca')?'1':'';}
 function rightChanged(){var o=document.getElementById('cmbRight').selectedOptions[0];document.getElementById('surveyDir').style.display=o&&o.getAttribute('showSurveyDir')=='1'?'block':'none';
   ['tab2','tab3'].forEach(function(t){document.getElementById(t).style.display=o&&o.getAttribute('showEntity')=='1'?'block':'none';});}
+// The checked ids of a selection tree, and the saved ones under a node never expanded (not drawn, so not changed).
+function kept(el,prefix){el=document.getElementById(el);var drawn=[].map.call(el.querySelectorAll('input[type=checkbox]'),function(k){return k.value;});
+  return (el.saved||[]).filter(function(v){return v.indexOf(prefix)==0&&drawn.indexOf(v)<0;}).map(function(v){return v.substr(prefix.length);}).concat(checkedIds(el,prefix)||[]).join(';');}
 // The selection lists: the company tree with the saved entities checked.
 function selection(el,folder,file){var x=new XMLHttpRequest();x.open('GET',file);x.onload=function(){
-  var ids=[].map.call(x.responseXML.getElementsByTagName('node'),function(n){return n.getAttribute('id');});
+  var ids=document.getElementById(el).saved=[].map.call(x.responseXML.getElementsByTagName('node'),function(n){return n.getAttribute('id');});
   XmlList(document.getElementById(el),folder+'root.xml',{checked:ids,child:function(n){var t=n.getAttribute('type'),i=n.getAttribute('id').replace(/^[a-z]+/,'');return t=='0'?folder+'Company_'+i+'.xml':t=='1'?folder+'Group_'+i+'.xml':null;}});};x.send();}
 selection('admin','<%= m_strFolderName %>','<%= m_strSelectionFileName %>');
 selection('contact','<%= m_strContactFolderName %>','<%= m_strSelectionContactFileName %>');
