@@ -127,6 +127,28 @@ Public Class AnalysisTests
         Assert.Equal(1, engine.Search("Gamma", options).Count)
     End Sub
 
+    ''' <summary>The classes that SelSearchs offers, and the search kept to a class, a package and a level as SelSearchsIFrame passes them.</summary>
+    <Fact>
+    Public Sub SearchKeepsToTheQuestionClassPackageAndLevel()
+        Dim count As Object = Nothing, ids As Object = Nothing, labels As Object = Nothing
+        AppContext.GetBrisaTecCtrl(1).GetQuestionClassList(count, ids, labels)
+        Assert.Equal(2, count)
+        Assert.Equal({"Profile", "Opinion"}, labels)
+        Dim options As New SyvonixSearch.SearchOptions()
+        options.CustomOptions("QuestionClassId") = 2
+        Dim engine As SyvonixSearch.ISearchEngine = SyvonixSearch.SearchEngineFactory.GetSurveyStructureSearch(1)
+        Dim found = Function() DirectCast(engine.Search("e", options).Single()(0).GetObject(), IQuestionCollection).Select(Function(q) q.Shortcut)
+        Assert.Equal({"brands", "comment", "satisfaction"}, found())
+        Dim package As ISurveyPackage = SurveyPackageFactory.GetPackage(0)
+        package.SurveyId = 1
+        package.RemoveItems.Add("5")
+        Assert.True(package.Save())
+        options.CustomOptions("PackageId") = package.Id
+        Assert.Equal({"brands", "satisfaction"}, found())
+        options.CustomOptions("LocationKey") = 2
+        Assert.Equal(0, engine.Search("e", options).Count)
+    End Sub
+
     <Fact>
     Public Sub TreeFilesHoldTheGroups()
         Dim q As IQuestion = Question("Q2")

@@ -159,6 +159,38 @@ Public Class CrossTabTests
         Assert.Null(XTabSettingsFactory.GetSettings(settings.Id))
     End Sub
 
+    ''' <summary>The set that the user made his default (AsynchProfileSettings) is the one an opened survey takes; others keep set 1.</summary>
+    <Fact>
+    Public Sub OpenedSurveyTakesTheUsersDefaultSettingsSet()
+        Dim analyst As New SyvonixUsers.User(2)
+        Assert.Equal(1, XTabSettingsFactory.GetDefaultSettings(1, analyst).Id)
+        Dim mine As IXTabSettings = XTabSettingsFactory.GetSettings(0)
+        mine.Name = "Analyst's"
+        mine.ApplyTo = 1
+        mine.MergeOptions.Totals.Row.Caption = "Sum"
+        Assert.True(mine.Save())
+        Dim own As ISurveySettings = SurveySettingsFactory.GetByUser(1, analyst).UserSettings
+        own.SettingsId = mine.Id
+        Assert.True(own.Save())
+        Assert.Equal("Sum", XTabSettingsFactory.GetDefaultSettings(1, analyst).MergeOptions.Totals.Row.Caption)
+        Assert.Equal(1, XTabSettingsFactory.GetDefaultSettings(1, New SyvonixUsers.User(3)).Id)
+    End Sub
+
+    ''' <summary>Age (numeric, no responses) by region: counts, then mean, standard deviation, minimum and maximum of the ages (hand count of Sample.qes).</summary>
+    <Fact>
+    Public Sub NumericQuestionGivesTheStatisticsOfItsValues()
+        Dim calculations As New CalculationCollection()
+        calculations.AddRange(CalculationFactory.GetStandardCollection().Where(Function(c) c(eSubCalculationIndex.CALC).CalculationCode = 1 OrElse c.GetCalculationType() = eCalculationType.eNumeric))
+        Dim page As XTabResultPage = Run(calculations, SurveyFactory.GetSurvey(1).Questions.GetFromUniqueIdentifier("Q4"))
+        Assert.Equal({"Age", "Total"}, page.RowCaptions)
+        Dim row = Function(k As Integer) Enumerable.Range(0, 4).Select(Function(c) Math.Round(page.Values(k)(0, c), 4)).ToArray()
+        Assert.Equal({12.0, 13, 11, 36}, row(0))
+        Assert.Equal({43.6667, 43.2308, 36.1818, 41.2222}, row(1))
+        Assert.Equal({16.1771, 16.3256, 13.482, 15.3978}, row(2))
+        Assert.Equal({18.0, 22, 18, 18}, row(3))
+        Assert.Equal({65.0, 68, 67, 68}, row(4))
+    End Sub
+
     ''' <summary>The site's flow: a survey opened with the default table settings, questions sent to the row and column trees, the run found by the result index and its page written where the index shows it.</summary>
     <Fact>
     Public Sub OpenedSurveyRunsTheTreesQuestionsIntoTheResultIndex()

@@ -26,6 +26,23 @@ Public Class PortfolioTests
         Assert.Equal(ePortfolioItemLoadingType.Static, loaded.LoadingOptions("XTabSettings"))
     End Sub
 
+    ''' <summary>The export options that ProfileSettingsAsynch edits on a portfolio's settings are those it saves.</summary>
+    <Fact>
+    Public Sub EditedExportOptionsAreKeptAndSaved()
+        Dim portfolio As IPortfolio = PortfolioFactory.GetPortfolio()
+        portfolio.Name = "Export"
+        portfolio.SurveyId = 1
+        Assert.True(portfolio.Save(New User(1)))
+        Dim stored As IPortfolio = PortfolioFactory.GetPortfolio(portfolio.Id)
+        stored.Settings.ExportOptions.IsOneTabPerSheet = True
+        stored.Settings.ExportOptions.SummaryHeader.Left = "Sales"
+        Assert.True(stored.Save())
+        Dim loaded As IMergeOptionsExport = PortfolioFactory.GetPortfolio(portfolio.Id).Settings.ExportOptions
+        Assert.True(loaded.IsOneTabPerSheet)
+        Assert.Equal("Sales", loaded.SummaryHeader.Left)
+        Assert.False(PortfolioFactory.GetPortfolioSettings().ExportOptions.IsOneTabPerSheet)
+    End Sub
+
     <Fact>
     Public Sub PortfolioIsImportedForAnotherUser()
         SyvonixCommon.AppSettings.GetInstance()(SyvonixCommon.AppSettings.eKey.PhysicalAppPath) = Folder

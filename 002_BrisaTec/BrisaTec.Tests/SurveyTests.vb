@@ -24,7 +24,7 @@ Public Class SurveyTests
         Dim survey As ISurvey = SurveyFactory.GetSurvey(1)
         Assert.True(survey.Reload())
         Assert.Equal(eSurveyGlobalState.eLoaded, survey.GetSurveyState().State)
-        Assert.Equal(5, survey.Questions.Count())
+        Assert.Equal(6, survey.Questions.Count())
         Assert.Equal("Female", survey.Questions.GetFromUniqueIdentifier("Q1").Responses.GetFromUniqueIdentifier("Q1R2").Caption)
         Assert.Equal(18, WaveFactory.GetCollection(1)(0).InterviewCount)
         Dim missing As ISurvey = SurveyFactory.GetSurvey(0)
@@ -138,6 +138,77 @@ Public Class SurveyTests
         Assert.True(copy.Id > 1)
         Assert.Equal("gender=2", SubPopulationFactory.GetSubPopulation(copy.Id, False).Script)
         Assert.Contains("Women: imported", File.ReadAllText(report.FilePath))
+    End Sub
+
+    ''' <summary>Sub-populations and settings sets saved by the analyst (group 2, company 2) at each level, seen by him, the manager
+    ''' (group 3, company 2), the administrator (company 1) and group 2; a temporary copy keeps no row and leaves the saved one alone.</summary>
+    <Fact>
+    Public Sub SubPopulationsAndSettingsSetsAreSeenByTheirSaveLevel()
+        Dim levels As New Dictionary(Of Integer, Integer)
+        For level As Integer = 1 To 4
+            Dim saved As ISubPopulation = SubPopulationFactory.GetSubPopulation()
+            saved.Name = "Level " & level
+            saved.SurveyId = 1
+            saved.Script = "gender=1"
+            saved.ApplyTo = level
+            Assert.True(saved.Save(New SyvonixUsers.User(2)))
+            levels(saved.Id) = level
+        Next
+        Dim seen = Function(list As ISubPopulationCollection) list.Where(Function(s) levels.ContainsKey(s.Id)).Select(Function(s) levels(s.Id)).ToArray()
+        Assert.Equal({1, 2, 3, 4}, seen(SubPopulationFactory.GetCollection(1, New SyvonixUsers.User(2), True)))
+        Assert.Equal({3, 4}, seen(SubPopulationFactory.GetCollection(1, New SyvonixUsers.User(3), True)))
+        Assert.Equal({4}, seen(SubPopulationFactory.GetCollection(1, New SyvonixUsers.User(1), True)))
+        Assert.Equal({2, 3, 4}, seen(SubPopulationFactory.GetCollection(1, New SyvonixUsers.Group(2), True)))
+        Dim groupSet As Analysis.XTab.IXTabSettings = Analysis.XTab.XTabSettingsFactory.GetSettings(0)
+        groupSet.Name = "Analysts"
+        groupSet.ApplyTo = 2
+        Assert.True(groupSet.Save())
+        SyvonixDAL.QueryFactory.GetQuery().Execute("UPDATE AV_XTabSettings SET UserId=2 WHERE XTabSettingsId=?", groupSet.Id)
+        Assert.Contains(Analysis.XTab.XTabSettingsFactory.GetCollection(New SyvonixUsers.User(2)), Function(s) s.Id = groupSet.Id)
+        Assert.DoesNotContain(Analysis.XTab.XTabSettingsFactory.GetCollection(New SyvonixUsers.User(3)), Function(s) s.Id = groupSet.Id)
+        Dim first As Integer = levels.Keys.First()
+        Dim temporary As ISubPopulation = SubPopulationFactory.GetSubPopulation(first, False)
+        temporary.Script = "gender=2"
+        Assert.True(temporary.Save(eSubPopulationSaveMethod.SaveTemporary))
+        Assert.Equal("gender=2", SubPopulationFactory.GetSubPopulation(temporary.Id, False).Script)
+        Assert.Equal("gender=1", SubPopulationFactory.GetSubPopulation(first, False).Script)
+        Using reader As IDataReader = SyvonixDAL.QueryFactory.GetQuery().GetReader("SELECT * FROM AV_Survey_SubPopulations WHERE SubPopulationId=?", temporary.Id)
+            Assert.False(reader.Read())
+        End Using
+    End Sub
+
+    ''' <summary>The SUBPOPULATION records of Sample.qes, imported for the analyst as ImportSubPopulationIFrame does.</summary>
+    <Fact>
+    Public Sub SubPopulationsOfTheDataFileAreImported()
+        Assert.Equal({"Over 40", "Knows Alpha"}, SubPopulationFactory.GetCollectionFromSurveyFile(1).Select(Function(s) s.Name))
+        Dim alpha As ISubPopulation = SubPopulationFactory.GetSubPopulationFromSurveyFile(1, 2)
+        alpha.ApplyTo = 1
+        Assert.True(alpha.Save(New SyvonixUsers.User(2)))
+        Dim saved As ISubPopulation = SubPopulationFactory.GetSubPopulation(alpha.Id, False)
+        Assert.Equal("brands=1", saved.Script)
+        Dim compiler As SyvonixScripting.IScriptCompiler = SyvonixScripting.ScriptCompilerFactory.GetDefaultSyvonixScriptCompiler(1)
+        Assert.True(compiler.Compile(saved.Script))
+        Assert.Equal(26, compiler.Result)
+    End Sub
+
+    ''' <summary>The marks that the tree's chkDK/chkNA act on, and the question of a hierarchy level (hLvl) in a second survey.</summary>
+    <Fact>
+    Public Sub DontKnowAnswersAndLevelQuestionsComeFromTheDataFile()
+        Dim satisfaction As IQuestion = SurveyFactory.GetSurvey(1).Questions.GetFromUniqueIdentifier("Q6")
+        Assert.Equal({eResponseBaseType.Normal, eResponseBaseType.Normal, eResponseBaseType.Normal, eResponseBaseType.DK, eResponseBaseType.NA}, satisfaction.Responses.Select(Function(r) r.BaseType).ToArray())
+        File.WriteAllLines(Folder & "Shop.qes", {"SURVEY|Shop", "HIERARCHY", "QUESTION|1|store|Store|single", "RESPONSE|1|1|Paris", "RESPONSE|1|2|Lyon", "LEVEL|1|Store|store", "INTERVIEW|1|2"})
+        Dim shop As ISurvey = SurveyFactory.GetSurvey()
+        shop.Name = "Shop"
+        shop.AddDataSource("Shop.qes", eDataSourceType.eQes)
+        Assert.True(shop.Save())
+        AppContext.OpenSurvey(shop.Id)
+        Try
+            Dim level As IHierarchicalLevel = HierarchicalLevelFactory.GetLevel("1")
+            Assert.Equal("store", level.QuestionShortcut)
+            Assert.Equal("Lyon", QuestionFactory.GetQuestionByShortcut(level.QuestionShortcut).Responses(1).Caption)
+        Finally
+            AppContext.OpenSurvey(1)
+        End Try
     End Sub
 
     <Fact>

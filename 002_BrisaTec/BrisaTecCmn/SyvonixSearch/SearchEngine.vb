@@ -43,7 +43,8 @@ Namespace SyvonixSearch
     End Class
 
     ''' <summary>Finds the questions of a survey whose shortcut, caption or a response caption holds the pattern (or is it, for an
-    ''' exact match); one page of at most MaxResultsPerPage questions, one result a page: the page's question collection.</summary>
+    ''' exact match), of the class QuestionClassId (-1 or 0: any), on the level LocationKey (0: any) and kept by the package
+    ''' PackageId (0: none); one page of at most MaxResultsPerPage questions, one result a page: the page's question collection.</summary>
     Friend Class SurveyStructureSearch
         Implements ISearchEngine
 
@@ -88,7 +89,15 @@ Namespace SyvonixSearch
             Dim comparison As StringComparison = If(options.CaseSensitive, StringComparison.Ordinal, StringComparison.OrdinalIgnoreCase)
             Dim matches As Func(Of String, Boolean) = Function(text) If(options.ExactMatch, String.Equals(text, pattern, comparison), (text & "").IndexOf(pattern, comparison) >= 0)
             Dim selectMatching As Boolean = SyvonixCommon.Converter.ToBoolean(options.CustomOptions("SelectMatchingResponses"))
+            Dim data As Data.SurveyDataFile = SyvonixScripting.ScriptCompilerFactory.SurveyData(_surveyId)
+            Dim classId As Integer = SyvonixCommon.Converter.ToInt(options.CustomOptions("QuestionClassId"))
+            Dim levelId As Integer = SyvonixCommon.Converter.ToInt(options.CustomOptions("LocationKey"))
+            Dim packageId As Integer = SyvonixCommon.Converter.ToInt(options.CustomOptions("PackageId"))
+            Dim package As ISurveyPackage = If(packageId > 0, SurveyPackageFactory.GetPackage(packageId), Nothing)
             For Each q As IQuestion In survey.Questions
+                Dim item As Data.DataItem = data.Questions.FirstOrDefault(Function(d) d.Id = q.Id)
+                If item Is Nothing OrElse (classId > 0 AndAlso item.ClassId <> classId) OrElse (levelId > 0 AndAlso item.LevelId <> levelId) Then Continue For
+                If package IsNot Nothing AndAlso package.RemoveItems.Contains(q.Key) Then Continue For
                 Dim responses As IResponse() = q.Responses.Where(Function(r) matches(r.Caption)).ToArray()
                 If Not matches(q.Shortcut) AndAlso Not matches(q.Caption) AndAlso responses.Length = 0 Then Continue For
                 If selectMatching AndAlso responses.Length > 0 Then

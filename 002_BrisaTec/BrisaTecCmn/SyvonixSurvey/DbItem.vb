@@ -76,6 +76,11 @@ Namespace SyvonixSurvey
             End Try
         End Function
 
+        ''' <summary>The rows that a user sees by their save level (ApplyTo 1 his own, 2 his group's, 3 his company's, 4 everybody's);
+        ''' its values: the user (-1 for a group), then his group twice.</summary>
+        Friend Const SAVE_LEVELS As String = "(UserId=? AND ApplyTo=1 OR ApplyTo=2 AND UserId IN (SELECT UserId FROM AV_Users WHERE GroupId=?) OR ApplyTo=3 AND UserId IN " &
+            "(SELECT UserId FROM AV_Users u JOIN AV_Groups g ON u.GroupId=g.GroupId WHERE g.CompanyId=(SELECT CompanyId FROM AV_Groups WHERE GroupId=?)) OR ApplyTo=4)"
+
         ''' <summary>The saved items of a table, read by a WHERE clause.</summary>
         Friend Shared Function Load(Of T As {DbItem, New})(ByVal where As String, ByVal ParamArray values() As Object) As BasicList(Of T)
             Dim list As New BasicList(Of T)

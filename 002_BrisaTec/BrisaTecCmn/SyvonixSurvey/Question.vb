@@ -104,7 +104,8 @@ Namespace SyvonixSurvey
         Friend Function DataResponses() As IEnumerable(Of IResponse)
             If _item Is Nothing Then Refresh()
             If _item Is Nothing Then Return New IResponse() {}
-            Return _item.Responses.Select(Function(r) New Response("Q" & _id & "R", CStr(r.Id)) With {.Caption = r.Name, .Value = CStr(r.Id), .Id = r.Id})
+            Return _item.Responses.Select(Function(r) New Response("Q" & _id & "R", CStr(r.Id)) With {.Caption = r.Name, .Value = CStr(r.Id), .Id = r.Id,
+                .BaseType = If(r.Type = "", eResponseBaseType.Normal, [Enum].Parse(GetType(eResponseBaseType), r.Type))})
         End Function
 
         ''' <summary>A deep copy (responses and ids included).</summary>
@@ -140,7 +141,8 @@ Namespace SyvonixSurvey
         Public Property Id As Integer Implements IResponse.Id
         Public Property IsSelected As Boolean = True Implements IResponse.IsSelected
         Public Property Type As eResponseType Implements IResponse.Type
-        Public ReadOnly Property BaseType As eResponseBaseType Implements IResponse.BaseType
+        ''' <summary>Normal, or DK / NA as the data file marks the response.</summary>
+        Public Property BaseType As eResponseBaseType Implements IResponse.BaseType
         Public Property Script As String = "" Implements IResponse.Script
         Public Property ParentResponse As IResponse Implements IResponse.ParentResponse
         Public Property Settings As New ResponseSettings() Implements IResponse.Settings

@@ -124,10 +124,20 @@ Namespace SyvonixSurvey
             End Get
         End Property
 
+        ''' <summary>The sub-populations saved for the time of the program only (SaveTemporary), by their id.</summary>
+        Friend Shared ReadOnly Temporary As New Dictionary(Of Integer, SubPopulation)
+
+        ''' <summary>Save updates the row; ForceInsert and SaveTemporary make a new one. A temporary one takes the id of
+        ''' a new row but keeps no row: it lives in Temporary.</summary>
         Public Overloads Function Save(ByVal method As eSubPopulationSaveMethod) As Boolean Implements ISubPopulation.Save
-            If method = eSubPopulationSaveMethod.ForceInsert Then _id = 0
+            If method <> eSubPopulationSaveMethod.Save Then _id = 0
             If _id = 0 Then UserId = AppContext.GetUserId()
-            Return Save()
+            If method <> eSubPopulationSaveMethod.SaveTemporary Then Return Save()
+            If Not Save() OrElse Not Delete() Then Return False
+            SyncLock Temporary
+                Temporary(_id) = Me
+            End SyncLock
+            Return True
         End Function
 
         Public Overloads Function Save(ByVal owner As User) As Boolean Implements ISubPopulation.Save
@@ -163,9 +173,15 @@ Namespace SyvonixSurvey
             Return New SubPopulation()
         End Function
 
-        ''' <summary>The sub-populations of the survey's data file: none in this layout.</summary>
+        ''' <summary>The sub-populations of the survey's data file (SUBPOPULATION records), by their id in the file.</summary>
         Public Shared Function GetCollectionFromSurveyFile(ByVal surveyId As Integer) As ISubPopulationCollection
-            Return New SubPopulationCollection()
+            Dim list As New SubPopulationCollection()
+            For Each item As DataItem In SyvonixScripting.ScriptCompilerFactory.SurveyData(surveyId).SubPopulations
+                Dim subPopulation As New SubPopulation() With {.Name = item.Name, .SurveyId = surveyId, .Script = item.Script}
+                subPopulation.SetId(item.Id)
+                list.Add(subPopulation)
+            Next
+            Return list
         End Function
 
         Public Shared Function GetSubPopulationFromSurveyFile(ByVal surveyId As Integer, ByVal subPopulationId As Integer) As ISubPopulation

@@ -66,25 +66,30 @@ Namespace SyvonixSurvey
 
     Public Class SubPopulationFactory
 
+        ''' <summary>A saved or temporary sub-population, Nothing when unknown.</summary>
         Public Shared Function GetSubPopulation(ByVal id As Integer, ByVal flag As Boolean) As ISubPopulation
+            SyncLock SubPopulation.Temporary
+                If SubPopulation.Temporary.ContainsKey(id) Then Return SubPopulation.Temporary(id)
+            End SyncLock
             Return DbItem.LoadOne(Of SubPopulation)(id)
         End Function
 
-        ''' <summary>"All interviews" (Id -1) then the user's own and shared sub-populations.</summary>
+        ''' <summary>"All interviews" (Id -1) then the sub-populations that the user sees by their save level.</summary>
         Public Shared Function GetCollection(ByVal surveyId As Integer, ByVal user As User, ByVal flag As Boolean) As ISubPopulationCollection
-            Return Collection(surveyId, "UserId=? OR ApplyTo<>0", user.Id)
+            Return Collection(surveyId, user.Id, user.GroupId)
         End Function
 
+        ''' <summary>The same for every member of the group: those saved for the group, its company or all.</summary>
         Public Shared Function GetCollection(ByVal surveyId As Integer, ByVal group As Group, ByVal flag As Boolean) As ISubPopulationCollection
-            Return Collection(surveyId, "ApplyTo<>0 OR UserId IN (SELECT UserId FROM AV_Users WHERE GroupId=?)", group.Id)
+            Return Collection(surveyId, -1, group.Id)
         End Function
 
-        Private Shared Function Collection(ByVal surveyId As Integer, ByVal where As String, ByVal ownerId As Integer) As ISubPopulationCollection
+        Private Shared Function Collection(ByVal surveyId As Integer, ByVal userId As Integer, ByVal groupId As Integer) As ISubPopulationCollection
             Dim list As New SubPopulationCollection()
             Dim all As New SubPopulation() With {.Name = AppContext.GetTranslation()("txtAllInterviews"), .SurveyId = surveyId}
             all.SetId(-1)
             list.Add(all)
-            list.AddRange(DbItem.Load(Of SubPopulation)("SurveyId=? AND (" & where & ")", surveyId, ownerId))
+            list.AddRange(DbItem.Load(Of SubPopulation)("SurveyId=? AND " & DbItem.SAVE_LEVELS, surveyId, userId, groupId, groupId))
             Return list
         End Function
 

@@ -9,13 +9,26 @@ Namespace Analysis.UserData
 
     Public Class PortfolioSettings
         Implements IPortfolioSettings
-        Friend Property ExportOptionsXml As String = ""
+        Private _options As XTab.IMergeOptionsExport
+
+        ''' <summary>The options as kept in AV_Portfolios ("": the defaults).</summary>
+        Friend Property ExportOptionsXml As String
+            Get
+                Return If(_options Is Nothing, "", _options.ToXml())
+            End Get
+            Set(ByVal value As String)
+                _options = If(value = "", Nothing, XTab.MergeOptionsFactory.GetExportOptions(XTab.MergeOptionsFactory.ToElement(value)))
+            End Set
+        End Property
+
+        ''' <summary>The one object that the callers edit and that ExportOptionsXml saves.</summary>
         Public Property ExportOptions As XTab.IMergeOptionsExport Implements IPortfolioSettings.ExportOptions
             Get
-                Return If(ExportOptionsXml = "", New XTab.MergeOptionsExport(), XTab.MergeOptionsFactory.GetExportOptions(XTab.MergeOptionsFactory.ToElement(ExportOptionsXml)))
+                If _options Is Nothing Then _options = New XTab.MergeOptionsExport()
+                Return _options
             End Get
             Set(ByVal value As XTab.IMergeOptionsExport)
-                ExportOptionsXml = If(value Is Nothing, "", value.ToXml())
+                _options = value
             End Set
         End Property
     End Class

@@ -114,7 +114,7 @@ Namespace Analysis.UserData
 
         ''' <summary>The profiles of the survey that the user sees: his own, his group's, his company's and everybody's.</summary>
         Public Shared Function GetCollection(ByVal surveyId As Integer, ByVal user As User) As IBasicList(Of IProfileQuestions)
-            Return Find("SurveyId=? AND (UserId=? AND ApplyTo=1 OR ApplyTo=2 AND UserId IN (SELECT UserId FROM AV_Users WHERE GroupId=?) OR ApplyTo=3 AND UserId IN (SELECT UserId FROM AV_Users u JOIN AV_Groups g ON u.GroupId=g.GroupId WHERE g.CompanyId=(SELECT CompanyId FROM AV_Groups WHERE GroupId=?)) OR ApplyTo=4)", surveyId, user.Id, user.GroupId, user.GroupId)
+            Return Find("SurveyId=? AND " & DbItem.SAVE_LEVELS, surveyId, user.Id, user.GroupId, user.GroupId)
         End Function
 
         ''' <summary>The current user's "my view" of the open survey, Nothing when none is saved.</summary>

@@ -4,7 +4,7 @@ Imports SyvonixSurvey
 
 Namespace Analysis.XTab
 
-    ''' <summary>A response of an axis: the interviews that gave Value, or those that its Script selects.</summary>
+    ''' <summary>A response of an axis: the interviews that gave Value (NaN: any value), or those that its Script selects.</summary>
     <Serializable> Public Class XTabResponse
         Public Caption As String
         Public Value As Double
@@ -155,8 +155,10 @@ Namespace Analysis.XTab
                 Return result
             End If
             Dim question As IQuestion = CType(item, IQuestion)
-            Return New XTabQuestion With {.Shortcut = question.Shortcut, .Caption = question.Caption,
+            Dim axis As New XTabQuestion With {.Shortcut = question.Shortcut, .Caption = question.Caption,
                 .Responses = question.Responses.Select(Function(r) New XTabResponse With {.Caption = r.Caption, .Value = Val(r.Value), .Script = r.Script & ""}).ToList()}
+            If question.Type = eQuestionType.Numeric AndAlso axis.Responses.Count = 0 Then axis.Responses.Add(New XTabResponse With {.Caption = question.Caption, .Value = Double.NaN})
+            Return axis
         End Function
 
         Public Shared Function GetXTab(ByVal definition As IXTabDefinition) As IXTab

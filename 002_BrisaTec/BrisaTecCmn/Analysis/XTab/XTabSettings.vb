@@ -65,18 +65,25 @@ Namespace Analysis.XTab
             Return If(id = 0, New XTabSettings(), DbItem.LoadOne(Of XTabSettings)(id))
         End Function
 
-        ''' <summary>The default set, the user's own sets and those shared with others.</summary>
+        ''' <summary>The set that the user chose as default for the survey (his SettingsId), else set 1.</summary>
+        Public Shared Function GetDefaultSettings(ByVal surveyId As Integer, ByVal user As User) As IXTabSettings
+            Dim chosen As IXTabSettings = If(user Is Nothing, Nothing, GetSettings(SurveySettingsFactory.GetByUser(surveyId, user).SettingsId))
+            Return If(chosen, GetSettings(1))
+        End Function
+
+        ''' <summary>The default set and the sets that the user sees by their save level.</summary>
         Public Shared Function GetCollection(ByVal user As User) As IXTabSettingsCollection
-            Return Collection("XTabSettingsId=1 OR UserId=? OR ApplyTo>1", user.Id)
+            Return Collection(user.Id, user.GroupId)
         End Function
 
+        ''' <summary>The default set and those saved for the group, its company or all.</summary>
         Public Shared Function GetCollection(ByVal group As Group) As IXTabSettingsCollection
-            Return Collection("XTabSettingsId=1 OR ApplyTo>1 OR UserId IN (SELECT UserId FROM AV_Users WHERE GroupId=?)", group.Id)
+            Return Collection(-1, group.Id)
         End Function
 
-        Private Shared Function Collection(ByVal where As String, ByVal id As Integer) As IXTabSettingsCollection
+        Private Shared Function Collection(ByVal userId As Integer, ByVal groupId As Integer) As IXTabSettingsCollection
             Dim list As New XTabSettingsCollection()
-            list.AddRange(DbItem.Load(Of XTabSettings)(where, id))
+            list.AddRange(DbItem.Load(Of XTabSettings)("XTabSettingsId=1 OR " & DbItem.SAVE_LEVELS, userId, groupId, groupId))
             Return list
         End Function
     End Class

@@ -1,10 +1,10 @@
 <%@ Page Language="C#" Inherits="BrisaTec.SelSurveys" AutoEventWireup="false" %>
 <script runat="server">
-// Opens the survey named in the address (with an empty clipboard tree and the default table settings), then writes its questions for the tree (Survey/Q.xml).
+// Opens the survey named in the address (with an empty clipboard tree and the user's default table settings), then writes its questions for the tree (Survey/Q.xml).
 string folder = ""; int sid;
 protected override void OnLoad(EventArgs e) {
   int id; if (int.TryParse(Request["SurveyId"], out id) && id != 0) { SyvonixCommon.AppContext.OpenSurvey(id); SyvonixCommon.WebCache.SetValue("TvwClipBoard", SyvonixSurvey.QuestionFactory.GetCollection());
-    var d = Analysis.XTab.XTabSettingsFactory.GetSettings(1); SyvonixCommon.WebCache.SetValue("MergeOptions", d.MergeOptions); SyvonixCommon.WebCache.SetValue("Calculations", d.Calculations); }
+    var d = Analysis.XTab.XTabSettingsFactory.GetDefaultSettings(id, SyvonixCommon.AppContext.GetUser()); SyvonixCommon.WebCache.SetValue("MergeOptions", d.MergeOptions); SyvonixCommon.WebCache.SetValue("Calculations", d.Calculations); }
   base.OnLoad(e);
   var s = SyvonixCommon.AppContext.GetSurvey(); if (s == null) return; sid = s.Id;
   string f = SyvonixCommon.AppContext.GetTempDirectory() + "Survey\\";
