@@ -5,10 +5,10 @@
 <script><%= m_strContextualMenu %>
 var folder='<%= m_strFolderName %>',maxLevel=<%= m_nMaxSubPopLevel %>,selected=null;
 function SelectItem(r){selected=r;}
-function Rename(){if(!selected)return;var c=selected.querySelector('[index="1"]'),n=c&&prompt('',c.textContent);if(n)c.textContent=n;}
+function Rename(){if(!selected)return;var c=selected.querySelector('[index]'),n=c&&prompt('',c.textContent);if(n)c.textContent=n;}
 function CheckedAll(){[].forEach.call(document.querySelectorAll('input[id^=chkSubPop]'),function(k){k.checked=true;});}
 function UncheckedAll(){[].forEach.call(document.querySelectorAll('input[id^=chkSubPop]'),function(k){k.checked=false;});}
-function go(){var f=document.getElementById('f'),ids=[],names=[];[].forEach.call(document.querySelectorAll('input[id^=chkSubPop]:checked'),function(k){var r=k.closest('tr');ids.push(r.getAttribute('RowId'));var c=r.querySelector('[index="1"]');names.push(c?c.textContent:'');});
+function go(){var f=document.getElementById('f'),ids=[],names=[];[].forEach.call(document.querySelectorAll('input[id^=chkSubPop]:checked'),function(k){var r=k.closest('tr');ids.push(r.getAttribute('RowId'));var c=r.querySelector('[index]');names.push(c?c.textContent:'');});
 f.arrIds.value=ids.join(';');f.arrNames.value=names.join(';');f.submit();}</script></head>
 <body style="font:12px sans-serif"><uc:Baseline id="MyBaseline" runat="server"/>
 <table><%= m_strSubPopulationList %></table><select><%= m_strUserOption %></select>
