@@ -199,11 +199,8 @@ Public Class SurveyTests
         Dim satisfaction As IQuestion = SurveyFactory.GetSurvey(1).Questions.GetFromUniqueIdentifier("Q6")
         Assert.Equal({eResponseBaseType.Normal, eResponseBaseType.Normal, eResponseBaseType.Normal, eResponseBaseType.DK, eResponseBaseType.NA}, satisfaction.Responses.Select(Function(r) r.BaseType).ToArray())
         File.WriteAllLines(Folder & "Shop.qes", {"SURVEY|Shop", "HIERARCHY", "QUESTION|1|store|Store|single", "RESPONSE|1|1|Paris", "RESPONSE|1|2|Lyon", "LEVEL|1|Store|store", "INTERVIEW|1|2"})
-        Dim shop As ISurvey = SurveyFactory.GetSurvey()
-        shop.Name = "Shop"
-        shop.AddDataSource("Shop.qes", eDataSourceType.eQes)
-        Assert.True(shop.Save())
-        AppContext.OpenSurvey(shop.Id)
+        Assert.True(SyvonixDAL.QueryFactory.GetQuery().Execute("INSERT INTO AV_Surveys(SurveyId,Name,ServerId,DataSource,DataSourceType) VALUES(51,'Shop',1,'Shop.qes',0)"))
+        AppContext.OpenSurvey(51)
         Try
             Dim level As IHierarchicalLevel = HierarchicalLevelFactory.GetLevel("1")
             Assert.Equal("store", level.QuestionShortcut)
