@@ -145,10 +145,9 @@ Public Class AdministrationTests
         Assert.False(user.Delete())
         Assert.Equal("No row of AV_Users to delete.", user.LastException.Message)
         Assert.False(New Company(999).Delete())
-        Dim group As New Group() With {.Name = "Nobody here", .CompanyId = 2}
-        Assert.True(group.Save())
-        Assert.True(group.Delete())
-        Assert.Null(New GroupCollection().GetObjectById(group.Id))
+        Assert.True(QueryFactory.GetQuery().Execute("INSERT INTO AV_Groups(GroupId,GroupName,CompanyId) VALUES(60,'Nobody here',2)"))
+        Assert.True(New Group(60).Delete())
+        Assert.Null(New GroupCollection().GetObjectById(60))
     End Sub
 
 End Class
