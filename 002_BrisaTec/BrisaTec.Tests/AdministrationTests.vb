@@ -139,4 +139,15 @@ Public Class AdministrationTests
         Assert.DoesNotContain(style.Id, ids(SyvonixStyleSheet.TabStyleFactory.GetCollection(New Group(2))))
     End Sub
 
+    <Fact>
+    Public Sub DeletingAnUnknownUserFailsAndAnEmptyGroupIsDeleted()
+        Dim user As New User(999)
+        Assert.False(user.Delete())
+        Assert.Equal("No row of AV_Users to delete.", user.LastException.Message)
+        Assert.False(New Company(999).Delete())
+        Assert.True(QueryFactory.GetQuery().Execute("INSERT INTO AV_Groups(GroupId,GroupName,CompanyId) VALUES(60,'Nobody here',2)"))
+        Assert.True(New Group(60).Delete())
+        Assert.Null(New GroupCollection().GetObjectById(60))
+    End Sub
+
 End Class

@@ -56,6 +56,7 @@ Namespace SyvonixSurvey
                     Run("INSERT INTO " & Table & " (" & String.Join(",", v.Keys) & ") VALUES (" & String.Join(",", v.Keys.Select(Function(k) "?")) & ")", v.Values.ToArray())
                     _id = Int(Rows("SELECT MAX(" & Key & ") FROM " & Table)(0)(0))
                 Else
+                    CheckSaved()
                     Run("UPDATE " & Table & " SET " & String.Join(",", v.Keys.Select(Function(k) k & "=?")) & " WHERE " & Key & "=?", v.Values.Concat({_id}).ToArray())
                 End If
                 Return True
@@ -67,7 +68,7 @@ Namespace SyvonixSurvey
 
         Public Overridable Function Delete() As Boolean Implements IDbObject.Delete
             Try
-                If _id = 0 Then Throw New InvalidOperationException(Name & " is not saved")
+                CheckSaved()
                 Run("DELETE FROM " & Table & " WHERE " & Key & "=?", _id)
                 Return True
             Catch ex As Exception
@@ -75,6 +76,11 @@ Namespace SyvonixSurvey
                 Return False
             End Try
         End Function
+
+        ''' <summary>The rows that a user sees by their save level (ApplyTo 1 his own, 2 his group's, 3 his company's, 4 everybody's);
+        ''' its values: the user (-1 for a group), then his group twice.</summary>
+        Friend Const SAVE_LEVELS As String = "(UserId=? AND ApplyTo=1 OR ApplyTo=2 AND UserId IN (SELECT UserId FROM AV_Users WHERE GroupId=?) OR ApplyTo=3 AND UserId IN " &
+            "(SELECT UserId FROM AV_Users u JOIN AV_Groups g ON u.GroupId=g.GroupId WHERE g.CompanyId=(SELECT CompanyId FROM AV_Groups WHERE GroupId=?)) OR ApplyTo=4)"
 
         ''' <summary>The saved items of a table, read by a WHERE clause.</summary>
         Friend Shared Function Load(Of T As {DbItem, New})(ByVal where As String, ByVal ParamArray values() As Object) As BasicList(Of T)
@@ -88,10 +94,18 @@ Namespace SyvonixSurvey
             Return list
         End Function
 
-        Friend Shared Function LoadOne(Of T As {DbItem, New})(ByVal id As Integer) As T
+        ''' <summary>The saved item; for an unknown id Nothing, or when orUnsaved an item that bears the id, named "",
+        ''' whose Save and Delete fail.</summary>
+        Friend Shared Function LoadOne(Of T As {DbItem, New})(ByVal id As Integer, Optional ByVal orUnsaved As Boolean = False) As T
             Dim item As New T()
-            Return Load(Of T)(item.Key & "=?", id).FirstOrDefault()
+            item.SetId(id)
+            Return If(Load(Of T)(item.Key & "=?", id).FirstOrDefault(), If(orUnsaved, item, Nothing))
         End Function
+
+        ''' <summary>Throws when no row bears the item's id.</summary>
+        Private Sub CheckSaved()
+            If Rows("SELECT " & Key & " FROM " & Table & " WHERE " & Key & "=?", _id).Count = 0 Then Throw New InvalidOperationException("No item " & _id & " in " & Table & ".")
+        End Sub
     End Class
 
 End Namespace
