@@ -11,7 +11,7 @@ Namespace Analysis.UserData
         Implements IPortfolioSettings
         Private _options As XTab.IMergeOptionsExport
 
-        ''' <summary>The options as kept in AV_Portfolios ("": the defaults).</summary>
+        ''' <summary>The options as kept in AV_Folders ("": the defaults).</summary>
         Friend Property ExportOptionsXml As String
             Get
                 Return If(_options Is Nothing, "", _options.ToXml())
