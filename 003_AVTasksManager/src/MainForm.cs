@@ -315,8 +315,12 @@ namespace AVTasksManager
             // Each line has the form "[yyyy-MM-dd HH:mm:ss] text" followed by CRLF.
             text = "[" + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "] " + text + "\r\n";
 
-            // The label shows only the latest line, replacing the previous one.
-            output.Text = text;
+            // The label shows only the latest line, replacing the previous one. It belongs to the window's
+            // thread: the timer, listener and pool threads hand the line to it.
+            if (output.InvokeRequired)
+                output.BeginInvoke(new MethodInvoker(delegate { output.Text = text; }));
+            else
+                output.Text = text;
 
             // Path to the log file
             string pathLogFile = _settings[AppSettings.eKey.AppLogsDirectory] + "Logs\\";
