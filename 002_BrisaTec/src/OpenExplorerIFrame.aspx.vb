@@ -114,16 +114,17 @@ Public Class OpenExplorerIFrame
 
         If Request.Params("isBack") = "true" Then
             CompletedPath = Directory.GetParent(CompletedPath).Parent.FullName & "\"
-            m_strPath = CompletedPath.Replace(RootDirecrory, "")
+            ' The parent comes back with "/" while the root setting may hold "\": both are compared with "\".
+            m_strPath = CompletedPath.Replace("/", "\").Replace(RootDirecrory.Replace("/", "\"), "")
             If Not IsInsideFolder(RootDirecrory, CompletedPath, True) Then
                 CompletedPath = RootDirecrory
                 m_strPath = ""
             End If
         End If
 
-        If CompletedPath <> RootDirecrory Then
+        If CompletedPath.Replace("/", "\") <> RootDirecrory.Replace("/", "\") Then
             Dim TempDirectory As String = Directory.GetParent(CompletedPath).Parent.FullName & "\"
-            m_strSelDirName = CompletedPath.Replace(TempDirectory, "")
+            m_strSelDirName = CompletedPath.Replace("/", "\").Replace(TempDirectory.Replace("/", "\"), "")
             m_strSelDirName = m_strSelDirName.Replace("\", "")
         Else
             m_strSelDirName = ""

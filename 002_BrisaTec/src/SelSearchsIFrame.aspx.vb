@@ -65,10 +65,11 @@ Public Class SelSearchsIFrame
     Private Sub LoadWebCache()
         Response.Clear()
 
-        Dim nPage As Int32 = -1
+        ' Search numbers the pages from -1 (the first one), so only an index below it is wrong.
+        Dim nPage As Int32 = -2
         If Request.Params("idx") <> String.Empty Then nPage = CInt(Request.Params("idx"))
 
-        If nPage = -1 Then
+        If nPage < -1 Then
             WriteError("Wrong page index")
             Exit Sub
         End If

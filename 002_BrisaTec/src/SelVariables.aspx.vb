@@ -5,6 +5,7 @@ Public Class SelVariables
 
     Protected m_MyTranslation As SyvonixCommon.Translation = SyvonixCommon.AppContext.GetTranslation()
     Protected m_nLevelId As Integer = 1
+    Protected m_strXmlPath As String = String.Empty
     Protected AppHelper As SyvonixCommon.WebAppHelper = SyvonixCommon.WebAppHelper.GetInstance
 
 #Region " Web Form Designer Generated Code "
@@ -25,6 +26,18 @@ Public Class SelVariables
         Page.EnableViewState = False
 
         If Request.Params("LevelId") <> "" Then m_nLevelId = CInt(Request.Params("LevelId"))
+
+        ' The user's saved calculated questions of the level, as the tree TvwVariables that the panels copy from
+        Dim MySurvey As SyvonixSurvey.ISurvey = SyvonixCommon.AppContext.GetSurvey()
+        If IsNothing(MySurvey) Then Exit Sub
+        Dim MyVariables As SyvonixSurvey.IQuestionCollection = SyvonixSurvey.QuestionFactory.GetCollection()
+        For Each MyVariable As SyvonixSurvey.ICalculatedQuestion In SyvonixSurvey.CalculatedQuestionFactory.GetCollection(MySurvey.Id, SyvonixCommon.AppContext.GetUser())
+            If MyVariable.LevelId = m_nLevelId Then MyVariables.Add(CType(MyVariable, SyvonixSurvey.IQuestion))
+        Next
+        Dim strFolderPath As String = SyvonixCommon.AppContext.GetTempDirectory() & "Variables\"
+        SyvonixSurvey.SurveyStructure.GenerateXml(MyVariables, strFolderPath)
+        m_strXmlPath = "../.." & SyvonixCommon.AppContext.GetPathAsUrl(strFolderPath)
+        SyvonixCommon.WebCache.SetValue("TvwVariables", MyVariables)
 
     End Sub
 End Class

@@ -97,6 +97,80 @@ Namespace SyvonixSurvey
         End Sub
     End Class
 
+    ''' <summary>A saved calculated question in a question tree (the variables panel, then rows or columns): it has no
+    ''' responses of the survey, its own stay in Responses and are read by the cross-tab.</summary>
+    Partial Friend Class CalculatedQuestion
+        Implements IQuestion
+        Private _uid As String
+        Private _treeResponses As IResponseCollection = New ResponseCollection()
+
+        Private Property QuestionId As Integer Implements IQuestion.Id
+            Get
+                Return Id
+            End Get
+            Set(ByVal value As Integer)
+                _id = value
+            End Set
+        End Property
+
+        Public ReadOnly Property UniqueIdentifier As String Implements IQuestion.UniqueIdentifier
+            Get
+                Return If(_uid, "V" & Id)
+            End Get
+        End Property
+
+        Public Sub SetUniqueIdentifier(ByVal id As String) Implements IQuestion.SetUniqueIdentifier
+            _uid = id
+        End Sub
+
+        Private ReadOnly Property Shortcut As String = "" Implements IQuestion.Shortcut
+        Private Property QuestionKey As String = "" Implements IQuestion.Key
+
+        Private ReadOnly Property Caption As String Implements IQuestion.Caption
+            Get
+                Return Name
+            End Get
+        End Property
+
+        Public Property ShortCaption As String Implements IQuestion.ShortCaption
+            Get
+                Return If(_shortCaption, Name)
+            End Get
+            Set(ByVal value As String)
+                _shortCaption = value
+            End Set
+        End Property
+        Private _shortCaption As String
+
+        Private ReadOnly Property QuestionType As eQuestionType Implements IQuestion.Type
+            Get
+                Return If(Type = eCalculatedQuestionType.Multiple, eQuestionType.Multiple, eQuestionType.Numeric)
+            End Get
+        End Property
+
+        Private ReadOnly Property IsClosed As Boolean Implements IQuestion.IsClosed
+            Get
+                Return Type = eCalculatedQuestionType.Multiple
+            End Get
+        End Property
+
+        Private Property TreeResponses As IResponseCollection Implements IQuestion.Responses
+            Get
+                Return _treeResponses
+            End Get
+            Set(ByVal value As IResponseCollection)
+                _treeResponses = value
+            End Set
+        End Property
+
+        Private Sub Refresh() Implements IQuestion.Refresh
+        End Sub
+
+        Public Function Clone() As IQuestion Implements IQuestion.Clone
+            Return CType(MemberwiseClone(), IQuestion)
+        End Function
+    End Class
+
     Partial Public Class CalculatedQuestionFactory
         Public Shared Function GetCalculatedQuestion() As ICalculatedQuestion
             Return New CalculatedQuestion()

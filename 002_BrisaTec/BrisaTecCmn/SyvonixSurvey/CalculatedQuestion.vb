@@ -13,7 +13,7 @@ Namespace SyvonixSurvey
         Inherits IBasicList(Of ICalculatedQuestion)
     End Interface
 
-    Friend Class CalculatedQuestion
+    <Serializable> Friend Class CalculatedQuestion
         Inherits ScriptedItem
         Implements ICalculatedQuestion
 

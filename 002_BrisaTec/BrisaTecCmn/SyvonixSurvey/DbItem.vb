@@ -8,7 +8,7 @@ Namespace SyvonixSurvey
         Property SurveyId As Integer
     End Interface
 
-    Public MustInherit Class DbItem
+    <Serializable> Public MustInherit Class DbItem
         Implements ISurveyObject, IExceptionnable
 
         Protected _id As Integer

@@ -19,7 +19,7 @@ Namespace SyvonixSurvey
     End Interface
 
     ''' <summary>A row with Name, SurveyId, UserId and Script.</summary>
-    Public MustInherit Class ScriptedItem
+    <Serializable> Public MustInherit Class ScriptedItem
         Inherits DbItem
         Implements IScriptedObject
 

@@ -9,11 +9,11 @@
 </form><div id="msg" style="color:#a00"><%= m_nErrorId != 0 ? "Error " + HttpUtility.HtmlEncode(m_strErrorDescription) : "" %></div><div id="list"></div>
 <script>
 // Folders (type 0) open on double click; a file (type 1) is the choice. Images show as thumbnails with showAsThumbnail.
-var f=document.forms[0],l=new List('<%= m_strXmlFileName %>',document.getElementById('list'),{open:function(n){var c=n.getAttribute('c');
-  if(n.getAttribute('t')=='0'){f.sPath.value+=c+'\\';f.submit();}else parent.chosen&&parent.chosen(f.sPath.value+c);},extra:function(n){return n.getAttribute('t')=='0'?'\\':'';}});
-function sel(){var r=l.selected;return r?r.node.getAttribute('c'):'';}
+var f=document.forms[0],l=new List('<%= m_strXmlFileName %>',document.getElementById('list'),{open:function(n){var c=n.getAttribute('caption');
+  if(n.getAttribute('type')=='0'){f.sPath.value+=c+'\\';f.submit();}else parent.chosen&&parent.chosen(f.sPath.value+c);},extra:function(n){return n.getAttribute('type')=='0'?'\\':'';}});
+function sel(){var r=l.selected;return r?r.node.getAttribute('caption'):'';}
 function item(o,n){if(!o&&!n)return;f.OldItemName.value=o;f.NewItemName.value=n;f.submit();}
 function back(){f.isBack.value='true';f.submit();}
 function showAsList(){[].forEach.call(document.querySelectorAll('img'),function(i){i.remove();});}
-function showAsThumbnail(){l.rows.forEach(function(r){if(r.node.getAttribute('t')=='1'&&<%= (int)m_nFileType %>==99)r.insertAdjacentHTML('afterbegin','<img height="48" src="<%= m_strUrl %>'+r.node.getAttribute('c')+'"> ');});}
+function showAsThumbnail(){l.rows.forEach(function(r){if(r.node.getAttribute('type')=='1'&&<%= (int)m_nFileType %>==99)r.insertAdjacentHTML('afterbegin','<img height="48" src="<%= m_strUrl %>'+r.node.getAttribute('caption')+'"> ');});}
 </script></body></html>

@@ -1,7 +1,7 @@
 <%@ Page Language="C#" Inherits="BrisaTec.SelProfiles" AutoEventWireup="false" %>
 <!DOCTYPE html>
 <html><head><meta charset="utf-8"><title><%= m_MyTranslation["mnuProfiles"] %></title><link rel="stylesheet" href="../../Styles/css/MenuXp.css"><script src="../../Scripts/Menu.js"></script><script src="../../Scripts/List.js"></script><script src="../../Scripts/Tree.js"></script></head>
-<body style="margin:0;font:12px sans-serif"><form id="Form1" method="post"><%= AppHelper.GetCsrfInput() %><input type="hidden" name="SurveyId" value="<%= m_nSurveyId %>">
+<body style="margin:0;font:12px sans-serif"><form id="Form1" runat="server"><%= AppHelper.GetCsrfInput() %>
 <input type="hidden" name="ViewMode" value="<%= m_strViewMode %>"><input type="hidden" name="ProfileId" value="<%= m_nLastProfileId %>"></form>
 <div id="list" style="height:30vh;overflow:auto;border-bottom:1px solid #ccc"></div>
 <button onclick="act(1)"><%= m_MyTranslation["mnuOpen"] %></button> <button onclick="act(3)"><%= m_MyTranslation["mnuRemove"] %></button>
@@ -14,6 +14,7 @@ function act(a){if(el.sel)document.getElementById('profile').src='SelProfilesIFr
 el.oncontextmenu=function(e){if(window.mnuApplyTo)mnuApplyTo.popup(e.pageX,e.pageY);return false;};
 function applyTo(l){var p=document.getElementById('profile').contentWindow;if(p.saveAs)p.saveAs(l);}
 function applyToUser(){applyTo(1);}function applyToGroup(){applyTo(2);}function applyToCompany(){applyTo(3);}
-function profileDone(a,e,m){if(e<0)alert(m);else if(a>1)document.forms[0].submit();}
+// After a save or a delete the list is posted back, with the profile to show next (a new profile's id, else the one saved).
+function profileDone(a,e,m,next,id){var f=document.forms[0];if(e<0)alert(m);else if(a>1){f.ProfileId.value=next>0?next:a==3?-1:id;f.submit();}}
 list();<% if (m_nLastProfileId > 0) { %>document.getElementById('profile').src='SelProfilesIFrame.aspx?ActionId=1&ProfileId=<%= m_nLastProfileId %>';<% } %>
 </script></body></html>

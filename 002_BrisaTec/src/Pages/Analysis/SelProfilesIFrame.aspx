@@ -9,6 +9,6 @@
 <script><%= m_strContextualMenu %>
 // The profile's questions (the cached tree TvwMyProfile); saving posts the cached tree with the name and level.
 function saveAs(l){var f=document.forms[0];f.ApplyTo.value=l;f.submit();}
-var err=<%= m_nErrorId %>;if(parent.profileDone)parent.profileDone(<%= (int)m_nAction %>,err,'<%= HttpUtility.JavaScriptStringEncode(m_strErrorDescription) %>');
+var err=<%= m_nErrorId %>;if(parent.profileDone)parent.profileDone(<%= (int)m_nAction %>,err,'<%= HttpUtility.JavaScriptStringEncode(m_strErrorDescription) %>',<%= m_nNextProfileToLoad %>,<%= Request["ProfileId"] ?? "0" %>);
 qTree(document.getElementById('tree'),'<%= m_strFilePath %>','TvwMyProfile');
 </script></body></html>

@@ -24,5 +24,5 @@ protected override void OnLoad(EventArgs e) {
 <div id="tree" style="float:left;width:40%;height:90vh;overflow:auto"></div>
 <iframe name="side" style="border:0;width:58%;height:90vh"></iframe>
 <script><%= m_strContextualMenu %>
-top.surveyId=<%= sid %>;var packageId=<%= m_nPackageId %>;tree({action:'loadDefaultQ'});<% if (folder != "") { %>qTree(document.getElementById('tree'),'<%= folder %>','TvwMain');<% } %></script>
+top.surveyId=<%= sid %>;var packageId=<%= m_nPackageId %>;<% if (Request["SurveyId"] != null) { %>tree({action:'loadDefaultQ'});<% } %><% if (folder != "") { %>qTree(document.getElementById('tree'),'<%= folder %>','TvwMain');<% } %></script>
 </body></html>

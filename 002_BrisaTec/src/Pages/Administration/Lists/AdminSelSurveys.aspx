@@ -12,7 +12,7 @@ function ReloadSurvey(){act(6);}
 function ReloadSurveyData(){act(7);}
 function ReloadAllSurveys(){act(5);}
 function DeleteSurvey(){if(list.id()&&confirm('<%= m_MyTranslation["mnuRemove"] %>?'))act(2);}
-function ImportSubPop(){if(list.id())window.open('../../Analysis/ImportSubPopulation.aspx?SurveyId='+list.id());}
+function ImportSubPop(){if(list.id())window.open('../../Analyse/SubPopulation/ImportSubPopulation.aspx?SurveyId='+list.id());}
 function ImportPortfolio(){if(list.id())window.open('../../Analysis/ImportPortfolio.aspx?SurveyId='+list.id());}
 function GenerateXmlOfSurvey(){if(list.id())window.open('SurveyGenerationProgress.aspx?sId='+list.id(),'sg','width=420,height=200');}
 </script>

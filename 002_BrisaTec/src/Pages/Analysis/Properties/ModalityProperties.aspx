@@ -12,7 +12,7 @@ function save(){var f=document.getElementById('Form1'),x=new XMLHttpRequest(),d=
  rName:f.rName.value,rValue:f.rValue.value,sort:f.sort.checked,LSWU:[v('level'),v('subPopulation'),v('weighting'),v('universe')].join(';'),
  style:['b','i','u'].filter(function(k){return f[k].checked;}).concat(['fC='+f.fC.value,'bC='+f.bC.value]).join('|'),__AntiCsrfToken:f.__AntiCsrfToken.value};
  for(var k in p)d.append(k,p[k]);x.open('POST','ModalityProperties.aspx');
- x.onload=function(){var r=x.responseXML&&x.responseXML.documentElement;if(r&&r.getAttribute('id')=='0')close();else alert(r?r.textContent:x.responseText);};x.send(d);}
+ x.onload=function(){var r=new DOMParser().parseFromString(x.responseText,'text/xml').documentElement;if(r&&r.getAttribute('id')=='0')close();else alert(r?r.textContent:x.responseText);};x.send(d);}
 </script></head>
 <body style="margin:0;font:12px sans-serif"><uc:Baseline id="VBaselineProperties" runat="server"/>
 <form id="Form1" onsubmit="save();return false"><%= AppHelper.GetCsrfInput() %>
