@@ -132,7 +132,7 @@ Partial Public Class ExportResult
         If IsNothing(Session(SESSION_EXPORT_KEY)) Then Return String.Empty
 
         Dim Cache As Hashtable = CType(Session(SESSION_EXPORT_KEY), Hashtable)
-        If Cache(INPUT_KEY).ToString <> InputKey Then
+        If CStr(Cache(INPUT_KEY)) <> InputKey Then
             'Input have changed.
             'Remove the cache
             Session.Remove(SESSION_EXPORT_KEY)
@@ -148,7 +148,7 @@ Partial Public Class ExportResult
         Dim Cache As New Hashtable
         If Not IsNothing(Session(SESSION_EXPORT_KEY)) Then Cache = CType(Session(SESSION_EXPORT_KEY), Hashtable)
         If Cache.ContainsKey(INPUT_KEY) Then
-            If Cache(INPUT_KEY).ToString <> InputKey Then
+            If CStr(Cache(INPUT_KEY)) <> InputKey Then
                 Cache.Clear()
                 Cache.Add(INPUT_KEY, InputKey)
             End If
