@@ -1,0 +1,103 @@
+Imports System.Reflection
+Imports System.Web
+Imports SyvonixCommon
+Imports SyvonixSurvey
+Imports SyvonixUsers
+
+''' <summary>The analysis panels' pages run as the site runs them, for the signed-in administrator on the sample survey:
+''' the variables panel, the pages of search results and the survey file explorer.</summary>
+Public Class PanelTests
+
+    Private Shared ReadOnly Session As AppContext.UserSession = AppContext.CreateSession(New User(User.FindByLogin("admin")))
+
+    Shared Sub New()
+        Dim root As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While Not File.Exists(Path.Combine(root.FullName, "BrisaTec.sln"))
+            root = root.Parent
+        End While
+        File.Copy(Path.Combine(root.FullName, "stubs", "SurveyData", "Sample.qes"), TestDatabase.Folder & "Sample.qes", True)
+        AppSettings.GetInstance()(AppSettings.eKey.SurveyDirectory) = TestDatabase.Folder
+        AppSettings.GetInstance()(AppSettings.eKey.PhysicalAppPath) = TestDatabase.Folder & "site\"
+        AppDomain.CurrentDomain.SetData(".appPath", Path.Combine(root.FullName, "002_BrisaTec", "src") & "/")
+        AppDomain.CurrentDomain.SetData(".appVPath", "/")
+    End Sub
+
+    ''' <summary>A request of the session (GET, query given) on the sample survey; its output goes to Output.</summary>
+    Private Shared Sub SignIn(ByVal query As String)
+        Output = New StringWriter()
+        Dim request As New HttpRequest("page.aspx", "http://127.0.0.1/Pages/Analysis/page.aspx", query)
+        request.Cookies.Add(New HttpCookie(AppContext.SESSION_COOKIE, Session.Id))
+        HttpContext.Current = New HttpContext(request, New HttpResponse(Output))
+        AppContext.OpenSurvey(1)
+    End Sub
+
+    ''' <summary>Runs the page for such a request and gives it back.</summary>
+    Private Shared Function Run(Of T As {UI.Page, New})(ByVal query As String) As T
+        SignIn(query)
+        Dim page As New T()
+        ' As the markup's AutoEventWireup="false": Page_Load runs once, through Handles.
+        GetType(UI.Control).GetProperty("AutoEventWireup", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(page, False)
+        CType(page, IHttpHandler).ProcessRequest(HttpContext.Current)
+        Return page
+    End Function
+
+    Private Shared Output As StringWriter
+
+    Private Shared Function Field(ByVal page As Object, ByVal name As String) As Object
+        Return page.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(page)
+    End Function
+
+    <Fact>
+    Public Sub VariablesPanelListsTheLevelsCalculatedQuestionsAndTheTreeCopiesOneIntoRows()
+        SignIn("")
+        Dim variable As ICalculatedQuestion = CalculatedQuestionFactory.GetCalculatedQuestion()
+        variable.Name = "Age band"
+        variable.SurveyId = 1
+        variable.Type = eCalculatedQuestionType.Multiple
+        variable.LevelId = 1
+        variable.Responses.Add(CalculatedQuestionFactory.GetResponse("Under 40", "age < 40"))
+        variable.Responses.Add(CalculatedQuestionFactory.GetResponse("40 and over", "age >= 40"))
+        Assert.True(variable.Save())
+        Run(Of BrisaTec.SelVariables)("LevelId=2")
+        Assert.DoesNotContain(CType(WebCache.GetValue("TvwVariables"), IQuestionCollection), Function(q) q.Id = variable.Id)
+        Run(Of BrisaTec.SelVariables)("LevelId=1")
+        Dim listed As IQuestion = CType(WebCache.GetValue("TvwVariables"), IQuestionCollection).Single(Function(q) q.Id = variable.Id)
+        WebCache.SetValue("TvwRow", QuestionFactory.GetCollection())
+        WebCache.SetValue("TvwCol", QuestionFactory.GetCollection())
+        Run(Of BrisaTec.AsynchTreeView)("action=add&tvw=TvwRow&tvwSrc=TvwVariables&q=" & listed.UniqueIdentifier)
+        Assert.Contains("<r id=""0"">", Output.ToString())
+        Dim row As Analysis.XTab.XTabQuestion = Analysis.XTab.XTabFactory.GetDefinitionFromWebCache().Rows.Single()
+        Assert.Equal({"age < 40", "age >= 40"}, row.Responses.Select(Function(r) r.Script))
+        Assert.Contains(CType(WebCache.GetValue("TvwVariables"), IQuestionCollection), Function(q) q.Id = variable.Id)
+    End Sub
+
+    <Fact>
+    Public Sub SearchPagesReloadTheFirstPageAndRefuseAMissingIndex()
+        Run(Of BrisaTec.SelSearchsIFrame)("ActionId=1&Pattern=e&SurveyId=1&MaxQuestionCount=1&LocationLevel=0&PackageId=0&QuestionClass=-1")
+        Dim first As String = CType(WebCache.GetValue("TvwSearch"), IQuestionCollection)(0).Caption
+        Run(Of BrisaTec.SelSearchsIFrame)("asynch=true&idx=0")
+        Assert.NotEqual(first, CType(WebCache.GetValue("TvwSearch"), IQuestionCollection)(0).Caption)
+        Run(Of BrisaTec.SelSearchsIFrame)("asynch=true&idx=-1")
+        Assert.Contains("<r id=""0"">", Output.ToString())
+        Assert.Equal(first, CType(WebCache.GetValue("TvwSearch"), IQuestionCollection)(0).Caption)
+        Run(Of BrisaTec.SelSearchsIFrame)("asynch=true")
+        Assert.Contains("<r id=""1"">Wrong page index</r>", Output.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub ExplorerGoingBackKeepsThePathUnderTheBackslashRootAndNewFoldersLandThere()
+        Dim root As String = TestDatabase.Folder & "Explorer\Surveys\"
+        Directory.CreateDirectory(root & "Sub\Deeper\")
+        AppSettings.GetInstance()(AppSettings.eKey.QuestionnairesFolder) = root
+        Dim back As Object = Run(Of BrisaTec.OpenExplorerIFrame)("TypeOfFile=0&lastPath=" & HttpUtility.UrlEncode("Sub\Deeper\") & "&isBack=true")
+        Assert.Equal("Sub\", Field(back, "m_strPath"))
+        Assert.Equal("Sub", Field(back, "m_strSelDirName"))
+        Dim made As Object = Run(Of BrisaTec.OpenExplorerIFrame)("TypeOfFile=0&lastPath=" & HttpUtility.UrlEncode(Field(back, "m_strPath")) & "&NewItemName=Made")
+        Assert.True(Directory.Exists(root & "Sub\Made"))
+        Assert.Equal("Sub", Field(made, "m_strSelDirName"))
+        Dim top As Object = Run(Of BrisaTec.OpenExplorerIFrame)("TypeOfFile=0&lastPath=" & HttpUtility.UrlEncode("Sub\") & "&isBack=true")
+        Assert.Equal("", Field(top, "m_strPath"))
+        Assert.Equal("", Field(top, "m_strSelDirName"))
+    End Sub
+
+End Class
