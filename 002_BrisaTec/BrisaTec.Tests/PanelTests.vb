@@ -7,18 +7,15 @@ Imports SyvonixUsers
 ''' <summary>The analysis panels' pages run as the site runs them, for the signed-in administrator on the sample survey:
 ''' the variables panel, the pages of search results and the survey file explorer.</summary>
 Public Class PanelTests
+    Implements IDisposable
 
     Private Shared ReadOnly Session As AppContext.UserSession = AppContext.CreateSession(New User(User.FindByLogin("admin")))
 
     Shared Sub New()
-        Dim root As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not File.Exists(Path.Combine(root.FullName, "BrisaTec.sln"))
-            root = root.Parent
-        End While
-        File.Copy(Path.Combine(root.FullName, "stubs", "SurveyData", "Sample.qes"), TestDatabase.Folder & "Sample.qes", True)
-        AppSettings.GetInstance()(AppSettings.eKey.SurveyDirectory) = TestDatabase.Folder
+        ' The sample survey laid out as for the cross-tabs; the site's folder for the pages' temporary files and configuration.
+        Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(CrossTabTests).TypeHandle)
         AppSettings.GetInstance()(AppSettings.eKey.PhysicalAppPath) = TestDatabase.Folder & "site\"
-        AppDomain.CurrentDomain.SetData(".appPath", Path.Combine(root.FullName, "002_BrisaTec", "src") & "/")
+        AppDomain.CurrentDomain.SetData(".appPath", TestDatabase.Folder)
         AppDomain.CurrentDomain.SetData(".appVPath", "/")
     End Sub
 
@@ -42,6 +39,11 @@ Public Class PanelTests
     End Function
 
     Private Shared Output As StringWriter
+
+    ''' <summary>The other tests run without a request.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        HttpContext.Current = Nothing
+    End Sub
 
     Private Shared Function Field(ByVal page As Object, ByVal name As String) As Object
         Return page.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(page)

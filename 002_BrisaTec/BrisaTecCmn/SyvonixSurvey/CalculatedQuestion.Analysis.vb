@@ -102,7 +102,6 @@ Namespace SyvonixSurvey
     Partial Friend Class CalculatedQuestion
         Implements IQuestion
         Private _uid As String
-        Private _treeResponses As IResponseCollection = New ResponseCollection()
 
         Private Property QuestionId As Integer Implements IQuestion.Id
             Get
@@ -154,14 +153,7 @@ Namespace SyvonixSurvey
             End Get
         End Property
 
-        Private Property TreeResponses As IResponseCollection Implements IQuestion.Responses
-            Get
-                Return _treeResponses
-            End Get
-            Set(ByVal value As IResponseCollection)
-                _treeResponses = value
-            End Set
-        End Property
+        Private Property TreeResponses As IResponseCollection = New ResponseCollection() Implements IQuestion.Responses
 
         Private Sub Refresh() Implements IQuestion.Refresh
         End Sub
