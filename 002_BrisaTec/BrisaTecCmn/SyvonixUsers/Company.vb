@@ -44,6 +44,7 @@ Namespace SyvonixUsers
         End Sub
 
         Public Function Save() As Boolean Implements IDbObject.Save
+            If Id = 0 AndAlso EntityStore.UserLicenceRefuses(_LastException) Then Return False
             If Id = 0 Then _CreatedBy = AppContext.GetUserId()
             Dim newId As Integer = EntityStore.SaveRow("AV_Companies", "CompanyId", Id, "CompanyName,CreatedBy", _LastException, Name, CreatedBy)
             If newId <> 0 Then _Id = newId
@@ -52,8 +53,8 @@ Namespace SyvonixUsers
 
         ''' <summary>Moves the company, its groups and their users to the recycle bin.</summary>
         Public Function Delete() As Boolean Implements IDbObject.Delete
-            Return EntityStore.DeleteRows("AV_Users", "isDeleted=0 AND GroupId IN (SELECT GroupId FROM AV_Groups WHERE CompanyId=? AND isDeleted=0)", _LastException, Id) AndAlso
-                EntityStore.DeleteRows("AV_Groups", "CompanyId=? AND isDeleted=0", _LastException, Id) AndAlso EntityStore.DeleteRows("AV_Companies", "CompanyId=?", _LastException, Id)
+            Return EntityStore.DeleteDependentRows("AV_Users", "isDeleted=0 AND GroupId IN (SELECT GroupId FROM AV_Groups WHERE CompanyId=? AND isDeleted=0)", _LastException, Id) AndAlso
+                EntityStore.DeleteDependentRows("AV_Groups", "CompanyId=? AND isDeleted=0", _LastException, Id) AndAlso EntityStore.DeleteRows("AV_Companies", "CompanyId=?", _LastException, Id)
         End Function
 
     End Class

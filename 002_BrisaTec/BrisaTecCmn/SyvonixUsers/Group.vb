@@ -54,6 +54,7 @@ Namespace SyvonixUsers
         End Sub
 
         Public Function Save() As Boolean Implements IDbObject.Save
+            If Id = 0 AndAlso EntityStore.UserLicenceRefuses(_LastException) Then Return False
             Dim newId As Integer = EntityStore.SaveRow("AV_Groups", "GroupId", Id, "GroupName,CompanyId,LicenceExpiration,LicenceEmail,LicenceSendAlertTo,DisableConcurrentUsers,DefaultTabStyle,DefaultPlugIn,DefaultSurvey",
                 _LastException, Name, CompanyId, LicenceExpiration, LicenceEmail, LicenceSendAlertTo, DisableConcurrentUsers, DefaultTabStyle, DefaultPlugIn, DefaultSurvey)
             If newId <> 0 Then _Id = newId
@@ -62,7 +63,7 @@ Namespace SyvonixUsers
 
         ''' <summary>Moves the group and its users to the recycle bin.</summary>
         Public Function Delete() As Boolean Implements IDbObject.Delete
-            Return EntityStore.DeleteRows("AV_Groups", "GroupId=?", _LastException, Id) AndAlso EntityStore.DeleteRows("AV_Users", "GroupId=? AND isDeleted=0", _LastException, Id)
+            Return EntityStore.DeleteRows("AV_Groups", "GroupId=?", _LastException, Id) AndAlso EntityStore.DeleteDependentRows("AV_Users", "GroupId=? AND isDeleted=0", _LastException, Id)
         End Function
 
     End Class
