@@ -6,13 +6,7 @@ Imports Analysis.UserData
 Public Class AnalysisTests
 
     Shared Sub New()
-        Dim dir As String = TestDatabase.Folder
-        Dim root As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not File.Exists(Path.Combine(root.FullName, "BrisaTec.sln"))
-            root = root.Parent
-        End While
-        File.Copy(Path.Combine(root.FullName, "stubs", "SurveyData", "Sample.qes"), dir & "Sample.qes", True)
-        AppSettings.GetInstance()(AppSettings.eKey.SurveyDirectory) = dir
+        TestDatabase.LayOutSample()
         AppContext.OpenSurvey(1)
     End Sub
 

@@ -37,11 +37,7 @@ Public Class ChartTests
     End Sub
 
     Private Shared Function FindExample() As String
-        Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not File.Exists(Path.Combine(dir.FullName, "BrisaTec.sln"))
-            dir = dir.Parent
-        End While
-        Return Path.Combine(dir.FullName, "002_BrisaTec", "src", "Pages", "Analyse", "BuildChart", "ChartExample.xml")
+        Return Path.Combine(TestDatabase.Root, "002_BrisaTec", "src", "Pages", "Analyse", "BuildChart", "ChartExample.xml")
     End Function
 
 End Class

@@ -81,11 +81,7 @@ Public Class ConfigurationTests
         server.BrisaTecServer.Port = FreePort()
         server.AVTasksManager.Port = FreePort()
         server.Save()
-        Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not File.Exists(Path.Combine(dir.FullName, "BrisaTec.sln"))
-            dir = dir.Parent
-        End While
-        Using stub As Diagnostics.Process = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("python3", Path.Combine(dir.FullName, "stubs", "BrisaTecServer.py")) With {.UseShellExecute = False})
+        Using stub As Diagnostics.Process = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("python3", Path.Combine(TestDatabase.Root, "stubs", "BrisaTecServer.py")) With {.UseShellExecute = False})
             Dim remote As IRemoteCall = RemoteFactory.GetRemoteCall(eRemoteService.AVS)
             Dim state As New HashList()
             For i As Integer = 1 To 50

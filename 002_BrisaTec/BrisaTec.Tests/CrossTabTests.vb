@@ -7,12 +7,7 @@ Imports SyvonixSurvey
 Public Class CrossTabTests
 
     Shared Sub New()
-        Dim root As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not File.Exists(Path.Combine(root.FullName, "BrisaTec.sln"))
-            root = root.Parent
-        End While
-        File.Copy(Path.Combine(root.FullName, "stubs", "SurveyData", "Sample.qes"), TestDatabase.Folder & "Sample.qes", True)
-        AppSettings.GetInstance()(AppSettings.eKey.SurveyDirectory) = TestDatabase.Folder
+        TestDatabase.LayOutSample()
         AppContext.OpenSurvey(1)
     End Sub
 

@@ -50,11 +50,7 @@ Public Class LanguageMailTests
     <Fact>
     Public Sub MailingSendsTheFilledTemplateToEachUserThroughSmtp()
         Dim port As Integer = 2600 + New Random().Next(300), mails As String = Folder & "mail/"
-        Dim root As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not File.Exists(IO.Path.Combine(root.FullName, "BrisaTec.sln"))
-            root = root.Parent
-        End While
-        Dim sink As Diagnostics.Process = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("python3", """" & IO.Path.Combine(root.FullName, "stubs", "smtp_sink.py") & """ " & port & " """ & mails & """") With {.UseShellExecute = False})
+        Dim sink As Diagnostics.Process = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("python3", """" & IO.Path.Combine(TestDatabase.Root, "stubs", "smtp_sink.py") & """ " & port & " """ & mails & """") With {.UseShellExecute = False})
         Try
             Dim settings As AppSettings = AppSettings.GetInstance()
             settings(AppSettings.eKey.SmtpServer) = "127.0.0.1"

@@ -12,8 +12,9 @@ Public Class PanelTests
     Private Shared ReadOnly Session As AppContext.UserSession = AppContext.CreateSession(New User(User.FindByLogin("admin")))
 
     Shared Sub New()
-        ' The sample survey laid out as for the cross-tabs; the site's folder for the pages' temporary files and configuration.
-        Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(CrossTabTests).TypeHandle)
+        ' The sample survey opened; the site's folder for the pages' temporary files and configuration.
+        TestDatabase.LayOutSample()
+        AppContext.OpenSurvey(1)
         AppSettings.GetInstance()(AppSettings.eKey.PhysicalAppPath) = TestDatabase.Folder & "site\"
         AppDomain.CurrentDomain.SetData(".appPath", TestDatabase.Folder)
         AppDomain.CurrentDomain.SetData(".appVPath", "/")

@@ -8,12 +8,7 @@ Public Class SurveyTests
 
     Private Shared Function Prepare() As String
         Dim dir As String = TestDatabase.Folder
-        Dim root As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not File.Exists(Path.Combine(root.FullName, "BrisaTec.sln"))
-            root = root.Parent
-        End While
-        File.Copy(Path.Combine(root.FullName, "stubs", "SurveyData", "Sample.qes"), dir & "Sample.qes", True)
-        AppSettings.GetInstance()(AppSettings.eKey.SurveyDirectory) = dir
+        TestDatabase.LayOutSample()
         AppSettings.GetInstance()(AppSettings.eKey.SYVONIX_APP_PATH) = dir
         AppSettings.GetInstance()(AppSettings.eKey.PhysicalAppPath) = dir
         Return dir

@@ -3,7 +3,18 @@
 ''' <summary>Databases made once by Databases/create_databases.py from the shipped SQL files, and a settings file pointing at them.</summary>
 Public Module TestDatabase
 
+    ''' <summary>The checkout's folder, the one that holds BrisaTec.sln.</summary>
+    Public ReadOnly Root As String = FindRoot()
+
     Public ReadOnly Folder As String = CreateDatabases()
+
+    Private Function FindRoot() As String
+        Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While Not File.Exists(Path.Combine(dir.FullName, "BrisaTec.sln"))
+            dir = dir.Parent
+        End While
+        Return dir.FullName
+    End Function
 
     Private Function CreateDatabases() As String
         Dim dir As String = Path.Combine(Path.GetTempPath(), "brisatec-tests-" & Guid.NewGuid().ToString("N")) & "/"
@@ -17,14 +28,16 @@ Public Module TestDatabase
 
     ''' <summary>Lays the databases out in dir as the site does, through Databases/create_databases.py.</summary>
     Public Sub LayOutDatabases(ByVal dir As String)
-        Dim root As DirectoryInfo = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not File.Exists(Path.Combine(root.FullName, "BrisaTec.sln"))
-            root = root.Parent
-        End While
-        Dim script As String = Path.Combine(root.FullName, "002_BrisaTec", "src", "Databases", "create_databases.py")
+        Dim script As String = Path.Combine(Root, "002_BrisaTec", "src", "Databases", "create_databases.py")
         Dim creation As Diagnostics.Process = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("python3", """" & script & """ """ & dir & """") With {.UseShellExecute = False})
         creation.WaitForExit()
         If creation.ExitCode <> 0 Then Throw New InvalidOperationException("The shipped SQL files do not create the databases.")
+    End Sub
+
+    ''' <summary>The sample survey's data file (stubs/SurveyData/Sample.qes) copied into Folder, the survey folder of the settings.</summary>
+    Public Sub LayOutSample()
+        File.Copy(Path.Combine(Root, "stubs", "SurveyData", "Sample.qes"), Folder & "Sample.qes", True)
+        SyvonixCommon.AppSettings.GetInstance()(SyvonixCommon.AppSettings.eKey.SurveyDirectory) = Folder
     End Sub
 
 End Module
