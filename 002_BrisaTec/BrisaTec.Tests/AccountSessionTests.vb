@@ -10,15 +10,9 @@ Public Class AccountSessionTests
 
     Private Shared ReadOnly Folder As String = TestDatabase.Folder
 
-    Private Shared Function NewContext(ByVal sessionId As String) As HttpContext
-        Dim context As New HttpContext(New HttpRequest("", "http://127.0.0.1/Pages/Account/UserPassword.aspx", "nUserId=2"), New HttpResponse(New StringWriter()))
-        context.Request.Cookies.Add(New HttpCookie(AppContext.SESSION_COOKIE, sessionId))
-        Return context
-    End Function
-
     <Fact>
     Public Sub PostWithoutTheTokenCookieIsRefused()
-        HttpContext.Current = NewContext("")
+        HttpContext.Current = TestDatabase.NewRequest("http://127.0.0.1/Pages/Account/UserPassword.aspx", "")
         Try
             Assert.Equal(403, Assert.Throws(Of HttpException)(Sub() UserConnection.ValidateCSRF()).GetHttpCode())
         Finally
@@ -52,17 +46,31 @@ Public Class AccountSessionTests
     End Sub
 
     <Fact>
-    Public Sub SecondSignInOfAConnectedUserIsRefused()
-        AppSettings.GetInstance()(AppSettings.eAJAXKey.DisallowConcurrentUsers) = "1"
-        Dim first As AppContext.UserSession = AppContext.CreateSession(New User(1))
+    Public Sub SecondSignInFollowsTheGroupsChoiceThenTheSetting()
+        Dim manager As New User(User.FindByLogin("manager")), group As New Group(manager.GroupId)
+        Dim first As AppContext.UserSession = AppContext.CreateSession(manager)
+        Dim connection As New UserConnection("Pages/MainMenu.aspx", AppContext.GetTranslation(eLanguageId.eng_uk), "")
+        HttpContext.Current = TestDatabase.NewRequest("http://127.0.0.1/Authentificate.aspx", "")
         Try
-            Dim connection As New UserConnection("Pages/MainMenu.aspx", AppContext.GetTranslation(eLanguageId.eng_uk), "")
-            Assert.False(connection.Connect("admin", "admin", False))
+            AppSettings.GetInstance()(AppSettings.eAJAXKey.DisallowConcurrentUsers) = "1"
+            Assert.False(connection.Connect("manager", "manager", False))
             Assert.Equal(AppContext.GetTranslation(eLanguageId.eng_uk)("MsgUserAlreadyConnected"), connection.LastException.Message)
             Assert.Same(first, AppContext.FindSession(first.Id))
-        Finally
+            group.DisableConcurrentUsers = 0
+            Assert.True(group.Save())
+            Assert.True(connection.Connect("manager", "manager", False))
             AppSettings.GetInstance()(AppSettings.eAJAXKey.DisallowConcurrentUsers) = "0"
-            AppContext.RemoveSession(first.Id)
+            group.DisableConcurrentUsers = 1
+            Assert.True(group.Save())
+            Assert.False(connection.Connect("manager", "manager", False))
+            Assert.True(connection.Connect("manager", "manager", True))
+            Assert.Null(AppContext.FindSession(first.Id))
+            Assert.Single(AppContext.GetSessions().FindAll(Function(s) s.User.Id = manager.Id))
+        Finally
+            HttpContext.Current = Nothing
+            group.DisableConcurrentUsers = -1
+            group.Save()
+            AppContext.GetSessions().FindAll(Function(s) s.User.Id = manager.Id).ForEach(Sub(s) AppContext.RemoveSession(s.Id))
         End Try
     End Sub
 
@@ -74,7 +82,7 @@ Public Class AccountSessionTests
         free.Stop()
         Dim admin As AppContext.UserSession = AppContext.CreateSession(New User(1))
         AppContext.CreateSession(New User(2))
-        HttpContext.Current = NewContext(admin.Id)
+        HttpContext.Current = TestDatabase.NewRequest("http://127.0.0.1/Pages/Account/UserPassword.aspx", admin.Id)
         Try
             Assert.False(BrisaTec.mdUsefull.IsValidPassword("wrong"))
             Assert.True(BrisaTec.mdUsefull.IsValidPassword("admin"))

@@ -56,6 +56,23 @@ Public Module mdUsefull
         ev.Save()
     End Sub
 
+    ''' <summary>The survey that the main screen opens after sign-in: the user's DefaultSurveyId, for 0 ("Last survey open") the survey of
+    ''' his latest OpenSurvey event. 0 when there is none: for -1 ("Don't open survey"), before he opened one, or when the survey no longer exists.</summary>
+    Public Function GetSurveyToOpen(ByVal user As SyvonixUsers.User) As Integer
+        Dim surveyId As Integer = user.DefaultSurveyId
+        If surveyId = 0 Then
+            Dim reader As IDataReader = SyvonixDAL.QueryFactory.GetQuery(SyvonixCommon.AppSettings.GetInstance()(SyvonixCommon.AppSettings.eKey.csReportQueryString)).GetReader(
+                "SELECT SurveyId FROM Events WHERE EventType=? AND UserId=? ORDER BY EventId DESC", CInt(csReportEvent.eEventType.OpenSurvey), user.Id)
+            If reader IsNot Nothing Then
+                If reader.Read() Then surveyId = SyvonixCommon.Converter.ToInt(reader("SurveyId"))
+                reader.Close()
+            End If
+        End If
+        If surveyId <= 0 Then Return 0
+        Dim survey As SyvonixSurvey.ISurvey = SyvonixSurvey.SurveyFactory.GetSurvey(surveyId)
+        Return If(survey Is Nothing OrElse survey.IsDeleted, 0, surveyId)
+    End Function
+
     ''' <summary>One node of an XML list file: id, caption, node type and further attributes (a="v"). Id and caption come
     ''' out encoded once, whether the caller hands them in plain or already encoded.</summary>
     Public Function GetXmlNodeListAsString(ByVal id As String, ByVal caption As String, ByVal type As String, ByVal extraAttributes As String) As String

@@ -36,7 +36,7 @@ Namespace SyvonixUsers
                 Return False
             End If
             Dim user As New User(User.FindByLogin(login))
-            If Not CloseOtherSessions(user.Id, "", force) Then Return False
+            If Not CloseOtherSessions(user, "", force) Then Return False
             Open(AppContext.CreateSession(user), "")
             Return True
         End Function
@@ -48,21 +48,30 @@ Namespace SyvonixUsers
                 _LastException = New Exception(_translation("MsgSessionExpired"))
                 Return False
             End If
-            If Not CloseOtherSessions(session.User.Id, session.Id, forceLogout) Then Return False
+            If Not CloseOtherSessions(session.User, session.Id, forceLogout) Then Return False
             Open(session, sryToken)
             Return True
         End Function
 
-        ''' <summary>Forced, closes the user's sessions but keepId; else, with DisallowConcurrentUsers, refuses a user who has one.</summary>
-        Private Function CloseOtherSessions(ByVal userId As Integer, ByVal keepId As String, ByVal force As Boolean) As Boolean
-            Dim others As List(Of AppContext.UserSession) = AppContext.GetSessions().FindAll(Function(s) s.User.Id = userId AndAlso s.Id <> keepId)
+        ''' <summary>Forced, closes the user's sessions but keepId; else, when concurrent users are disallowed, refuses a user who has one.</summary>
+        Private Function CloseOtherSessions(ByVal user As User, ByVal keepId As String, ByVal force As Boolean) As Boolean
+            Dim others As List(Of AppContext.UserSession) = AppContext.GetSessions().FindAll(Function(s) s.User.Id = user.Id AndAlso s.Id <> keepId)
             If force Then
                 others.ForEach(Sub(s) AppContext.RemoveSession(s.Id))
-            ElseIf others.Count > 0 AndAlso Converter.ToBoolean(AppSettings.GetInstance()(AppSettings.eAJAXKey.DisallowConcurrentUsers)) Then
+            ElseIf others.Count > 0 AndAlso DisallowsConcurrentUsers(user) Then
                 _LastException = New Exception(_translation("MsgUserAlreadyConnected"))
                 Return False
             End If
             Return True
+        End Function
+
+        ''' <summary>The user's group decides when it says No (0) or Yes (1); at Default (-1) the setting DisallowConcurrentUsers does.</summary>
+        Private Shared Function DisallowsConcurrentUsers(ByVal user As User) As Boolean
+            Select Case New Group(user.GroupId).DisableConcurrentUsers
+                Case 0 : Return False
+                Case 1 : Return True
+            End Select
+            Return Converter.ToBoolean(AppSettings.GetInstance()(AppSettings.eAJAXKey.DisallowConcurrentUsers))
         End Function
 
         ''' <summary>There is no directory here: no Windows account signs in.</summary>

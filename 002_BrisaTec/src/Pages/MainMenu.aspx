@@ -12,6 +12,8 @@ void Declare(BrisaTec.csJSMenu m) {
   if (System.Text.RegularExpressions.Regex.IsMatch(m.Action, @"^(?!null$)\w+$")) vars += "var " + m.Action + ";";
   for (int i = 0; i <= m.ItemCount; i++) Declare(m[i]);
 }
+// The frame opens the user's default survey (or the one he opened last) as File > Open does; nothing when there is none.
+string FrameSource() { int id = BrisaTec.mdUsefull.GetSurveyToOpen(SyvonixCommon.AppContext.GetUser()); return id == 0 ? "" : " src=\"Analysis/SelSurveys.aspx?SurveyId=" + id + "\""; }
 </script>
 <!DOCTYPE html>
 <html><head><meta charset="utf-8"><title>BrisaTec</title>
@@ -28,7 +30,7 @@ function showCreateVariable(){go('Analyse/Variable/ProfileScripting.aspx?VarId=0
 function showCreateSubPop(){go('Analyse/SubPopulation/BuildSubPopulation.aspx?SurveyId='+(window.surveyId||0));}
 function disconnect(){location='../Authentificate.aspx?quit=1';}
 </script></head>
-<body style="margin:0"><div id="bar"></div><iframe name="p_wndMain" style="border:0;width:100%;height:calc(100vh - 30px)"></iframe>
+<body style="margin:0"><div id="bar"></div><iframe name="p_wndMain"<%= FrameSource() %> style="border:0;width:100%;height:calc(100vh - 30px)"></iframe>
 <script><%= vars %>
 var MyMenuBar=new MenuBar();
 <%= js %>MyMenuBar.write(document.getElementById('bar'));</script>
