@@ -53,6 +53,8 @@ INSERT INTO AV_Menus(MenuOrder,ParentId,Name,TranslationKey,Action,IconSrc,MenuT
 (40,0,'mnuHelp','mnuHelp','','',0,0,0,0,0,0),
 (41,40,'mnuPlugInsHelp','mnuPlugIns','','',1,0,0,0,-1,0),
 (42,40,'mnuAbout','mnuAbout','showAbout','',1,0,0,0,0,0);
+-- The toolbar's buttons (their icons are blank) show their caption as tooltip.
+UPDATE AV_Menus SET ToolTipTransKey=TranslationKey WHERE isInToolBar<>0;
 INSERT INTO AV_TaskType VALUES(1,'lblTasks1',3,5,0,-1),(2,'lblTasks2',3,5,0,0),(3,'lblTasks3',3,5,0,0),(4,'lblTasks4',3,5,0,0),(5,'lblTasks5',3,5,0,-1),(6,'lblTasks6',3,5,0,0),(7,'lblTasks7',3,5,0,-1),(8,'lblTasks8',3,5,0,0),(9,'lblTasks9',3,5,0,0);
 INSERT INTO AV_ScriptKeyWords VALUES(1,2057,0,'AND',' AND ','ttKeyWordAnd'),(2,2057,0,'OR',' OR ','ttKeyWordOr'),(10,2057,0,'NOT',' NOT ','ttKeyWordNot'),(11,2057,1,'User name','UserName',''),(12,2057,1,'Login','UserLogin',''),(13,2057,1,'E-mail','UserEmail',''),(14,2057,1,'Sign-in link','FirstTimeLoginLink','');
 INSERT INTO AV_Emails VALUES(1,'Password reset','Sent when a user asks for a new password'),(2,'New user account','Sent to a new user');

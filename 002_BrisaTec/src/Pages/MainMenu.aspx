@@ -1,11 +1,13 @@
 <%@ Page Language="C#" AutoEventWireup="false" %>
 <script runat="server">
-// Main screen: the menu bar from AV_Menus (csMenu); the chosen pages open in the frame p_wndMain.
-string js = "", vars = "";
+// Main screen: the menu bar and toolbar from AV_Menus (csMenu); the chosen pages open in the frame p_wndMain.
+// sb: the menus again as sb-prefixed variables, which the toolbar's sub-menu buttons open; plugIns: csMenu's plug-in lines.
+string js = "", vars = "", sb = "", tb = "", plugIns = "";
 protected override void OnLoad(EventArgs e) {
   if (SyvonixCommon.AppContext.GetUser() == null) { Response.Redirect("../Authentificate.aspx"); return; }
   var m = new BrisaTec.csMenu(0);
-  for (int i = 0; i < m.MenuCount; i++) { js += m[i].GetJSMenu(); Declare(m[i]); }
+  for (int i = 0; i < m.MenuCount; i++) { js += m[i].GetJSMenu(); sb += m[i].GetJSMenu(true); tb += m[i].GetJSToolBar(); Declare(m[i]); }
+  plugIns = m.GetPlugInCreationString;
 }
 // Declares every action name, so that an action this page does not define yet does nothing.
 void Declare(BrisaTec.csJSMenu m) {
@@ -28,8 +30,12 @@ function showCreateVariable(){go('Analyse/Variable/ProfileScripting.aspx?VarId=0
 function showCreateSubPop(){go('Analyse/SubPopulation/BuildSubPopulation.aspx?SurveyId='+(window.surveyId||0));}
 function disconnect(){location='../Authentificate.aspx?quit=1';}
 </script></head>
-<body style="margin:0"><div id="bar"></div><iframe name="p_wndMain" style="border:0;width:100%;height:calc(100vh - 30px)"></iframe>
+<body style="margin:0;display:flex;flex-direction:column;height:100vh"><div id="bar"></div>
+<table class="ToolBar" cellspacing="0"><tr><%= tb %><td></td></tr></table>
+<iframe name="p_wndMain" onload="PlugInHandler.attach(this.contentWindow)" style="border:0;width:100%;flex:1"></iframe>
 <script><%= vars %>
-var MyMenuBar=new MenuBar();
-<%= js %>MyMenuBar.write(document.getElementById('bar'));</script>
+var MyMenuBar=new MenuBar(),sbMyMenuBar=new MenuBar();
+<%= js %>MyMenuBar.write(document.getElementById('bar'));
+<%= sb %>PlugInHandler.attach(p_wndMain);
+<%= plugIns %></script>
 </body></html>
