@@ -73,3 +73,19 @@ function XmlList(el,url,o,p){
 }
 // The values of the checked boxes under el whose ids start with prefix, as "1;2;3".
 function checkedIds(el,prefix){return [].filter.call(el.querySelectorAll('input[type=checkbox]:checked'),function(k){return k.value.indexOf(prefix)==0;}).map(function(k){return k.value.substr(prefix.length);}).join(';');}
+// Plug-ins of the main screen (csMenu.AddMenuOfPlugIn). The main screen keeps PlugIn and PlugInHandler and assigns them into
+// its frame p_wndMain (attach), again after each load of the frame. viewMode: 1 popup, 2 right frame, 3 main frame (the main
+// screen has no right frame: both open in p_wndMain); popupType 0 standard, 1 modal, 2 modeless: all open with window.open.
+function PlugIn(id,viewMode,alwaysReload,loadOnBackground,popupType,width,height,left,top,properties){
+  this.id=id;this.viewMode=viewMode;this.alwaysReload=alwaysReload;this.loadOnBackground=loadOnBackground;this.popupType=popupType;
+  this.width=width;this.height=height;this.left=left;this.top=top;this.properties=properties;}
+var PlugInHandler={items:{},
+  attach:function(w){w.PlugIn=PlugIn;w.PlugInHandler=PlugInHandler;},
+  url:function(id){return new URL('PlugIns/PluginRedirection.aspx?PlugId='+id,location.href).href;},
+  // LoadOnBackground: loads it at once in a hidden frame of the main screen.
+  add:function(p){this.items[p.id]=p;if(p.loadOnBackground){var f=document.body.appendChild(document.createElement('iframe'));f.style.display='none';f.src=this.url(p.id);}},
+  // Shows it; an open one is reused unless AlwaysReload.
+  display:function(id){var p=this.items[id],u=this.url(id);
+    if(p.viewMode!=1){if(p.alwaysReload||p_wndMain.location.href!=u)p_wndMain.location=u;return;}
+    if(p.win&&!p.win.closed&&!p.alwaysReload){p.win.focus();return;}
+    p.win=window.open(u,'PlugIn'+id,'width='+p.width+',height='+p.height+',left='+p.left+',top='+p.top+(p.properties?','+p.properties:''));}};
