@@ -88,9 +88,7 @@ Public Class PortfolioTests
     Public Sub FolderSavedWithoutUserIsTheSignedInUsersAndListed()
         ' SaveToPortFolioIFrame saves the "Default" folder of a first visit with Save(), adds that object to the list and lists the folders whose CreatedBy is the user
         Dim session As AppContext.UserSession = AppContext.CreateSession(New User(3))
-        Dim request As New HttpRequest("", "http://127.0.0.1/", "")
-        request.Cookies.Add(New HttpCookie(AppContext.SESSION_COOKIE, session.Id))
-        HttpContext.Current = New HttpContext(request, New HttpResponse(TextWriter.Null))
+        HttpContext.Current = TestDatabase.NewRequest("http://127.0.0.1/", session.Id)
         Try
             Dim folder As IPortfolio = PortfolioFactory.GetPortfolio()
             folder.Name = "Default"

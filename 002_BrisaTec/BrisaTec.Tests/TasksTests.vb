@@ -64,11 +64,8 @@ Public Class TasksTests
 
     ''' <summary>Runs action in a web request, signed in as login unless it is "" (the site's folder lets System.Web read its settings).</summary>
     Private Shared Sub InRequest(ByVal login As String, ByVal action As Action)
-        AppDomain.CurrentDomain.SetData(".appVPath", "/")
-        AppDomain.CurrentDomain.SetData(".appPath", Folder)
-        System.Web.HttpContext.Current = New System.Web.HttpContext(New System.Web.HttpRequest("", "http://127.0.0.1/", ""), New System.Web.HttpResponse(TextWriter.Null))
         Dim session As AppContext.UserSession = If(login = "", Nothing, AppContext.CreateSession(New SyvonixUsers.User(SyvonixUsers.User.FindByLogin(login))))
-        If session IsNot Nothing Then System.Web.HttpContext.Current.Request.Cookies.Add(New System.Web.HttpCookie(AppContext.SESSION_COOKIE, session.Id))
+        System.Web.HttpContext.Current = TestDatabase.NewRequest("http://127.0.0.1/", If(session Is Nothing, "", session.Id))
         Try
             action()
         Finally
