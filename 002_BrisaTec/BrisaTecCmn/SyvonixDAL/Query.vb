@@ -113,13 +113,18 @@ Namespace SyvonixDAL
 
         ''' <summary>Runs an INSERT and gives the new row's key in newId.</summary>
         Public Function Execute(ByVal sql As String, ByRef newId As Integer, ByVal table As String, ByVal keyColumn As String) As Boolean
+            If table Is Nothing Then Return Execute(sql, New Object() {})
+            Return Insert(sql, newId)
+        End Function
+
+        ''' <summary>Runs an INSERT whose "?" marks take the values in order, and gives the new row's key in newId.</summary>
+        Public Function Insert(ByVal sql As String, ByRef newId As Integer, ByVal ParamArray values() As Object) As Boolean
             Try
-                Using cn As SqliteConnection = Open(), cmd As New SqliteCommand(Adapt(sql), cn)
+                Using cn As SqliteConnection = Open(), cmd As SqliteCommand = Command(sql, cn, values)
                     cmd.ExecuteNonQuery()
-                    If table IsNot Nothing Then
-                        cmd.CommandText = "SELECT last_insert_rowid()"
-                        newId = CInt(cmd.ExecuteScalar())
-                    End If
+                    cmd.CommandText = "SELECT last_insert_rowid()"
+                    cmd.Parameters.Clear()
+                    newId = CInt(cmd.ExecuteScalar())
                 End Using
                 Return True
             Catch ex As Exception

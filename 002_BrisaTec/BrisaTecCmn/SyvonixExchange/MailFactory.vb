@@ -33,9 +33,7 @@ Namespace SyvonixExchange
             Public Function Save() As Boolean Implements IMailTemplate.Save
                 Dim query As Query = QueryFactory.GetQuery()
                 If Id = 0 Then
-                    If Not query.Execute("INSERT INTO AV_Emails (Name,Description) VALUES (?,?)", New Object() {Name, Description}) Then Return False
-                    Dim dr As IDataReader = query.GetReader("SELECT MAX(EmailId) FROM AV_Emails")
-                    If dr.Read() Then Id = CInt(dr(0))
+                    If Not query.Insert("INSERT INTO AV_Emails (Name,Description) VALUES (?,?)", Id, Name, Description) Then Return False
                 ElseIf Not query.Execute("UPDATE AV_Emails SET Name=?,Description=? WHERE EmailId=?", New Object() {Name, Description, Id}) Then
                     Return False
                 End If

@@ -124,13 +124,7 @@ Namespace SyvonixProcess
             Dim ok As Boolean
             If _id = 0 AndAlso MaxTasksReached(q) Then Return False
             If _id = 0 Then
-                ok = q.Execute("INSERT INTO AV_Tasks (Name,Type,Description,StartHour,EveryType,EveryValue,isDisabled,EmailId,SurveyId,ApplyTo,Parameters,TaskIdWhenTaskSuccess,TaskIdWhenTaskAbort,UserId) VALUES (?,?,?,?,?,?,?,?,?,?,?,?,?,?)", values)
-                If ok Then
-                    Using dr As IDataReader = q.GetReader("SELECT MAX(TaskId) FROM AV_Tasks")
-                        dr.Read()
-                        _id = Converter.ToInt(dr(0))
-                    End Using
-                End If
+                ok = q.Insert("INSERT INTO AV_Tasks (Name,Type,Description,StartHour,EveryType,EveryValue,isDisabled,EmailId,SurveyId,ApplyTo,Parameters,TaskIdWhenTaskSuccess,TaskIdWhenTaskAbort,UserId) VALUES (?,?,?,?,?,?,?,?,?,?,?,?,?,?)", _id, values)
             Else
                 ok = q.Execute("UPDATE AV_Tasks SET Name=?,Type=?,Description=?,StartHour=?,EveryType=?,EveryValue=?,isDisabled=?,EmailId=?,SurveyId=?,ApplyTo=?,Parameters=?,TaskIdWhenTaskSuccess=?,TaskIdWhenTaskAbort=? WHERE TaskId=?", values)
             End If

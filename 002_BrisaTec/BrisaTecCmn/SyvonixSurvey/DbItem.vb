@@ -53,8 +53,7 @@ Namespace SyvonixSurvey
             Dim v As Dictionary(Of String, Object) = Values()
             Try
                 If _id = 0 Then
-                    Run("INSERT INTO " & Table & " (" & String.Join(",", v.Keys) & ") VALUES (" & String.Join(",", v.Keys.Select(Function(k) "?")) & ")", v.Values.ToArray())
-                    _id = Int(Rows("SELECT MAX(" & Key & ") FROM " & Table)(0)(0))
+                    _id = Insert("INSERT INTO " & Table & " (" & String.Join(",", v.Keys) & ") VALUES (" & String.Join(",", v.Keys.Select(Function(k) "?")) & ")", v.Values.ToArray())
                 Else
                     CheckSaved()
                     Run("UPDATE " & Table & " SET " & String.Join(",", v.Keys.Select(Function(k) k & "=?")) & " WHERE " & Key & "=?", v.Values.Concat({_id}).ToArray())

@@ -149,8 +149,7 @@ Namespace SyvonixSurvey
                 If _id = 0 Then
                     If LicenseFactory.GetLicense().MaxSurveys <= SurveyFactory.GetSurveyCount() Then Throw New InvalidOperationException(AppContext.GetTranslation()("err-99011"))
                     If Not IO.File.Exists(FullPath(_dataSource.Path)) Then Throw New IO.FileNotFoundException("Survey data file not found: " & _dataSource.Path)
-                    Run("INSERT INTO AV_Surveys (" & COLUMNS & ") VALUES (" & String.Join(",", values.Select(Function(v) "?")) & ")", values)
-                    _id = Int(Rows("SELECT MAX(SurveyId) FROM AV_Surveys")(0)(0))
+                    _id = Insert("INSERT INTO AV_Surveys (" & COLUMNS & ") VALUES (" & String.Join(",", values.Select(Function(v) "?")) & ")", values)
                 Else
                     Run("UPDATE AV_Surveys SET " & COLUMNS.Replace(",", "=?,") & "=? WHERE SurveyId=?", values.Concat({_id}).ToArray())
                 End If

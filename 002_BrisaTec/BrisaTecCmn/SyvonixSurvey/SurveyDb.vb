@@ -20,6 +20,13 @@ Namespace SyvonixSurvey
         End Sub
 
         ''' <summary>A data file path as stored: a relative one lies in the SurveyDirectory setting.</summary>
+        ''' <summary>Runs an INSERT and gives the new row's key; throws when it fails.</summary>
+        Function Insert(ByVal sql As String, ByVal ParamArray values() As Object) As Integer
+            Dim query As Query = QueryFactory.GetQuery(), id As Integer
+            If Not query.Insert(sql, id, values) Then Throw query.LastException
+            Return id
+        End Function
+
         Function FullPath(ByVal path As String) As String
             If path = "" OrElse IO.Path.IsPathRooted(path) Then Return path
             Return AppSettings.GetInstance()(AppSettings.eKey.SurveyDirectory) & path

@@ -14,14 +14,14 @@ Namespace SyvonixUsers
             End If
             Dim names() As String = columns.Split(","c)
             Dim q As Query = QueryFactory.GetQuery()
-            Dim sql As String = If(id = 0, "INSERT INTO " & table & "(" & columns & ") VALUES(" & String.Join(",", names.Select(Function(n) "?")) & ")",
-                "UPDATE " & table & " SET " & String.Join(",", names.Select(Function(n) n & "=?")) & " WHERE " & key & "=?")
-            If Not q.Execute(sql, If(id = 0, values, values.Concat({id}).ToArray())) Then
+            Dim ok As Boolean = If(id = 0, q.Insert("INSERT INTO " & table & "(" & columns & ") VALUES(" & String.Join(",", names.Select(Function(n) "?")) & ")", id, values),
+                q.Execute("UPDATE " & table & " SET " & String.Join(",", names.Select(Function(n) n & "=?")) & " WHERE " & key & "=?", values.Concat({id}).ToArray()))
+            If Not ok Then
                 ex = q.LastException
                 Return 0
             End If
             ex = Nothing
-            Return If(id <> 0, id, Scalar("SELECT MAX(" & key & ") FROM " & table))
+            Return id
         End Function
 
         ''' <summary>True, with the reason in ex, when the licence allows no more users: AdminSelUsers' rule for adding

@@ -38,12 +38,8 @@ Namespace SyvonixUsers
         Public Function Save() As Boolean
             Dim q As Query = QueryFactory.GetQuery()
             Dim items As String = String.Join("$", RemovedItems.Entries)
-            Dim ok As Boolean = If(Id = 0, q.Execute("INSERT INTO AV_Packages(Name,SurveyId,RemoveItems) VALUES(?,?,?)", Name, SurveyId, items),
+            Dim ok As Boolean = If(Id = 0, q.Insert("INSERT INTO AV_Packages(Name,SurveyId,RemoveItems) VALUES(?,?,?)", Id, Name, SurveyId, items),
                 q.Execute("UPDATE AV_Packages SET Name=?,SurveyId=?,RemoveItems=? WHERE PackageId=?", Name, SurveyId, items, Id))
-            If ok AndAlso Id = 0 Then
-                Dim dr As IDataReader = q.GetReader("SELECT MAX(PackageId) FROM AV_Packages")
-                If dr IsNot Nothing AndAlso dr.Read() Then Id = CInt(dr(0))
-            End If
             If Not ok Then _LastException = q.LastException
             Return ok
         End Function

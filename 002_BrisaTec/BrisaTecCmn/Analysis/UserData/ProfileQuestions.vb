@@ -76,8 +76,7 @@ Namespace Analysis.UserData
                 End Using
                 Dim values As Object() = {Name.Trim(), SurveyId, _createdBy, ApplyTo, Definition, _questions}
                 If _id = 0 Then
-                    Run("INSERT INTO AV_Survey_Profiles (SurveyProfileName,SurveyId,UserId,ApplyTo,Definition,Questions) VALUES (?,?,?,?,?,?)", values)
-                    _id = Int(Rows("SELECT MAX(SurveyProfileId) FROM AV_Survey_Profiles")(0)(0))
+                    _id = Insert("INSERT INTO AV_Survey_Profiles (SurveyProfileName,SurveyId,UserId,ApplyTo,Definition,Questions) VALUES (?,?,?,?,?,?)", values)
                 Else
                     Run("UPDATE AV_Survey_Profiles SET SurveyProfileName=?,SurveyId=?,UserId=?,ApplyTo=?,Definition=?,Questions=? WHERE SurveyProfileId=?", values.Concat({_id}).ToArray())
                 End If
