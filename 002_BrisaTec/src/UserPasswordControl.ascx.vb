@@ -239,10 +239,10 @@ Public Class UserPasswordControl
 
         Dim sql As String = "SELECT UserId FROM AV_Users WHERE UserPassword='" & Query.FormatString(AcutalPass) & "' AND UserId=" & m_MyUser.Id
         Dim Reader As IDataReader = QueryFactory.GetQuery.GetReader(sql)
-        Dim IsActualPie As Boolean = Reader.Read
+        Dim isMatch As Boolean = Reader.Read
         Reader.Close()
 
-        Return IsActualPie
+        Return isMatch
     End Function
 
 #End Region

@@ -54,29 +54,29 @@ Public Class csPlugInCollection
 #End Region
 #Region "Methods"
     Public Function ToXml() As String
-        Dim x As String
-        Dim i As Integer, p As csPlugIn, d As String
+        Dim strXml As String
+        Dim i As Integer, MyPlugIn As csPlugIn, strDescription As String
 
-        x = "<ROOT>" & vbCrLf
+        strXml = "<ROOT>" & vbCrLf
         ' With no items, only an empty ROOT element is returned.
         For i = 0 To Count - 1
-            p = PlugIns(i)
-            d = p.Description
+            MyPlugIn = PlugIns(i)
+            strDescription = MyPlugIn.Description
             ' Descriptions over 85 characters are cut to 82 plus "...", so a 100-character text
             ' becomes exactly 85.
-            If d.Length > 85 Then d = d.Substring(0, 82) & "..."
+            If strDescription.Length > 85 Then strDescription = strDescription.Substring(0, 82) & "..."
             ' A backslash-escaped quote becomes &quot; so it cannot close the d attribute.
-            d = csFormatting.JavaScriptEncode(d).Replace("\""", "&quot;")
-            x &= "<item id=""" & p.Id & """ c=""" & p.Name & """ t=""0"" isV=""" & _
-                IIf(p.isDisabled, "1", "0") & """ " _
+            strDescription = csFormatting.JavaScriptEncode(strDescription).Replace("\""", "&quot;")
+            strXml &= "<item id=""" & MyPlugIn.Id & """ c=""" & MyPlugIn.Name & """ t=""0"" isV=""" & _
+                IIf(MyPlugIn.isDisabled, "1", "0") & """ " _
                 & "d" _
-                & "=" & """" & d & """" _
+                & "=" & """" & strDescription & """" _
                 & "/>" _
                 & vbCrLf
-            p = Nothing
+            MyPlugIn = Nothing
         Next
-        x &= "</ROOT>"
-        Return x
+        strXml &= "</ROOT>"
+        Return strXml
     End Function
 #End Region
 End Class

@@ -145,11 +145,11 @@ Partial Class Report
     ' Load the option for Survey, company, group, users
     '*****************************************************************
     Private Sub LoadOptions()
-        Dim o As ISurveyCollection
-        Dim c As csPlugInCollection
+        Dim MySurveyCollection As ISurveyCollection
+        Dim MyPlugInCollection As csPlugInCollection
         Dim i As Integer
-        Dim x As SyvonixUsers.CompanyCollection
-        Dim o1 As SyvonixUsers.Company
+        Dim MyCompanyCollection As SyvonixUsers.CompanyCollection
+        Dim MyCompany As SyvonixUsers.Company
         Dim nCpt1, k As Integer
         Dim strGrpOption As String
         Dim nCpt3 As Integer
@@ -164,43 +164,43 @@ Partial Class Report
         ' add Syvonix surveys
         m_strPlugInOption &= csFormatting.GetSelectOption("0", "BrisaTec")
 
-        o = SurveyFactory.GetCollection()
-        For i = 0 To o.Count - 1
-            m_strSurveyOption &= csFormatting.GetSelectOption(o(i).Id, o(i).Name, m_nSurveyId = o(i).Id)
+        MySurveyCollection = SurveyFactory.GetCollection()
+        For i = 0 To MySurveyCollection.Count - 1
+            m_strSurveyOption &= csFormatting.GetSelectOption(MySurveyCollection(i).Id, MySurveyCollection(i).Name, m_nSurveyId = MySurveyCollection(i).Id)
         Next
 
-        c = New csPlugInCollection
-        For i = 0 To c.Count - 1
-            m_strPlugInOption &= csFormatting.GetSelectOption(c(i).Id, c(i).Name, c(i).Id = m_nPlugInId)
+        MyPlugInCollection = New csPlugInCollection
+        For i = 0 To MyPlugInCollection.Count - 1
+            m_strPlugInOption &= csFormatting.GetSelectOption(MyPlugInCollection(i).Id, MyPlugInCollection(i).Name, MyPlugInCollection(i).Id = m_nPlugInId)
         Next
 
-        x = New SyvonixUsers.CompanyCollection()
-        For nCpt1 = 0 To x.Count - 1
+        MyCompanyCollection = New SyvonixUsers.CompanyCollection()
+        For nCpt1 = 0 To MyCompanyCollection.Count - 1
 
             'Add the company to the combo box
-            o1 = x(nCpt1)
+            MyCompany = MyCompanyCollection(nCpt1)
             m_strCompanyOption = m_strCompanyOption & _
-                    csFormatting.GetSelectOption(CStr(o1.Id), x(nCpt1).Name, _
-                    (Me.m_nCompanyId = o1.Id))
+                    csFormatting.GetSelectOption(CStr(MyCompany.Id), MyCompanyCollection(nCpt1).Name, _
+                    (Me.m_nCompanyId = MyCompany.Id))
 
             'Load groups
-            o1.LoadGroups()
-            For k = 0 To o1.Groups.Count - 1
-                strGrpOption = "CompanyId=""" & o1.Id & """"
+            MyCompany.LoadGroups()
+            For k = 0 To MyCompany.Groups.Count - 1
+                strGrpOption = "CompanyId=""" & MyCompany.Id & """"
                 m_strGroupOption &= csFormatting.GetSelectOption( _
-                  CStr(o1.Groups(k).Id), o1.Groups(k).Name, Me.m_nGroupId = o1.Groups(k).Id, _
+                  CStr(MyCompany.Groups(k).Id), MyCompany.Groups(k).Name, Me.m_nGroupId = MyCompany.Groups(k).Id, _
                   strGrpOption)
 
                 ' Load users
-                o1.Groups(k).LoadUsers()
-                For nCpt3 = 0 To o1.Groups(k).Users.Count - 1
-                    strUserOption = strGrpOption & " GroupId = """ & o1.Groups(k).Id & """"
+                MyCompany.Groups(k).LoadUsers()
+                For nCpt3 = 0 To MyCompany.Groups(k).Users.Count - 1
+                    strUserOption = strGrpOption & " GroupId = """ & MyCompany.Groups(k).Id & """"
                     m_strUserOption &= csFormatting.GetSelectOption( _
-                       CStr(o1.Groups(k).Users(nCpt3).Id), o1.Groups(k).Users(nCpt3).Name, _
-                       Me.m_nUserId = o1.Groups(k).Users(nCpt3).Id, strUserOption)
+                       CStr(MyCompany.Groups(k).Users(nCpt3).Id), MyCompany.Groups(k).Users(nCpt3).Name, _
+                       Me.m_nUserId = MyCompany.Groups(k).Users(nCpt3).Id, strUserOption)
                 Next
             Next
-            o1 = Nothing
+            MyCompany = Nothing
         Next
     End Sub
 
@@ -414,39 +414,39 @@ Partial Class Report
     ' Contextual menu
     '*************************************************************
     Private Sub GetContextualMenu()
-        Dim o As csJSMenu
+        Dim MyMenu As csJSMenu
 
         '************************************************
         ' MAIN MENU
         '************************************************
-        o = New csJSMenu(csJSMenu.eItemMenu.Menu, "mnuTab", "mnuTab")
-        o.MenuBarName = "MyContextMenu"
+        MyMenu = New csJSMenu(csJSMenu.eItemMenu.Menu, "mnuTab", "mnuTab")
+        MyMenu.MenuBarName = "MyContextMenu"
 
-        o.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuTabOpen", m_MyTranslation("mnuOpenAllTabs")))
-        o("mnuTabOpen").Action = "OpenAllTab"
+        MyMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuTabOpen", m_MyTranslation("mnuOpenAllTabs")))
+        MyMenu("mnuTabOpen").Action = "OpenAllTab"
 
-        o.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuTabClose", m_MyTranslation("mnuCloseAllTabs")))
-        o("mnuTabClose").Action = "CloseAllTab"
+        MyMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuTabClose", m_MyTranslation("mnuCloseAllTabs")))
+        MyMenu("mnuTabClose").Action = "CloseAllTab"
 
-        o.Add(New csJSMenu(csJSMenu.eItemMenu.Separator, "", ""))
+        MyMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Separator, "", ""))
 
-        o.Add(New csJSMenu(csJSMenu.eItemMenu.CheckBox, "mnuTab0", m_MyTranslation("tabReportFilter")))
-        o("mnuTab0").Action = "ManageTabWithMenu"
+        MyMenu.Add(New csJSMenu(csJSMenu.eItemMenu.CheckBox, "mnuTab0", m_MyTranslation("tabReportFilter")))
+        MyMenu("mnuTab0").Action = "ManageTabWithMenu"
 
-        o.Add(New csJSMenu(csJSMenu.eItemMenu.CheckBox, "mnuTab1", m_MyTranslation("tabReport")))
-        o("mnuTab1").Action = "ManageTabWithMenu"
+        MyMenu.Add(New csJSMenu(csJSMenu.eItemMenu.CheckBox, "mnuTab1", m_MyTranslation("tabReport")))
+        MyMenu("mnuTab1").Action = "ManageTabWithMenu"
 
-        m_strContextualMenu &= o.GetJSMenu(False)
+        m_strContextualMenu &= MyMenu.GetJSMenu(False)
 
-        o = New csJSMenu(csJSMenu.eItemMenu.Menu, "mnuEventType", "mnuEventType")
-        o.MenuBarName = "MyContextMenu"
+        MyMenu = New csJSMenu(csJSMenu.eItemMenu.Menu, "mnuEventType", "mnuEventType")
+        MyMenu.MenuBarName = "MyContextMenu"
 
-        o.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuCheckedAll", m_MyTranslation("mnuCheckedAll")))
-        o("mnuCheckedAll").Action = "CheckedAllType"
+        MyMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuCheckedAll", m_MyTranslation("mnuCheckedAll")))
+        MyMenu("mnuCheckedAll").Action = "CheckedAllType"
 
-        o.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuUnCheckedAll", m_MyTranslation("mnuUncheckedAll")))
-        o("mnuUnCheckedAll").Action = "UnCheckedAllType"
+        MyMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuUnCheckedAll", m_MyTranslation("mnuUncheckedAll")))
+        MyMenu("mnuUnCheckedAll").Action = "UnCheckedAllType"
 
-        m_strContextualMenu &= o.GetJSMenu(False)
+        m_strContextualMenu &= MyMenu.GetJSMenu(False)
     End Sub
 End Class

@@ -136,12 +136,12 @@ Public Class SessionsManagement
     ''' disconnectSession.
     ''' </summary>
     Private Sub GetContextualMenu()
-        Dim ObjjsMenuBar5 As New csJSMenu(csJSMenu.eItemMenu.Menu, "mnuSession", "mnuSession")
-        ObjjsMenuBar5.MenuBarName = "MyContextMenu"
-        ObjjsMenuBar5.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuDisconnect", m_MyTranslation("mnuDisconnect")))
-        ObjjsMenuBar5("mnuDisconnect").IconSrc = "../../../../Styles/Images/Icon16x/exit.png"
-        ObjjsMenuBar5("mnuDisconnect").Action = "disconnectSession"
-        m_strContextualMenu += ObjjsMenuBar5.GetJSMenu(False)
+        Dim MyMenu As New csJSMenu(csJSMenu.eItemMenu.Menu, "mnuSession", "mnuSession")
+        MyMenu.MenuBarName = "MyContextMenu"
+        MyMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuDisconnect", m_MyTranslation("mnuDisconnect")))
+        MyMenu("mnuDisconnect").IconSrc = "../../../../Styles/Images/Icon16x/exit.png"
+        MyMenu("mnuDisconnect").Action = "disconnectSession"
+        m_strContextualMenu += MyMenu.GetJSMenu(False)
     End Sub
 
 End Class
