@@ -96,12 +96,12 @@ Public Class SessionsManagement
 
     'Add a password checking
     Private Sub DisconnectUser()
-        Dim strPwd As String
+        Dim strUserName As String
         If Not IsValidPassword(Request.Params("password")) Then
             m_strErrorMessage = m_MyTranslation("MsgBadPassword")
         Else
-            strPwd = Request.Params("sessionUsrName")
-            SyvonixLogs.LogEvent.AddEvent(SyvonixLogs.LogEvent.eType.Information, "Disconnect user", "Disconnect the user '" & strPwd & "'", "SessionManagement.DisconnectUser()")
+            strUserName = Request.Params("sessionUsrName")
+            SyvonixLogs.LogEvent.AddEvent(SyvonixLogs.LogEvent.eType.Information, "Disconnect user", "Disconnect the user '" & strUserName & "'", "SessionManagement.DisconnectUser()")
 
             ' The session index is taken from the request and passed under the sessIdx key. A
             ' non-numeric value fails the implicit conversion to Integer.
