@@ -125,122 +125,122 @@ Public Class csReportCondition
     ''' </summary>
     Public Function GetConditionWHERE(Optional ByVal isWithoutBeforeAndAfter As Boolean = False) As String
         Dim i As Integer
-        Dim strTmp As String = String.Empty
-        Dim strResult As String = String.Empty
+        Dim strWhere As String = String.Empty
+        Dim strPart As String = String.Empty
         'Create the where condition
         'Survey
         If Not m_nSurveyCount = 0 Then
-            strResult &= "(" & m_arrSurveyC(0)
+            strPart &= "(" & m_arrSurveyC(0)
 
             For i = 1 To m_nSurveyCount - 1
-                strResult &= " or " & m_arrSurveyC(i)
+                strPart &= " or " & m_arrSurveyC(i)
             Next
-            strResult &= ")"
-            ' strResult holds only the latest part and marks that a part already exists, while
-            ' strTmp accumulates the whole clause.
-            strTmp = strResult
+            strPart &= ")"
+            ' strPart holds only the latest part and marks that a part already exists, while
+            ' strWhere accumulates the whole clause.
+            strWhere = strPart
         End If
         'Company
         If Not m_nCompanyCount = 0 Then
 
-            If Not strResult = "" Then
-                strResult = " and "
+            If Not strPart = "" Then
+                strPart = " and "
             Else
-                strResult = ""
+                strPart = ""
             End If
-            strResult &= "(" & m_arrCompanyC(0)
+            strPart &= "(" & m_arrCompanyC(0)
 
             For i = 1 To m_nCompanyCount - 1
-                strResult &= " or " & m_arrCompanyC(i)
+                strPart &= " or " & m_arrCompanyC(i)
             Next
-            strResult &= ")"
-            strTmp &= strResult
+            strPart &= ")"
+            strWhere &= strPart
         End If
         'Group
         If Not m_nGroupCount = 0 Then
 
-            If Not strResult = "" Then
-                strResult = " and "
+            If Not strPart = "" Then
+                strPart = " and "
             Else
-                strResult = ""
+                strPart = ""
             End If
-            strResult &= "(" & m_arrGroupC(0)
+            strPart &= "(" & m_arrGroupC(0)
 
             For i = 1 To m_nGroupCount - 1
-                strResult &= " or " & m_arrGroupC(i)
+                strPart &= " or " & m_arrGroupC(i)
             Next
-            strResult &= ")"
-            strTmp &= strResult
+            strPart &= ")"
+            strWhere &= strPart
         End If
         'User
         If Not m_nUserCount = 0 Then
 
-            If Not strResult = "" Then
-                strResult = " and "
+            If Not strPart = "" Then
+                strPart = " and "
             Else
-                strResult = ""
+                strPart = ""
             End If
-            strResult &= "(" & m_arrUserC(0)
+            strPart &= "(" & m_arrUserC(0)
 
             For i = 1 To m_nUserCount - 1
-                strResult &= " or " & m_arrUserC(i)
+                strPart &= " or " & m_arrUserC(i)
             Next
-            strResult &= ")"
-            strTmp &= strResult
+            strPart &= ")"
+            strWhere &= strPart
         End If
         'Type
         If Not m_nTypeCount = 0 Then
 
-            If Not strResult = "" Then
-                strResult = " and "
+            If Not strPart = "" Then
+                strPart = " and "
             Else
-                strResult = ""
+                strPart = ""
             End If
-            strResult &= "(" & m_arrTypeC(0)
+            strPart &= "(" & m_arrTypeC(0)
 
             For i = 1 To m_nTypeCount - 1
                 ' Unlike the categories above, event type tests are joined with "and".
-                strResult &= " and " & m_arrTypeC(i)
+                strPart &= " and " & m_arrTypeC(i)
             Next
-            strResult &= ")"
-            strTmp &= strResult
+            strPart &= ")"
+            strWhere &= strPart
         End If
         'Plug-In
         If Not m_nPlugInCount = 0 Then
 
-            If Not strResult = String.Empty Then
-                strResult = " and "
+            If Not strPart = String.Empty Then
+                strPart = " and "
             Else
-                strResult = String.Empty
+                strPart = String.Empty
             End If
-            strResult &= "(" & m_arrPlugInC(0)
+            strPart &= "(" & m_arrPlugInC(0)
 
             For i = 1 To m_nPlugInCount - 1
-                strResult &= " and " & m_arrPlugInC(i)
+                strPart &= " and " & m_arrPlugInC(i)
             Next
-            strResult &= ")"
-            strTmp &= strResult
+            strPart &= ")"
+            strWhere &= strPart
         End If
         'Date
         If m_isUseDateAft Then
 
-            If Not strResult = "" Then
-                strResult = " and (EventDate>" & m_dDateAft & ")"
+            If Not strPart = "" Then
+                strPart = " and (EventDate>" & m_dDateAft & ")"
             Else
-                strResult = " (EventDate>" & m_dDateAft & ")"
+                strPart = " (EventDate>" & m_dDateAft & ")"
             End If
-            strTmp &= strResult
+            strWhere &= strPart
         End If
         If m_isUseDateBef Then
 
-            If Not strResult = "" Then
-                strResult = " and (EventDate<" & m_dDateBef & ")"
+            If Not strPart = "" Then
+                strPart = " and (EventDate<" & m_dDateBef & ")"
             Else
-                strResult = " (EventDate<" & m_dDateBef & ")"
+                strPart = " (EventDate<" & m_dDateBef & ")"
             End If
-            strTmp &= strResult
+            strWhere &= strPart
         End If
-        Return strTmp
+        Return strWhere
     End Function
     Public Function GetConditionORDER() As String
         Return String.Empty
