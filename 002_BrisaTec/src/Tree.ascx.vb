@@ -237,8 +237,8 @@ Partial Public Class AsynchTreeView
 
         Dim TvwSource As IQuestionCollection
         Dim QuestionsToRemove As IQuestionCollection
-        Dim strOriginalKey() As String
-        Dim strNewKey() As String
+        Dim strTargetKey() As String
+        Dim strSourceKey() As String
         Dim iElement As Int32
         Dim OriginalQ As IQuestion
         Dim CopyOFOrg As IQuestion
@@ -260,25 +260,25 @@ Partial Public Class AsynchTreeView
         ' "q" holds the identifiers the questions take in the target tree. "iQ", when present,
         ' holds their identifiers in the source tree. Both lists pair up by position, and
         ' without "iQ" the same identifiers are used on both sides.
-        strOriginalKey = Request.Params("q").Split(";")
-        strNewKey = strOriginalKey
-        If Not String.IsNullOrEmpty(Request.Params("iQ")) Then strNewKey = Request.Params("iQ").Split(";")
+        strTargetKey = Request.Params("q").Split(";")
+        strSourceKey = strTargetKey
+        If Not String.IsNullOrEmpty(Request.Params("iQ")) Then strSourceKey = Request.Params("iQ").Split(";")
 
-        If strOriginalKey.Length <> strNewKey.Length Then
+        If strTargetKey.Length <> strSourceKey.Length Then
             WriteError("The number of initial keys and the number of new keys is not the equal")
             Exit Sub
         End If
 
-        For iElement = 0 To strNewKey.Length - 1
+        For iElement = 0 To strSourceKey.Length - 1
 
             ' Get the question from cache
-            OriginalQ = TvwSource.GetFromUniqueIdentifier(GetDecodedUniqueIdentifier(strNewKey(iElement)))
+            OriginalQ = TvwSource.GetFromUniqueIdentifier(GetDecodedUniqueIdentifier(strSourceKey(iElement)))
 
             If Not IsNothing(OriginalQ) Then
                 ' Cloned so the target gets its own copy, which is given the target-side
                 ' identifier before it is added.
                 CopyOFOrg = OriginalQ.Clone()
-                CopyOFOrg.SetUniqueIdentifier(GetDecodedUniqueIdentifier(strOriginalKey(iElement)))
+                CopyOFOrg.SetUniqueIdentifier(GetDecodedUniqueIdentifier(strTargetKey(iElement)))
                 ApplyResponsesSettings(CopyOFOrg)
                 m_MyTargetTree.Add(CopyOFOrg)
 
@@ -390,7 +390,7 @@ Partial Public Class AsynchTreeView
     Private Function Insert() As Boolean
 
         Dim oReferenceQ As IQuestion
-        Dim oRerefenceR As IResponse
+        Dim oReferenceR As IResponse
 
         ' The key before which the selected questions is inserting
         Dim strKeyOfSelectedQuestionsToInsertBefore As String
@@ -418,20 +418,20 @@ Partial Public Class AsynchTreeView
             If IsNothing(TargetQuestion) Then Return True
 
             ' Get the reference response
-            oRerefenceR = TargetQuestion.Responses.GetFromUniqueIdentifier(strKeyOfSelectedQuestionsToInsertBefore)
+            oReferenceR = TargetQuestion.Responses.GetFromUniqueIdentifier(strKeyOfSelectedQuestionsToInsertBefore)
 
-            If IsNothing(oRerefenceR) Then
+            If IsNothing(oReferenceR) Then
                 WriteError("Cannot found response")
                 Return True
             End If
 
             ' A nested reference response must be inserted among its parent's children, not
             ' among the question's top-level responses.
-            If IsNothing(oRerefenceR.ParentResponse) Then
-                TargetQuestion.Responses.Insert(oRerefenceR, GetSelectedResponses)
+            If IsNothing(oReferenceR.ParentResponse) Then
+                TargetQuestion.Responses.Insert(oReferenceR, GetSelectedResponses)
             Else
-                oRerefenceR.ParentResponse.Responses.Insert(oRerefenceR, GetSelectedResponses)
-                TargetQuestion.Responses.Update(oRerefenceR)
+                oReferenceR.ParentResponse.Responses.Insert(oReferenceR, GetSelectedResponses)
+                TargetQuestion.Responses.Update(oReferenceR)
             End If
 
             ' The question returned by GetQuestionOfResponses was refreshed and edited, so it
@@ -744,7 +744,7 @@ Partial Public Class AsynchTreeView
     Private Sub Copy()
 
         Dim strTvwSource As String
-        Dim TvwClipBoard As IQuestionCollection
+        Dim TvwSource As IQuestionCollection
         Dim strArrayOfQuestionToCopy() As String
         Dim OriginalQuestion As IQuestion
         Dim NewQuestion As IQuestion
@@ -761,8 +761,8 @@ Partial Public Class AsynchTreeView
             Exit Sub
         End If
 
-        TvwClipBoard = WebCache.GetValue(strTvwSource)
-        If IsNothing(TvwClipBoard) Then
+        TvwSource = WebCache.GetValue(strTvwSource)
+        If IsNothing(TvwSource) Then
             WriteError("Cannot found the source tree")
             Exit Sub
         End If
@@ -772,7 +772,7 @@ Partial Public Class AsynchTreeView
         For iElement = 0 To strArrayOfQuestionToCopy.Length - 1
 
             ' Get the question from cache
-            OriginalQuestion = TvwClipBoard.GetFromUniqueIdentifier(GetDecodedUniqueIdentifier(strArrayOfQuestionToCopy(iElement)))
+            OriginalQuestion = TvwSource.GetFromUniqueIdentifier(GetDecodedUniqueIdentifier(strArrayOfQuestionToCopy(iElement)))
 
             If Not IsNothing(OriginalQuestion) Then
                 ' Clones keep their unique identifiers. Paste assigns the target-side
@@ -801,16 +801,16 @@ Partial Public Class AsynchTreeView
 
     Private Sub PastePresentation()
 
-        Dim strSurceTvwName As String
+        Dim strSourceTvwName As String
         Dim strKeySource As String
         Dim SourceTreeView As IQuestionCollection
         Dim SourceQuestion As IQuestion
 
         ' Get the name of the source treeview
-        strSurceTvwName = Request.Params("tvwSrc")
+        strSourceTvwName = Request.Params("tvwSrc")
 
         ' the name must be defined
-        If strSurceTvwName = String.Empty Then
+        If strSourceTvwName = String.Empty Then
             WriteError("The source was not defined")
             Exit Sub
         End If
@@ -828,11 +828,11 @@ Partial Public Class AsynchTreeView
         SourceQuestion = Nothing
         ' When the source and target trees are the same, the question comes from the tree
         ' already loaded, not from a second read of the cache.
-        If m_strTargetTreeName = strSurceTvwName Then
+        If m_strTargetTreeName = strSourceTvwName Then
             ' The source tree-view is the target
             SourceQuestion = m_MyTargetTree.GetFromUniqueIdentifier(strKeySource)
         Else
-            SourceTreeView = WebCache.GetValue(strSurceTvwName)
+            SourceTreeView = WebCache.GetValue(strSourceTvwName)
 
             If IsNothing(SourceTreeView) Then
                 WriteError("Cannot found the source tree")
