@@ -233,11 +233,11 @@ Public Class UserPasswordControl
             Return True
         End If
 
-        Dim AcutalPass As String = Request.Params("actual")
+        Dim ActualPass As String = Request.Params("actual")
         Dim Crypto As New CryptographyEngine(CryptographyEngine.AlgorithmType.eMD5Cng)
-        AcutalPass = Crypto.Encrypt(AcutalPass)
+        ActualPass = Crypto.Encrypt(ActualPass)
 
-        Dim sql As String = "SELECT UserId FROM AV_Users WHERE UserPassword='" & Query.FormatString(AcutalPass) & "' AND UserId=" & m_MyUser.Id
+        Dim sql As String = "SELECT UserId FROM AV_Users WHERE UserPassword='" & Query.FormatString(ActualPass) & "' AND UserId=" & m_MyUser.Id
         Dim Reader As IDataReader = QueryFactory.GetQuery.GetReader(sql)
         Dim isMatch As Boolean = Reader.Read
         Reader.Close()

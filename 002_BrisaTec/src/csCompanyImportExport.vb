@@ -603,18 +603,18 @@ Public Class csCompanyImportExport
 
                         MyCompanyCollection(i).Groups(j).LoadUsers()
                         For z = 0 To MyCompanyCollection(i).Groups(j).Users.Count - 1
-                            Dim CurentUser As User = MyCompanyCollection(i).Groups(j).Users(z)
+                            Dim CurrentUser As User = MyCompanyCollection(i).Groups(j).Users(z)
                             'Fetch the right of actual User
-                            Dim CurrentUserRight As Right = CType(MyRightCollection.GetObjectById(CurentUser.RightId), Right)
+                            Dim CurrentUserRight As Right = CType(MyRightCollection.GetObjectById(CurrentUser.RightId), Right)
 
-                            If mdUsefull.IsAvailableUser(Admin, CurrentRight, CurentUser) And CurrentUserRight.Administration(SHEETNAME_USERS).Level <= CurrentRight.Administration(SHEETNAME_USERS).Level Then
+                            If mdUsefull.IsAvailableUser(Admin, CurrentRight, CurrentUser) And CurrentUserRight.Administration(SHEETNAME_USERS).Level <= CurrentRight.Administration(SHEETNAME_USERS).Level Then
                                 Dim userRow As ExcelRow = New ExcelRow()
-                                userRow.UserId = CurentUser.Id
-                                userRow.UserName = CurentUser.Name
-                                userRow.UserEmail = CurentUser.Email
-                                userRow.UserLogin = CurentUser.Login
-                                userRow.RightId = CurentUser.RightId
-                                userRow.LanguageId = CurentUser.LanguageId
+                                userRow.UserId = CurrentUser.Id
+                                userRow.UserName = CurrentUser.Name
+                                userRow.UserEmail = CurrentUser.Email
+                                userRow.UserLogin = CurrentUser.Login
+                                userRow.RightId = CurrentUser.RightId
+                                userRow.LanguageId = CurrentUser.LanguageId
                                 AddExcelRow(RowIndex, Right.eLevel.PluginLevel, userRow)
                                 RowIndex += 1
                             End If
