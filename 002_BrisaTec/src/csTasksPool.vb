@@ -195,13 +195,11 @@ Public Class csTasksPool
 
     Private Sub DeleteTask(ByVal Index As Integer)
         Dim nIndex As Integer
-        Dim tmp As csTasksPoolItem
 
         ' Index must be below m_nTasksCount. Removing the last item resizes the array to zero
         ' length.
         For nIndex = Index To m_nTasksCount - 2
-            tmp = m_arrTasksPool(nIndex + 1)
-            m_arrTasksPool(nIndex) = tmp
+            m_arrTasksPool(nIndex) = m_arrTasksPool(nIndex + 1)
         Next nIndex
         ReDim Preserve m_arrTasksPool(m_nTasksCount - 2)
         m_nTasksCount -= 1

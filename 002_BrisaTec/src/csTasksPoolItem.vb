@@ -352,8 +352,7 @@ Partial Public Class csTasksPoolItem
         mailSender = SyvonixExchange.MailFactory.GetMailSender
         ' This must come before Send, which receives the template rather than Translation.
         mailtemplate.Translations.Update(Translation)
-        Dim result As Boolean = mailSender.Send(mailtemplate, callback)
-        Return result
+        Return mailSender.Send(mailtemplate, callback)
 
     End Function
     Private Function CleanRecycleBin() As Boolean
