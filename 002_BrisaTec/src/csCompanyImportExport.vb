@@ -39,7 +39,7 @@ Public Class csCompanyImportExport
         RightId
         LanguageId
 
-        LASTEST = LanguageId
+        LATEST = LanguageId
     End Enum
 
     Private Enum ePackagesCol
@@ -736,7 +736,7 @@ Public Class csCompanyImportExport
         redStyle.Pattern.BackgroundColor = Color.LightGray.ToArgb()
 
         'Set headers in Excel file
-        For col = eUsersCol.FIRST To eUsersCol.LASTEST
+        For col = eUsersCol.FIRST To eUsersCol.LATEST
             Select Case col
                 Case eUsersCol.CompanyId, eUsersCol.GroupId, eUsersCol.UserId, eUsersCol.FIRST
                     redStyle.Apply()
@@ -805,7 +805,7 @@ Public Class csCompanyImportExport
         End Select
         'If the cell content nothing, replace it by an empty string
         m_arrDisableStyle(eExcelSheets.Users).Apply()
-        For col As eUsersCol = eUsersCol.FIRST To eUsersCol.LASTEST
+        For col As eUsersCol = eUsersCol.FIRST To eUsersCol.LATEST
             If searchSheet.Label(RowIndex, col) = "" Then searchSheet.Label(RowIndex, col) = ""
         Next
     End Sub
@@ -1556,7 +1556,7 @@ Public Class csCompanyImportExport
         Dim cellContent As String
 
         'Verify the cells of the row
-        For col As eUsersCol = eUsersCol.FIRST To eUsersCol.LASTEST
+        For col As eUsersCol = eUsersCol.FIRST To eUsersCol.LATEST
             cellContent = m_arrSheets(eExcelSheets.Users).Label(RowIndex, col)
             Select Case col
                 Case eUsersCol.CompanyId, eUsersCol.GroupId, eUsersCol.UserId, eUsersCol.FIRST
