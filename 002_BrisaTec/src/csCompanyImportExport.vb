@@ -681,42 +681,42 @@ Public Class csCompanyImportExport
     End Function
 
     Private Sub WriteHeadersOfPackageAllocationsSheet()
-        Dim searchSheet As xlsgen.IXlsWorksheet = m_arrSheets(eExcelSheets.PackageAllocations)
+        Dim sheet As xlsgen.IXlsWorksheet = m_arrSheets(eExcelSheets.PackageAllocations)
 
-        Dim blackStyle As xlsgen.IXlsStyle = searchSheet.NewStyle()
+        Dim blackStyle As xlsgen.IXlsStyle = sheet.NewStyle()
         blackStyle.Font.Bold = True
 
-        Dim redStyle As xlsgen.IXlsStyle = searchSheet.NewStyle()
-        redStyle.Font.Bold = True
-        redStyle.Font.Italic = True
-        redStyle.Font.Color = Color.Blue.ToArgb()
-        redStyle.Pattern.BackgroundColor = Color.LightGray.ToArgb()
+        Dim blueStyle As xlsgen.IXlsStyle = sheet.NewStyle()
+        blueStyle.Font.Bold = True
+        blueStyle.Font.Italic = True
+        blueStyle.Font.Color = Color.Blue.ToArgb()
+        blueStyle.Pattern.BackgroundColor = Color.LightGray.ToArgb()
 
         'Set headers in Excel file
         For col = ePackageAllocationsCol.FIRST To ePackageAllocationsCol.LATEST
 
             blackStyle.Apply()
 
-            searchSheet.Label(1, col) = m_arrPackageAllocationsHeader(col)
+            sheet.Label(1, col) = m_arrPackageAllocationsHeader(col)
         Next
     End Sub
 
     Private Sub AddPackageAllocationRow(ByVal RowIndex As Integer, ByVal Row As PackageAllocationExcelRow)
-        Dim searchSheet As xlsgen.IXlsWorksheet = m_arrSheets(eExcelSheets.PackageAllocations)
+        Dim sheet As xlsgen.IXlsWorksheet = m_arrSheets(eExcelSheets.PackageAllocations)
 
         m_arrEnableStyle(eExcelSheets.PackageAllocations).Apply()
-        searchSheet.Label(RowIndex, ePackageAllocationsCol.PackageName) = Row.PackageName
+        sheet.Label(RowIndex, ePackageAllocationsCol.PackageName) = Row.PackageName
 
         m_arrDisableStyle(eExcelSheets.PackageAllocations).Apply()
-        searchSheet.Label(RowIndex, ePackageAllocationsCol.SurveyName) = Row.SurveyName
+        sheet.Label(RowIndex, ePackageAllocationsCol.SurveyName) = Row.SurveyName
 
         m_arrEnableStyle(eExcelSheets.PackageAllocations).Apply()
-        searchSheet.Label(RowIndex, ePackageAllocationsCol.AllocatedName) = Row.AllocatedName
+        sheet.Label(RowIndex, ePackageAllocationsCol.AllocatedName) = Row.AllocatedName
 
         'If the cell content nothing, replace it by an empty string
         m_arrDisableStyle(eExcelSheets.PackageAllocations).Apply()
         For col = ePackageAllocationsCol.FIRST To ePackageAllocationsCol.LATEST
-            If searchSheet.Label(RowIndex, col) = "" Then searchSheet.Label(RowIndex, col) = ""
+            If sheet.Label(RowIndex, col) = "" Then sheet.Label(RowIndex, col) = ""
         Next
     End Sub
 
@@ -724,112 +724,112 @@ Public Class csCompanyImportExport
 
 #Region "Generic methods for Excel export"
     Private Sub WriteHeaderOfUsersSheet()
-        Dim searchSheet As xlsgen.IXlsWorksheet = m_arrSheets(eExcelSheets.Users)
+        Dim sheet As xlsgen.IXlsWorksheet = m_arrSheets(eExcelSheets.Users)
 
-        Dim blackStyle As xlsgen.IXlsStyle = searchSheet.NewStyle()
+        Dim blackStyle As xlsgen.IXlsStyle = sheet.NewStyle()
         blackStyle.Font.Bold = True
 
-        Dim redStyle As xlsgen.IXlsStyle = searchSheet.NewStyle()
-        redStyle.Font.Bold = True
-        redStyle.Font.Italic = True
-        redStyle.Font.Color = Color.Blue.ToArgb()
-        redStyle.Pattern.BackgroundColor = Color.LightGray.ToArgb()
+        Dim blueStyle As xlsgen.IXlsStyle = sheet.NewStyle()
+        blueStyle.Font.Bold = True
+        blueStyle.Font.Italic = True
+        blueStyle.Font.Color = Color.Blue.ToArgb()
+        blueStyle.Pattern.BackgroundColor = Color.LightGray.ToArgb()
 
         'Set headers in Excel file
         For col = eUsersCol.FIRST To eUsersCol.LATEST
             Select Case col
                 Case eUsersCol.CompanyId, eUsersCol.GroupId, eUsersCol.UserId, eUsersCol.FIRST
-                    redStyle.Apply()
+                    blueStyle.Apply()
                 Case Else
                     blackStyle.Apply()
             End Select
-            searchSheet.Label(1, col) = m_arrUsersHeader(col)
+            sheet.Label(1, col) = m_arrUsersHeader(col)
         Next
     End Sub
 
     Private Sub WriteHeaderOfPackagesSheet()
-        Dim searchSheet As xlsgen.IXlsWorksheet = m_arrSheets(eExcelSheets.Packages)
+        Dim sheet As xlsgen.IXlsWorksheet = m_arrSheets(eExcelSheets.Packages)
 
-        Dim blackStyle As xlsgen.IXlsStyle = searchSheet.NewStyle()
+        Dim blackStyle As xlsgen.IXlsStyle = sheet.NewStyle()
         blackStyle.Font.Bold = True
 
-        Dim redStyle As xlsgen.IXlsStyle = searchSheet.NewStyle()
-        redStyle.Font.Bold = True
-        redStyle.Font.Italic = True
-        redStyle.Font.Color = Color.Blue.ToArgb()
-        redStyle.Pattern.BackgroundColor = Color.LightGray.ToArgb()
+        Dim blueStyle As xlsgen.IXlsStyle = sheet.NewStyle()
+        blueStyle.Font.Bold = True
+        blueStyle.Font.Italic = True
+        blueStyle.Font.Color = Color.Blue.ToArgb()
+        blueStyle.Pattern.BackgroundColor = Color.LightGray.ToArgb()
 
         'Set headers in Excel file
         For col = ePackagesCol.FIRST To ePackagesCol.LATEST
             If col = ePackagesCol.FIRST Then
-                redStyle.Apply()
+                blueStyle.Apply()
             Else
                 blackStyle.Apply()
             End If
-            searchSheet.Label(1, col) = m_arrPackagesHeader(col)
+            sheet.Label(1, col) = m_arrPackagesHeader(col)
         Next
     End Sub
 
     Private Sub AddExcelRow(ByVal RowIndex As Integer, ByVal RowType As Integer, ByVal Row As ExcelRow)
-        Dim searchSheet As xlsgen.IXlsWorksheet = m_arrSheets(eExcelSheets.Users)
+        Dim sheet As xlsgen.IXlsWorksheet = m_arrSheets(eExcelSheets.Users)
         Select Case RowType
             Case Right.eLevel.VeryLowAdministrator
                 m_arrDisableStyle(eExcelSheets.Users).Apply()
-                searchSheet.[Number](RowIndex, eUsersCol.CompanyId) = Row.CompanyId
+                sheet.[Number](RowIndex, eUsersCol.CompanyId) = Row.CompanyId
                 m_arrEnableStyle(eExcelSheets.Users).Apply()
-                searchSheet.Label(RowIndex, eUsersCol.CompanyName) = Row.CompanyName
+                sheet.Label(RowIndex, eUsersCol.CompanyName) = Row.CompanyName
             Case Right.eLevel.LowAdministrator
                 m_arrDisableStyle(eExcelSheets.Users).Apply()
-                searchSheet.[Number](RowIndex, eUsersCol.GroupId) = Row.GroupId
+                sheet.[Number](RowIndex, eUsersCol.GroupId) = Row.GroupId
                 m_arrEnableStyle(eExcelSheets.Users).Apply()
-                searchSheet.Label(RowIndex, eUsersCol.GroupName) = Row.GroupName
+                sheet.Label(RowIndex, eUsersCol.GroupName) = Row.GroupName
             Case Right.eLevel.PluginLevel
                 'ID of user
                 m_arrDisableStyle(eExcelSheets.Users).Apply()
-                searchSheet.[Number](RowIndex, eUsersCol.UserId) = Row.UserId
+                sheet.[Number](RowIndex, eUsersCol.UserId) = Row.UserId
                 'Name of user
                 m_arrEnableStyle(eExcelSheets.Users).Apply()
-                searchSheet.Label(RowIndex, eUsersCol.UserName) = Row.UserName
+                sheet.Label(RowIndex, eUsersCol.UserName) = Row.UserName
                 'email
                 m_arrDisableStyle(eExcelSheets.Users).Apply()
-                searchSheet.Label(RowIndex, eUsersCol.UserEmail) = Row.UserEmail
+                sheet.Label(RowIndex, eUsersCol.UserEmail) = Row.UserEmail
                 'Login
-                searchSheet.Label(RowIndex, eUsersCol.UserLogin) = Row.UserLogin
+                sheet.Label(RowIndex, eUsersCol.UserLogin) = Row.UserLogin
                 'Password
-                searchSheet.Label(RowIndex, eUsersCol.UserPassword) = ""
+                sheet.Label(RowIndex, eUsersCol.UserPassword) = ""
                 'Id of right
                 m_arrEnableStyle(eExcelSheets.Users).Apply()
-                searchSheet.[Number](RowIndex, eUsersCol.RightId) = Row.RightId
+                sheet.[Number](RowIndex, eUsersCol.RightId) = Row.RightId
                 'Id of language
-                searchSheet.[Number](RowIndex, eUsersCol.LanguageId) = Row.LanguageId
+                sheet.[Number](RowIndex, eUsersCol.LanguageId) = Row.LanguageId
         End Select
         'If the cell content nothing, replace it by an empty string
         m_arrDisableStyle(eExcelSheets.Users).Apply()
         For col As eUsersCol = eUsersCol.FIRST To eUsersCol.LATEST
-            If searchSheet.Label(RowIndex, col) = "" Then searchSheet.Label(RowIndex, col) = ""
+            If sheet.Label(RowIndex, col) = "" Then sheet.Label(RowIndex, col) = ""
         Next
     End Sub
 
     Private Sub AddPackageExcelRow(ByVal RowIndex As Integer, ByVal RowType As ePackageRowTypes, ByVal Row As PackageExcelRow)
-        Dim searchSheet As xlsgen.IXlsWorksheet = m_arrSheets(eExcelSheets.Packages)
+        Dim sheet As xlsgen.IXlsWorksheet = m_arrSheets(eExcelSheets.Packages)
         Select Case RowType
             Case ePackageRowTypes.PackageRow
                 m_arrDisableStyle(eExcelSheets.Packages).Apply()
-                searchSheet.[Number](RowIndex, ePackagesCol.PackageId) = Row.PackageId
+                sheet.[Number](RowIndex, ePackagesCol.PackageId) = Row.PackageId
                 m_arrEnableStyle(eExcelSheets.Packages).Apply()
-                searchSheet.Label(RowIndex, ePackagesCol.PackageName) = Row.PackageName
+                sheet.Label(RowIndex, ePackagesCol.PackageName) = Row.PackageName
                 m_arrDisableStyle(eExcelSheets.Packages).Apply()
-                searchSheet.Label(RowIndex, ePackagesCol.SurveyName) = Row.SurveyName
+                sheet.Label(RowIndex, ePackagesCol.SurveyName) = Row.SurveyName
             Case ePackageRowTypes.QuestionRow
                 m_arrEnableStyle(eExcelSheets.Packages).Apply()
-                searchSheet.Label(RowIndex, ePackagesCol.VariableShortcut) = Row.VariableShortcut
+                sheet.Label(RowIndex, ePackagesCol.VariableShortcut) = Row.VariableShortcut
                 m_arrEnableStyle(eExcelSheets.Packages).Apply()
-                searchSheet.Label(RowIndex, ePackagesCol.ResponseEntryCodes) = Row.ResponseEntryCodes
+                sheet.Label(RowIndex, ePackagesCol.ResponseEntryCodes) = Row.ResponseEntryCodes
         End Select
         'If the cell content nothing, replace it by an empty string
         m_arrDisableStyle(eExcelSheets.Packages).Apply()
         For col As ePackagesCol = ePackagesCol.FIRST To ePackagesCol.LATEST
-            If searchSheet.Label(RowIndex, col) = "" Then searchSheet.Label(RowIndex, col) = ""
+            If sheet.Label(RowIndex, col) = "" Then sheet.Label(RowIndex, col) = ""
         Next
     End Sub
 #End Region
