@@ -697,7 +697,7 @@ Public Class csCompanyImportExport
 
             blackStyle.Apply()
 
-            sheet.Label(1, col) = m_arrPackageAllocationsHeader(col)
+            sheet.Label(HEADER_ROW, col) = m_arrPackageAllocationsHeader(col)
         Next
     End Sub
 
@@ -743,7 +743,7 @@ Public Class csCompanyImportExport
                 Case Else
                     blackStyle.Apply()
             End Select
-            sheet.Label(1, col) = m_arrUsersHeader(col)
+            sheet.Label(HEADER_ROW, col) = m_arrUsersHeader(col)
         Next
     End Sub
 
@@ -766,7 +766,7 @@ Public Class csCompanyImportExport
             Else
                 blackStyle.Apply()
             End If
-            sheet.Label(1, col) = m_arrPackagesHeader(col)
+            sheet.Label(HEADER_ROW, col) = m_arrPackagesHeader(col)
         Next
     End Sub
 
@@ -912,7 +912,7 @@ Public Class csCompanyImportExport
 
         Dim CurrentPackage As Package = Nothing
 
-        While RowType <> 0
+        While RowType <> ePackageRowTypes.EmptyRow
             If Not VerifyPackageRow(RowIndex) Then Return False
 
             Select Case RowType
@@ -1304,7 +1304,7 @@ Public Class csCompanyImportExport
 
             RowIndex += 1
 
-            rightId = m_arrSheets(eExcelSheets.Rights).Label(RowIndex, 1)
+            rightId = m_arrSheets(eExcelSheets.Rights).Label(RowIndex, eRightsCol.RightId)
         End While
 
         Return True
@@ -1378,7 +1378,7 @@ Public Class csCompanyImportExport
 
             RowIndex += 1
 
-            languageId = m_arrSheets(eExcelSheets.Languages).Label(RowIndex, 1)
+            languageId = m_arrSheets(eExcelSheets.Languages).Label(RowIndex, eLanguagesCol.LanguageId)
         End While
 
         Return True
@@ -1402,7 +1402,7 @@ Public Class csCompanyImportExport
 
         Dim RowType As Integer = GetPackageRowType(RowIndex)
         Dim packageId As String = m_arrSheets(eExcelSheets.Packages).Label(RowIndex, ePackagesCol.PackageId)
-        While RowType <> 0
+        While RowType <> ePackageRowTypes.EmptyRow
             If packageId = "" Then
                 'We only test the ID for packages. If the ID of package is empty, that enables the creation of new package
                 RowIndex += 1
@@ -1545,7 +1545,7 @@ Public Class csCompanyImportExport
         ElseIf m_arrSheets(eExcelSheets.Packages).Label(RowIndex, ePackagesCol.PackageName) <> "" Then
             Return ePackageRowTypes.PackageRow
         Else
-            Return 0
+            Return ePackageRowTypes.EmptyRow
         End If
     End Function
 
@@ -1742,7 +1742,7 @@ Public Class csCompanyImportExport
     Private Function VerifyPackageRow(ByVal RowIndex As Integer) As Boolean
         Dim RowType As Integer = GetPackageRowType(RowIndex)
 
-        If RowType = 0 Then Return False
+        If RowType = ePackageRowTypes.EmptyRow Then Return False
 
         Dim cellContent As String
 
