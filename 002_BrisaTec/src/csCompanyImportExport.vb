@@ -1118,8 +1118,8 @@ Public Class csCompanyImportExport
             myUser = New User()
         Else
             userId = CInt(id)
-            Dim u As User = CType(m_MyUserCollection.GetObjectById(userId), User)
-            If u.Name <> name Or u.CompanyId <> CompanyId Or u.GroupId <> GroupId Or u.LanguageId <> languageId Or u.RightId <> rightId Then
+            Dim storedUser As User = CType(m_MyUserCollection.GetObjectById(userId), User)
+            If storedUser.Name <> name Or storedUser.CompanyId <> CompanyId Or storedUser.GroupId <> GroupId Or storedUser.LanguageId <> languageId Or storedUser.RightId <> rightId Then
                 myUser = CType(m_MyUserCollection.GetObjectById(userId), User)
             End If
         End If
@@ -1929,21 +1929,21 @@ Public Class csCompanyImportExport
             responsesToKeep = entry_codes.Split(";"c)
         End If
 
-        Dim colon_separated_entry_codes As String = Nothing
+        Dim semicolon_separated_entry_codes As String = Nothing
 
         If responsesOnFile IsNot Nothing And responsesToKeep.Count > 0 Then
             For idx As Integer = 0 To responsesOnFile.Count - 1
                 If responsesToKeep.Contains(responsesOnFile(idx).EntryCode) Then
-                    If colon_separated_entry_codes Is Nothing Then
-                        colon_separated_entry_codes = responsesOnFile(idx).EntryCode
+                    If semicolon_separated_entry_codes Is Nothing Then
+                        semicolon_separated_entry_codes = responsesOnFile(idx).EntryCode
                     Else
-                        colon_separated_entry_codes &= ";" & responsesOnFile(idx).EntryCode
+                        semicolon_separated_entry_codes &= ";" & responsesOnFile(idx).EntryCode
                     End If
                 End If
             Next
         End If
 
-        Dim key As String = question.Key & "#" & colon_separated_entry_codes
+        Dim key As String = question.Key & "#" & semicolon_separated_entry_codes
 
         targetPackage.RemovedItems.Add(key)
 
