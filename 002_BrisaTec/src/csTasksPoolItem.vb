@@ -156,17 +156,17 @@ Partial Public Class csTasksPoolItem
 
     ''' <summary>
     ''' Empty parameters send the plain report with zero duration. Otherwise the parameters are
-    ''' ";"-separated files handed to the mailing pool, and success means queued, not delivered.
+    ''' ";"-separated user ids handed to the mailing pool, and success means queued, not delivered.
     ''' </summary>
     Private Function ExecuteSendEmail() As Boolean
         Dim isOK As Boolean = False
-        Dim sFilesToAttach() As String
+        Dim sUserIds() As String
         If Me.Parameters = "" Then
             isOK = SendEmail(Now, Now)
         Else
             If Not IsNothing(m_MyPool.MailingPool) Then
-                sFilesToAttach = Me.Parameters.Split(";")
-                m_MyPool.MailingPool.Add(sFilesToAttach, Me.EmailId)
+                sUserIds = Me.Parameters.Split(";")
+                m_MyPool.MailingPool.Add(sUserIds, Me.EmailId)
                 m_MyPool.MailingPool.Refresh()
                 m_MyPool.MailingPool.StartEmailing()
                 isOK = True
