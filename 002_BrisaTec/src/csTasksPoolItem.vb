@@ -248,15 +248,15 @@ Partial Public Class csTasksPoolItem
         Dim dEnd As Date
         Dim isOK As Boolean = False
         dStart = Now
-        Dim S As SyvonixSurvey.ISurvey
-        S = SyvonixSurvey.SurveyFactory.GetSurvey(Me.SurveyId)
-        isOK = S.Reload()
+        Dim oSurvey As SyvonixSurvey.ISurvey
+        oSurvey = SyvonixSurvey.SurveyFactory.GetSurvey(Me.SurveyId)
+        isOK = oSurvey.Reload()
         If Not isOK Then
             Dim sErrorMessage As String = String.Empty
-            If Not IsNothing(S.LastException) Then
-                sErrorMessage = S.LastException.Message
+            If Not IsNothing(oSurvey.LastException) Then
+                sErrorMessage = oSurvey.LastException.Message
             End If
-            csLog.Trace(csLog.eType.Errors, "Cannot reload survey '" & S.Name & "'", sErrorMessage, "BrisaTec.csTasksPoolItem.InvertAndReload()")
+            csLog.Trace(csLog.eType.Errors, "Cannot reload survey '" & oSurvey.Name & "'", sErrorMessage, "BrisaTec.csTasksPoolItem.InvertAndReload()")
         End If
         dEnd = Now
         If isOK Then
@@ -414,24 +414,24 @@ Partial Public Class csTasksPoolItem
         Dim dStart As Date
         Dim dEnd As Date
         Dim isOK As Boolean = False
-        Dim sSql As String
+        Dim sParameters As String
         Dim exProcess As SyvonixProcess.Process
-        Dim S As SyvonixSurvey.ISurvey
+        Dim oSurvey As SyvonixSurvey.ISurvey
         dStart = Now
-        S = SyvonixSurvey.SurveyFactory.GetSurvey(Me.SurveyId)
-        If IsNothing(S) Then Return False
+        oSurvey = SyvonixSurvey.SurveyFactory.GetSurvey(Me.SurveyId)
+        If IsNothing(oSurvey) Then Return False
         ' Example for type 2: the quoted survey connection string followed by " /invert
         ' /type:2". SQL inversion also appends the target survey id and its quoted connection
         ' string.
-        sSql = """" & S.DataSource.ConnectionString & """"
-        sSql = sSql & " /invert /type:" & CInt(Me.DataTypeToInvertData)
+        sParameters = """" & oSurvey.DataSource.ConnectionString & """"
+        sParameters = sParameters & " /invert /type:" & CInt(Me.DataTypeToInvertData)
         If Me.DataTypeToInvertData = eDataTypeToInvertData.SQL Then
-            sSql = sSql & " /surveyId:" & Me.SurveyIdToInvertData & " /surveyConnection:""" & Me.ConnectionStringToInvertData & """"
+            sParameters = sParameters & " /surveyId:" & Me.SurveyIdToInvertData & " /surveyConnection:""" & Me.ConnectionStringToInvertData & """"
         End If
 
         exProcess = New SyvonixProcess.Process()
         exProcess.FilePath = AppSettings(SyvonixCommon.AppSettings.eKey.BIN_PATH) & "DataInverter.exe"
-        exProcess.Parameters = sSql
+        exProcess.Parameters = sParameters
         exProcess.IsAllowToSleep = False
         ' Waits for the inverter so the reload runs on the inverted data.
         exProcess.IsWait = True
@@ -454,13 +454,13 @@ Partial Public Class csTasksPoolItem
             Return False
         End If
 
-        isOK = S.Reload()
+        isOK = oSurvey.Reload()
         If Not isOK Then
             Dim sErrorMessage As String = String.Empty
-            If Not IsNothing(S.LastException) Then
-                sErrorMessage = S.LastException.Message
+            If Not IsNothing(oSurvey.LastException) Then
+                sErrorMessage = oSurvey.LastException.Message
             End If
-            csLog.Trace(csLog.eType.Errors, "Cannot reload survey '" & S.Name & "'", sErrorMessage, "BrisaTec.csTasksPoolItem.InvertAndReload()")
+            csLog.Trace(csLog.eType.Errors, "Cannot reload survey '" & oSurvey.Name & "'", sErrorMessage, "BrisaTec.csTasksPoolItem.InvertAndReload()")
         End If
 
         dEnd = Now
@@ -476,15 +476,15 @@ Partial Public Class csTasksPoolItem
         Dim dEnd As Date
         Dim isOK As Boolean = False
         dStart = Now
-        Dim S As SyvonixSurvey.ISurvey
-        S = SyvonixSurvey.SurveyFactory.GetSurvey(Me.SurveyId)
-        If IsNothing(S) Then
+        Dim oSurvey As SyvonixSurvey.ISurvey
+        oSurvey = SyvonixSurvey.SurveyFactory.GetSurvey(Me.SurveyId)
+        If IsNothing(oSurvey) Then
             Dim cErr As New csError(csError.eCustomError.eUNKNOWN, "BrisaTec.csTasksPoolItem.GenerateSurveyStructure()", "Cannot found the survey with id '" & Me.SurveyId & "'")
             cErr.TreatError()
             Return False
         End If
         Try
-            Dim ss As New SyvonixSurvey.SurveyStructure(S.Id)
+            Dim ss As New SyvonixSurvey.SurveyStructure(oSurvey.Id)
             ss.GenerateXml()
             ' A recorded exception fails the task without extra logging. The catch below
             ' covers thrown ones.
@@ -493,7 +493,7 @@ Partial Public Class csTasksPoolItem
             End If
             isOK = True
         Catch ex As Exception
-            Dim err As New csError(ex, "BrisaTec.csTasksPoolItem.GenerateSurveyStructure()", "Try to generate the structure of survey '" & S.Name & "'")
+            Dim err As New csError(ex, "BrisaTec.csTasksPoolItem.GenerateSurveyStructure()", "Try to generate the structure of survey '" & oSurvey.Name & "'")
             err.TreatError()
             Return False
         End Try
