@@ -16,19 +16,19 @@ Public Class csExplorer
 		Dim bWriten As Boolean
 		Dim bOxipaqAvs As Boolean = False
 		Dim hashDir As SyvonixCommon.HashList
-		Dim tmpHash As New SyvonixCommon.HashList
-		tmpHash.Add("DirPath", DirectoryToBrowse)
+		Dim hashParams As New SyvonixCommon.HashList
+		hashParams.Add("DirPath", DirectoryToBrowse)
 		Dim remote As SyvonixExchange.IRemoteCall = SyvonixExchange.RemoteFactory.GetRemoteCall(SyvonixExchange.eRemoteService.BrisaTec)
 
 		Select Case FileType
 			Case eFileType.SyvonixSurvey
-				tmpHash.Add("syvonixSurvey", True)
+				hashParams.Add("syvonixSurvey", True)
 				bOxipaqAvs = True
 			Case eFileType.DIMENSION
-				tmpHash.Add("dimensionSurvey", True)
+				hashParams.Add("dimensionSurvey", True)
 				bOxipaqAvs = True
 			Case eFileType.Images
-				tmpHash.Add("images", True)
+				hashParams.Add("images", True)
 		End Select
 
 		Dim res As String = String.Empty
@@ -38,10 +38,10 @@ Public Class csExplorer
 			Dim listOptimonSurvey As SyvonixExchange.IServerCollection = SyvonixExchange.ServerFactory.GetServersForSurveyBrowsing()
 
 			If listOptimonSurvey.Count = 0 Then Return False
-			res = remote.CallAndWaitResponse(listOptimonSurvey(0), "GetDirContent", tmpHash)
+			res = remote.CallAndWaitResponse(listOptimonSurvey(0), "GetDirContent", hashParams)
 
 		Else
-			res = remote.CallAndWaitResponse("GetDirContent", tmpHash)
+			res = remote.CallAndWaitResponse("GetDirContent", hashParams)
 		End If
 		If res = String.Empty Then
 			Return False
