@@ -229,20 +229,20 @@ Partial Public Class UserProperties
             Dim nIndex As Integer = 0
             For nIndex = 0 To oExistingAdmin.Count - 1
                 Dim nType As AdministrateEntity.eEntityType = CInt(oExistingAdmin.V(nIndex))
-                Dim nId As String = GetAdminEntityIdWithoutPrefix(oExistingAdmin.GetKey(nIndex))
+                Dim strId As String = GetAdminEntityIdWithoutPrefix(oExistingAdmin.GetKey(nIndex))
                 Select Case nType
                     Case AdministrateEntity.eEntityType.Company
-                        Dim oComp As IDbObject = oCompanyList.GetObjectById(CInt(nId))
+                        Dim oComp As IDbObject = oCompanyList.GetObjectById(CInt(strId))
                         'Same Company when it is deleted
                         If IsNothing(oComp) Then Continue For
                         strInput &= GetXmlNodeListAsString(oExistingAdmin.GetKey(nIndex), oComp.Name, "0", "")
                     Case AdministrateEntity.eEntityType.Group
-                        Dim oGrp As Group = oGroupList.GetObjectById(nId)
+                        Dim oGrp As Group = oGroupList.GetObjectById(strId)
                         If IsNothing(oGrp) Then Continue For
                         If oExistingAdmin.ContainsKey(GetPrefixAdminEntity(AdministrateEntity.eEntityType.Company) & oGrp.CompanyId) Then Continue For
                         strInput &= GetXmlNodeListAsString(oExistingAdmin.GetKey(nIndex), oGrp.Name, "1", "")
                     Case AdministrateEntity.eEntityType.User
-                        Dim oUsr As User = oUserList.GetObjectById(nId)
+                        Dim oUsr As User = oUserList.GetObjectById(strId)
                         If IsNothing(oUsr) Then Continue For
                         If oExistingAdmin.ContainsKey(GetPrefixAdminEntity(AdministrateEntity.eEntityType.Group) & oUsr.GroupId) Then Continue For
                         If oExistingAdmin.ContainsKey(GetPrefixAdminEntity(AdministrateEntity.eEntityType.Company) & oUsr.CompanyId) Then Continue For
@@ -302,20 +302,20 @@ Partial Public Class UserProperties
             Dim nIndex As Integer = 0
             For nIndex = 0 To oExistingAdmin.Count - 1
                 Dim nType As Integer = CInt(oExistingAdmin.V(nIndex))
-                Dim nId As String = GetContactIdWithoutPrefix(oExistingAdmin.GetKey(nIndex))
+                Dim strId As String = GetContactIdWithoutPrefix(oExistingAdmin.GetKey(nIndex))
                 Select Case nType
                     Case 3
-                        Dim oComp As IDbObject = oCompanyList.GetObjectById(CInt(nId))
+                        Dim oComp As IDbObject = oCompanyList.GetObjectById(CInt(strId))
                         'Same Company when it is deleted
                         If IsNothing(oComp) Then Continue For
                         strInput &= GetXmlNodeListAsString(oExistingAdmin.GetKey(nIndex), oComp.Name, "0", "")
                     Case 2
-                        Dim oGrp As Group = oGroupList.GetObjectById(nId)
+                        Dim oGrp As Group = oGroupList.GetObjectById(strId)
                         If IsNothing(oGrp) Then Continue For
                         If oExistingAdmin.ContainsKey(GetPrefixContact(3) & oGrp.CompanyId) Then Continue For
                         strInput &= GetXmlNodeListAsString(oExistingAdmin.GetKey(nIndex), oGrp.Name, "1", "")
                     Case 1
-                        Dim oUsr As User = oUserList.GetObjectById(nId)
+                        Dim oUsr As User = oUserList.GetObjectById(strId)
                         If IsNothing(oUsr) Then Continue For
                         If oExistingAdmin.ContainsKey(GetPrefixContact(2) & oUsr.GroupId) Then Continue For
                         If oExistingAdmin.ContainsKey(GetPrefixContact(3) & oUsr.CompanyId) Then Continue For

@@ -55,7 +55,7 @@ Public Class csExplorer
 		Dim objStringBuilder As System.Text.StringBuilder
 		Dim nCpt As Integer
 		Dim strName As String
-		Dim nType As String
+		Dim strType As String
 		Dim bIsDir As Boolean
 		objStringBuilder = New System.Text.StringBuilder
 		objStringBuilder.Append("<ROOT>")
@@ -68,10 +68,10 @@ Public Class csExplorer
 			End If
 			strName = hashDir.GetKey(nCpt)
 			' Type "0" marks a folder and "1" a file.
-			nType = IIf(bIsDir, "0", "1")
+			strType = IIf(bIsDir, "0", "1")
 			' Ids keep the 1-based listing position, so skipped folders leave gaps. Replace
 			' removes every occurrence of the browsed path in the key, not only the leading one.
-			objStringBuilder.Append(mdUsefull.GetXmlNodeListAsString(CStr(nCpt + 1), strName.Replace(DirectoryToBrowse, String.Empty), nType, ""))
+			objStringBuilder.Append(mdUsefull.GetXmlNodeListAsString(CStr(nCpt + 1), strName.Replace(DirectoryToBrowse, String.Empty), strType, ""))
 		Next nCpt
 		objStringBuilder.Append("</ROOT>")
 		'Write a file which content list of avs file which running 

@@ -175,10 +175,10 @@ Public Class csMenu
         'A menu is a item menu which contains sub item menu
         '------------------------------------------------------------------------------------------------------------------
         If oReader.Item("isContainSubMenu") Then
-            Dim strMenuOrder As Integer = oReader.Item("MenuOrder")
+            Dim nMenuOrder As Integer = oReader.Item("MenuOrder")
             oReader.Read()
             'Search the sub items
-            Do While strMenuOrder = oReader.Item("ParentId")
+            Do While nMenuOrder = oReader.Item("ParentId")
                 Dim bAdd As Boolean = True
 
                 ' Sub items do not go through isShowMenu; only these two rights checks filter
