@@ -548,9 +548,7 @@ Partial Public Class AsynchTreeView
 
             Dim iState As Int32
             For iState = 0 To strArrayOfcheck.Length - 1
-                Dim blnState As Boolean
-                blnState = Converter.ToBoolean(strArrayOfcheck(iState))
-                SelectedResponses(iState).IsSelected = blnState
+                SelectedResponses(iState).IsSelected = Converter.ToBoolean(strArrayOfcheck(iState))
             Next
 
             ' Update the responses

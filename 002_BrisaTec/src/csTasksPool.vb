@@ -251,7 +251,6 @@ Public Class csTasksPool
 
     Private Sub ExecuteTask(ByVal Task As csTasksPoolItem)
         Dim bResult As Boolean
-        Dim TaskWhenSuccess As csTasksPoolItem
 
         RaiseEvent TaskChangeStatus(Task, eStatus.Started)
         ' Timers stop while the task runs. StartListen afterwards reloads the pool, and the direct
@@ -266,8 +265,7 @@ Public Class csTasksPool
             If Task.TaskIdWhenSuccess Then
                 ' Follow-up tasks run immediately and recursively, with their own status events
                 ' and chaining.
-                TaskWhenSuccess = New csTasksPoolItem(Task.TaskIdWhenSuccess, Me)
-                ExecuteTask(TaskWhenSuccess)
+                ExecuteTask(New csTasksPoolItem(Task.TaskIdWhenSuccess, Me))
             End If
             ' Hourly tasks are rescheduled EveryValue minutes from now with the attempt counter
             ' reset. Other types come back only through the queries.

@@ -363,7 +363,6 @@ Partial Public Class csTasksPoolItem
         Dim bCleanSurveys As Boolean = False
 
         Dim sBinTypes() As String
-        Dim identifier As String
 
         bCleanRights = False
 
@@ -379,8 +378,7 @@ Partial Public Class csTasksPoolItem
                     Case eBinType.Rights : bCleanRights = True
                 End Select
             Else
-                identifier = sBinTypes(i)
-                Select Case identifier
+                Select Case sBinTypes(i)
                     Case "Company", "Group", "User" : bCleanUsers = True
                     Case "Survey" : bCleanSurveys = True
                     Case "Right" : bCleanRights = True
