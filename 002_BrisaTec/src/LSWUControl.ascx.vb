@@ -225,7 +225,7 @@ Public Class LSWUControl
         ' loader below.
         If m_AddInheritsCheckBox And Not (IsNothing(m_MySettings.UserSettings)) Then
           If m_MySettings.UserSettings.IsOffLine <> -9999 Then MyItem.IsInherits = False
-        End If      '#i1026 - add inherits checkbox
+        End If
 
 
         MyItem.HtmlList = ValueList.ToString
@@ -720,7 +720,7 @@ Public Class LSWUControl
             ' WaveIds is a string, so the sentinel is compared as "-9999". Scenarios and
             ' LoadingOptions use the same form.
             If m_MySettings.UserSettings.WaveIds <> (-9999).ToString Then MyItem.IsInherits = False
-        End If      '#i1026 - add inherits checkbox
+        End If
 
         m_arrItems.Add(MyItem)
     End Sub
@@ -789,7 +789,7 @@ Public Class LSWUControl
 
         If m_AddInheritsCheckBox And Not (IsNothing(m_MySettings.UserSettings)) Then
             If m_MySettings.UserSettings.Scenarios <> (-9999).ToString Then MyItem.IsInherits = False
-        End If      '#i1026 - add inherits checkbox
+        End If
 
         m_arrItems.Add(MyItem)
     End Sub
@@ -941,7 +941,7 @@ Public Class LSWUControl
 
             If m_MySettings.UserSettings.FiltredQuestionsInEdgeMode <> -9999 Then MyItem5.IsInherits = False
             If m_MySettings.UserSettings.FiltredQuestionsInEdge <> -9999 Then MyItem6.IsInherits = False
-        End If      '#i1026 - add inherits checkbox
+        End If
 
         ' Each mode row comes right before its profile row. The profile rows have a blank caption
         ' and read as a continuation of the row above.
@@ -1007,7 +1007,7 @@ Public Class LSWUControl
             If m_MySettings.UserSettings.DefaultQuestionsInColumn <> -9999 Then MyItem2.IsInherits = False
 
             If m_MySettings.UserSettings.DefaultQuestionsInEdge <> -9999 Then MyItem3.IsInherits = False
-        End If      '#i1026 - add inherits checkbox
+        End If
 
         m_arrItems.Add(MyItem1)
         m_arrItems.Add(MyItem2)
