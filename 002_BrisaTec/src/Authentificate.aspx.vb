@@ -249,14 +249,11 @@ EndLoading:
 
         m_MyTranslation = AppContext.GetTranslation(m_nLanguageId)
 
-        ' BEGIN #1114
-
         ' The <BODY> tag is set (by the page) with:
         m_strLanguageRightToLeft = "false"
         Dim lg As ILanguage = LanguageFactory.GetLanguage(m_nLanguageId)
 
         m_strLanguageRightToLeft = lg.IsRightToLeft.ToString().ToLower() ' MUST be lowercase for Chrome
-        ' END #1114
     End Sub
 
     Private Function getLanguageLocale() As Integer
