@@ -84,7 +84,6 @@ Partial Public Class GeneralProperties
         Me.m_strHasConditional = CStr(IIf(currentCalculation.ConditionalFormattings.Count = 0, "false", "true"))
         Me.m_nCaculationCode = currentCalculation(0).CalculationCode
 
-        'Fixes bug #12045
         Me.LSWUCtrl.LoadLSWUForCalculation(CurrentSurvey, currentCalculation.GetCalculationType, False, False)
 
     End Sub
