@@ -399,13 +399,11 @@ Public Class IFrameSurveySettings
         ' The trace records the settings' GroupId even when a user's settings were edited.
         mdUsefull.TraceInReport(csReportEvent.eEventType.SaveDefaultSettingsOfSurvey, mySurveySettings.SurveyId, mySurveySettings.GroupId, 0, 0)
 
-        ' Added 090916 : ticket #503.
         SyvonixUsers.UserCollection.ReloadUsersInformations()
     End Sub
 
     ''' <summary>
     ''' Saves hierarchy script
-    ''' Added 20/03/2013 : Ticket 1795
     ''' </summary>
     ''' <param name="Script"></param>
     ''' <remarks></remarks>
@@ -430,7 +428,7 @@ Public Class IFrameSurveySettings
             Dim MyGroup As SyvonixUsers.Group = New SyvonixUsers.Group(m_nItemId)
 
             'récupération du questionnaire
-            'Return du readonly suite au ticket 1214. (affichage des settings des questionnaires sur l'interface user)
+            'Return du readonly (affichage des settings des questionnaires sur l'interface user)
             mySurveySettings = SyvonixSurvey.SurveySettingsFactory.GetByGroup(nSurveyId, MyGroup)
         Else
             Dim MyUser As SyvonixUsers.User = New SyvonixUsers.User(m_nItemId)
@@ -476,7 +474,7 @@ Public Class IFrameSurveySettings
             ContextMenu("mnuAddSurvey").Action = "addSurvey"
             ContextMenu("mnuAddSurvey").IconSrc = "../../../../Styles/Images/Icon16x/QesFile.png"
 
-            'Return du readonly suite au ticket 1214. (affichage des settings des questionnaires sur l'interface user)
+            'Return du readonly (affichage des settings des questionnaires sur l'interface user)
             ContextMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Separator, "", ""))
         End If
 
