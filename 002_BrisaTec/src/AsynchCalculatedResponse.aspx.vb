@@ -125,7 +125,7 @@ Partial Class AsynchCalculatedResponse
             If IsNothing(r) Then
                 'Create the new response
                 r = QuestionFactory.GetResponse
-                Dim i As Integer = CInt(CStr(-10000))
+                Dim i As Integer = -10000
                 Do While Not IsNothing(q.Responses.GetFromUniqueIdentifier(CStr(i)))
                     'Find a new entrycode not used
                     i -= 1

@@ -43,7 +43,7 @@ Partial Public Class ConditionalFormatting
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) _
      Handles MyBase.Load
-        Dim strCalculationId As String = CType(Request.Params("k"), String)
+        Dim strCalculationId As String = Request.Params("k")
         Dim currentCalculation As Analysis.XTab.ICalculation = Nothing
 
         If (strCalculationId <> String.Empty) Then

@@ -41,7 +41,7 @@ Public Class TabStyle
         End If
 
         For Each MyTabStyle As SyvonixStyleSheet.ITabStyle In SyvonixStyleSheet.TabStyleFactory.GetCollection(m_MyUser)
-            m_strTabStyleOption &= csFormatting.GetSelectOption(CStr(MyTabStyle.Id), MyTabStyle.Name, CBool(MyTabStyle.Id = m_nTabStyleId), _
+            m_strTabStyleOption &= csFormatting.GetSelectOption(CStr(MyTabStyle.Id), MyTabStyle.Name, MyTabStyle.Id = m_nTabStyleId, _
                                             String.Format(" UserId=""{0}"" SaveLevelId=""{1}"" ", MyTabStyle.CreatedBy, MyTabStyle.ApplyTo))
         Next
 

@@ -224,9 +224,9 @@ Public Class IFrameSurveySettings
         Dim MySettings As SyvonixSurvey.ISurveySettingsCollection = Nothing
 
         If m_nApplyTo = 0 Then
-            MySettings = SyvonixSurvey.SurveySettingsFactory.GetCollection(New Group(CInt(m_nItemId)))
+            MySettings = SyvonixSurvey.SurveySettingsFactory.GetCollection(New Group(m_nItemId))
         Else
-            MySettings = SyvonixSurvey.SurveySettingsFactory.GetCollection(New User(CInt(m_nItemId)))
+            MySettings = SyvonixSurvey.SurveySettingsFactory.GetCollection(New User(m_nItemId))
         End If
 
         m_strXml = MySettings.ToXml()

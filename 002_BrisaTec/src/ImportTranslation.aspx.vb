@@ -62,8 +62,8 @@ Public Class LanguageImportation
         Dim fullFileName As System.Web.HttpPostedFile = Me.MyTranslatedFile.PostedFile
         Dim FileImage() As Byte = Nothing
 
-        ReDim FileImage(CType(fullFileName.ContentLength, Integer) - 1)
-        fullFileName.InputStream.Read(FileImage, 0, CType(fullFileName.ContentLength, Integer))
+        ReDim FileImage(fullFileName.ContentLength - 1)
+        fullFileName.InputStream.Read(FileImage, 0, fullFileName.ContentLength)
 
         Dim strFilePath As String = SyvonixCommon.AppContext.GetTempFile(".xls")
         Dim objError As csError = mdUsefull.SaveUploadedFile(strFilePath, FileImage)

@@ -87,7 +87,7 @@ Public Class LanguageProperties
 
         Dim nLoop As Integer = 0
         For nLoop = 0 To cult_info.Length - 1
-            Dim cult As System.Globalization.CultureInfo = CType(cult_info(nLoop), System.Globalization.CultureInfo)
+            Dim cult As System.Globalization.CultureInfo = cult_info(nLoop)
             If Not existing_lang.ContainsKey(cult.LCID) AndAlso Not cult.IsNeutralCulture Then
                 m_strLCID += csFormatting.GetSelectOption(cult.LCID, cult.EnglishName & " " & cult.NativeName, False, "")
                 cult = Nothing
