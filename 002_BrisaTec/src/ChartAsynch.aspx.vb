@@ -242,8 +242,7 @@ Public Class ChartAsynch
         oChartBuilder.ChartWidth = 420
         If oChartBuilder.CreateGraph Then
             Dim strDirectoryPath As String = "../../.." & SyvonixCommon.AppContext.GetPathAsUrl(SyvonixCommon.AppContext.GetTempDirectory)
-            Dim strFormattedChart As String = oChartBuilder.ToHTML(strDirectoryPath)
-            Return strFormattedChart
+            Return oChartBuilder.ToHTML(strDirectoryPath)
         Else
             If IsNothing(oChartBuilder.LastException) Then
                 Return "Unknown error"
