@@ -244,7 +244,7 @@ EndLoading:
         Next
         'if languagecode doesn't exists load default language
         If bFoundLanguage = False Or m_nLanguageId < 999 Then
-            m_nLanguageId = 2057
+            m_nLanguageId = eLanguageId.eng_uk
         End If
 
         m_MyTranslation = AppContext.GetTranslation(m_nLanguageId)
