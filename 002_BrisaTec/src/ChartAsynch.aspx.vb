@@ -261,9 +261,9 @@ Public Class ChartAsynch
         End If
 
         Select Case nChartEngine
-            Case 0
+            Case SyvonixChart.eChartEngine.Nevron
                 Return New SyvonixChart.ChartToNevron
-            Case 1
+            Case SyvonixChart.eChartEngine.Dundas
                 Return New SyvonixChart.ChartToDundas
             Case Else
         End Select
