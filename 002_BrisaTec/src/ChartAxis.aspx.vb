@@ -35,8 +35,8 @@ Public Class ChartAxis
         m_strContextualMenu &= "var MyContextMenu = new MenuBar;"
         m_strContextualMenu &= "Menu.prototype.cssFile =""../../../Styles/css/MenuXp.css"";"
         m_strContextualMenu &= "Menu.prototype.mouseHoverDisabled = false;"
-        LoadAxis(0)
-        LoadAxis(1)
+        LoadAxis(SyvonixChart.eAxis.X)
+        LoadAxis(SyvonixChart.eAxis.Y)
     End Sub
 
     ''' <summary>
@@ -45,9 +45,9 @@ Public Class ChartAxis
     Private Sub LoadAxis(ByVal Location As Integer)
         Dim oChartAxisProperties As ChartAxisProperties = Nothing
         Select Case Location
-            Case 0
+            Case SyvonixChart.eAxis.X
                 oChartAxisProperties = ChartAxisPropertiesX
-            Case 1
+            Case SyvonixChart.eAxis.Y
                 oChartAxisProperties = ChartAxisPropertiesY
         End Select
 
