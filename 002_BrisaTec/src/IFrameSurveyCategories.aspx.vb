@@ -40,11 +40,11 @@ Public Class IFrameSurveyCategories
         m_nSurveyId = CInt(Request.Params("SurveyId"))
         If (Request.Params("Action") <> "") Then m_nActionId = CInt(Request.Params("Action"))
         Select Case m_nActionId
-            Case 1
+            Case eAction.Add
                 AddCategory()
-            Case 2
+            Case eAction.Remove
                 DeleteCategory()
-            Case 3
+            Case eAction.UpdateOrder
                 SaveCategoryOrder()
         End Select
 
