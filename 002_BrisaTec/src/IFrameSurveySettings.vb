@@ -37,8 +37,7 @@ Public Class IFrameSurveySettings
 #Region "Enumeration"
     Enum eApplyTo
         ''' <summary>
-        ''' Group must stay 0: several checks compare m_nApplyTo with 0 directly, and "t" is sent as
-        ''' this number.
+        ''' Group must stay 0: "t" is sent as this number.
         ''' </summary>
         Group = 0
         User
@@ -223,7 +222,7 @@ Public Class IFrameSurveySettings
     Private Sub LoadSurveys()
         Dim MySettings As SyvonixSurvey.ISurveySettingsCollection = Nothing
 
-        If m_nApplyTo = 0 Then
+        If m_nApplyTo = eApplyTo.Group Then
             MySettings = SyvonixSurvey.SurveySettingsFactory.GetCollection(New Group(m_nItemId))
         Else
             MySettings = SyvonixSurvey.SurveySettingsFactory.GetCollection(New User(m_nItemId))
@@ -424,7 +423,7 @@ Public Class IFrameSurveySettings
         Dim mySurveySettings As SyvonixSurvey.ISurveySettings = Nothing
         Dim nSurveyId As Integer = CInt(Request.Params("sry"))
 
-        If m_nApplyTo = 0 Then
+        If m_nApplyTo = eApplyTo.Group Then
             Dim MyGroup As SyvonixUsers.Group = New SyvonixUsers.Group(m_nItemId)
 
             'récupération du questionnaire
@@ -469,7 +468,7 @@ Public Class IFrameSurveySettings
 
         ' Adding and removing surveys are offered only for groups; resetting the offline state is
         ' offered only for users.
-        If m_nApplyTo = 0 Then
+        If m_nApplyTo = eApplyTo.Group Then
             ContextMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuAddSurvey", m_MyTranslation("mnuAddSurvey")))
             ContextMenu("mnuAddSurvey").Action = "addSurvey"
             ContextMenu("mnuAddSurvey").IconSrc = "../../../../Styles/Images/Icon16x/QesFile.png"
@@ -490,7 +489,7 @@ Public Class IFrameSurveySettings
         End If
 
         '110906 : Re add survey to group
-        If m_nApplyTo = 0 Then
+        If m_nApplyTo = eApplyTo.Group Then
             ContextMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Separator, "", ""))
             ContextMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuDeleteSurvey", m_MyTranslation("mnuRemove")))
             ContextMenu("mnuDeleteSurvey").Action = "deleteSurvey"
