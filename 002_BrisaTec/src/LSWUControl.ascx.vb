@@ -840,10 +840,10 @@ Public Class LSWUControl
 
         Dim LoadOptsList As New Text.StringBuilder
 
-        LoadOptsList.Append(csFormatting.GetSelectOption(1, m_MyTranslation("optLoadingOptionsDynamic"),
+        LoadOptsList.Append(csFormatting.GetSelectOption(Analysis.UserData.ePortfolioItemLoadingType.Dynamic, m_MyTranslation("optLoadingOptionsDynamic"),
                                                          (LoadingOptions("XTabSettings") = Analysis.UserData.ePortfolioItemLoadingType.Dynamic)))
 
-        LoadOptsList.Append(csFormatting.GetSelectOption(0, m_MyTranslation("optLoadingOptionsStatic"),
+        LoadOptsList.Append(csFormatting.GetSelectOption(Analysis.UserData.ePortfolioItemLoadingType.Static, m_MyTranslation("optLoadingOptionsStatic"),
                                                          (LoadingOptions("XTabSettings") = Analysis.UserData.ePortfolioItemLoadingType.Static)))
 
         If m_AddInheritsCheckBox And Not (IsNothing(m_MySettings.UserSettings)) Then
@@ -897,8 +897,8 @@ Public Class LSWUControl
         MyItem1.Value = m_MySettings.FiltredQuestionsInRowMode
         ' Option 0 is selected when the mode is Include, and option 1 when it is Exclude. Any
         ' other mode value leaves neither selected.
-        MyItem1.HtmlList = csFormatting.GetSelectOption(0, m_MyTranslation("optExcludeQuestionsFromSelectedProfile"), m_MySettings.FiltredQuestionsInRowMode = eFiltredQuestionsMode.Include, "") _
-            & csFormatting.GetSelectOption(1, m_MyTranslation("optExcludeAllQuestionsExceptTheSelection"), m_MySettings.FiltredQuestionsInRowMode = eFiltredQuestionsMode.Exclude, "")
+        MyItem1.HtmlList = csFormatting.GetSelectOption(eFiltredQuestionsMode.Include, m_MyTranslation("optExcludeQuestionsFromSelectedProfile"), m_MySettings.FiltredQuestionsInRowMode = eFiltredQuestionsMode.Include, "") _
+            & csFormatting.GetSelectOption(eFiltredQuestionsMode.Exclude, m_MyTranslation("optExcludeAllQuestionsExceptTheSelection"), m_MySettings.FiltredQuestionsInRowMode = eFiltredQuestionsMode.Exclude, "")
 
         'notAllowedQInRow
         Dim MyItem2 As New LSWUItem(FILTRED_QUESTION_IN_ROW_KEY, "&nbsp;", "cmbNotAllowedQInRow")
@@ -910,8 +910,8 @@ Public Class LSWUControl
         Dim MyItem3 As New LSWUItem(FILTRED_QUESTION_IN_COL_MODE_KEY, m_MyTranslation("lblNotAllowedQuestionsInCol"), "cmbNotAllowedQInColMode")
         MyItem3.IsDisplaying = True
         MyItem3.Value = m_MySettings.FiltredQuestionsInColMode
-        MyItem3.HtmlList = csFormatting.GetSelectOption(0, m_MyTranslation("optExcludeQuestionsFromSelectedProfile"), m_MySettings.FiltredQuestionsInColMode = eFiltredQuestionsMode.Include, "") _
-            & csFormatting.GetSelectOption(1, m_MyTranslation("optExcludeAllQuestionsExceptTheSelection"), m_MySettings.FiltredQuestionsInColMode = eFiltredQuestionsMode.Exclude, "")
+        MyItem3.HtmlList = csFormatting.GetSelectOption(eFiltredQuestionsMode.Include, m_MyTranslation("optExcludeQuestionsFromSelectedProfile"), m_MySettings.FiltredQuestionsInColMode = eFiltredQuestionsMode.Include, "") _
+            & csFormatting.GetSelectOption(eFiltredQuestionsMode.Exclude, m_MyTranslation("optExcludeAllQuestionsExceptTheSelection"), m_MySettings.FiltredQuestionsInColMode = eFiltredQuestionsMode.Exclude, "")
 
         'notAllowedQInCol
         Dim MyItem4 As New LSWUItem(FILTRED_QUESTION_IN_COL_KEY, "&nbsp;", "cmbNotAllowedQInCol")
@@ -923,8 +923,8 @@ Public Class LSWUControl
         Dim MyItem5 As New LSWUItem(FILTRED_QUESTION_IN_EDGE_MODE_KEY, m_MyTranslation("lblNotAllowedQuestionsInEdge"), "cmbNotAllowedQInEdgeMode")
         MyItem5.IsDisplaying = True
         MyItem5.Value = m_MySettings.FiltredQuestionsInEdgeMode
-        MyItem5.HtmlList = csFormatting.GetSelectOption(0, m_MyTranslation("optExcludeQuestionsFromSelectedProfile"), m_MySettings.FiltredQuestionsInEdgeMode = eFiltredQuestionsMode.Include, "") _
-            & csFormatting.GetSelectOption(1, m_MyTranslation("optExcludeAllQuestionsExceptTheSelection"), m_MySettings.FiltredQuestionsInEdgeMode = eFiltredQuestionsMode.Exclude, "")
+        MyItem5.HtmlList = csFormatting.GetSelectOption(eFiltredQuestionsMode.Include, m_MyTranslation("optExcludeQuestionsFromSelectedProfile"), m_MySettings.FiltredQuestionsInEdgeMode = eFiltredQuestionsMode.Include, "") _
+            & csFormatting.GetSelectOption(eFiltredQuestionsMode.Exclude, m_MyTranslation("optExcludeAllQuestionsExceptTheSelection"), m_MySettings.FiltredQuestionsInEdgeMode = eFiltredQuestionsMode.Exclude, "")
 
         'notAllowedQInEdge
         Dim MyItem6 As New LSWUItem(FILTRED_QUESTION_IN_EDGE_KEY, "&nbsp;", "cmbNotAllowedQInEdge")
