@@ -80,8 +80,8 @@ Public Class DatabasesManagementIFrame
         Dim i As Integer
         Dim fInfo As System.IO.FileInfo
         Dim strPrefix As String
-        Dim a As New ArrayList
-        Dim oHh As Hashtable
+        Dim aBackups As New ArrayList
+        Dim oBackup As Hashtable
 
         ' Stays "-" when no file matches; otherwise it ends as the creation time of the last
         ' matching file in name order, the newest backup (names end in yyyyMMddHHmmss).
@@ -101,14 +101,14 @@ Public Class DatabasesManagementIFrame
             If fInfo.Name.IndexOf(strPrefix) <> -1 Then
                 m_strLatestBackup = Format(fInfo.CreationTime, "dd/MM/yyyy HH:mm:ss")
 
-                oHh = New Hashtable
-                oHh.Add("FileName", (fInfo.Name))
-                oHh.Add("CreationDate", m_strLatestBackup)
-                a.Add(oHh)
+                oBackup = New Hashtable
+                oBackup.Add("FileName", (fInfo.Name))
+                oBackup.Add("CreationDate", m_strLatestBackup)
+                aBackups.Add(oBackup)
             End If
         Next
 
-        Me.MyRepeater.DataSource = a
+        Me.MyRepeater.DataSource = aBackups
         Me.MyRepeater.DataBind()
 
     End Sub
