@@ -66,19 +66,19 @@ Public Class Bin
 
     Private Sub LoadRecycleBin()
         Dim oBin As New SyvonixDAL.RecycleBin()
-        Dim f As DateTime
+        Dim deletionDate As DateTime
         Dim strBin As String = "<ROOT>"
 
         For i As Integer = 0 To oBin.Count - 1
             Dim iDbObject As SyvonixDAL.IDbObject = oBin(i)
             ' DeletionDate is an OLE Automation date, whose fraction is the time of day.
-            f = DateTime.FromOADate(iDbObject.DeletionDate)
+            deletionDate = DateTime.FromOADate(iDbObject.DeletionDate)
             ' For Id 12, type Report and name Sales this writes id="12-Report" c="Sales"
             ' t="Report" d="Sales". In the date format, "/" and ":" become the current culture's
             ' separators.
             strBin &= String.Format("<item id=""{0}-{1}"" c=""{2}"" t=""{3}"" d=""{4}"" dt=""{5}""/>", iDbObject.Id, SyvonixCommon.Converter.HTMLEncode(iDbObject.GetType().Name),
                                   SyvonixCommon.Converter.HTMLEncode(iDbObject.Name), SyvonixCommon.Converter.HTMLEncode(iDbObject.GetType().Name),
-                                  SyvonixCommon.Converter.HTMLEncode(iDbObject.Name), f.ToString("dd/MM/yyyy HH:mm:ss"))
+                                  SyvonixCommon.Converter.HTMLEncode(iDbObject.Name), deletionDate.ToString("dd/MM/yyyy HH:mm:ss"))
             iDbObject = Nothing
         Next
 
