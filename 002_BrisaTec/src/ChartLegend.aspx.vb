@@ -45,19 +45,19 @@ Public Class ChartLegend
             m_nFontFooterStyle = mdUsefull.GetFontStyle(.Legend.FooterFont)
             m_nFontDataStyle = mdUsefull.GetFontStyle(CType(.Legend, SyvonixChart.IChartAnnotation).DataFont)
 
-            Dim e As SyvonixChart.IChartFillEffect = CType(.Legend, SyvonixChart.IChartAnnotation).FillEffect
+            Dim oFillEffect As SyvonixChart.IChartFillEffect = CType(.Legend, SyvonixChart.IChartAnnotation).FillEffect
             With Backplane
-                .FxType = e.Type
-                .ColorInHexa = e.HexaColor
-                .GradientStyle = e.GradientStyle
-                .GradientVariant = e.GradientVariant + 1
-                .BeginColorInHexa = e.HexaColorBegin
-                .EndColorInHexa = e.HexaColorEnd
-                .PredefineGradient = e.AdvancedGradientId
-                .Border = e.Border
-                .Transparency = e.Transparency
+                .FxType = oFillEffect.Type
+                .ColorInHexa = oFillEffect.HexaColor
+                .GradientStyle = oFillEffect.GradientStyle
+                .GradientVariant = oFillEffect.GradientVariant + 1
+                .BeginColorInHexa = oFillEffect.HexaColorBegin
+                .EndColorInHexa = oFillEffect.HexaColorEnd
+                .PredefineGradient = oFillEffect.AdvancedGradientId
+                .Border = oFillEffect.Border
+                .Transparency = oFillEffect.Transparency
             End With
-            e = Nothing
+            oFillEffect = Nothing
 
         End With
 
