@@ -73,10 +73,10 @@ Public Class BuildCalculatedResponse
         m_strResponseCaption = m_MyTranslation("txtNew")
 
         If m_strEntryCode <> String.Empty Then
-            Dim ulc As IQuestionCollection = CType(WebCache.GetValue(m_strLocation), SyvonixSurvey.IQuestionCollection)
-            Dim uq As IQuestion = ulc.GetFromUniqueIdentifier(m_strQuestionKey)
+            Dim cachedQuestions As IQuestionCollection = CType(WebCache.GetValue(m_strLocation), SyvonixSurvey.IQuestionCollection)
+            Dim cachedQuestion As IQuestion = cachedQuestions.GetFromUniqueIdentifier(m_strQuestionKey)
 
-            r = uq.Responses.GetFromUniqueIdentifier(m_strEntryCode)
+            r = cachedQuestion.Responses.GetFromUniqueIdentifier(m_strEntryCode)
             If Not IsNothing(r) Then
                 m_strResponseCaption = r.Caption
                 m_strScript = r.Script
