@@ -101,7 +101,7 @@ Public Class AdminSelSurveys
         'Get collection of survey
         Dim recItems As IEnumerator(Of ISurvey) = SurveyFactory.GetCollection().GetEnumerator
         'Create objet
-        Dim items As ISurvey = Nothing
+        Dim oSurvey As ISurvey = Nothing
         'Create xml file in temporary folder
         Dim strPath As String = AppContext.GetTempFile(".xml")
 
@@ -110,12 +110,12 @@ Public Class AdminSelSurveys
         oStrBuilder.Append("<ROOT>")
 
         While recItems.MoveNext
-            items = recItems.Current
+            oSurvey = recItems.Current
 
-            oStrBuilder.Append(mdUsefull.GetXmlNodeListAsString(CStr(items.Id), mdUsefull.HtmlEncode(items.Name), "1", _
-            "d=""" & mdUsefull.HtmlEncode(items.Description) & """"))
+            oStrBuilder.Append(mdUsefull.GetXmlNodeListAsString(CStr(oSurvey.Id), mdUsefull.HtmlEncode(oSurvey.Name), "1", _
+            "d=""" & mdUsefull.HtmlEncode(oSurvey.Description) & """"))
 
-            items = Nothing
+            oSurvey = Nothing
 
         End While
 
