@@ -85,17 +85,17 @@ Public Class ChartSeries
 
     Private Sub CreateContextualMenu()
 
-        Dim m_Menu As New csJSMenu(csJSMenu.eItemMenu.Menu, "mnuSeries", "mnuSeries")
+        Dim oMenu As New csJSMenu(csJSMenu.eItemMenu.Menu, "mnuSeries", "mnuSeries")
 
-        m_Menu.MenuBarName = "MyContextMenu"
+        oMenu.MenuBarName = "MyContextMenu"
 
-        m_Menu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuInsert", m_MyTranslation.Item("mnuInsert")))
-        m_Menu.Item("mnuInsert").Action = "insertSerie"
-        m_Menu.Add(New csJSMenu(csJSMenu.eItemMenu.Separator, "", ""))
-        m_Menu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuRemove", m_MyTranslation.Item("mnuRemove")))
-        m_Menu.Item("mnuRemove").IconSrc = "../../../styles/images/Icon16x/Delete.png"
-        m_Menu.Item("mnuRemove").Action = "removeSerie"
+        oMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuInsert", m_MyTranslation.Item("mnuInsert")))
+        oMenu.Item("mnuInsert").Action = "insertSerie"
+        oMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Separator, "", ""))
+        oMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuRemove", m_MyTranslation.Item("mnuRemove")))
+        oMenu.Item("mnuRemove").IconSrc = "../../../styles/images/Icon16x/Delete.png"
+        oMenu.Item("mnuRemove").Action = "removeSerie"
 
-        m_strContextualMenu += m_Menu.GetJSMenu(False)
+        m_strContextualMenu += oMenu.GetJSMenu(False)
     End Sub
 End Class
