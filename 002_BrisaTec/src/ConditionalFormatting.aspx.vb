@@ -94,9 +94,9 @@ Partial Public Class ConditionalFormatting
             SyvonixCommon.WebCache.SetValue("Calculation", Calculation)
         Else
             'The calculations in cache must be updated
-            Dim m_Calculations As Analysis.XTab.ICalculationCollection = CType(SyvonixCommon.WebCache.GetValue("Calculations"), Analysis.XTab.ICalculationCollection)
-            m_Calculations.Update(Calculation)
-            SyvonixCommon.WebCache.SetValue("Calculations", m_Calculations)
+            Dim calculations As Analysis.XTab.ICalculationCollection = CType(SyvonixCommon.WebCache.GetValue("Calculations"), Analysis.XTab.ICalculationCollection)
+            calculations.Update(Calculation)
+            SyvonixCommon.WebCache.SetValue("Calculations", calculations)
         End If
 
         Response.Clear()
