@@ -59,11 +59,11 @@ Public Class LanguageImportation
             Return String.Empty
         End If
 
-        Dim fullFileName As System.Web.HttpPostedFile = Me.MyTranslatedFile.PostedFile
+        Dim postedFile As System.Web.HttpPostedFile = Me.MyTranslatedFile.PostedFile
         Dim FileImage() As Byte = Nothing
 
-        ReDim FileImage(fullFileName.ContentLength - 1)
-        fullFileName.InputStream.Read(FileImage, 0, fullFileName.ContentLength)
+        ReDim FileImage(postedFile.ContentLength - 1)
+        postedFile.InputStream.Read(FileImage, 0, postedFile.ContentLength)
 
         Dim strFilePath As String = SyvonixCommon.AppContext.GetTempFile(".xls")
         Dim objError As csError = mdUsefull.SaveUploadedFile(strFilePath, FileImage)
