@@ -23,10 +23,10 @@ Public Class ImportFromSurvey
 
         'Search surveys not included in the current one
         With MyColl
-            Dim oTmp As SyvonixSurvey.ISurvey
-            For Each oTmp In MyColl
-                If (oTmp.Id <> CurrSurvey.Id) Then
-                    SourceSurveyList &= csFormatting.GetSelectOption(oTmp.Id, oTmp.Name, False, "")
+            Dim oSurvey As SyvonixSurvey.ISurvey
+            For Each oSurvey In MyColl
+                If (oSurvey.Id <> CurrSurvey.Id) Then
+                    SourceSurveyList &= csFormatting.GetSelectOption(oSurvey.Id, oSurvey.Name, False, "")
                 End If
             Next
         End With
