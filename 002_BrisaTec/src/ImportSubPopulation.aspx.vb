@@ -65,12 +65,12 @@ Public Class ImportSubPopulation
         With SyvonixSurvey.SubPopulationFactory.GetCollectionFromSurveyFile(m_nSurveyId)
             Dim MyEnumerator As IEnumerator(Of SyvonixSurvey.ISubPopulation) = .GetEnumerator
             Dim nIndex As Integer = 0
-            Dim oTmp As SyvonixSurvey.ISubPopulation
+            Dim oSubPopulation As SyvonixSurvey.ISubPopulation
             While MyEnumerator.MoveNext
-                oTmp = MyEnumerator.Current
-                m_strSubPopulationList &= "<tr onmousedown=" & Chr(34) & "SelectItem(this);" & Chr(34) & " RowId=" & Chr(34) & oTmp.Id & Chr(34) & " id=" & Chr(34) & "Row" & oTmp.Id & Chr(34) & ">" & _
-                "<td class=" & Chr(34) & "Item" & Chr(34) & " width=" & Chr(34) & "25px" & Chr(34) & "><input type=" & Chr(34) & "checkbox" & Chr(34) & " name=" & Chr(34) & "chkSubPop" & oTmp.Id & Chr(34) & " id=" & Chr(34) & "chkSubPop" & oTmp.Id & Chr(34) & "></td>" & _
-                "<td index=" & Chr(34) & nIndex & Chr(34) & " id=" & Chr(34) & "Index" & nIndex & Chr(34) & " class=" & Chr(34) & "Item" & Chr(34) & ">" & oTmp.Name & "</td></tr>"
+                oSubPopulation = MyEnumerator.Current
+                m_strSubPopulationList &= "<tr onmousedown=" & Chr(34) & "SelectItem(this);" & Chr(34) & " RowId=" & Chr(34) & oSubPopulation.Id & Chr(34) & " id=" & Chr(34) & "Row" & oSubPopulation.Id & Chr(34) & ">" & _
+                "<td class=" & Chr(34) & "Item" & Chr(34) & " width=" & Chr(34) & "25px" & Chr(34) & "><input type=" & Chr(34) & "checkbox" & Chr(34) & " name=" & Chr(34) & "chkSubPop" & oSubPopulation.Id & Chr(34) & " id=" & Chr(34) & "chkSubPop" & oSubPopulation.Id & Chr(34) & "></td>" & _
+                "<td index=" & Chr(34) & nIndex & Chr(34) & " id=" & Chr(34) & "Index" & nIndex & Chr(34) & " class=" & Chr(34) & "Item" & Chr(34) & ">" & oSubPopulation.Name & "</td></tr>"
                 nIndex += 1
             End While
         End With
