@@ -62,20 +62,20 @@ Public Class ImportSubPopulationIFrame
             Dim arrTitles As String() = Request.Params("arrNames").Split(";"c)
 
             'General var
-            Dim nTmp As Integer = 0
+            Dim nIndex As Integer = 0
             Dim nCountFailed As Integer = 0
             Dim nCountSuccess As Integer = 0
             Dim strMsg As String = String.Empty
 
             'Adding sub population. If a sub population already exist with same values and questions (q1=min, q2=max, q3=mean, q4=mode)
-            For nTmp = 0 To arrValues.Length - 1
-                If arrValues(nTmp) <> String.Empty Then
-                    Dim oSubPopulation As SyvonixSurvey.ISubPopulation = SyvonixSurvey.SubPopulationFactory.GetSubPopulationFromSurveyFile(Srv.Id, CInt(arrValues(nTmp)))
+            For nIndex = 0 To arrValues.Length - 1
+                If arrValues(nIndex) <> String.Empty Then
+                    Dim oSubPopulation As SyvonixSurvey.ISubPopulation = SyvonixSurvey.SubPopulationFactory.GetSubPopulationFromSurveyFile(Srv.Id, CInt(arrValues(nIndex)))
                     If IsNothing(oSubPopulation) Then
-                        strMsg &= Trim(arrTitles(nTmp)) & " ~ " & m_MyTranslation.GetValue("lblSPNonImport") & "-<br>"
+                        strMsg &= Trim(arrTitles(nIndex)) & " ~ " & m_MyTranslation.GetValue("lblSPNonImport") & "-<br>"
                         nCountFailed += 1
                     Else
-                        oSubPopulation.Name = Trim(arrTitles(nTmp))
+                        oSubPopulation.Name = Trim(arrTitles(nIndex))
                         oSubPopulation.ApplyTo = nApplyTo
                         If oSubPopulation.Save(UserToAnalyze) Then
                             nCountSuccess += 1
