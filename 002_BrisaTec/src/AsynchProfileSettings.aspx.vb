@@ -120,19 +120,19 @@ Public Class AsynchProfileSettings
         Dim settings As IXTabSettings = GetSettings()
 
         If Not IsNothing(settings) Then
-            Dim survey As ISurveySettings = GetByUser(CInt(Request.Params(PARAM_SURVEY_ID)), AppContext.GetUser())
+            Dim surveySettings As ISurveySettings = GetByUser(CInt(Request.Params(PARAM_SURVEY_ID)), AppContext.GetUser())
 
-            survey.UserSettings.SettingsId = settings.Id
+            surveySettings.UserSettings.SettingsId = settings.Id
 
-            If survey.UserSettings.Save() Then
+            If surveySettings.UserSettings.Save() Then
                 WriteSuccess()
 
             Else
-                If IsNothing(survey.UserSettings.LastException) Then
+                If IsNothing(surveySettings.UserSettings.LastException) Then
                     WriteError(EXCEPTION_UNKNOWN)
 
                 Else
-                    WriteError(survey.UserSettings.LastException.Message)
+                    WriteError(surveySettings.UserSettings.LastException.Message)
                 End If
             End If
         End If
