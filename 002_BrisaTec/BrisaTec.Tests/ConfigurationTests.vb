@@ -57,10 +57,10 @@ Public Class ConfigurationTests
     End Sub
 
     Private Shared Function FreePort() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        FreePort = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        FreePort = CType(listener.LocalEndpoint, IPEndPoint).Port
+        listener.Stop()
     End Function
 
     <Fact>

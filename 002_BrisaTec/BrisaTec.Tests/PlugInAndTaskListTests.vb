@@ -27,10 +27,10 @@ Public Class PlugInAndTaskListTests
         q.Execute("INSERT INTO AV_Tasks (TaskId, Name, UserId) VALUES (1, 'first', 1)")
         q.Execute("INSERT INTO AV_Tasks (Name, UserId, TaskIdWhenTaskSuccess) VALUES ('chained', 1, 1)")
         Assert.False(New csTasks(1).Delete())
-        Dim chained As New csTasksCollection(1) ' by name: "chained", "first"
-        Dim last As csTasks = chained(0)
-        q.Execute("UPDATE AV_Tasks SET TaskIdWhenTaskAbort=? WHERE TaskId=1", last.Id)
-        Assert.True(New csTasks(last.Id).Delete())
+        Dim tasks As New csTasksCollection(1) ' by name: "chained", "first"
+        Dim chained As csTasks = tasks(0)
+        q.Execute("UPDATE AV_Tasks SET TaskIdWhenTaskAbort=? WHERE TaskId=1", chained.Id)
+        Assert.True(New csTasks(chained.Id).Delete())
         Assert.Equal({"first", "0"}, {New csTasks(1).Name, New csTasks(1).TaskIdWhenFailed.ToString()})
     End Sub
 
