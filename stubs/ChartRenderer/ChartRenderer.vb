@@ -172,7 +172,7 @@ Namespace SyvonixChart
                     If d.ChartType = eChartType.Line AndAlso d.Style = 1 Then points.ForEach(Sub(pt) g.FillEllipse(Fill(f, New RectangleF(pt.X - 4, pt.Y - 4, 8, 8)), pt.X - 4, pt.Y - 4, 8, 8))
                 Next
                 Dim xl As Pen = Stroke(xa.Line), yl As Pen = Stroke(ya.Line)
-                If yl IsNot Nothing Then g.DrawLine(yl, If(horizontal, P(0, min), P(0, min)), If(horizontal, P(0, max), P(0, max)))
+                If yl IsNot Nothing Then g.DrawLine(yl, P(0, min), P(0, max))
                 If xl IsNot Nothing Then g.DrawLine(xl, P(0, Math.Max(min, Math.Min(max, 0))), P(n, Math.Max(min, Math.Min(max, 0))))
                 Save(bmp, path)
             End Using
