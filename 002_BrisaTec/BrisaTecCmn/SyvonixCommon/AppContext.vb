@@ -89,7 +89,7 @@ Namespace SyvonixCommon
             Return "/" & path.TrimStart("/"c)
         End Function
 
-        ''' <summary>Opens a session for a signed-in user and returns its id.</summary>
+        ''' <summary>Opens a session for a signed-in user and returns it.</summary>
         Public Shared Function CreateSession(ByVal user As User) As UserSession
             Return CreateSession(Guid.NewGuid().ToString("N"), user)
         End Function

@@ -4,7 +4,7 @@ Namespace SyvonixCommon
     Public Class XmlList
         Inherits List(Of XmlListItem)
 
-        ''' <summary>Writes &lt;ROOT&gt; with one &lt;i id caption t ...&gt; node an item.</summary>
+        ''' <summary>Writes &lt;ROOT&gt; with one &lt;node id caption type ...&gt; an item.</summary>
         Public Sub Write(ByVal filePath As String)
             Dim doc As New Xml.XmlDocument()
             doc.AppendChild(doc.CreateElement("ROOT"))

@@ -85,6 +85,7 @@ Namespace SyvonixExchange
             End Function
 
             ''' <summary>Stores the server; for this machine's server the ports also go into the
+            ''' settings (Port_AVS, Port_AvTasksManager) that the services listen on.</summary>
             Public Function Save() As Boolean Implements IServer.Save
                 Dim q As Query = QueryFactory.GetQuery()
                 If Not q.Execute("UPDATE AV_Servers SET Description=?,IPAddress=?,Type=?,BrisaTecWebSiteMode=?,DisableSurveyBrowsing=?,ServerReferenceId=?,AVSPort=?,AVSTimeout=?,AVSLoadingMode=?,AVTPort=?,AVTLoadingMode=?,AVMPort=? WHERE ServerId=?",

@@ -19,7 +19,6 @@ Namespace SyvonixSurvey
             If Not query.Execute(sql, values) Then Throw query.LastException
         End Sub
 
-        ''' <summary>A data file path as stored: a relative one lies in the SurveyDirectory setting.</summary>
         ''' <summary>Runs an INSERT and gives the new row's key; throws when it fails.</summary>
         Function Insert(ByVal sql As String, ByVal ParamArray values() As Object) As Integer
             Dim query As Query = QueryFactory.GetQuery(), id As Integer
@@ -27,6 +26,7 @@ Namespace SyvonixSurvey
             Return id
         End Function
 
+        ''' <summary>A data file path as stored: a relative one lies in the SurveyDirectory setting.</summary>
         Function FullPath(ByVal path As String) As String
             If path = "" OrElse IO.Path.IsPathRooted(path) Then Return path
             Return AppSettings.GetInstance()(AppSettings.eKey.SurveyDirectory) & path
