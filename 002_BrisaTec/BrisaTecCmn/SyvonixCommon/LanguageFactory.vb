@@ -56,12 +56,12 @@ Namespace SyvonixCommon
         Private Class LanguageCollection
             Inherits List(Of ILanguage)
             Implements ILanguageCollection
-            Public ReadOnly Property Count1 As Integer Implements ILanguageCollection.Count
+            Public ReadOnly Property CountOf As Integer Implements ILanguageCollection.Count
                 Get
                     Return Count
                 End Get
             End Property
-            Default Public ReadOnly Property Item1(ByVal index As Integer) As ILanguage Implements ILanguageCollection.Item
+            Default Public ReadOnly Property ItemAt(ByVal index As Integer) As ILanguage Implements ILanguageCollection.Item
                 Get
                     Return Item(index)
                 End Get
