@@ -48,7 +48,7 @@ Namespace SyvonixSurvey
             _GroupId = groupId
             _userId = userId
             If userId <> 0 Then
-                For Each p As Reflection.PropertyInfo In Values()
+                For Each p As Reflection.PropertyInfo In SettingProperties()
                     p.SetValue(Me, ValueOf(p, NOT_SET.ToString()))
                 Next
             End If
@@ -56,7 +56,7 @@ Namespace SyvonixSurvey
             If found.Count > 0 Then Merge(found(0)(0) & "", False)
         End Sub
 
-        Private Shared Function Values() As IEnumerable(Of Reflection.PropertyInfo)
+        Private Shared Function SettingProperties() As IEnumerable(Of Reflection.PropertyInfo)
             Return GetType(SurveySettings).GetProperties().Where(Function(p) p.CanWrite)
         End Function
 
@@ -70,7 +70,7 @@ Namespace SyvonixSurvey
             If xml = "" Then Return
             Dim doc As New Xml.XmlDocument()
             doc.LoadXml(xml)
-            For Each p As Reflection.PropertyInfo In Values()
+            For Each p As Reflection.PropertyInfo In SettingProperties()
                 Dim value As String = doc.DocumentElement.GetAttribute(p.Name)
                 If Not doc.DocumentElement.HasAttribute(p.Name) OrElse (onlySet AndAlso value = NOT_SET.ToString()) Then Continue For
                 p.SetValue(Me, ValueOf(p, value))
@@ -80,7 +80,7 @@ Namespace SyvonixSurvey
         Friend Function ToXml() As String
             Dim doc As New Xml.XmlDocument()
             doc.AppendChild(doc.CreateElement("s"))
-            For Each p As Reflection.PropertyInfo In Values()
+            For Each p As Reflection.PropertyInfo In SettingProperties()
                 doc.DocumentElement.SetAttribute(p.Name, CStr(If(p.PropertyType.IsEnum, CInt(p.GetValue(Me)), p.GetValue(Me))))
             Next
             Return doc.OuterXml
