@@ -253,21 +253,21 @@ Namespace SyvonixChart
         End Function
 
         Public Shared Function FromXml(ByVal xml As String) As ChartDefinition
-            Dim d As New ChartDefinition()
-            If Not (xml & "").StartsWith("<") Then Return d
+            Dim definition As New ChartDefinition()
+            If Not (xml & "").StartsWith("<") Then Return definition
             Dim doc As New XmlDocument()
             doc.LoadXml(xml)
             Dim root As XmlElement = doc.DocumentElement
-            d.ChartType = CType(Num(root, "t", 0), eChartType) : d.Style = CInt(Num(root, "s", 0)) : d.IsStack = Num(root, "stck", 0) <> 0
-            d.StackStyle = CInt(Num(root, "stckSt", 0)) : d.Is3dView = Num(root, "is3d", 0) <> 0
+            definition.ChartType = CType(Num(root, "t", 0), eChartType) : definition.Style = CInt(Num(root, "s", 0)) : definition.IsStack = Num(root, "stck", 0) <> 0
+            definition.StackStyle = CInt(Num(root, "stckSt", 0)) : definition.Is3dView = Num(root, "is3d", 0) <> 0
             Dim axes As XmlNodeList = root.SelectNodes("axis")
             For i As Integer = 0 To Math.Min(1, axes.Count - 1)
-                d.Axis(CType(i, eAxis)) = ChartTemplateFactory.GetChartAxis(axes(i), CType(i, eAxis))
+                definition.Axis(CType(i, eAxis)) = ChartTemplateFactory.GetChartAxis(axes(i), CType(i, eAxis))
             Next
-            If Child(root, "chartSeries") IsNot Nothing Then d.FillEffects = ChartTemplateFactory.GetFillEffects(Child(root, "chartSeries"))
-            If Child(root, "legend") IsNot Nothing Then d.Legend = ChartTemplateFactory.GetLegend(Child(root, "legend"))
-            If Child(root, "annotation") IsNot Nothing Then d.Annotation = ChartTemplateFactory.GetAnnotation(Child(root, "annotation"))
-            Return d
+            If Child(root, "chartSeries") IsNot Nothing Then definition.FillEffects = ChartTemplateFactory.GetFillEffects(Child(root, "chartSeries"))
+            If Child(root, "legend") IsNot Nothing Then definition.Legend = ChartTemplateFactory.GetLegend(Child(root, "legend"))
+            If Child(root, "annotation") IsNot Nothing Then definition.Annotation = ChartTemplateFactory.GetAnnotation(Child(root, "annotation"))
+            Return definition
         End Function
     End Class
 

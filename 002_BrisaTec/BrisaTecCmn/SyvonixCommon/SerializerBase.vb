@@ -19,11 +19,11 @@ Namespace SyvonixCommon
 
         ''' <summary>A deep copy.</summary>
         Friend Shared Function Copy(ByVal value As T) As T
-            Using m As New IO.MemoryStream()
-                Dim f As New BinaryFormatter()
-                f.Serialize(m, value)
-                m.Position = 0
-                Return DirectCast(f.Deserialize(m), T)
+            Using stream As New IO.MemoryStream()
+                Dim formatter As New BinaryFormatter()
+                formatter.Serialize(stream, value)
+                stream.Position = 0
+                Return DirectCast(formatter.Deserialize(stream), T)
             End Using
         End Function
 

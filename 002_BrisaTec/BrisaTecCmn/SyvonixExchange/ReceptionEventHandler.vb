@@ -2,6 +2,6 @@ Imports SyvonixCommon
 
 Namespace SyvonixExchange
 
-    Public Delegate Sub ReceptionEventHandler(ByVal s As SocketObject, ByVal message As String, ByVal parameters As HashList)
+    Public Delegate Sub ReceptionEventHandler(ByVal socket As SocketObject, ByVal message As String, ByVal parameters As HashList)
 
 End Namespace

@@ -18,8 +18,8 @@ Namespace SyvonixSurvey
 
     Public Class ItemPropertiesFactory
         Public Shared Function FromKey(ByVal key As String) As ItemProperties
-            Dim v As Integer() = key.Split(";"c).Select(Function(s) CInt(s)).ToArray()
-            Return New ItemProperties With {.LevelId = v(0), .SubPopulationId = v(1), .WeightingId = v(2), .UniverseId = v(3)}
+            Dim ids As Integer() = key.Split(";"c).Select(Function(s) CInt(s)).ToArray()
+            Return New ItemProperties With {.LevelId = ids(0), .SubPopulationId = ids(1), .WeightingId = ids(2), .UniverseId = ids(3)}
         End Function
     End Class
 

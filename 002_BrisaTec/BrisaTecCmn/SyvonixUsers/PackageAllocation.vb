@@ -67,8 +67,8 @@ Namespace SyvonixUsers
             Dim list As New List(Of PackageAllocation)
             Dim dr As IDataReader = QueryFactory.GetQuery().GetReader("SELECT SurveyId,GroupId,UserId FROM AV_Survey_Settings ORDER BY SurveyId")
             While dr IsNot Nothing AndAlso dr.Read()
-                Dim a As New PackageAllocation(CInt(dr("GroupId")), CInt(dr("UserId")), 0, CInt(dr("SurveyId")))
-                If Not a.IsEmpty() AndAlso If(a.UserId = 0, admin.Contains(a.GroupId, AdministrateEntity.eEntityType.Group), admin.Contains(a.UserId, AdministrateEntity.eEntityType.User)) Then list.Add(a)
+                Dim allocation As New PackageAllocation(CInt(dr("GroupId")), CInt(dr("UserId")), 0, CInt(dr("SurveyId")))
+                If Not allocation.IsEmpty() AndAlso If(allocation.UserId = 0, admin.Contains(allocation.GroupId, AdministrateEntity.eEntityType.Group), admin.Contains(allocation.UserId, AdministrateEntity.eEntityType.User)) Then list.Add(allocation)
             End While
             Return list
         End Function

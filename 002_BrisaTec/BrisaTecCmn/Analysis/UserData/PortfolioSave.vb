@@ -67,9 +67,9 @@ Namespace Analysis.UserData
 
         Friend Shared Function ToText(ByVal definition As Object) As String
             If definition Is Nothing Then Return ""
-            Using s As New MemoryStream()
-                Call New BinaryFormatter().Serialize(s, definition)
-                Return Convert.ToBase64String(s.ToArray())
+            Using stream As New MemoryStream()
+                Call New BinaryFormatter().Serialize(stream, definition)
+                Return Convert.ToBase64String(stream.ToArray())
             End Using
         End Function
 

@@ -60,8 +60,8 @@ Namespace Analysis.UserData
 
         Public Function GetQuestions() As IQuestionCollection Implements IProfileQuestions.GetQuestions
             If _questions = "" Then Return QuestionFactory.GetCollection()
-            Using m As New IO.MemoryStream(Convert.FromBase64String(_questions))
-                Return DirectCast(New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Deserialize(m), IQuestionCollection)
+            Using stream As New IO.MemoryStream(Convert.FromBase64String(_questions))
+                Return DirectCast(New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Deserialize(stream), IQuestionCollection)
             End Using
         End Function
 
@@ -70,9 +70,9 @@ Namespace Analysis.UserData
             Try
                 If questions Is Nothing Then Throw New ArgumentNullException("questions", "No questions to save")
                 If ApplyTo <> 0 AndAlso Name.Trim() = "" Then Throw New ArgumentException("The name of the profile is empty")
-                Using m As New IO.MemoryStream()
-                    Call New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(m, questions)
-                    _questions = Convert.ToBase64String(m.ToArray())
+                Using stream As New IO.MemoryStream()
+                    Call New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(stream, questions)
+                    _questions = Convert.ToBase64String(stream.ToArray())
                 End Using
                 Dim values As Object() = {Name.Trim(), SurveyId, _createdBy, ApplyTo, Definition, _questions}
                 If _id = 0 Then

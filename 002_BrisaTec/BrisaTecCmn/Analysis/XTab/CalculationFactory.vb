@@ -49,8 +49,8 @@ Namespace Analysis.XTab
         Public LevelId As Integer = -10, SubPopulationId As Integer = -10, WeightingId As Integer = -10, UniverseId As Integer = -10
 
         Public Sub FromKey(ByVal key As String)
-            Dim v As ItemProperties = ItemPropertiesFactory.FromKey(key)
-            LevelId = v.LevelId : SubPopulationId = v.SubPopulationId : WeightingId = v.WeightingId : UniverseId = v.UniverseId
+            Dim properties As ItemProperties = ItemPropertiesFactory.FromKey(key)
+            LevelId = properties.LevelId : SubPopulationId = properties.SubPopulationId : WeightingId = properties.WeightingId : UniverseId = properties.UniverseId
         End Sub
 
         Public Function ToKey() As String
