@@ -85,9 +85,9 @@ Namespace SyvonixSurvey
 
         Friend Overrides Sub Fill(ByVal row As DataRow)
             MyBase.Fill(row)
-            Type = Int(row("Type"))
-            ApplyTo = Int(row("ApplyTo"))
-            LevelId = Int(row("LevelId"))
+            Type = ToInt(row("Type"))
+            ApplyTo = ToInt(row("ApplyTo"))
+            LevelId = ToInt(row("LevelId"))
             If Type <> eCalculatedQuestionType.Multiple OrElse Not Script.StartsWith("<") Then Return
             Dim doc As New Xml.XmlDocument()
             doc.LoadXml(Script)

@@ -23,9 +23,9 @@ Namespace SyvonixSurvey
         End Function
 
         Friend Overridable Sub Fill(ByVal row As DataRow)
-            _id = Int(row(Key))
+            _id = ToInt(row(Key))
             Name = row("Name") & ""
-            SurveyId = Int(row("SurveyId"))
+            SurveyId = ToInt(row("SurveyId"))
         End Sub
 
         Friend Sub SetId(ByVal id As Integer)

@@ -162,8 +162,8 @@ Namespace SyvonixSurvey
         Friend Overrides Sub Fill(ByVal row As DataRow)
             MyBase.Fill(row)
             Description = row("Description") & ""
-            Type = Int(row("Type"))
-            ApplyTo = Int(row("ApplyTo"))
+            Type = ToInt(row("Type"))
+            ApplyTo = ToInt(row("ApplyTo"))
             If row("GUIDefinition") & "" <> "" Then _gui = CType(New Xml.Serialization.XmlSerializer(GetType(SubPopulationGUIDefinition)).Deserialize(New StringReader(row("GUIDefinition"))), SubPopulationGUIDefinition)
         End Sub
     End Class

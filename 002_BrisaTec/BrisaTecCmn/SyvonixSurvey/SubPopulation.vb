@@ -36,7 +36,7 @@ Namespace SyvonixSurvey
         Friend Overrides Sub Fill(ByVal row As DataRow)
             MyBase.Fill(row)
             Script = row("Script") & ""
-            UserId = Int(row("UserId"))
+            UserId = ToInt(row("UserId"))
         End Sub
 
         ''' <summary>A saved copy in the adaptor's target survey, with the script adapted; the report tells how it went.</summary>

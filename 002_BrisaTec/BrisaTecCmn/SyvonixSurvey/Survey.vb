@@ -36,25 +36,25 @@ Namespace SyvonixSurvey
         End Sub
 
         Friend Sub New(ByVal row As DataRow)
-            _id = Int(row("SurveyId"))
+            _id = ToInt(row("SurveyId"))
             Name = row("Name") & ""
             Description = row("Description") & ""
-            CaptionInTree = CType(Int(row("CaptionInTree")), eCaptionType)
-            CaptionInProfile = CType(Int(row("CaptionInProfile")), eCaptionType)
-            IsShowDK = Int(row("IsShowDK")) <> 0
-            IsShowNA = Int(row("IsShowNA")) <> 0
-            SelectDKByDefault = Int(row("SelectDKByDefault")) <> 0
-            SelectNAByDefault = Int(row("SelectNAByDefault")) <> 0
-            ShowCompletedOnly = Int(row("ShowCompletedOnly")) <> 0
-            UseInvertData = Int(row("UseInvertData")) <> 0
-            DefaultLanguageId = Int(row("DefaultLanguageId"))
-            ServerId = Int(row("ServerId"))
-            CCAServerId = Int(row("CCAServerId"))
-            CCASurveyId = Int(row("CCASurveyId"))
-            DataStorageType = CType(Int(row("DataStorageType")), eDataStorageType)
+            CaptionInTree = CType(ToInt(row("CaptionInTree")), eCaptionType)
+            CaptionInProfile = CType(ToInt(row("CaptionInProfile")), eCaptionType)
+            IsShowDK = ToInt(row("IsShowDK")) <> 0
+            IsShowNA = ToInt(row("IsShowNA")) <> 0
+            SelectDKByDefault = ToInt(row("SelectDKByDefault")) <> 0
+            SelectNAByDefault = ToInt(row("SelectNAByDefault")) <> 0
+            ShowCompletedOnly = ToInt(row("ShowCompletedOnly")) <> 0
+            UseInvertData = ToInt(row("UseInvertData")) <> 0
+            DefaultLanguageId = ToInt(row("DefaultLanguageId"))
+            ServerId = ToInt(row("ServerId"))
+            CCAServerId = ToInt(row("CCAServerId"))
+            CCASurveyId = ToInt(row("CCASurveyId"))
+            DataStorageType = CType(ToInt(row("DataStorageType")), eDataStorageType)
             _dataSource.Path = row("DataSource") & ""
-            _dataSource.Type = CType(Int(row("DataSourceType")), eDataSourceType)
-            _isDeleted = Int(row("isDeleted")) <> 0
+            _dataSource.Type = CType(ToInt(row("DataSourceType")), eDataSourceType)
+            _isDeleted = ToInt(row("isDeleted")) <> 0
         End Sub
 
         Public ReadOnly Property Id As Integer Implements ISurvey.Id, SyvonixDAL.IDbObject.Id
@@ -116,7 +116,7 @@ Namespace SyvonixSurvey
             Get
                 Dim removed As New List(Of Integer)
                 For Each row As DataRow In Rows("SELECT LanguageId FROM AV_Survey_RemovedLanguages WHERE SurveyId=?", _id)
-                    removed.Add(Int(row(0)))
+                    removed.Add(ToInt(row(0)))
                 Next
                 Dim list As New SurveyLanguageCollection()
                 If Data() IsNot Nothing Then

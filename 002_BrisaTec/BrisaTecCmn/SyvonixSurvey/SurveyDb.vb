@@ -32,7 +32,7 @@ Namespace SyvonixSurvey
             Return AppSettings.GetInstance()(AppSettings.eKey.SurveyDirectory) & path
         End Function
 
-        Function Int(ByVal value As Object) As Integer
+        Function ToInt(ByVal value As Object) As Integer
             Return Converter.ToInt(value)
         End Function
 

@@ -63,7 +63,7 @@ Namespace SyvonixSurvey
             If survey Is Nothing Then Return list
             list.Add(survey.DataSource)
             For Each row As DataRow In Rows("SELECT * FROM AV_Survey_DataSources WHERE SurveyId=? ORDER BY SortOrder, DataSourceId", surveyId)
-                list.Add(New SurveyDataSource With {.Id = Int(row("DataSourceId")), .Path = row("Path") & "", .Type = CType(Int(row("Type")), eDataSourceType)})
+                list.Add(New SurveyDataSource With {.Id = ToInt(row("DataSourceId")), .Path = row("Path") & "", .Type = CType(ToInt(row("Type")), eDataSourceType)})
             Next
             Return list
         End Function

@@ -25,7 +25,7 @@ Namespace SyvonixSurvey
         Public Shared Function GetCollection(ByVal group As Group) As ISurveySettingsCollection
             Dim list As New SurveySettingsCollection()
             For Each row As DataRow In Rows("SELECT SurveyId FROM AV_Survey_Settings WHERE GroupId=? AND UserId=0 ORDER BY SurveyId", group.Id)
-                list.Add(New SurveySettings(Int(row(0)), group.Id, 0))
+                list.Add(New SurveySettings(ToInt(row(0)), group.Id, 0))
             Next
             Return list
         End Function
@@ -33,7 +33,7 @@ Namespace SyvonixSurvey
         Public Shared Function GetCollection(ByVal user As User) As ISurveySettingsCollection
             Dim list As New SurveySettingsCollection()
             For Each row As DataRow In Rows("SELECT SurveyId FROM AV_Survey_Settings WHERE GroupId=? AND UserId=0 ORDER BY SurveyId", user.GroupId)
-                list.Add(GetByUser(Int(row(0)), user))
+                list.Add(GetByUser(ToInt(row(0)), user))
             Next
             Return list
         End Function

@@ -31,7 +31,7 @@ Namespace SyvonixSurvey
 
         Friend Overrides Sub Fill(ByVal row As DataRow)
             MyBase.Fill(row)
-            IdFromSurveyFile = Int(row("IdFromSurveyFile"))
+            IdFromSurveyFile = ToInt(row("IdFromSurveyFile"))
         End Sub
     End Class
 

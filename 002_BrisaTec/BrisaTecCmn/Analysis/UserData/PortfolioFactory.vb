@@ -67,7 +67,7 @@ Namespace Analysis.UserData
         Friend Overrides Sub Fill(ByVal row As DataRow)
             MyBase.Fill(row)
             _settings.ExportOptionsXml = row("ExportOptions") & ""
-            ApplyTo = Int(row("ApplyTo"))
+            ApplyTo = ToInt(row("ApplyTo"))
         End Sub
 
         '''<summary>The items of the folder, in their order.</summary>

@@ -59,10 +59,10 @@ Namespace Analysis.UserData
         End Function
 
         Friend Overrides Sub Fill(ByVal row As DataRow)
-            _id = Int(row(Key))
+            _id = ToInt(row(Key))
             Name = row("Name") & ""
-            _portfolioId = Int(row("PortfolioId"))
-            ItemOrder = Int(row("ItemOrder"))
+            _portfolioId = ToInt(row("PortfolioId"))
+            ItemOrder = ToInt(row("ItemOrder"))
             _options = PortfolioFactory.GetPortfolioItemLoadingOptions(row("LoadingOptions") & "")
             If row("Definition") & "" <> "" Then Definition = New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Deserialize(New MemoryStream(Convert.FromBase64String(row("Definition"))))
         End Sub

@@ -29,11 +29,11 @@ Namespace Analysis.UserData
         Friend Sub New(Optional ByVal row As DataRow = Nothing)
             _createdBy = AppContext.GetUserId()
             If row Is Nothing Then Return
-            _id = Int(row("SurveyProfileId"))
+            _id = ToInt(row("SurveyProfileId"))
             Name = row("SurveyProfileName") & ""
-            SurveyId = Int(row("SurveyId"))
-            _createdBy = Int(row("UserId"))
-            ApplyTo = Int(row("ApplyTo"))
+            SurveyId = ToInt(row("SurveyId"))
+            _createdBy = ToInt(row("UserId"))
+            ApplyTo = ToInt(row("ApplyTo"))
             Definition = row("Definition") & ""
             _questions = row("Questions") & ""
         End Sub

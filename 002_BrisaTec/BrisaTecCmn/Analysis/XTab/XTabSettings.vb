@@ -43,8 +43,8 @@ Namespace Analysis.XTab
 
         Friend Overrides Sub Fill(ByVal row As DataRow)
             MyBase.Fill(row)
-            CreatedBy = Int(row("UserId"))
-            ApplyTo = Int(row("ApplyTo"))
+            CreatedBy = ToInt(row("UserId"))
+            ApplyTo = ToInt(row("ApplyTo"))
             If row("MergeOptions") & "" <> "" Then
                 Dim doc As New Xml.XmlDocument()
                 doc.LoadXml(row("MergeOptions"))
