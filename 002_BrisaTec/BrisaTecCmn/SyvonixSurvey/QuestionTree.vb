@@ -34,9 +34,9 @@ Namespace SyvonixSurvey
             Dim nodes As New Text.StringBuilder()
             For i As Integer = 0 To responses.Count - 1
                 Dim r As IResponse = responses(i)
-                Dim group As Boolean = r.Type = eResponseType.Group
-                nodes.Append(Node(r.UniqueIdentifier, r.Caption, If(group, "g", "r"), If(group And name IsNot Nothing, name & "_" & i & ".xml", ""), " sel=""" & If(r.IsSelected, 1, 0) & """"))
-                If group AndAlso name IsNot Nothing Then WriteResponses(r.Responses, folder, name & "_" & i)
+                Dim isGroup As Boolean = r.Type = eResponseType.Group
+                nodes.Append(Node(r.UniqueIdentifier, r.Caption, If(isGroup, "g", "r"), If(isGroup And name IsNot Nothing, name & "_" & i & ".xml", ""), " sel=""" & If(r.IsSelected, 1, 0) & """"))
+                If isGroup AndAlso name IsNot Nothing Then WriteResponses(r.Responses, folder, name & "_" & i)
             Next
             If name IsNot Nothing Then Save(folder & name & ".xml", nodes.ToString())
             Return "<ROOT>" & nodes.ToString() & "</ROOT>"
