@@ -144,7 +144,7 @@ Namespace Analysis.XTab
         Public Sub New(ByVal name As String, ByVal code As Integer, ByVal type As eCalculationType)
             Me.Name = name
             _type = type
-            _items(0).CalculationCode = code
+            _items(eSubCalculationIndex.CALC).CalculationCode = code
         End Sub
 
         Public ReadOnly Property UniqueIdentifier As String = Guid.NewGuid().ToString("N") Implements ICalculation.UniqueIdentifier
@@ -246,7 +246,7 @@ Namespace Analysis.XTab
                 doc.AppendChild(doc.CreateElement("Calculations"))
                 For Each c As ICalculation In collection
                     Dim e As Xml.XmlElement = doc.CreateElement("c")
-                    Dim values As String() = {c.UniqueIdentifier, c.Name, CStr(c(0).CalculationCode), CStr(CInt(c.GetCalculationType())), CStr(c.IsCrossTab), CStr(c.IsRow), CStr(c.IsColumn), CStr(c.IsTotalImplicit), CStr(c.IsHidden)}
+                    Dim values As String() = {c.UniqueIdentifier, c.Name, CStr(c(eSubCalculationIndex.CALC).CalculationCode), CStr(CInt(c.GetCalculationType())), CStr(c.IsCrossTab), CStr(c.IsRow), CStr(c.IsColumn), CStr(c.IsTotalImplicit), CStr(c.IsHidden)}
                     For Each name As String In "k n code t ct r c imp h".Split(" "c)
                         e.SetAttribute(name, values(e.Attributes.Count))
                     Next
