@@ -49,8 +49,8 @@ Namespace Analysis.XTab
         Public LevelId As Integer = -10, SubPopulationId As Integer = -10, WeightingId As Integer = -10, UniverseId As Integer = -10
 
         Public Sub FromKey(ByVal key As String)
-            Dim v As ItemProperties = ItemPropertiesFactory.FromKey(key)
-            LevelId = v.LevelId : SubPopulationId = v.SubPopulationId : WeightingId = v.WeightingId : UniverseId = v.UniverseId
+            Dim properties As ItemProperties = ItemPropertiesFactory.FromKey(key)
+            LevelId = properties.LevelId : SubPopulationId = properties.SubPopulationId : WeightingId = properties.WeightingId : UniverseId = properties.UniverseId
         End Sub
 
         Public Function ToKey() As String
@@ -144,7 +144,7 @@ Namespace Analysis.XTab
         Public Sub New(ByVal name As String, ByVal code As Integer, ByVal type As eCalculationType)
             Me.Name = name
             _type = type
-            _items(0).CalculationCode = code
+            _items(eSubCalculationIndex.CALC).CalculationCode = code
         End Sub
 
         Public ReadOnly Property UniqueIdentifier As String = Guid.NewGuid().ToString("N") Implements ICalculation.UniqueIdentifier
@@ -246,7 +246,7 @@ Namespace Analysis.XTab
                 doc.AppendChild(doc.CreateElement("Calculations"))
                 For Each c As ICalculation In collection
                     Dim e As Xml.XmlElement = doc.CreateElement("c")
-                    Dim values As String() = {c.UniqueIdentifier, c.Name, CStr(c(0).CalculationCode), CStr(CInt(c.GetCalculationType())), CStr(c.IsCrossTab), CStr(c.IsRow), CStr(c.IsColumn), CStr(c.IsTotalImplicit), CStr(c.IsHidden)}
+                    Dim values As String() = {c.UniqueIdentifier, c.Name, CStr(c(eSubCalculationIndex.CALC).CalculationCode), CStr(CInt(c.GetCalculationType())), CStr(c.IsCrossTab), CStr(c.IsRow), CStr(c.IsColumn), CStr(c.IsTotalImplicit), CStr(c.IsHidden)}
                     For Each name As String In "k n code t ct r c imp h".Split(" "c)
                         e.SetAttribute(name, values(e.Attributes.Count))
                     Next
