@@ -92,13 +92,13 @@ Public Class ModalityProperties
 
         ' Get the question
         m_strQuestionKey = Request.Params("q")
-        Dim objQuestionN As SyvonixSurvey.IQuestion = questions.GetFromUniqueIdentifier(m_strQuestionKey)
-        If IsNothing(objQuestionN) Then
+        Dim objQuestion As SyvonixSurvey.IQuestion = questions.GetFromUniqueIdentifier(m_strQuestionKey)
+        If IsNothing(objQuestion) Then
             Return Nothing
         End If
 
         ' A quick reffresh of the question properties
-        objQuestionN.Refresh()
+        objQuestion.Refresh()
 
         ' Retrieve the response
         m_strResponseEntryCode = Request.Params("r")
@@ -106,7 +106,7 @@ Public Class ModalityProperties
         ' With several categories selected, only the first one seeds the form.
         Dim s As String() = m_strResponseEntryCode.Split(";"c)
 
-        Dim objResponse As SyvonixSurvey.IResponse = objQuestionN.Responses.GetFromUniqueIdentifier(s(0))
+        Dim objResponse As SyvonixSurvey.IResponse = objQuestion.Responses.GetFromUniqueIdentifier(s(0))
         If IsNothing(objResponse) Then
             Return Nothing
         End If
@@ -164,8 +164,8 @@ Public Class ModalityProperties
 
         ' Get the question
         m_strQuestionKey = Request.Params("q")
-        Dim objQuestionN As SyvonixSurvey.IQuestion = questions.GetFromUniqueIdentifier(m_strQuestionKey)
-        If IsNothing(objQuestionN) Then
+        Dim objQuestion As SyvonixSurvey.IQuestion = questions.GetFromUniqueIdentifier(m_strQuestionKey)
+        If IsNothing(objQuestion) Then
             Dim ex As Exception = New Exception("Cannot found the question into the collection")
             SyvonixLogs.LogEvent.AddEvent(ex)
             Response.Write(String.Format("<r id=""1"">{0}</r>", Converter.HTMLEncode(ex.Message)))
@@ -180,7 +180,7 @@ Public Class ModalityProperties
         ' A missing category ends the request in the middle of the loop. The cache write below
         ' is then never reached, even for entries already handled.
         For Each e As String In s
-            Dim objResponse As SyvonixSurvey.IResponse = objQuestionN.Responses.GetFromUniqueIdentifier(e)
+            Dim objResponse As SyvonixSurvey.IResponse = objQuestion.Responses.GetFromUniqueIdentifier(e)
             If IsNothing(objResponse) Then
                 Dim ex As Exception = New Exception("Cannot found the response")
                 SyvonixLogs.LogEvent.AddEvent(ex)
@@ -247,11 +247,11 @@ Public Class ModalityProperties
 
             ' Each category is written back to the question, and then the question to the
             ' collection, before the cache is updated.
-            objQuestionN.Responses.Update(objResponse)
+            objQuestion.Responses.Update(objResponse)
         Next
 
         ' Save new values in cache
-        questions.Update(objQuestionN)
+        questions.Update(objQuestion)
         ' The collection is stored again under the same "loc" key it was read from.
         WebCache.SetValue(m_strLocation, questions)
 

@@ -34,8 +34,8 @@ Public Class OpenResponses
         If nSubPopId = 0 Then nSubPopId = -1
 
         If nSubPopId <> -1 Then
-            Dim subPopN As SyvonixSurvey.ISubPopulation = SyvonixSurvey.SubPopulationFactory.GetSubPopulation(nSubPopId, False)
-            m_strQuestionCaption &= String.Concat("<br/><span style=""font-size:9pt;"">", m_MyTranslation.Item("lblSubPop"), ": ", subPopN.Name, "</span>")
+            Dim subPop As SyvonixSurvey.ISubPopulation = SyvonixSurvey.SubPopulationFactory.GetSubPopulation(nSubPopId, False)
+            m_strQuestionCaption &= String.Concat("<br/><span style=""font-size:9pt;"">", m_MyTranslation.Item("lblSubPop"), ": ", subPop.Name, "</span>")
         End If
 
         ' Retrieve the ouput directory
@@ -66,18 +66,18 @@ Public Class OpenResponses
     ''' Retreives the content of the HTML templates
     ''' </summary>
     Private Function GetHTMLTemplate() As String
-        Dim strFilePathN As String = String.Empty
-        Dim strPageTemplateN As String = String.Empty
-        Dim FileReaderN As System.IO.StreamReader
+        Dim strFilePath As String = String.Empty
+        Dim strPageTemplate As String = String.Empty
+        Dim FileReader As System.IO.StreamReader
 
         ' Charge le template de la page
-        strFilePathN = String.Concat(AppContext.ApplicationPath, "\Pages\Analyse\OpenResponses\", "OpenEndedResponsesTemplate.htm")
+        strFilePath = String.Concat(AppContext.ApplicationPath, "\Pages\Analyse\OpenResponses\", "OpenEndedResponsesTemplate.htm")
         ' The template is read from disk on every request.
-        FileReaderN = New System.IO.StreamReader(strFilePathN)
-        strPageTemplateN = FileReaderN.ReadToEnd
-        FileReaderN.Close()
+        FileReader = New System.IO.StreamReader(strFilePath)
+        strPageTemplate = FileReader.ReadToEnd
+        FileReader.Close()
 
-        Return strPageTemplateN
+        Return strPageTemplate
     End Function
 
     ''' <summary>
@@ -87,12 +87,12 @@ Public Class OpenResponses
         ' Directory names are four digits from 1000 to 9998, because the upper bound of Next
         ' is excluded. Example: temp dir + "4821" + "\". Names are drawn again until one does
         ' not exist yet.
-        Dim objRandomN As New System.Random()
+        Dim objRandom As New System.Random()
 
         Dim strTempDir As String = AppContext.GetTempDirectory()
-        Dim strOuput As String = strTempDir & CStr(objRandomN.Next(1000, 9999))
+        Dim strOuput As String = strTempDir & CStr(objRandom.Next(1000, 9999))
         While (IO.Directory.Exists(strOuput))
-            strOuput = strTempDir & CStr(objRandomN.Next(1000, 9999))
+            strOuput = strTempDir & CStr(objRandom.Next(1000, 9999))
         End While
         strOuput &= "\"
         IO.Directory.CreateDirectory(strOuput)
