@@ -104,9 +104,9 @@ Public Class ModalityProperties
         m_strResponseEntryCode = Request.Params("r")
 
         ' With several categories selected, only the first one seeds the form.
-        Dim s As String() = m_strResponseEntryCode.Split(";"c)
+        Dim arrEntryCodes As String() = m_strResponseEntryCode.Split(";"c)
 
-        Dim objResponse As SyvonixSurvey.IResponse = objQuestion.Responses.GetFromUniqueIdentifier(s(0))
+        Dim objResponse As SyvonixSurvey.IResponse = objQuestion.Responses.GetFromUniqueIdentifier(arrEntryCodes(0))
         If IsNothing(objResponse) Then
             Return Nothing
         End If
@@ -175,11 +175,11 @@ Public Class ModalityProperties
 
         ' Retrieve the response
         m_strResponseEntryCode = Request.Params("r")
-        Dim s As String() = m_strResponseEntryCode.Split(";"c)
+        Dim arrEntryCodes As String() = m_strResponseEntryCode.Split(";"c)
 
         ' A missing category ends the request in the middle of the loop. The cache write below
         ' is then never reached, even for entries already handled.
-        For Each e As String In s
+        For Each e As String In arrEntryCodes
             Dim objResponse As SyvonixSurvey.IResponse = objQuestion.Responses.GetFromUniqueIdentifier(e)
             If IsNothing(objResponse) Then
                 Dim ex As Exception = New Exception("Cannot found the response")
@@ -190,10 +190,10 @@ Public Class ModalityProperties
             End If
 
             ' Caption & value
-            If s.Length = 1 And Request.Params("rName") <> String.Empty Then
+            If arrEntryCodes.Length = 1 And Request.Params("rName") <> String.Empty Then
                 objResponse.Caption = Request.Params("rName")
             End If
-            If s.Length = 1 And Request.Params("rValue") <> String.Empty Then
+            If arrEntryCodes.Length = 1 And Request.Params("rValue") <> String.Empty Then
                 objResponse.Value = Request.Params("rValue")
             End If
 
@@ -213,7 +213,7 @@ Public Class ModalityProperties
             If Request.Params("style") <> String.Empty Then
                 ' Example: "b|fC=#2e3442" gives bold, not italic, not underlined, fore colour
                 ' #2e3442 and back colour #ffffff. Unknown tokens are ignored.
-                Dim v As String() = Request.Params("style").Split("|"c)
+                Dim arrStyle As String() = Request.Params("style").Split("|"c)
 
                 With objResponse.Formatting
                     ' Everything is reset before parsing, so any flag or colour left out of
@@ -224,20 +224,20 @@ Public Class ModalityProperties
                     .HexaForeColor = "#000000"
                     .HexaBackColor = "#ffffff"
 
-                    For i As Integer = 0 To v.Length - 1
-                        If v(i) = "b" Then
+                    For i As Integer = 0 To arrStyle.Length - 1
+                        If arrStyle(i) = "b" Then
                             .isBold = True
-                        ElseIf v(i) = "i" Then
+                        ElseIf arrStyle(i) = "i" Then
                             .isItalic = True
-                        ElseIf v(i) = "u" Then
+                        ElseIf arrStyle(i) = "u" Then
                             .isUnderline = True
-                        ElseIf v(i).IndexOf("=") <> -1 Then
-                            Dim t As String() = v(i).Split("="c)
-                            If t.Length > 1 Then
-                                If t(0) = "fC" Then ' ForeColor
-                                    .HexaForeColor = t(1)
-                                ElseIf t(0) = "bC" Then ' BackColor
-                                    .HexaBackColor = t(1)
+                        ElseIf arrStyle(i).IndexOf("=") <> -1 Then
+                            Dim arrKeyValue As String() = arrStyle(i).Split("="c)
+                            If arrKeyValue.Length > 1 Then
+                                If arrKeyValue(0) = "fC" Then ' ForeColor
+                                    .HexaForeColor = arrKeyValue(1)
+                                ElseIf arrKeyValue(0) = "bC" Then ' BackColor
+                                    .HexaBackColor = arrKeyValue(1)
                                 End If
                             End If
                         End If
