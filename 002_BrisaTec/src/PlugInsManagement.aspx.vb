@@ -73,30 +73,30 @@ Partial Class PlugInsManagement
     '******************************************************
     Private Sub DeletePlugIn()
         Dim nPlugInId As Integer = CType(Request.Params("PlugInId"), Integer)
-        Dim o As New csPlugIn(nPlugInId)
-        o.Delete(True)
+        Dim MyPlugIn As New csPlugIn(nPlugInId)
+        MyPlugIn.Delete(True)
     End Sub
 
     '*************************************************************
     ' Contextual menu
     '*************************************************************
     Private Sub CreateContextualMenu()
-        Dim o As New csJSMenu(csJSMenu.eItemMenu.Menu, "mnuPlugIn", "mnuPlugIn")
-        o.MenuBarName = "MyContextMenu"
+        Dim MyMenu As New csJSMenu(csJSMenu.eItemMenu.Menu, "mnuPlugIn", "mnuPlugIn")
+        MyMenu.MenuBarName = "MyContextMenu"
 
-        o.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuNew", m_MyTranslation("mnuNew")))
-        o("mnuNew").IconSrc = "../../../../Styles/Images/Icon16x/Email.png"
-        o("mnuNew").Action = "newPlugIn"
+        MyMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuNew", m_MyTranslation("mnuNew")))
+        MyMenu("mnuNew").IconSrc = "../../../../Styles/Images/Icon16x/Email.png"
+        MyMenu("mnuNew").Action = "newPlugIn"
 
-        o.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuRemove", m_MyTranslation("mnuRemove")))
-        o("mnuRemove").IconSrc = "../../../../Styles/Images/Icon16x/Delete.png"
-        o("mnuRemove").Action = "deletePlugIn"
+        MyMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuRemove", m_MyTranslation("mnuRemove")))
+        MyMenu("mnuRemove").IconSrc = "../../../../Styles/Images/Icon16x/Delete.png"
+        MyMenu("mnuRemove").Action = "deletePlugIn"
 
-        o.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuProperties", m_MyTranslation("mnuProperties")))
-        o("mnuProperties").IconSrc = "../../../../Styles/Images/Icon16x/Settings.png"
-        o("mnuProperties").Action = "showProperties"
+        MyMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuProperties", m_MyTranslation("mnuProperties")))
+        MyMenu("mnuProperties").IconSrc = "../../../../Styles/Images/Icon16x/Settings.png"
+        MyMenu("mnuProperties").Action = "showProperties"
 
-        m_strContextualMenu &= o.GetJSMenu(False)
+        m_strContextualMenu &= MyMenu.GetJSMenu(False)
     End Sub
 
     Enum eAction

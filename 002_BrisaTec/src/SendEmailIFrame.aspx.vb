@@ -82,8 +82,8 @@ Public Class SendEmailIFrame
                     m_nGroupId = CInt(Request.Params("id"))
                 Case eItemType.user
                     m_nUserId = CInt(Request.Params("id"))
-                    Dim u As New User(m_nUserId)
-                    m_strUserName = u.Name & " &lt;" & u.Email & "&gt;"
+                    Dim MyUser As New User(m_nUserId)
+                    m_strUserName = MyUser.Name & " &lt;" & MyUser.Email & "&gt;"
                 Case eItemType.FROM_Email
                     m_nEmailId = CInt(Request.Params("id"))
                 Case eItemType.FROM_ScheduledTask
@@ -96,14 +96,14 @@ Public Class SendEmailIFrame
 
                         Dim cpt As Integer = 0
                         Try
-                            Dim uc As New UserCollection
+                            Dim MyUserCollection As New UserCollection
                             For cpt = 0 To UBound(arrStrParameters, 1)
-                                Dim u As User = CType(uc.GetObjectById(CInt(arrStrParameters(cpt))), User)
+                                Dim MyUser As User = CType(MyUserCollection.GetObjectById(CInt(arrStrParameters(cpt))), User)
                                 If m_strArrUserId <> "" Then m_strArrUserId &= ","
                                 If m_strArrUserName <> "" Then m_strArrUserName &= ","
-                                m_strArrUserId &= u.Id
-                                m_strArrUserName &= """" & u.Name & " &lt;" & u.Email & "&gt;"""
-                                u = Nothing
+                                m_strArrUserId &= MyUser.Id
+                                m_strArrUserName &= """" & MyUser.Name & " &lt;" & MyUser.Email & "&gt;"""
+                                MyUser = Nothing
                             Next
                         Catch ex As Exception
 

@@ -91,25 +91,25 @@ Public Class Storage
     ''' checkboxes start checked and share the ManageTabWithMenu action.
     ''' </summary>
     Private Sub CreateContextualMenu()
-        Dim ObjjsMenuBar5 As New csJSMenu(csJSMenu.eItemMenu.Menu, "mnuTab", "mnuTab")
-        ObjjsMenuBar5.MenuBarName = "MyContextMenu"
+        Dim ObjjsMenuBar As New csJSMenu(csJSMenu.eItemMenu.Menu, "mnuTab", "mnuTab")
+        ObjjsMenuBar.MenuBarName = "MyContextMenu"
         m_strContextualMenu = "Menu.prototype.cssFile =""../../../../Styles/css/MenuXp.css"";"
         m_strContextualMenu += "Menu.prototype.mouseHoverDisabled = false;"
         m_strContextualMenu += "var MyContextMenu = new MenuBar;"
-        ObjjsMenuBar5.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuTabOpen", m_MyTranslation("mnuOpenAllTabs")))
-        ObjjsMenuBar5("mnuTabOpen").Action = "OpenAllTab"
-        ObjjsMenuBar5.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuTabClose", m_MyTranslation("mnuCloseAllTabs")))
-        ObjjsMenuBar5("mnuTabClose").Action = "CloseAllTab"
-        ObjjsMenuBar5.Add(New csJSMenu(csJSMenu.eItemMenu.Separator, "", ""))
-        ObjjsMenuBar5.Add(New csJSMenu(csJSMenu.eItemMenu.CheckBox, "mnuTab0", m_MyTranslation("tabPhysicalPath")))
-        ObjjsMenuBar5("mnuTab0").Checked = True
-        ObjjsMenuBar5("mnuTab0").Action = "ManageTabWithMenu"
-        ObjjsMenuBar5.Add(New csJSMenu(csJSMenu.eItemMenu.CheckBox, "mnuTab1", m_MyTranslation("tabLinks")))
-        ObjjsMenuBar5("mnuTab1").Checked = True
-        ObjjsMenuBar5("mnuTab1").Action = "ManageTabWithMenu"
-        ObjjsMenuBar5.Add(New csJSMenu(csJSMenu.eItemMenu.CheckBox, "mnuTab2", m_MyTranslation("tabOtherProperties")))
-        ObjjsMenuBar5("mnuTab2").Checked = True
-        ObjjsMenuBar5("mnuTab2").Action = "ManageTabWithMenu"
-        m_strContextualMenu += ObjjsMenuBar5.GetJSMenu(False)
+        ObjjsMenuBar.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuTabOpen", m_MyTranslation("mnuOpenAllTabs")))
+        ObjjsMenuBar("mnuTabOpen").Action = "OpenAllTab"
+        ObjjsMenuBar.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuTabClose", m_MyTranslation("mnuCloseAllTabs")))
+        ObjjsMenuBar("mnuTabClose").Action = "CloseAllTab"
+        ObjjsMenuBar.Add(New csJSMenu(csJSMenu.eItemMenu.Separator, "", ""))
+        ObjjsMenuBar.Add(New csJSMenu(csJSMenu.eItemMenu.CheckBox, "mnuTab0", m_MyTranslation("tabPhysicalPath")))
+        ObjjsMenuBar("mnuTab0").Checked = True
+        ObjjsMenuBar("mnuTab0").Action = "ManageTabWithMenu"
+        ObjjsMenuBar.Add(New csJSMenu(csJSMenu.eItemMenu.CheckBox, "mnuTab1", m_MyTranslation("tabLinks")))
+        ObjjsMenuBar("mnuTab1").Checked = True
+        ObjjsMenuBar("mnuTab1").Action = "ManageTabWithMenu"
+        ObjjsMenuBar.Add(New csJSMenu(csJSMenu.eItemMenu.CheckBox, "mnuTab2", m_MyTranslation("tabOtherProperties")))
+        ObjjsMenuBar("mnuTab2").Checked = True
+        ObjjsMenuBar("mnuTab2").Action = "ManageTabWithMenu"
+        m_strContextualMenu += ObjjsMenuBar.GetJSMenu(False)
     End Sub
 End Class

@@ -29,9 +29,9 @@ Public Class SurveyGenerationProgress
         End If
         m_strXmlPath = "../../../" & AppContext.GetPathAsUrl(sPath)
         Dim remote As IRemoteCall = RemoteFactory.GetRemoteCall(eRemoteService.AVDataGatherer)
-        Dim h As New HashList
-        h.Add("sryId", mySurvey.Id)
-        remote.Call("GenerateSurveyStructure", h)
+        Dim oParams As New HashList
+        oParams.Add("sryId", mySurvey.Id)
+        remote.Call("GenerateSurveyStructure", oParams)
         csLog.Trace(csLog.eType.Infos, "Generate the structure of survey '" & m_strSurveyName & "'", "Generate the structure of survey '" & m_strSurveyName & "'", "SurveyGenerationProgress.aspx.vb")
         TraceInReport(csReportEvent.eEventType.GenerateXmlOfSurvey, mySurvey.Id)
     End Sub

@@ -98,51 +98,51 @@ Public Class SurveyOfGroupProperties
     End Sub
 
     Private Sub CreateContextualMenu()
-        Dim m As New csJSMenu(csJSMenu.eItemMenu.Menu, "mnuTab", "mnuTab")
+        Dim MyMenu As New csJSMenu(csJSMenu.eItemMenu.Menu, "mnuTab", "mnuTab")
 
-        m.MenuBarName = "MyContextMenu"
+        MyMenu.MenuBarName = "MyContextMenu"
         m_strContextualMenu = "Menu.prototype.cssFile =""../../../Styles/css/MenuXp.css"";"
         m_strContextualMenu &= "Menu.prototype.mouseHoverDisabled = false;"
         m_strContextualMenu &= "var MyContextMenu = new MenuBar;"
 
         'WEIGHTING MODEL MENU
-        m = New csJSMenu(csJSMenu.eItemMenu.Menu, "mnuWeighting", "mnuWeighting")
-        m.MenuBarName = "MyContextMenu"
-        m.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuWeightByDefault", m_MyTranslation("mnuSetAsDefault")))
-        m.Item("mnuWeightByDefault").Action = "setWeightingByDefault"
-        m.Add(New csJSMenu(csJSMenu.eItemMenu.Separator, "", ""))
+        MyMenu = New csJSMenu(csJSMenu.eItemMenu.Menu, "mnuWeighting", "mnuWeighting")
+        MyMenu.MenuBarName = "MyContextMenu"
+        MyMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuWeightByDefault", m_MyTranslation("mnuSetAsDefault")))
+        MyMenu.Item("mnuWeightByDefault").Action = "setWeightingByDefault"
+        MyMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Separator, "", ""))
 
-        m.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuWeightCheckAll", m_MyTranslation("mnuCheckedAll")))
-        m.Item("mnuWeightCheckAll").Action = "checkAllWeight"
+        MyMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuWeightCheckAll", m_MyTranslation("mnuCheckedAll")))
+        MyMenu.Item("mnuWeightCheckAll").Action = "checkAllWeight"
 
-        m.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuWeightUnCheckAll", m_MyTranslation("mnuUncheckedAll")))
-        m.Item("mnuWeightUnCheckAll").Action = "unCheckAllWeight"
+        MyMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuWeightUnCheckAll", m_MyTranslation("mnuUncheckedAll")))
+        MyMenu.Item("mnuWeightUnCheckAll").Action = "unCheckAllWeight"
 
-        m_strContextualMenu &= m.GetJSMenu(False)
+        m_strContextualMenu &= MyMenu.GetJSMenu(False)
 
         'WAVES MENU
-        m = New csJSMenu(csJSMenu.eItemMenu.Menu, "mnuWaves", "mnuWaves")
-        m.MenuBarName = "MyContextMenu"
-        m.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuSelectAll", m_MyTranslation("mnuSelectAll")))
-        m.Item("mnuSelectAll").Action = "selectAllWaves"
+        MyMenu = New csJSMenu(csJSMenu.eItemMenu.Menu, "mnuWaves", "mnuWaves")
+        MyMenu.MenuBarName = "MyContextMenu"
+        MyMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuSelectAll", m_MyTranslation("mnuSelectAll")))
+        MyMenu.Item("mnuSelectAll").Action = "selectAllWaves"
 
-        m.Add(New csJSMenu(csJSMenu.eItemMenu.Separator, "", ""))
+        MyMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Separator, "", ""))
 
-        m.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuMakeVisible", m_MyTranslation("mnuMakeWavesVisible")))
-        m.Item("mnuMakeVisible").Action = "displayWaves"
+        MyMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuMakeVisible", m_MyTranslation("mnuMakeWavesVisible")))
+        MyMenu.Item("mnuMakeVisible").Action = "displayWaves"
 
-        m.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuMakeInvisible", m_MyTranslation("mnuMakeWavesInVisible")))
-        m.Item("mnuMakeInvisible").Action = "hideWaves"
+        MyMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuMakeInvisible", m_MyTranslation("mnuMakeWavesInVisible")))
+        MyMenu.Item("mnuMakeInvisible").Action = "hideWaves"
 
-        m.Add(New csJSMenu(csJSMenu.eItemMenu.Separator, "", ""))
+        MyMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Separator, "", ""))
 
-        m.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuWavesCheckAll", m_MyTranslation("mnuCheckedAll")))
-        m.Item("mnuWavesCheckAll").Action = "checkAllWaves"
+        MyMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuWavesCheckAll", m_MyTranslation("mnuCheckedAll")))
+        MyMenu.Item("mnuWavesCheckAll").Action = "checkAllWaves"
 
-        m.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuWavesUnCheckAll", m_MyTranslation("mnuUncheckedAll")))
-        m.Item("mnuWavesUnCheckAll").Action = "unCheckAllWaves"
+        MyMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuWavesUnCheckAll", m_MyTranslation("mnuUncheckedAll")))
+        MyMenu.Item("mnuWavesUnCheckAll").Action = "unCheckAllWaves"
 
-        m_strContextualMenu &= m.GetJSMenu(False)
+        m_strContextualMenu &= MyMenu.GetJSMenu(False)
 
     End Sub
 End Class
