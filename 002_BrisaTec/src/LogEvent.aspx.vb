@@ -80,26 +80,26 @@ Public Class LogEvent
         End If
 
         Try
-            Dim numberOfFiles As Integer = 0
+            Dim nIndex As Integer = 0
             ' Reverse the order to put last log file in first
             System.Array.Sort(Logs)
             System.Array.Reverse(Logs)
 
-            For numberOfFiles = 0 To UBound(Logs)
+            For nIndex = 0 To UBound(Logs)
                 ' The identifier is searched in the full path, not only in the file name.
-                If InStr(Logs(numberOfFiles), strIdentifier) > 0 Then
+                If InStr(Logs(nIndex), strIdentifier) > 0 Then
                     ' Put just the filename
-                    Logs(numberOfFiles) = mdUsefull.GetFileName(Logs(numberOfFiles), False)
+                    Logs(nIndex) = mdUsefull.GetFileName(Logs(nIndex), False)
 
                     ' Put just the date
-                    Dim strDate As String = Logs(numberOfFiles).Replace(strIdentifier, "")
+                    Dim strDate As String = Logs(nIndex).Replace(strIdentifier, "")
 
                     ' format the date
                     strDate = TransformToDate(strDate, "dd/mm/yyyy")
 
 
                     ' keep first date for min date
-                    If numberOfFiles = 0 Then
+                    If nIndex = 0 Then
                         ' Set only when the entry at index 0 after reversal is a matching file;
                         ' otherwise it stays empty.
                         m_strDateMin = strDate
@@ -108,7 +108,7 @@ Public Class LogEvent
                     If m_strDateMax = "" Then m_strDateMax = strDate
 
 
-                    m_strDateOption &= csFormatting.GetSelectOption(Logs(numberOfFiles), strDate, False, "")
+                    m_strDateOption &= csFormatting.GetSelectOption(Logs(nIndex), strDate, False, "")
 
                 End If
             Next
@@ -141,17 +141,17 @@ Public Class LogEvent
         Dim DateOfDeletion As String = mdUsefull.TransformDateToString(Request.Params.Item("dtOfDeletion"), "yyyyMMdd")
 
         Try
-            Dim numberOfFiles As Integer = 0
+            Dim nIndex As Integer = 0
             ' Reverse the order to put last log file in first
             System.Array.Reverse(Logs)
 
-            For numberOfFiles = 0 To UBound(Logs)
-                If InStr(Logs(numberOfFiles), strIdentifier) > 0 Then
+            For nIndex = 0 To UBound(Logs)
+                If InStr(Logs(nIndex), strIdentifier) > 0 Then
                     ' Put just the filename
-                    Logs(numberOfFiles) = mdUsefull.GetFileName(Logs(numberOfFiles), False)
+                    Logs(nIndex) = mdUsefull.GetFileName(Logs(nIndex), False)
 
                     ' Put just the date
-                    Dim strDate As String = Logs(numberOfFiles).Replace(strIdentifier, "")
+                    Dim strDate As String = Logs(nIndex).Replace(strIdentifier, "")
 
                     ' format the date 
                     strDate = TransformToDate(strDate, "dd/mm/yyyy")
@@ -161,9 +161,9 @@ Public Class LogEvent
                         Try
                             ' A file that cannot be deleted is logged, and the loop continues with
                             ' the rest.
-                            System.IO.File.Delete(Path & Logs(numberOfFiles))
+                            System.IO.File.Delete(Path & Logs(nIndex))
                         Catch ex As Exception
-                            Dim Err As csError = New csError(ex, "BrisaTec.LogEvents.aspx.DeleteLogFile()", "Try to delete logs events files", "File path : " & Path & Logs(numberOfFiles), csError.eCustomError.e_No_Error)
+                            Dim Err As csError = New csError(ex, "BrisaTec.LogEvents.aspx.DeleteLogFile()", "Try to delete logs events files", "File path : " & Path & Logs(nIndex), csError.eCustomError.e_No_Error)
                             Err.TreatError(csLog.eType.Errors)
                         End Try
                     End If

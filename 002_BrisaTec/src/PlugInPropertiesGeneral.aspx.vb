@@ -67,9 +67,9 @@ Public Class PlugInPropertiesGeneral
     End Sub
 
     Private Sub SavePlugIn()
-        Dim tmpPlugIn As csPlugIn = New csPlugIn(m_nPlugInId)
+        Dim MyPlugIn As csPlugIn = New csPlugIn(m_nPlugInId)
 
-        With tmpPlugIn
+        With MyPlugIn
             .Name = Request.Params("txtName")
             .Description = Request.Params("txtDescription")
             .Url = Request.Params("txtUrl")
@@ -92,7 +92,7 @@ Public Class PlugInPropertiesGeneral
                 m_strErrorDescription = .GetError.MessageForJS
             End If
         End With
-        m_nPlugInId = tmpPlugIn.Id
+        m_nPlugInId = MyPlugIn.Id
     End Sub
 
 End Class

@@ -175,8 +175,8 @@ Public Class SaveToPortFolioIFrame
     ''' </summary>
     ''' -----------------------------------------------------------------------------
     Private Sub SavePortFolioContent()
-        Dim MyPSF As IPortfolioItem = PortfolioFactory.GetPortfolioItem(Request.Params("ItemId"))
-        With MyPSF
+        Dim MyItem As IPortfolioItem = PortfolioFactory.GetPortfolioItem(Request.Params("ItemId"))
+        With MyItem
             .Name = Request.Params("ItemCaption")
             .SurveyId = Request.Params("sry")
             .PortfolioId = Me.m_nFolderId
@@ -194,14 +194,14 @@ Public Class SaveToPortFolioIFrame
                 .LoadingOptions = PortfolioFactory.GetPortfolioItemLoadingOptions(MySettings.LoadingOptions)
             End If
         End With
-        If MyPSF.Save() Then
+        If MyItem.Save() Then
             m_nErrorId = 0
             m_strErrorDescription = String.Empty
-            TraceInReport(csReportEvent.eEventType.SaveItemInPortFolio, MyPSF.SurveyId, MyPSF.Id, MyPSF.PortfolioId, 0)
+            TraceInReport(csReportEvent.eEventType.SaveItemInPortFolio, MyItem.SurveyId, MyItem.Id, MyItem.PortfolioId, 0)
         Else
             m_nErrorId = -1
             m_strErrorDescription = "Unknown error"
-            If Not IsNothing(MyPSF.LastException) Then m_strErrorDescription = MyPSF.LastException.Message
+            If Not IsNothing(MyItem.LastException) Then m_strErrorDescription = MyItem.LastException.Message
         End If
 
         LoadPortFolioContent()

@@ -96,13 +96,13 @@ Partial Public Class SelFoldersIFrame
     Private Sub TreatAjax()
         Response.Clear()
         If Not String.IsNullOrEmpty(Request.Params("order")) Then
-            Dim portFolioIds() As String = Request.Params("order").Split(";")
+            Dim portfolioItemIds() As String = Request.Params("order").Split(";")
             Dim i As Integer = 0
             Dim j As Integer = 0
 
-            For j = 0 To portFolioIds.Length - 1
-                If portFolioIds(j) <> String.Empty Then
-                    Dim currentPortfolioItemId As Integer = CInt(portFolioIds(j))
+            For j = 0 To portfolioItemIds.Length - 1
+                If portfolioItemIds(j) <> String.Empty Then
+                    Dim currentPortfolioItemId As Integer = CInt(portfolioItemIds(j))
                     If currentPortfolioItemId <> 0 Then
                         Dim curPortfolioItem As Analysis.UserData.IPortfolioItem = Analysis.UserData.PortfolioFactory.GetPortfolioItem(currentPortfolioItemId)
                         If Not IsNothing(curPortfolioItem) Then

@@ -218,8 +218,8 @@ Public Class Statistics
                     Try
                         DeleteFile(strFiles(i), True)
                     Catch objExcep As Exception
-                        Dim parseError As New csError(objExcep, "BrisaTec.Statistics.DeleteStats()", "Try to delete statistics file", "", csError.eCustomError.e_No_Error)
-                        parseError.TreatError(csLog.eType.Errors)
+                        Dim MyError As New csError(objExcep, "BrisaTec.Statistics.DeleteStats()", "Try to delete statistics file", "", csError.eCustomError.e_No_Error)
+                        MyError.TreatError(csLog.eType.Errors)
                     End Try
                 Else
                     strYear = Mid(strCurFileName, 1, 4)

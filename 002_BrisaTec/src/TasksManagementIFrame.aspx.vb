@@ -80,8 +80,8 @@ Public Class TasksManagementIFrame
                 If MyItem.IsRunning Then
                     strNextExecution = m_MyTranslation("lblRunning")
                     If MyItem.Type = SyvonixProcess.eTaskType.InverseSurvey Then
-                        Dim MySurvey As SyvonixSurvey.ISurveyState = SyvonixSurvey.SurveyFactory.GetSurvey(MyItem.SurveyId).GetSurveyState
-                        strNextExecution &= " (" & MySurvey.InversionProgress & "%)"
+                        Dim MySurveyState As SyvonixSurvey.ISurveyState = SyvonixSurvey.SurveyFactory.GetSurvey(MyItem.SurveyId).GetSurveyState
+                        strNextExecution &= " (" & MySurveyState.InversionProgress & "%)"
                     End If
                 ElseIf MyItem.NextExecution > Nothing Then
                     Dim dtNextTime As Date = Date.FromOADate(MyItem.NextExecution)
