@@ -92,7 +92,7 @@ Public Class ScriptToolBar
             Dim strScript As String
             While MyEnum.MoveNext
                 ' ex Script of 1st modality is stored in  m_arrScriptMod(0)
-                strScript = csFormatting.JavaScriptEncode(CType(MyEnum.Current, IResponseOfCalculatedQuestion).Script)
+                strScript = csFormatting.JavaScriptEncode(MyEnum.Current.Script)
                 strScript = strScript.Replace("\\r\\n", "\r\n")
                 m_strResponsesScript &= "m_arrScriptMod[" & nIndex & "]=""" & strScript & """;"
 
@@ -100,7 +100,7 @@ Public Class ScriptToolBar
                 m_strResponsesList &= "<tr><td height=""20px;"" style=""cursor:hand"" id=""TdMod_" & nIndex & """" _
                                         & " ModId=""" & nIndex & """" _
                                         & " onmousedown=""GetModalityScript(this);"" class=""Item"">" _
-                                        & CType(MyEnum.Current, IResponseOfCalculatedQuestion).Caption _
+                                        & MyEnum.Current.Caption _
                                         & "</td></tr>"
 
                 nIndex += 1
@@ -173,8 +173,8 @@ Public Class ScriptToolBar
         Dim MyDataReader As IDataReader = SyvonixDAL.QueryFactory.GetQuery().GetReader(strSQLCmd)
         If Not IsNothing(MyDataReader) Then
             Do While MyDataReader.Read
-                Dim strCmdMenuID As String = "mnuKeyWord" & CInt(CType(MyDataReader("KeyWordId"), Integer))
-                Select Case CInt(CType(MyDataReader("KeyWordId"), Integer))
+                Dim strCmdMenuID As String = "mnuKeyWord" & CType(MyDataReader("KeyWordId"), Integer)
+                Select Case CType(MyDataReader("KeyWordId"), Integer)
                     Case 1 : m_strAndCaption = CType(MyDataReader("KeyWordCaption"), String) : m_strAndKWInsert = CType(MyDataReader("KeyWordInsertion"), String)
                     Case 2 : m_strOrCaption = CType(MyDataReader("KeyWordCaption"), String) : m_strOrKWInsert = CType(MyDataReader("KeyWordInsertion"), String)
                     Case 10 : m_strNotCaption = CType(MyDataReader("KeyWordCaption"), String) : m_strNotKWInsert = CType(MyDataReader("KeyWordInsertion"), String)
@@ -183,8 +183,8 @@ Public Class ScriptToolBar
                 MySuperMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, strCmdMenuID, CType(MyDataReader("KeyWordCaption"), String)))
                 MySuperMenu(strCmdMenuID).ToolTipText = m_MyTranslation(CType(MyDataReader("ToolTipTranslationKey"), String))
                 'mise en place des JS function
-                m_strFunctions &= "function KW" & CInt(CType(MyDataReader("KeyWordId"), Integer)) & "(){InsertKeyWord(""" & MyDataReader("KeyWordInsertion") & """);}" & ControlChars.NewLine
-                MySuperMenu(strCmdMenuID).Action = "KW" & CInt(CType(MyDataReader("KeyWordId"), Integer))
+                m_strFunctions &= "function KW" & CType(MyDataReader("KeyWordId"), Integer) & "(){InsertKeyWord(""" & MyDataReader("KeyWordInsertion") & """);}" & ControlChars.NewLine
+                MySuperMenu(strCmdMenuID).Action = "KW" & CType(MyDataReader("KeyWordId"), Integer)
 
                 MyCmdKeyWordMenu.Add(MySuperMenu(strCmdMenuID))
             Loop

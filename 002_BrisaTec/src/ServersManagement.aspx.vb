@@ -66,14 +66,14 @@ Partial Public Class ServersManagement
             'Type
             m_strServerType = String.Empty
             For nCount As Integer = 0 To tServerTypes.Length - 1
-                m_strServerType &= csFormatting.GetSelectOption(nCount, m_MyTranslation(tServerTypes(nCount)), nCount = CInt(m_MyServer.Type), "")
+                m_strServerType &= csFormatting.GetSelectOption(nCount, m_MyTranslation(tServerTypes(nCount)), nCount = m_MyServer.Type, "")
             Next
 
             m_strServerDescription = m_MyServer.Description
             m_strServerIP = m_MyServer.IPAddress
-            m_strIsWebSite = IIf(CType(m_MyServer.BrisaTecWebSiteMode, SyvonixExchange.eBrisaTecWebSiteMode) = SyvonixExchange.eBrisaTecWebSiteMode.Active, " checked", String.Empty)
-            m_strDisableAVS = IIf(CType(m_MyServer.BrisaTecServer.LoadingMode, SyvonixExchange.eComponentLoadingMode) = SyvonixExchange.eComponentLoadingMode.Disabled, " checked", String.Empty)
-            m_strDisableSurveyBrowsing = IIf(CType(m_MyServer.DisableSurveyBrowsing, Boolean) = True, " checked", String.Empty)
+            m_strIsWebSite = IIf(m_MyServer.BrisaTecWebSiteMode = SyvonixExchange.eBrisaTecWebSiteMode.Active, " checked", String.Empty)
+            m_strDisableAVS = IIf(m_MyServer.BrisaTecServer.LoadingMode = SyvonixExchange.eComponentLoadingMode.Disabled, " checked", String.Empty)
+            m_strDisableSurveyBrowsing = IIf(m_MyServer.DisableSurveyBrowsing = True, " checked", String.Empty)
             m_nAVSPort = m_MyServer.BrisaTecServer.Port
             m_nAVSTimeout = m_MyServer.BrisaTecServer.Timeout
             m_nAVTPort = m_MyServer.AVTasksManager.Port

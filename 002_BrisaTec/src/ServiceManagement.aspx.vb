@@ -137,8 +137,8 @@ Partial Public Class ServiceManagement
                 m_isCurrentServer = True
             End If
 
-            m_IsAVS = m_isRoot Or CType(m_MyServer.BrisaTecServer.LoadingMode, SyvonixExchange.eComponentLoadingMode) <> SyvonixExchange.eComponentLoadingMode.Disabled
-            m_IsAVT = m_isRoot Or CType(m_MyServer.AVTasksManager.LoadingMode, SyvonixExchange.eComponentLoadingMode) <> SyvonixExchange.eComponentLoadingMode.Disabled
+            m_IsAVS = m_isRoot Or m_MyServer.BrisaTecServer.LoadingMode <> SyvonixExchange.eComponentLoadingMode.Disabled
+            m_IsAVT = m_isRoot Or m_MyServer.AVTasksManager.LoadingMode <> SyvonixExchange.eComponentLoadingMode.Disabled
 
             Session.Remove("srv")
             Session.Add("srv", m_MyServer)
