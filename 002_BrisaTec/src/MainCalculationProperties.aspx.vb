@@ -92,8 +92,7 @@ Public Class MainCalculationProperties
 #End Region
 #Region "Save"
     Private Sub SaveTemporary(ByVal Calculation As Analysis.XTab.ICalculation)
-        Dim MyCalculation As Analysis.XTab.ICalculation = Calculation
-        SyvonixCommon.WebCache.SetValue("Calculation", MyCalculation)
+        SyvonixCommon.WebCache.SetValue("Calculation", Calculation)
         Response.Clear()
         Response.Write("<r>0</r>")
         Response.End()
