@@ -64,7 +64,7 @@ Public Class PlugInPropertiesParameters
                 Case csPlugInParameter.eParamType.Custom, csPlugInParameter.eParamType.OtherInfos
                     Dim bValid As Boolean = True
                     'Check is free Custom parameter
-                    If m_MyPlugIn(i).Type = 0 Then
+                    If m_MyPlugIn(i).Type = csPlugInParameter.eParamType.Custom Then
                         oParamList("Caption") = m_MyPlugIn(i).Name
                     End If
                     If m_MyPlugIn(i).Type = csPlugInParameter.eParamType.Custom And m_MyPlugIn(i).Name = "" Then
