@@ -48,8 +48,7 @@ Public Class ResultsIndexControl
     ''' </summary>
     ''' <param name="InputKey">Identification of tha analysis</param>
     Public Sub LoadResults(ByVal InputKey As String)
-        Dim MyResults As IXTabResults = XTabFactory.GetResults(InputKey)
-        Me.LoadResults(MyResults)
+        Me.LoadResults(XTabFactory.GetResults(InputKey))
     End Sub
 
     Public Sub LoadResults(ByVal Results As IXTabResults)

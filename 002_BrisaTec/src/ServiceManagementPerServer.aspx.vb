@@ -11,8 +11,7 @@ Public Class ServiceManagementPerServer
             m_strIsServerVisible = "true"
             m_strXmlDir = "../../../../" & SyvonixCommon.AppContext.GetPathAsUrl(SyvonixCommon.AppContext.GetTempDirectory & "srvList\")
         End If
-        Dim MyServer As SyvonixExchange.IServer = SyvonixExchange.ServerFactory.GetCurrentServer
-        m_nCurrentServerId = MyServer.Id
+        m_nCurrentServerId = SyvonixExchange.ServerFactory.GetCurrentServer.Id
     End Sub
 
 
