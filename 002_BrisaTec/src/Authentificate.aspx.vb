@@ -244,19 +244,16 @@ EndLoading:
         Next
         'if languagecode doesn't exists load default language
         If bFoundLanguage = False Or m_nLanguageId < 999 Then
-            m_nLanguageId = 2057
+            m_nLanguageId = eLanguageId.eng_uk
         End If
 
         m_MyTranslation = AppContext.GetTranslation(m_nLanguageId)
-
-        ' BEGIN #1114
 
         ' The <BODY> tag is set (by the page) with:
         m_strLanguageRightToLeft = "false"
         Dim lg As ILanguage = LanguageFactory.GetLanguage(m_nLanguageId)
 
         m_strLanguageRightToLeft = lg.IsRightToLeft.ToString().ToLower() ' MUST be lowercase for Chrome
-        ' END #1114
     End Sub
 
     Private Function getLanguageLocale() As Integer
