@@ -242,8 +242,7 @@ Public Class ChartAsynch
         oChartBuilder.ChartWidth = 420
         If oChartBuilder.CreateGraph Then
             Dim strDirectoryPath As String = "../../.." & SyvonixCommon.AppContext.GetPathAsUrl(SyvonixCommon.AppContext.GetTempDirectory)
-            Dim strFormattedChart As String = oChartBuilder.ToHTML(strDirectoryPath)
-            Return strFormattedChart
+            Return oChartBuilder.ToHTML(strDirectoryPath)
         Else
             If IsNothing(oChartBuilder.LastException) Then
                 Return "Unknown error"
@@ -262,9 +261,9 @@ Public Class ChartAsynch
         End If
 
         Select Case nChartEngine
-            Case 0
+            Case SyvonixChart.eChartEngine.Nevron
                 Return New SyvonixChart.ChartToNevron
-            Case 1
+            Case SyvonixChart.eChartEngine.Dundas
                 Return New SyvonixChart.ChartToDundas
             Case Else
         End Select

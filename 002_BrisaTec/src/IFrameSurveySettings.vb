@@ -37,8 +37,7 @@ Public Class IFrameSurveySettings
 #Region "Enumeration"
     Enum eApplyTo
         ''' <summary>
-        ''' Group must stay 0: several checks compare m_nApplyTo with 0 directly, and "t" is sent as
-        ''' this number.
+        ''' Group must stay 0: "t" is sent as this number.
         ''' </summary>
         Group = 0
         User
@@ -223,10 +222,10 @@ Public Class IFrameSurveySettings
     Private Sub LoadSurveys()
         Dim MySettings As SyvonixSurvey.ISurveySettingsCollection = Nothing
 
-        If m_nApplyTo = 0 Then
-            MySettings = SyvonixSurvey.SurveySettingsFactory.GetCollection(New Group(CInt(m_nItemId)))
+        If m_nApplyTo = eApplyTo.Group Then
+            MySettings = SyvonixSurvey.SurveySettingsFactory.GetCollection(New Group(m_nItemId))
         Else
-            MySettings = SyvonixSurvey.SurveySettingsFactory.GetCollection(New User(CInt(m_nItemId)))
+            MySettings = SyvonixSurvey.SurveySettingsFactory.GetCollection(New User(m_nItemId))
         End If
 
         m_strXml = MySettings.ToXml()
@@ -399,13 +398,11 @@ Public Class IFrameSurveySettings
         ' The trace records the settings' GroupId even when a user's settings were edited.
         mdUsefull.TraceInReport(csReportEvent.eEventType.SaveDefaultSettingsOfSurvey, mySurveySettings.SurveyId, mySurveySettings.GroupId, 0, 0)
 
-        ' Added 090916 : ticket #503.
         SyvonixUsers.UserCollection.ReloadUsersInformations()
     End Sub
 
     ''' <summary>
     ''' Saves hierarchy script
-    ''' Added 20/03/2013 : Ticket 1795
     ''' </summary>
     ''' <param name="Script"></param>
     ''' <remarks></remarks>
@@ -426,11 +423,11 @@ Public Class IFrameSurveySettings
         Dim mySurveySettings As SyvonixSurvey.ISurveySettings = Nothing
         Dim nSurveyId As Integer = CInt(Request.Params("sry"))
 
-        If m_nApplyTo = 0 Then
+        If m_nApplyTo = eApplyTo.Group Then
             Dim MyGroup As SyvonixUsers.Group = New SyvonixUsers.Group(m_nItemId)
 
             'récupération du questionnaire
-            'Return du readonly suite au ticket 1214. (affichage des settings des questionnaires sur l'interface user)
+            'Return du readonly (affichage des settings des questionnaires sur l'interface user)
             mySurveySettings = SyvonixSurvey.SurveySettingsFactory.GetByGroup(nSurveyId, MyGroup)
         Else
             Dim MyUser As SyvonixUsers.User = New SyvonixUsers.User(m_nItemId)
@@ -471,12 +468,12 @@ Public Class IFrameSurveySettings
 
         ' Adding and removing surveys are offered only for groups; resetting the offline state is
         ' offered only for users.
-        If m_nApplyTo = 0 Then
+        If m_nApplyTo = eApplyTo.Group Then
             ContextMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuAddSurvey", m_MyTranslation("mnuAddSurvey")))
             ContextMenu("mnuAddSurvey").Action = "addSurvey"
             ContextMenu("mnuAddSurvey").IconSrc = "../../../../Styles/Images/Icon16x/QesFile.png"
 
-            'Return du readonly suite au ticket 1214. (affichage des settings des questionnaires sur l'interface user)
+            'Return du readonly (affichage des settings des questionnaires sur l'interface user)
             ContextMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Separator, "", ""))
         End If
 
@@ -492,7 +489,7 @@ Public Class IFrameSurveySettings
         End If
 
         '110906 : Re add survey to group
-        If m_nApplyTo = 0 Then
+        If m_nApplyTo = eApplyTo.Group Then
             ContextMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Separator, "", ""))
             ContextMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuDeleteSurvey", m_MyTranslation("mnuRemove")))
             ContextMenu("mnuDeleteSurvey").Action = "deleteSurvey"
