@@ -136,12 +136,12 @@ Public Class SessionsManagement
     ''' disconnectSession.
     ''' </summary>
     Private Sub GetContextualMenu()
-        Dim MyMenu As New csJSMenu(csJSMenu.eItemMenu.Menu, "mnuSession", "mnuSession")
-        MyMenu.MenuBarName = "MyContextMenu"
-        MyMenu.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuDisconnect", m_MyTranslation("mnuDisconnect")))
-        MyMenu("mnuDisconnect").IconSrc = "../../../../Styles/Images/Icon16x/exit.png"
-        MyMenu("mnuDisconnect").Action = "disconnectSession"
-        m_strContextualMenu += MyMenu.GetJSMenu(False)
+        Dim ObjjsMenuBar As New csJSMenu(csJSMenu.eItemMenu.Menu, "mnuSession", "mnuSession")
+        ObjjsMenuBar.MenuBarName = "MyContextMenu"
+        ObjjsMenuBar.Add(New csJSMenu(csJSMenu.eItemMenu.Item, "mnuDisconnect", m_MyTranslation("mnuDisconnect")))
+        ObjjsMenuBar("mnuDisconnect").IconSrc = "../../../../Styles/Images/Icon16x/exit.png"
+        ObjjsMenuBar("mnuDisconnect").Action = "disconnectSession"
+        m_strContextualMenu += ObjjsMenuBar.GetJSMenu(False)
     End Sub
 
 End Class
