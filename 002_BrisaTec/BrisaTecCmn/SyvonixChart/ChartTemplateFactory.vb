@@ -47,11 +47,8 @@ Namespace SyvonixChart
                 Dim insert As Boolean = Id = 0 OrElse Load("SELECT * FROM AV_ChartTemplates WHERE ChartTemplateId=? AND Name=?", Id, Name).Count = 0
                 If insert Then CreatedBy = AppContext.GetUserId()
                 Dim values As Object() = {Name, If(Definition Is Nothing, "", Definition.ToXml()), ApplyTo, CInt(TemplateType), CInt(ImageFormat), CInt(ChartEngine), CustomFile, CreatedBy, Id}
-                If If(insert, q.Execute("INSERT INTO AV_ChartTemplates(Name,Definition,ApplyTo,TemplateType,ImageFormat,ChartEngine,CustomFile,UserId) VALUES(?,?,?,?,?,?,?,?)", values.Take(8).ToArray()),
-                        q.Execute("UPDATE AV_ChartTemplates SET Name=?,Definition=?,ApplyTo=?,TemplateType=?,ImageFormat=?,ChartEngine=?,CustomFile=?,UserId=? WHERE ChartTemplateId=?", values)) Then
-                    If insert Then Id = Load("SELECT * FROM AV_ChartTemplates ORDER BY ChartTemplateId DESC LIMIT 1")(0).Id
-                    Return True
-                End If
+                If If(insert, q.Insert("INSERT INTO AV_ChartTemplates(Name,Definition,ApplyTo,TemplateType,ImageFormat,ChartEngine,CustomFile,UserId) VALUES(?,?,?,?,?,?,?,?)", Id, values.Take(8).ToArray()),
+                        q.Execute("UPDATE AV_ChartTemplates SET Name=?,Definition=?,ApplyTo=?,TemplateType=?,ImageFormat=?,ChartEngine=?,CustomFile=?,UserId=? WHERE ChartTemplateId=?", values)) Then Return True
                 LastException = q.LastException
                 Return False
             End Function

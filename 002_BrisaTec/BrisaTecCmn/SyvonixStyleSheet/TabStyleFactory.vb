@@ -19,11 +19,8 @@ Namespace SyvonixStyleSheet
             Public Function Save() As Boolean Implements ITabStyle.Save
                 Dim q As Query = QueryFactory.GetQuery()
                 If Id = 0 Then CreatedBy = AppContext.GetUserId()
-                If If(Id = 0, q.Execute("INSERT INTO AV_TabStyles(Name,Definition,ApplyTo,UserId) VALUES(?,?,?,?)", Name, Definition, ApplyTo, CreatedBy),
-                        q.Execute("UPDATE AV_TabStyles SET Name=?,Definition=?,ApplyTo=? WHERE TabStyleId=?", Name, Definition, ApplyTo, Id)) Then
-                    If Id = 0 Then Id = Load("SELECT * FROM AV_TabStyles ORDER BY TabStyleId DESC LIMIT 1")(0).Id
-                    Return True
-                End If
+                If If(Id = 0, q.Insert("INSERT INTO AV_TabStyles(Name,Definition,ApplyTo,UserId) VALUES(?,?,?,?)", Id, Name, Definition, ApplyTo, CreatedBy),
+                        q.Execute("UPDATE AV_TabStyles SET Name=?,Definition=?,ApplyTo=? WHERE TabStyleId=?", Name, Definition, ApplyTo, Id)) Then Return True
                 LastException = q.LastException
                 Return False
             End Function
