@@ -17,6 +17,21 @@ Namespace SyvonixCommon
             End Using
         End Function
 
+        ''' <summary>The base64 text of the binary form, as a table's column keeps it; "" for Nothing.</summary>
+        Friend Shared Function ToText(ByVal value As T) As String
+            If value Is Nothing Then Return ""
+            Using stream As New IO.MemoryStream()
+                Call New BinaryFormatter().Serialize(stream, value)
+                Return Convert.ToBase64String(stream.ToArray())
+            End Using
+        End Function
+
+        Friend Shared Function FromText(ByVal text As String) As T
+            Using stream As New IO.MemoryStream(Convert.FromBase64String(text))
+                Return DirectCast(New BinaryFormatter().Deserialize(stream), T)
+            End Using
+        End Function
+
         ''' <summary>A deep copy.</summary>
         Friend Shared Function Copy(ByVal value As T) As T
             Using stream As New IO.MemoryStream()

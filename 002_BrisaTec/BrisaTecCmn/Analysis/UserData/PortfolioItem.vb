@@ -55,7 +55,7 @@ Namespace Analysis.UserData
         Protected Overrides ReadOnly Property Key As String = "PortfolioItemId"
 
         Protected Overrides Function Values() As Dictionary(Of String, Object)
-            Return New Dictionary(Of String, Object) From {{"Name", Name}, {"PortfolioId", _portfolioId}, {"ItemOrder", ItemOrder}, {"LoadingOptions", _options.ToXml()}, {"Definition", PortfolioFactory.ToText(Definition)}}
+            Return New Dictionary(Of String, Object) From {{"Name", Name}, {"PortfolioId", _portfolioId}, {"ItemOrder", ItemOrder}, {"LoadingOptions", _options.ToXml()}, {"Definition", SerializerBase(Of Object).ToText(Definition)}}
         End Function
 
         Friend Overrides Sub Fill(ByVal row As DataRow)
@@ -64,7 +64,7 @@ Namespace Analysis.UserData
             _portfolioId = ToInt(row("PortfolioId"))
             ItemOrder = ToInt(row("ItemOrder"))
             _options = PortfolioFactory.GetPortfolioItemLoadingOptions(row("LoadingOptions") & "")
-            If row("Definition") & "" <> "" Then Definition = New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Deserialize(New MemoryStream(Convert.FromBase64String(row("Definition"))))
+            If row("Definition") & "" <> "" Then Definition = SerializerBase(Of Object).FromText(row("Definition"))
         End Sub
 
         ''' <summary>The saved cross-tab definition (kept serialised in the column Definition).</summary>

@@ -1,4 +1,3 @@
-Imports System.Runtime.Serialization.Formatters.Binary
 Imports SyvonixCommon
 Imports SyvonixSurvey
 Imports SyvonixUsers
@@ -64,14 +63,6 @@ Namespace Analysis.UserData
     End Class
 
     Partial Public Class PortfolioFactory
-
-        Friend Shared Function ToText(ByVal definition As Object) As String
-            If definition Is Nothing Then Return ""
-            Using stream As New MemoryStream()
-                Call New BinaryFormatter().Serialize(stream, definition)
-                Return Convert.ToBase64String(stream.ToArray())
-            End Using
-        End Function
 
         ''' <summary>A new portfolio.</summary>
         Public Shared Function GetPortfolio() As IPortfolio

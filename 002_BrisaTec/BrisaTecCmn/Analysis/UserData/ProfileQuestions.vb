@@ -60,9 +60,7 @@ Namespace Analysis.UserData
 
         Public Function GetQuestions() As IQuestionCollection Implements IProfileQuestions.GetQuestions
             If _questions = "" Then Return QuestionFactory.GetCollection()
-            Using stream As New IO.MemoryStream(Convert.FromBase64String(_questions))
-                Return DirectCast(New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Deserialize(stream), IQuestionCollection)
-            End Using
+            Return SerializerBase(Of IQuestionCollection).FromText(_questions)
         End Function
 
         ''' <summary>Inserts (Id is then set) or updates the profile with the questions; a profile needs a name and questions.</summary>
@@ -70,10 +68,7 @@ Namespace Analysis.UserData
             Try
                 If questions Is Nothing Then Throw New ArgumentNullException("questions", "No questions to save")
                 If ApplyTo <> 0 AndAlso Name.Trim() = "" Then Throw New ArgumentException("The name of the profile is empty")
-                Using stream As New IO.MemoryStream()
-                    Call New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(stream, questions)
-                    _questions = Convert.ToBase64String(stream.ToArray())
-                End Using
+                _questions = SerializerBase(Of IQuestionCollection).ToText(questions)
                 Dim values As Object() = {Name.Trim(), SurveyId, _createdBy, ApplyTo, Definition, _questions}
                 If _id = 0 Then
                     _id = Insert("INSERT INTO AV_Survey_Profiles (SurveyProfileName,SurveyId,UserId,ApplyTo,Definition,Questions) VALUES (?,?,?,?,?,?)", values)

@@ -1,4 +1,3 @@
-Imports System.Runtime.Serialization.Formatters.Binary
 Imports SyvonixCommon
 Imports SyvonixSurvey
 Imports SyvonixUsers
@@ -34,10 +33,7 @@ Namespace Analysis.XTab
             v("UserId") = CreatedBy
             v("ApplyTo") = ApplyTo
             v("MergeOptions") = MergeOptions.ToXml()
-            Using stream As New MemoryStream()
-                Call New BinaryFormatter().Serialize(stream, Calculations)
-                v("Calculations") = Convert.ToBase64String(stream.ToArray())
-            End Using
+            v("Calculations") = SerializerBase(Of ICalculationCollection).ToText(Calculations)
             Return v
         End Function
 
@@ -50,7 +46,7 @@ Namespace Analysis.XTab
                 doc.LoadXml(row("MergeOptions"))
                 MergeOptions = MergeOptionsFactory.GetMergeOptions(doc.DocumentElement)
             End If
-            If row("Calculations") & "" <> "" Then Calculations = CType(New BinaryFormatter().Deserialize(New MemoryStream(Convert.FromBase64String(row("Calculations")))), ICalculationCollection)
+            If row("Calculations") & "" <> "" Then Calculations = SerializerBase(Of ICalculationCollection).FromText(row("Calculations"))
         End Sub
     End Class
 
