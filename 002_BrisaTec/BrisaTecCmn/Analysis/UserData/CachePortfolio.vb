@@ -1,4 +1,3 @@
-Imports System.Runtime.Serialization.Formatters.Binary
 Imports Analysis.XTab
 Imports SyvonixCommon
 
@@ -55,15 +54,11 @@ Namespace Analysis.UserData
         ''' <summary>The cache of the session, Nothing when none was saved.</summary>
         Public Shared Function LoadFromDisk() As ICachePortfolio
             If Not File.Exists(FilePath()) Then Return Nothing
-            Using stream As New FileStream(FilePath(), FileMode.Open)
-                Return CType(New BinaryFormatter().Deserialize(stream), ICachePortfolio)
-            End Using
+            Return New SerializerBase(Of ICachePortfolio)().Deserialize(FilePath())
         End Function
 
         Public Shared Sub SaveToDisk(ByVal cache As ICachePortfolio)
-            Using stream As New FileStream(FilePath(), FileMode.Create)
-                Call New BinaryFormatter().Serialize(stream, cache)
-            End Using
+            Call New SerializerBase(Of ICachePortfolio)().Serialize(cache, FilePath())
         End Sub
     End Class
 

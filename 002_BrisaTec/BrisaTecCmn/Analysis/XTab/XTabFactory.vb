@@ -166,9 +166,7 @@ Namespace Analysis.XTab
         End Function
 
         Public Shared Sub SaveDefinition(ByVal definition As IXTabDefinition, ByVal filePath As String)
-            Using stream As New FileStream(filePath, FileMode.Create)
-                Call New BinaryFormatter().Serialize(stream, definition)
-            End Using
+            Call New SerializerBase(Of IXTabDefinition)().Serialize(definition, filePath)
         End Sub
 
         ''' <summary>The results of a run of this application, or Nothing.</summary>
