@@ -87,19 +87,14 @@ Public Class PortfolioTests
     <Fact>
     Public Sub FolderSavedWithoutUserIsTheSignedInUsersAndListed()
         ' SaveToPortFolioIFrame saves the "Default" folder of a first visit with Save(), adds that object to the list and lists the folders whose CreatedBy is the user
-        Dim session As AppContext.UserSession = AppContext.CreateSession(New User(3))
-        HttpContext.Current = TestDatabase.NewRequest("http://127.0.0.1/", session.Id)
-        Try
-            Dim folder As IPortfolio = PortfolioFactory.GetPortfolio()
-            folder.Name = "Default"
-            folder.SurveyId = 1
-            Assert.True(folder.Save())
-            Assert.Equal(3, folder.CreatedBy)
-            Assert.Contains(PortfolioFactory.GetCollection(1, New User(3)), Function(p) p.Id = folder.Id AndAlso p.CreatedBy = 3)
-        Finally
-            HttpContext.Current = Nothing
-            AppContext.RemoveSession(session.Id)
-        End Try
+        TestDatabase.InRequest("manager", Sub()
+                                              Dim folder As IPortfolio = PortfolioFactory.GetPortfolio()
+                                              folder.Name = "Default"
+                                              folder.SurveyId = 1
+                                              Assert.True(folder.Save())
+                                              Assert.Equal(3, folder.CreatedBy)
+                                              Assert.Contains(PortfolioFactory.GetCollection(1, New User(3)), Function(p) p.Id = folder.Id AndAlso p.CreatedBy = 3)
+                                          End Sub)
     End Sub
 
     <Fact>

@@ -54,32 +54,27 @@ Public Class SignInTests
         Dim q As Query = QueryFactory.GetQuery()
         Assert.True(q.Execute("INSERT INTO AV_Surveys(SurveyId,Name,ServerId,DataSource,DataSourceType,isDeleted) VALUES(52,'Wave 2',1,'Sample.qes',0,0),(53,'Gone',1,'Sample.qes',0,1)"))
         Assert.True(q.Execute("INSERT INTO AV_Users(UserId,UserName,UserLogin,RightId,GroupId) VALUES(70,'Reader','reader',2,2)"))
-        Dim session As AppContext.UserSession = AppContext.CreateSession(New User(70))
-        HttpContext.Current = TestDatabase.NewRequest("http://127.0.0.1/Pages/MainMenu.aspx", session.Id)
-        Try
-            Dim user As User = AppContext.GetUser()
-            Assert.Equal(0, BrisaTec.mdUsefull.GetSurveyToOpen(user))
-            user.DefaultSurveyId = 52
-            Assert.Equal(52, BrisaTec.mdUsefull.GetSurveyToOpen(user))
-            user.DefaultSurveyId = 53
-            Assert.Equal(0, BrisaTec.mdUsefull.GetSurveyToOpen(user))
-            user.DefaultSurveyId = 999
-            Assert.Equal(0, BrisaTec.mdUsefull.GetSurveyToOpen(user))
-            user.DefaultSurveyId = 0
-            BrisaTec.mdUsefull.TraceInReport(BrisaTec.csReportEvent.eEventType.OpenSurvey, 52)
-            BrisaTec.mdUsefull.TraceInReport(BrisaTec.csReportEvent.eEventType.OpenSurvey, 1)
-            BrisaTec.mdUsefull.TraceInReport(BrisaTec.csReportEvent.eEventType.DoTables, 52)
-            Assert.True(New BrisaTec.csReportEvent With {.Type = BrisaTec.csReportEvent.eEventType.OpenSurvey, .UserId = 1, .SurveyId = 52}.Save())
-            Assert.Equal(1, BrisaTec.mdUsefull.GetSurveyToOpen(user))
-            user.DefaultSurveyId = -1
-            Assert.Equal(0, BrisaTec.mdUsefull.GetSurveyToOpen(user))
-            user.DefaultSurveyId = 0
-            BrisaTec.mdUsefull.TraceInReport(BrisaTec.csReportEvent.eEventType.OpenSurvey, 53)
-            Assert.Equal(0, BrisaTec.mdUsefull.GetSurveyToOpen(user))
-        Finally
-            HttpContext.Current = Nothing
-            AppContext.RemoveSession(session.Id)
-        End Try
+        TestDatabase.InRequest("reader", Sub()
+                                             Dim user As User = AppContext.GetUser()
+                                             Assert.Equal(0, BrisaTec.mdUsefull.GetSurveyToOpen(user))
+                                             user.DefaultSurveyId = 52
+                                             Assert.Equal(52, BrisaTec.mdUsefull.GetSurveyToOpen(user))
+                                             user.DefaultSurveyId = 53
+                                             Assert.Equal(0, BrisaTec.mdUsefull.GetSurveyToOpen(user))
+                                             user.DefaultSurveyId = 999
+                                             Assert.Equal(0, BrisaTec.mdUsefull.GetSurveyToOpen(user))
+                                             user.DefaultSurveyId = 0
+                                             BrisaTec.mdUsefull.TraceInReport(BrisaTec.csReportEvent.eEventType.OpenSurvey, 52)
+                                             BrisaTec.mdUsefull.TraceInReport(BrisaTec.csReportEvent.eEventType.OpenSurvey, 1)
+                                             BrisaTec.mdUsefull.TraceInReport(BrisaTec.csReportEvent.eEventType.DoTables, 52)
+                                             Assert.True(New BrisaTec.csReportEvent With {.Type = BrisaTec.csReportEvent.eEventType.OpenSurvey, .UserId = 1, .SurveyId = 52}.Save())
+                                             Assert.Equal(1, BrisaTec.mdUsefull.GetSurveyToOpen(user))
+                                             user.DefaultSurveyId = -1
+                                             Assert.Equal(0, BrisaTec.mdUsefull.GetSurveyToOpen(user))
+                                             user.DefaultSurveyId = 0
+                                             BrisaTec.mdUsefull.TraceInReport(BrisaTec.csReportEvent.eEventType.OpenSurvey, 53)
+                                             Assert.Equal(0, BrisaTec.mdUsefull.GetSurveyToOpen(user))
+                                         End Sub)
     End Sub
 
     <Fact>

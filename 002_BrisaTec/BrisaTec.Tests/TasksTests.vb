@@ -62,18 +62,6 @@ Public Class TasksTests
         Return result
     End Function
 
-    ''' <summary>Runs action in a web request, signed in as login unless it is "" (the site's folder lets System.Web read its settings).</summary>
-    Private Shared Sub InRequest(ByVal login As String, ByVal action As Action)
-        Dim session As AppContext.UserSession = If(login = "", Nothing, AppContext.CreateSession(New SyvonixUsers.User(SyvonixUsers.User.FindByLogin(login))))
-        System.Web.HttpContext.Current = TestDatabase.NewRequest("http://127.0.0.1/", If(session Is Nothing, "", session.Id))
-        Try
-            action()
-        Finally
-            System.Web.HttpContext.Current = Nothing
-            If session IsNot Nothing Then AppContext.RemoveSession(session.Id)
-        End Try
-    End Sub
-
     <Fact>
     Public Sub TaskSavedLoadedAndDeleted()
         Dim chained As ITask = NewTask("chained", eTaskType.None, "")

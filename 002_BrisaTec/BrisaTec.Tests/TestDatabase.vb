@@ -43,6 +43,18 @@ Public Module TestDatabase
         Return context
     End Function
 
+    ''' <summary>Runs action in a web request, signed in as login unless it is "" (the site's folder lets System.Web read its settings).</summary>
+    Public Sub InRequest(ByVal login As String, ByVal action As Action)
+        Dim session As SyvonixCommon.AppContext.UserSession = If(login = "", Nothing, SyvonixCommon.AppContext.CreateSession(New SyvonixUsers.User(SyvonixUsers.User.FindByLogin(login))))
+        System.Web.HttpContext.Current = NewRequest("http://127.0.0.1/", If(session Is Nothing, "", session.Id))
+        Try
+            action()
+        Finally
+            System.Web.HttpContext.Current = Nothing
+            If session IsNot Nothing Then SyvonixCommon.AppContext.RemoveSession(session.Id)
+        End Try
+    End Sub
+
     ''' <summary>The sample survey's data file (stubs/SurveyData/Sample.qes) copied into Folder, the survey folder of the settings.</summary>
     Public Sub LayOutSample()
         File.Copy(Path.Combine(Root, "stubs", "SurveyData", "Sample.qes"), Folder & "Sample.qes", True)
