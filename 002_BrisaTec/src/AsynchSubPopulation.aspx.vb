@@ -122,9 +122,9 @@ Public Class AsynchSubPopulation
             m_strErrorDescription = "Unknown error"
             If Not IsNothing(eSubPopulation.LastException) Then
                 m_strErrorDescription = eSubPopulation.LastException.Message
-                m_nErrorId = eErrorType.UNKNOWN_ERROR
-                Exit Sub
             End If
+            m_nErrorId = eErrorType.UNKNOWN_ERROR
+            Exit Sub
         End If
 
         m_nSubPopulationId = eSubPopulation.Id
