@@ -43,6 +43,9 @@ Public Class ChartAsynch
 
         If m_nAction <> eAction.LoadTemplate And m_nAction <> eAction.AddNew Then
             m_MyTemplate = CType(SyvonixCommon.WebCache.GetValue("ChartTemplate"), SyvonixChart.IChartTemplate)
+            If IsNothing(m_MyTemplate) Then
+                m_MyTemplate = SyvonixChart.ChartTemplateFactory.GetDefaultTemplate
+            End If
         End If
 
         Select Case m_nAction
