@@ -38,6 +38,9 @@ Public Class ChartCustom
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         m_MyTemplate = CType(SyvonixCommon.WebCache.GetValue("ChartTemplate"), SyvonixChart.IChartTemplate)
+        If IsNothing(m_MyTemplate) Then
+            m_MyTemplate = SyvonixChart.ChartTemplateFactory.GetDefaultTemplate
+        End If
         m_strImageFormatOptions = csFormatting.GetSelectOption(SyvonixChart.eImageFormat.PNG, "PNG", CType(Request.Params("ImageFormat"), Integer) = SyvonixChart.eImageFormat.PNG, "")
         m_strImageFormatOptions &= csFormatting.GetSelectOption(SyvonixChart.eImageFormat.JPEG, "JPEG", CType(Request.Params("ImageFormat"), Integer) = SyvonixChart.eImageFormat.JPEG, "")
         If AppSettings(SyvonixCommon.AppSettings.eKey.CHART_ENGINE) = SyvonixChart.eChartEngine.Dundas Then
