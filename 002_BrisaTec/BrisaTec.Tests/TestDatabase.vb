@@ -34,11 +34,11 @@ Public Module TestDatabase
         If creation.ExitCode <> 0 Then Throw New InvalidOperationException("The shipped SQL files do not create the databases.")
     End Sub
 
-    ''' <summary>A request of the site to url, signed in with that session id ("" for none); System.Web reads its settings from Folder.</summary>
-    Public Function NewRequest(ByVal url As String, ByVal sessionId As String) As Web.HttpContext
+    ''' <summary>A request of the site to url with that query, signed in with that session id ("" for none); System.Web reads its settings from Folder.</summary>
+    Public Function NewRequest(ByVal url As String, ByVal sessionId As String, Optional ByVal query As String = "") As Web.HttpContext
         AppDomain.CurrentDomain.SetData(".appVPath", "/")
         AppDomain.CurrentDomain.SetData(".appPath", Folder)
-        Dim context As New Web.HttpContext(New Web.HttpRequest("", url, ""), New Web.HttpResponse(New StringWriter()))
+        Dim context As New Web.HttpContext(New Web.HttpRequest("", url, query), New Web.HttpResponse(New StringWriter()))
         context.Request.Cookies.Add(New Web.HttpCookie(SyvonixCommon.AppContext.SESSION_COOKIE, sessionId))
         Return context
     End Function

@@ -104,9 +104,11 @@ Public Class CompanyProperties
                 m_nErrorId = 0
                 m_strErrorDescription = ""
                 TraceInReport(csReportEvent.eEventType.SaveCompany, 0, .Id, 0, 0)
-                ' Runs after every successful save, whether it was an add or an update.
-                Dim strSql As String = "INSERT INTO AV_Users_Admin (UserId, ItemId, ItemType) VALUES (" & CStr(.CreatedBy) & "," & CStr(.Id) & ",3)"
-                QueryFactory.GetQuery.Execute(strSql)
+                ' Runs only after a successful add, not after an update.
+                If nCompanyId = 0 Then
+                    Dim strSql As String = "INSERT INTO AV_Users_Admin (UserId, ItemId, ItemType) VALUES (" & CStr(.CreatedBy) & "," & CStr(.Id) & ",3)"
+                    QueryFactory.GetQuery.Execute(strSql)
+                End If
             Else
                 m_nErrorId = -1
                 m_strErrorDescription = m_MyCompany.LastException.Message
