@@ -90,18 +90,18 @@ Public Class EmailsManagement
         ' the style and icon paths.
         m_strXmlFileName = String.Concat("../../../..", SyvonixCommon.AppContext.GetPathAsUrl(strTemlateFilePath))
 
-        Dim f As New IO.StreamWriter(strTemlateFilePath, False, System.Text.Encoding.UTF8)
-        f.WriteLine("<ROOT>")
+        Using f As New IO.StreamWriter(strTemlateFilePath, False, System.Text.Encoding.UTF8)
+            f.WriteLine("<ROOT>")
 
-        For Each oMT As SyvonixExchange.IMailTemplate In SyvonixExchange.MailFactory.GetMailTemplateCollection()
-            ' The description goes in as a finished attribute, so it is encoded here; a quote in
-            ' it would otherwise close d early.
-            f.WriteLine(GetXmlNodeListAsString(CStr(oMT.Id), oMT.Name, "0", "d=""" & HtmlEncode(oMT.Description) & """"))
-            oMT = Nothing
-        Next
+            For Each oMT As SyvonixExchange.IMailTemplate In SyvonixExchange.MailFactory.GetMailTemplateCollection()
+                ' The description goes in as a finished attribute, so it is encoded here; a quote in
+                ' it would otherwise close d early.
+                f.WriteLine(GetXmlNodeListAsString(CStr(oMT.Id), oMT.Name, "0", "d=""" & HtmlEncode(oMT.Description) & """"))
+                oMT = Nothing
+            Next
 
-        f.WriteLine("</ROOT>")
-        f.Close()
+            f.WriteLine("</ROOT>")
+        End Using
     End Sub
 
     Private Sub DeleteEmail()
