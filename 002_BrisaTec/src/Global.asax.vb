@@ -132,7 +132,7 @@ Public Class [Global]
 
             Dim usrRight As Right = AppContext.GetRight()
 
-            If IsNothing(usrRight) Or Not usrRight.Administration("Administration").Visible Then
+            If IsNothing(usrRight) OrElse Not usrRight.Administration("Administration").Visible Then
                 Response.StatusCode = 403
                 Response.StatusDescription = "Forbidden"
                 Response.End()
@@ -155,7 +155,7 @@ Public Class [Global]
             If strFile.Contains("\serverresources\") Or strFile.Contains("\logs\") Then
                 Dim usrRight As Right = AppContext.GetRight()
 
-                If IsNothing(usrRight) Or Not usrRight.Administration("Administration").Visible Then
+                If IsNothing(usrRight) OrElse Not usrRight.Administration("Administration").Visible Then
                     Response.StatusCode = 404
                     Response.StatusDescription = "File Not Found"
                     Response.End()
