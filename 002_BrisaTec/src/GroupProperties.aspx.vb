@@ -94,7 +94,7 @@ Partial Public Class GroupProperties
             m_nActionId = eActionId.DeleteGroup
         End If
 
-        If m_nActionId = eActionId.Load And Request.Params("ActionId") <> String.Empty Then m_nActionId = CType(Request.Params("ActionId"), eActionId)
+        If m_nActionId = eActionId.Load And Request.HttpMethod = "POST" And Request.Params("ActionId") <> String.Empty Then m_nActionId = CType(Request.Params("ActionId"), eActionId)
 
         Select Case m_nActionId
             Case eActionId.Load
