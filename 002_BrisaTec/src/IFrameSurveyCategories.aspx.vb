@@ -54,21 +54,28 @@ Public Class IFrameSurveyCategories
     Private Sub LoadCategoryList()
         Dim sTempFileName As String = SyvonixCommon.AppContext.GetTempFile(".xml")
         m_strXmlFileName = "../../../.." & SyvonixCommon.AppContext.GetPathAsUrl(sTempFileName)
-        Dim streamWriter As New System.IO.StreamWriter(sTempFileName, False, System.Text.Encoding.UTF8)
-        streamWriter.WriteLine("<ROOT>")
-        Dim DataSources As SyvonixCommon.IBasicList(Of SyvonixSurvey.ISurveyDataSource) = SurveyFactory.GetSurveyDataSources(m_nSurveyId)
-        For nI As Integer = 1 To DataSources.Count - 1
-            With DataSources(nI)
-                streamWriter.WriteLine(mdUsefull.GetXmlNodeListAsString(CStr(.Id), .Name, "0", ""))
-            End With
-        Next
-        streamWriter.WriteLine("</ROOT>")
-        streamWriter.Close()
+        Using streamWriter As New System.IO.StreamWriter(sTempFileName, False, System.Text.Encoding.UTF8)
+            streamWriter.WriteLine("<ROOT>")
+            Dim DataSources As SyvonixCommon.IBasicList(Of SyvonixSurvey.ISurveyDataSource) = SurveyFactory.GetSurveyDataSources(m_nSurveyId)
+            For nI As Integer = 1 To DataSources.Count - 1
+                With DataSources(nI)
+                    streamWriter.WriteLine(mdUsefull.GetXmlNodeListAsString(CStr(.Id), .Name, "0", ""))
+                End With
+            Next
+            streamWriter.WriteLine("</ROOT>")
+        End Using
     End Sub
 
     Private Sub AddCategory()
         Dim MySurvey As SyvonixSurvey.ISurvey = SyvonixSurvey.SurveyFactory.GetSurvey(m_nSurveyId)
         Dim sPath As String = AppSettings.Item(SyvonixCommon.AppSettings.eKey.DS_DATA_PATH) & Request.Params("sPath")
+        Dim sDataPath As String = System.IO.Path.GetFullPath(AppSettings.Item(SyvonixCommon.AppSettings.eKey.DS_DATA_PATH))
+        If Not sDataPath.EndsWith(System.IO.Path.DirectorySeparatorChar.ToString()) Then sDataPath &= System.IO.Path.DirectorySeparatorChar.ToString()
+        If Not System.IO.Path.GetFullPath(sPath).StartsWith(sDataPath, StringComparison.OrdinalIgnoreCase) Then
+            m_nErrorId = -1
+            m_strErrorDescription = New csError(csError.eCustomError.eUNKNOWN).Message
+            Return
+        End If
 
         If MySurvey.AddDataSource(sPath, eDataSourceType.Path) Then
             mdUsefull.TraceInReport(csReportEvent.eEventType.AddCategory, m_nSurveyId, 0, 0, 0)
