@@ -5,7 +5,7 @@ Imports SyvonixSurvey
 Imports SyvonixUsers
 
 ''' <summary>The analysis panels' pages run as the site runs them, for the signed-in administrator on the sample survey:
-''' the variables panel, the pages of search results and the survey file explorer.</summary>
+''' the variables panel, the pages of search results, the survey file explorer and the survey packages page.</summary>
 Public Class PanelTests
     Implements IDisposable
 
@@ -101,6 +101,14 @@ Public Class PanelTests
         Dim top As Object = Run(Of BrisaTec.OpenExplorerIFrame)("TypeOfFile=0&lastPath=" & HttpUtility.UrlEncode("Sub\") & "&isBack=true")
         Assert.Equal("", Field(top, "m_strPath"))
         Assert.Equal("", Field(top, "m_strSelDirName"))
+    End Sub
+
+    <Fact>
+    Public Sub PackageNamedWithASlashKeepsItsNameAndRemovedQuestions()
+        Run(Of BrisaTec.IFrameSurveyPackages)("SurveyId=1&Action=1&PackageId=0&strUnchecked=" & HttpUtility.UrlEncode("North/South/4$5"))
+        Dim package As ISurveyPackage = SurveyPackageFactory.GetCollection(1).Single(Function(p) p.Name = "North/South")
+        Assert.Equal({"4", "5"}, package.RemoveItems)
+        Assert.True(package.Delete())
     End Sub
 
 End Class

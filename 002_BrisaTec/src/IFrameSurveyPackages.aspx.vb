@@ -72,9 +72,11 @@ Public Class IFrameSurveyPackages
             m_nActionId = eAction.eSave
         End If
 
-        Dim l_strUnchecked() As String = Request.Params("strUnchecked").Split("/"c)
-        Dim l_strPackageName As String = l_strUnchecked(0)
-        Dim l_strQuestions() As String = l_strUnchecked(1).Split("$"c)
+        Dim l_strUnchecked As String = Request.Params("strUnchecked")
+        Dim l_nSeparator As Integer = l_strUnchecked.LastIndexOf("/"c)
+        If l_nSeparator < 0 Then l_nSeparator = l_strUnchecked.Length
+        Dim l_strPackageName As String = l_strUnchecked.Substring(0, l_nSeparator)
+        Dim l_strQuestions() As String = l_strUnchecked.Substring(Math.Min(l_nSeparator + 1, l_strUnchecked.Length)).Split("$"c)
 
         Dim l_MyPackage As ISurveyPackage = SurveyPackageFactory.GetPackage(l_nPackageId)
         l_MyPackage.SurveyId = m_nSurveyId
