@@ -66,24 +66,27 @@ Public Class IFrameSurveyWeightings
         Dim l_strFile As String = SyvonixCommon.AppContext.GetTempFile(".xml")
         m_strXmlFileName = "../../../.." & SyvonixCommon.AppContext.GetPathAsUrl(l_strFile)
         Dim l_MyStream As New IO.StreamWriter(l_strFile, False, System.Text.Encoding.UTF8)
-        l_MyStream.WriteLine("<ROOT>")
+        Try
+            l_MyStream.WriteLine("<ROOT>")
 
-        m_nSurveyId = CInt(Request.Params("SurveyId"))
+            m_nSurveyId = CInt(Request.Params("SurveyId"))
 
-        Dim l_Enum As System.Collections.Generic.IEnumerator(Of IWeighting) = CType(WeightingFactory.GetCollection(m_nSurveyId), SyvonixCommon.IBasicList(Of IWeighting)).GetEnumerator()
-        While l_Enum.MoveNext
+            Dim l_Enum As System.Collections.Generic.IEnumerator(Of IWeighting) = CType(WeightingFactory.GetCollection(m_nSurveyId), SyvonixCommon.IBasicList(Of IWeighting)).GetEnumerator()
+            While l_Enum.MoveNext
 
-            Dim l_Weighting As IWeighting = l_Enum.Current
-            If CType(l_Weighting, IDbObject).Id <> -1 Then
-                Dim l_node As String = GetXmlNodeListAsString(CStr(CType(l_Weighting, IDbObject).Id),
-                                    CType(l_Weighting, IDbObject).Name, "0", String.Empty)
-                l_MyStream.WriteLine(l_node)
-                l_Weighting = Nothing
-            End If
-        End While
+                Dim l_Weighting As IWeighting = l_Enum.Current
+                If CType(l_Weighting, IDbObject).Id <> -1 Then
+                    Dim l_node As String = GetXmlNodeListAsString(CStr(CType(l_Weighting, IDbObject).Id),
+                                        CType(l_Weighting, IDbObject).Name, "0", String.Empty)
+                    l_MyStream.WriteLine(l_node)
+                    l_Weighting = Nothing
+                End If
+            End While
 
-        l_MyStream.WriteLine("</ROOT>")
-        l_MyStream.Close()
+            l_MyStream.WriteLine("</ROOT>")
+        Finally
+            l_MyStream.Close()
+        End Try
 
     End Sub
 
