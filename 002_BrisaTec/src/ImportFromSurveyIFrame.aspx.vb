@@ -65,7 +65,7 @@ Partial Public Class ImportFromSurveyIFrame
 
     Private Function DataToCheckbox(ByVal Data As IDbObject) As String
 
-        Return String.Format("<tr><td><input type=""checkbox"" id=""chk{0}"" name=""chk{0}"" /><label for=""chk{0}"" class=""WinFormCaption"">{1}</label></td></tr>", Data.Id, Data.Name)
+        Return String.Format("<tr><td><input type=""checkbox"" id=""chk{0}"" name=""chk{0}"" /><label for=""chk{0}"" class=""WinFormCaption"">{1}</label></td></tr>", Data.Id, Server.HtmlEncode(Data.Name))
 
     End Function
 
@@ -88,7 +88,7 @@ Partial Public Class ImportFromSurveyIFrame
                             m_strResults &= ", "
                         End If
 
-                        m_strResults &= "{" & String.Format("id : {0}, name: '{1}'", subpopulation.Id, subpopulation.Name.Replace("'", "\'")) & "}"
+                        m_strResults &= "{" & String.Format("id : {0}, name: '{1}'", subpopulation.Id, HttpUtility.JavaScriptStringEncode(subpopulation.Name)) & "}"
                     End If
                 Next
             Case eDataType.CalculatedQuestion
@@ -100,7 +100,7 @@ Partial Public Class ImportFromSurveyIFrame
                             m_strResults &= ", "
                         End If
 
-                        m_strResults &= "{" & String.Format("id : {0}, name: '{1}'", calculatedQ.Id, calculatedQ.Name.Replace("'", "\'")) & "}"
+                        m_strResults &= "{" & String.Format("id : {0}, name: '{1}'", calculatedQ.Id, HttpUtility.JavaScriptStringEncode(calculatedQ.Name)) & "}"
                     End If
                 Next
             Case eDataType.Portfolio
@@ -114,7 +114,7 @@ Partial Public Class ImportFromSurveyIFrame
                             m_strResults &= ", "
                         End If
 
-                        m_strResults &= "{" & String.Format("id : {0}, name: '{1}'", portfolio.Id, portfolio.Name.Replace("'", "\'")) & "}"
+                        m_strResults &= "{" & String.Format("id : {0}, name: '{1}'", portfolio.Id, HttpUtility.JavaScriptStringEncode(portfolio.Name)) & "}"
                     End If
                 Next
         End Select
