@@ -80,24 +80,27 @@ Public Class ImportPortfolioIFrame
                 nLevelId _
            )
 
-            Dim oPortfolio As Analysis.UserData.IPortfolio = Analysis.UserData.PortfolioFactory.GetPorfolioFromAnalyseXml(MyValuesXml, Ctx, PortfolioReportObject)
-            oPortfolio.Name = strPortfolioName
-            oPortfolio.ApplyTo = nLevelId
-            If Not oPortfolio.Save(usr) Then
-                If Not IsNothing(oPortfolio.LastException) Then
-                    m_strErrorMessage = oPortfolio.LastException.Message
+            Try
+                Dim oPortfolio As Analysis.UserData.IPortfolio = Analysis.UserData.PortfolioFactory.GetPorfolioFromAnalyseXml(MyValuesXml, Ctx, PortfolioReportObject)
+                oPortfolio.Name = strPortfolioName
+                oPortfolio.ApplyTo = nLevelId
+                If Not oPortfolio.Save(usr) Then
+                    If Not IsNothing(oPortfolio.LastException) Then
+                        m_strErrorMessage = oPortfolio.LastException.Message
+                    End If
+                Else
+                    'somes items can be deleted by offline update program of questionnaire, so if not exist, it write nothing in result
+                    For Each PortfolioItem As Analysis.UserData.IPortfolioItem In oPortfolio.Items
+                        PortfolioItem.PortfolioId = oPortfolio.Id
+                        If Not PortfolioItem.Save(Ctx) Then m_strErrorMessage &= "<br/>" & PortfolioItem.LastException.Message
+                    Next
                 End If
-            Else
-                'somes items can be deleted by offline update program of questionnaire, so if not exist, it write nothing in result
-                For Each PortfolioItem As Analysis.UserData.IPortfolioItem In oPortfolio.Items
-                    PortfolioItem.PortfolioId = oPortfolio.Id
-                    If Not PortfolioItem.Save(Ctx) Then m_strErrorMessage &= "<br/>" & PortfolioItem.LastException.Message
-                Next
-            End If
-            '###########################################
+                '###########################################
 
-            m_strReport = "../../../" & SyvonixCommon.AppContext.GetPathAsUrl(PortfolioReportObject.FilePath)
-            RestoreContext()
+                m_strReport = "../../../" & SyvonixCommon.AppContext.GetPathAsUrl(PortfolioReportObject.FilePath)
+            Finally
+                RestoreContext()
+            End Try
         End If
 
     End Sub
