@@ -52,7 +52,7 @@ Public Class ImportUsersIFrame
 
     Private Sub ImportList()
         Dim strFilePath As String = SyvonixCommon.AppContext.GetTempFile(".xls")
-        Call Me.UploadFile(strFilePath)
+        If Me.UploadFile(strFilePath) = False Then Return
         Dim ie As csCompanyImportExport = New csCompanyImportExport(strFilePath)
         Dim chkEnable As Boolean = (Me.Request.Params("chkEnable") <> "")
         If (ie.Import(chkEnable) = False) Then
@@ -76,7 +76,7 @@ Public Class ImportUsersIFrame
 
         Dim postedFile As System.Web.HttpPostedFile = Me.UserFile.PostedFile
         Dim iFileLength As Integer = postedFile.ContentLength
-        Dim FileImage(iFileLength) As Byte
+        Dim FileImage(iFileLength - 1) As Byte
         postedFile.InputStream.Read(FileImage, 0, iFileLength)
         Dim objError As csError = mdUsefull.SaveUploadedFile(FilePath.Replace("[fileExt]", ".xls"), FileImage)
 
