@@ -61,16 +61,16 @@ Public Class ImportWeightingIFrame
         Dim strFilePath As String = SyvonixCommon.AppContext.GetTempFile(".xml")
         m_strXmlFileName = "../../.." & SyvonixCommon.AppContext.GetPathAsUrl(strFilePath)
 
-        Dim sw As StreamWriter = New StreamWriter(strFilePath, False, System.Text.Encoding.UTF8)
+        Using sw As StreamWriter = New StreamWriter(strFilePath, False, System.Text.Encoding.UTF8)
 
-        sw.WriteLine("<ROOT>")
+            sw.WriteLine("<ROOT>")
 
-        For Each oWeighting As IWeighting In WeightingFactory.GetCollectionFromSurveyFile(m_nSurveyId)
-            sw.WriteLine(mdUsefull.GetXmlNodeListAsString(CStr(oWeighting.IdFromSurveyFile), CType(oWeighting, SyvonixDAL.IDbObject).Name, "0", ""))
-        Next oWeighting
+            For Each oWeighting As IWeighting In WeightingFactory.GetCollectionFromSurveyFile(m_nSurveyId)
+                sw.WriteLine(mdUsefull.GetXmlNodeListAsString(CStr(oWeighting.IdFromSurveyFile), CType(oWeighting, SyvonixDAL.IDbObject).Name, "0", ""))
+            Next oWeighting
 
-        sw.WriteLine("</ROOT>")
-        sw.Close()
+            sw.WriteLine("</ROOT>")
+        End Using
     End Sub
 
 
