@@ -88,6 +88,15 @@ Public Class PanelTests
     End Sub
 
     <Fact>
+    Public Sub OpenListEscapesALineBreakOfADescriptionForItsScriptString()
+        ' Open.aspx puts the surveys' XML into a '...' script string, which a raw line break would end
+        Dim survey As ISurvey = SurveyFactory.GetSurvey(1)
+        survey.Description = "First line" & vbCrLf & "second line"
+        Assert.True(survey.Save())
+        Assert.Contains("First line\r\nsecond line", CStr(Field(Run(Of BrisaTec.Open)("OpenMode=1"), "m_strXmlFlow")))
+    End Sub
+
+    <Fact>
     Public Sub ExplorerGoingBackKeepsThePathUnderTheBackslashRootAndNewFoldersLandThere()
         Dim root As String = TestDatabase.Folder & "Explorer\Surveys\"
         Directory.CreateDirectory(root & "Sub\Deeper\")
