@@ -107,6 +107,8 @@ Public Class PanelTests
         Dim made As Object = Run(Of BrisaTec.OpenExplorerIFrame)("TypeOfFile=0&lastPath=" & HttpUtility.UrlEncode(Field(back, "m_strPath")) & "&NewItemName=Made")
         Assert.True(Directory.Exists(root & "Sub\Made"))
         Assert.Equal("Sub", Field(made, "m_strSelDirName"))
+        Run(Of BrisaTec.OpenExplorerIFrame)("TypeOfFile=-1&lastPath=" & HttpUtility.UrlEncode("Sub\") & "&NewItemName=AllFiles")
+        Assert.True(Directory.Exists(root & "Sub\AllFiles"))
         Dim top As Object = Run(Of BrisaTec.OpenExplorerIFrame)("TypeOfFile=0&lastPath=" & HttpUtility.UrlEncode("Sub\") & "&isBack=true")
         Assert.Equal("", Field(top, "m_strPath"))
         Assert.Equal("", Field(top, "m_strSelDirName"))

@@ -64,7 +64,7 @@ Public Class OpenExplorerIFrame
 
         Dim rootDirecrory As String = ""
         Select Case m_nFileType
-            Case CsExplorer.eFileType.SyvonixSurvey, CsExplorer.eFileType.DIMENSION
+            Case CsExplorer.eFileType.SyvonixSurvey, CsExplorer.eFileType.DIMENSION, CsExplorer.eFileType.LayOut, CsExplorer.eFileType.All
 
                 'Define the Default Directory
                 rootDirecrory = AppSettings(SyvonixCommon.AppSettings.eKey.QuestionnairesFolder)
@@ -92,6 +92,10 @@ Public Class OpenExplorerIFrame
 
                 'Define the Icon for the file
                 m_strIconFile = "ImageFile.png"
+
+            Case Else
+                m_nErrorId = -1
+                Exit Sub
 
         End Select
 
@@ -131,7 +135,9 @@ Public Class OpenExplorerIFrame
         End If
 
         'Replacement of the backslash by slash
-        m_strUrl = "../../UserResources/EmailResources/" & m_strPath.Replace("\", "/")
+        If m_nFileType = CsExplorer.eFileType.Images Then
+            m_strUrl = "../../UserResources/EmailResources/" & m_strPath.Replace("\", "/")
+        End If
 
         Dim strXmlPath As String = AppContext.GetTempFile(".xml")
         m_strXmlFileName = "../../" & AppContext.GetPathAsUrl(strXmlPath)
