@@ -31,7 +31,7 @@ Public Class PlugInRedirectionIFrame
             For i As Integer = 0 To .ParametersCount - 1
                 With .Parameters(i)
                     If .isOnPlugIn = True Then
-                        m_strParameters &= "<input type=""hidden"" name=""" & .Name & """ value=""" & .Value & """>"
+                        m_strParameters &= "<input type=""hidden"" name=""" & .Name & """ value=""" & Server.HtmlEncode(CStr(.Value)) & """>"
                     End If
                 End With
             Next
