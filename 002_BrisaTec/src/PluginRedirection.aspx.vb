@@ -44,7 +44,7 @@ Public Class PlugInRedirection
 
                         Dim MyUser As New SyvonixUsers.User(m_nUserId)
                         m_strPopupTitle = "BrisaTec - " & m_MyTranslation("frmConnectedAs") & " " & MyUser.Name
-                        m_strRedirection = Me.AppSettings(SyvonixCommon.AppSettings.eKey.AV_RelativeBrowserPath) & "?login=" & MyUser.Login
+                        m_strRedirection = Me.AppSettings(SyvonixCommon.AppSettings.eKey.AV_RelativeBrowserPath) & "?login=" & Server.UrlEncode(MyUser.Login)
 
                         Response.Redirect(m_strRedirection)
                     End If
