@@ -98,7 +98,11 @@ Public Class SendEmailIFrame
                         Try
                             Dim MyUserCollection As New UserCollection
                             For cpt = 0 To UBound(arrStrParameters, 1)
-                                Dim MyUser As User = CType(MyUserCollection.GetObjectById(CInt(arrStrParameters(cpt))), User)
+                                'An entry that names no user (empty after a trailing ";", not a number, deleted user) is skipped
+                                Dim nUserId As Integer
+                                If Not Integer.TryParse(arrStrParameters(cpt), nUserId) Then Continue For
+                                Dim MyUser As User = CType(MyUserCollection.GetObjectById(nUserId), User)
+                                If IsNothing(MyUser) Then Continue For
                                 If m_strArrUserId <> "" Then m_strArrUserId &= ","
                                 If m_strArrUserName <> "" Then m_strArrUserName &= ","
                                 m_strArrUserId &= MyUser.Id
@@ -106,7 +110,7 @@ Public Class SendEmailIFrame
                                 MyUser = Nothing
                             Next
                         Catch ex As Exception
-
+                            Throw
                         End Try
                     End If
 
