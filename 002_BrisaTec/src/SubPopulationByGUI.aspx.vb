@@ -74,6 +74,7 @@ Public Class SubPopulationByGui
             WebCache.SetValue("SubPopulation", Subpop)
             m_strDescription = Subpop.Description
             m_strScript = Subpop.Script
+            m_strScript = m_strScript.Replace("\", "\\")
             m_strScript = m_strScript.Replace(ControlChars.Quote, "\""")
             m_strScript = m_strScript.Replace(ControlChars.Cr, "\r")
             m_strScript = m_strScript.Replace(ControlChars.Lf, "\n")
