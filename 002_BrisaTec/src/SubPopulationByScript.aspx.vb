@@ -57,7 +57,8 @@ Public Class SubPopulationByScript
     Private Sub TranslateGUIToScript()
         Dim strScript As String
         Dim Subpop As ISubPopulation = CType(WebCache.GetValue("SubPopulation"), ISubPopulation)
-        strScript = Subpop.GUIDefinition.ToScript
+        strScript = String.Empty
+        If Not Subpop Is Nothing Then strScript = Subpop.GUIDefinition.ToScript
 
         Response.Clear()
         Response.Write("<r>" & Converter.HTMLEncode(strScript) & "</r>")
