@@ -139,6 +139,9 @@ Public Class TasksTests
     <Fact>
     Public Sub TaskPageTicksTheStoredBins()
         Dim t As ITask = NewTask("purge", eTaskType.AdministrativTask, "Survey;Right")
+        t.Periodicity.Frequence = eTaskFrequence.EveryMonth
+        t.Periodicity.Day = 31
+        Assert.True(t.Save())
         Dim page As New BrisaTec.TaskProperties()
         Dim field As Func(Of String, Reflection.FieldInfo) = Function(name) GetType(BrisaTec.TaskProperties).GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
         InRequest("", Sub()
@@ -146,6 +149,7 @@ Public Class TasksTests
                           GetType(BrisaTec.TaskProperties).GetMethod("LoadTask", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(page, Nothing)
                       End Sub)
         Assert.Equal({"", " checked", " checked"}, {"m_strEmptyCompanies", "m_strEmptySurveys", "m_strEmptyRights"}.Select(Function(n) field(n).GetValue(page)).ToArray())
+        Assert.Contains("<option selected value=""31"">", CStr(field("m_strEveryMonthOptions").GetValue(page)))
     End Sub
 
     <Fact>

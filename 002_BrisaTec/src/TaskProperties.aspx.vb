@@ -135,7 +135,7 @@ Public Class TaskProperties
         Next
 
         '--Every month options
-        For nCount = 1 To 30
+        For nCount = 1 To 31
             If MyTask.Periodicity.Frequence = SyvonixProcess.eTaskFrequence.EveryMonth And MyTask.Periodicity.Day = nCount Then
                 strClass = " selected"
             Else
