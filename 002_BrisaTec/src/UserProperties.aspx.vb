@@ -121,7 +121,13 @@ Partial Public Class UserProperties
             End If
         End If
 
-        If nUserId = 0 And Request.QueryString("GroupId") <> "" Then
+        If m_nActionId = eActionId.Delete And m_nErrorId = 0 And IsNothing(m_MyUser) = False Then
+            'Keep the blank user prepared after the deletion
+            m_strIsDisable = " checked disabled"
+            If SyvonixUsers.User.GetVirtualUserCount() = 3 Then
+                m_strIsVirtualUser = "style=""display:none"""
+            End If
+        ElseIf nUserId = 0 And Request.QueryString("GroupId") <> "" Then
             'New User
             Dim nGroupId As Integer = CInt(Request.QueryString("GroupId"))
             Dim oGroup As New Group(nGroupId)
@@ -187,7 +193,7 @@ Partial Public Class UserProperties
                 If MyRight.id <> 1 And m_MyUser.RightId = oRight.id And oRight.Administration("Administration").Visible = True Then
                     m_strRightDisable = " disabled=""disabled"" readonly=""readonly"""
                 End If
-                m_strRightOption &= csFormatting.GetSelectOption(oRight.id, oRight.Name, oRight.id = m_MyUser.RightId, strSubOpt)
+                m_strRightOption &= csFormatting.GetSelectOption(oRight.id, HttpUtility.HtmlEncode(oRight.Name), oRight.id = m_MyUser.RightId, strSubOpt)
             End If
 
         Next
@@ -360,7 +366,7 @@ Partial Public Class UserProperties
         Dim oList As ISurveyCollection = SurveyFactory.GetCollection(m_MyUser)
         For Each oSurvey As ISurvey In oList
             selected = CType(IIf(m_MyUser.DefaultSurveyId = oSurvey.id, " selected=""selected""", ""), String)
-            m_strDefaultSurveyOptions &= "<option value=""" & oSurvey.id.ToString & """" & selected & ">" & oSurvey.Name & "</option>"
+            m_strDefaultSurveyOptions &= "<option value=""" & oSurvey.id.ToString & """" & selected & ">" & HttpUtility.HtmlEncode(oSurvey.Name) & "</option>"
         Next
 
         m_strUiPreferences = m_MyUser.UIPreferences
@@ -402,7 +408,11 @@ Partial Public Class UserProperties
             If .Id = 1 Then
                 .RightId = 1
             ElseIf Not String.IsNullOrEmpty(Request.Params("cmbRight")) Then
-                .RightId = CInt(Request.Params("cmbRight"))
+                Dim nNewRightId As Integer = CInt(Request.Params("cmbRight"))
+                Dim oNewRight As New Right(nNewRightId)
+                If AppContext.GetRight.id = 1 Or nNewRightId = .RightId Or oNewRight.Administration("Administration").Visible = False Then
+                    .RightId = nNewRightId
+                End If
             End If
 
             .LastSubPopulationMode = CType(Request.Params("cmbDefaultSubPopMode"), eLoadSubPopMode)
