@@ -84,6 +84,19 @@ Public Class LanguageMailTests
     End Sub
 
     <Fact>
+    Public Sub SitePoolRefreshedWhileSendingSendsEachMailOnceToTheEnd()
+        Dim pool As New BrisaTec.csEmailPool(), users As New List(Of Integer)
+        AddHandler pool.OnSend, Sub(mail, user)
+                                    users.Add(user.Id)
+                                    If users.Count = 1 Then pool.Refresh()
+                                End Sub
+        pool.Add(New Object() {1, 2, 3}, eTemplateId.EmailNewUserAccount)
+        pool.StartEmailing()
+        Assert.Equal({1, 2, 3}, users.ToArray())
+        Assert.Equal(BrisaTec.csEmailPool.eState.Sleep, pool.Status)
+    End Sub
+
+    <Fact>
     Public Sub TemplateIsCreatedEditedAndDeleted()
         Dim template As IMailTemplate = MailFactory.GetMailTemplate()
         template.Name = "Temp"

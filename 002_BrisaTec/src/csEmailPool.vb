@@ -118,68 +118,69 @@ Public Class csEmailPool
         Dim MyLogErrorDescription As String
         Dim MyLogErMessage As String
 
-        ' A refresh asked for during sending is done here, then sending restarts on the rebuilt
-        ' queue.
-        If m_nState = eState.RefreshingPool Then
-            m_isStartAfterRefresh = True
-            RefreshPool()
-            Exit Sub
-        End If
+        Do
+            ' A refresh asked for during sending is done here, then sending restarts on the rebuilt
+            ' queue.
+            If m_nState = eState.RefreshingPool Then
+                m_isStartAfterRefresh = True
+                RefreshPool()
+                Exit Sub
+            End If
 
-        If IsNothing(m_arrKeys) = False Then
-            ' Every key has been handled once the index passes the end of the array.
-            If m_nLastestIndex >= m_arrKeys.Length Then
+            If IsNothing(m_arrKeys) = False Then
+                ' Every key has been handled once the index passes the end of the array.
+                If m_nLastestIndex >= m_arrKeys.Length Then
+                    StopEmailing()
+                    Exit Sub
+                End If
+            Else
                 StopEmailing()
                 Exit Sub
             End If
-        Else
-            StopEmailing()
-            Exit Sub
-        End If
-        m_nState = eState.Running
+            m_nState = eState.Running
 
-        MyCurrentKey = m_arrKeys(m_nLastestIndex)
-        ' A blank key at the current index means it was already sent, so sending stops.
-        If MyCurrentKey = "" Then
-            'Si ce dernier est vide c'est ques des traitements successifs 
-            'sont en cours 
-            StopEmailing()
-            Exit Sub
-        End If
-
-        MyCurrentUser = Me.Users(m_nLastestIndex)
-        MyCurrentEmail = Me.Emails(m_nLastestIndex)
-
-        ' Raised before the send, so handlers see the user and template even when sending fails.
-        RaiseEvent OnSend(Me.Emails(m_nLastestIndex), Me.Users(m_nLastestIndex))
-
-        If m_MyEmailSender.Send(MyCurrentEmail, MyCurrentUser) Then
-            MySuccessMessage = "Email '" & MyCurrentEmail.Name & "'  successfully sent to " & MyCurrentUser.Name
-            MyLogInfos = MySuccessMessage & "{" & Me.Users(m_nLastestIndex).Email & "}"
-            WriteInLog(csLog.eType.Infos, MySuccessMessage, MyLogInfos, "BrisaTec.csEmailPool.StartEmailing()")
-            RaiseEvent OnSendSuccessfully()
-        Else
-
-            ' Kept when the sender holds no exception for the failure.
-            MyErrorMessage = "Unknown error"
-            If IsNothing(m_MyEmailSender.LastException) = False Then
-                MyErrorMessage = m_MyEmailSender.LastException.Message
+            MyCurrentKey = m_arrKeys(m_nLastestIndex)
+            ' A blank key at the current index means it was already sent, so sending stops.
+            If MyCurrentKey = "" Then
+                'Si ce dernier est vide c'est ques des traitements successifs 
+                'sont en cours 
+                StopEmailing()
+                Exit Sub
             End If
 
-            MyLogErrorDescription = "Cannot send the email '" & MyCurrentEmail.Name & "' to " & _
-                                    MyCurrentUser.Name
+            MyCurrentUser = Me.Users(m_nLastestIndex)
+            MyCurrentEmail = Me.Emails(m_nLastestIndex)
 
-            MyLogErMessage = MyLogErrorDescription & "{" & MyCurrentUser.Email & "}" & vbCrLf & MyErrorMessage
-            WriteInLog(csLog.eType.Warnings, MyLogErrorDescription, MyLogErMessage, _
-                       "BrisaTec.csEmailPool.StartEmailing()")
+            ' Raised before the send, so handlers see the user and template even when sending fails.
+            RaiseEvent OnSend(Me.Emails(m_nLastestIndex), Me.Users(m_nLastestIndex))
 
-            RaiseEvent OnSendFailed(MyErrorMessage)
+            If m_MyEmailSender.Send(MyCurrentEmail, MyCurrentUser) Then
+                MySuccessMessage = "Email '" & MyCurrentEmail.Name & "'  successfully sent to " & MyCurrentUser.Name
+                MyLogInfos = MySuccessMessage & "{" & Me.Users(m_nLastestIndex).Email & "}"
+                WriteInLog(csLog.eType.Infos, MySuccessMessage, MyLogInfos, "BrisaTec.csEmailPool.StartEmailing()")
+                RaiseEvent OnSendSuccessfully()
+            Else
 
-        End If
+                ' Kept when the sender holds no exception for the failure.
+                MyErrorMessage = "Unknown error"
+                If IsNothing(m_MyEmailSender.LastException) = False Then
+                    MyErrorMessage = m_MyEmailSender.LastException.Message
+                End If
+
+                MyLogErrorDescription = "Cannot send the email '" & MyCurrentEmail.Name & "' to " & _
+                                        MyCurrentUser.Name
+
+                MyLogErMessage = MyLogErrorDescription & "{" & MyCurrentUser.Email & "}" & vbCrLf & MyErrorMessage
+                WriteInLog(csLog.eType.Warnings, MyLogErrorDescription, MyLogErMessage, _
+                           "BrisaTec.csEmailPool.StartEmailing()")
+
+                RaiseEvent OnSendFailed(MyErrorMessage)
+
+            End If
 
 
-        SendNextEmail()
-
+            SendNextEmail()
+        Loop While m_nState <> eState.Sleep
 
     End Sub
 
@@ -192,11 +193,9 @@ Public Class csEmailPool
         Select Case m_nState
             Case eState.Running
                 m_nLastestIndex += 1
-                ' Each email sent adds one level of nested calls, SendEmail to SendNextEmail and
-                ' back.
-                SendEmail()
-            ' In Sleep or RefreshingPool no further email is sent from here, so the chain of calls
-            ' ends.
+                ' The loop in SendEmail then sends the email at the new index.
+            ' In Sleep no further email is sent; in RefreshingPool the loop in SendEmail does the
+            ' rebuild.
             Case eState.Sleep
             Case eState.RefreshingPool
         End Select
