@@ -77,9 +77,9 @@ Public Class csExplorer
 		'Write a file which content list of avs file which running 
 		Try
 			' False overwrites any existing file.
-			Dim sw As New StreamWriter(FilePath, False, mdUsefull.getEncoding)
-			sw.Write(objStringBuilder)
-			sw.Close()
+			Using sw As New StreamWriter(FilePath, False, mdUsefull.getEncoding)
+				sw.Write(objStringBuilder)
+			End Using
 		Catch exp As Exception
 			SyvonixLogs.LogEvent.AddEvent(exp, SyvonixLogs.LogEvent.eType.Errors, "Cannot write the xml file with the content of directory")
 			Return False
