@@ -4,6 +4,7 @@ Public Class csFormatting
 	''' request until the domain restarts.
 	''' </summary>
 	Private Shared _ScriptsCache As Hashtable = Nothing
+	Private Shared ReadOnly _ScriptsCacheLock As New Object
 
 	Public Shared Function GetSelectOption(ByVal Id As String, ByVal Caption As String, Optional isSelected As Boolean = False, _
 			Optional OtherAttributes As String = "") As String
@@ -35,13 +36,15 @@ Public Class csFormatting
 	''' </summary>
 	Public Shared Function Script(ByVal Path As String) As String
 		Dim Version As String
-		If IsNothing(_ScriptsCache) Then
-			_ScriptsCache = New Hashtable
-		End If
-		If Not _ScriptsCache.ContainsKey(Path) Then
-			_ScriptsCache.Add(Path, Now.ToString("yyyyMMddHHmm"))
-		End If
-		Version = CType(_ScriptsCache(Path), String)
+		SyncLock _ScriptsCacheLock
+			If IsNothing(_ScriptsCache) Then
+				_ScriptsCache = New Hashtable
+			End If
+			If Not _ScriptsCache.ContainsKey(Path) Then
+				_ScriptsCache.Add(Path, Now.ToString("yyyyMMddHHmm"))
+			End If
+			Version = CType(_ScriptsCache(Path), String)
+		End SyncLock
 		Return "<script type=""text/javascript"" language=""javascript"" src=""" & Path & "?" & Version & """></script>"
 	End Function
 
