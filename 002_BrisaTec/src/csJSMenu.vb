@@ -253,6 +253,7 @@ Public Class csJSMenu
 	''' </summary>
 	Default Public Property Item(ByVal Name As String) As csJSMenu
 		Get
+			If m_arrItemName Is Nothing Then Return Nothing
 			Dim nIndex As Integer = Array.IndexOf(m_arrItemName, Name)
 			If nIndex <> -1 Then
 				Return m_arrItem(nIndex)
@@ -261,6 +262,7 @@ Public Class csJSMenu
 			End If
 		End Get
 		Set(ByVal Value As csJSMenu)
+			If m_arrItemName Is Nothing Then Exit Property
 			Dim nIndex As Integer = Array.IndexOf(m_arrItemName, Name)
 			If nIndex <> -1 Then
 				m_arrItem(nIndex) = Value
