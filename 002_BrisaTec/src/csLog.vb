@@ -33,6 +33,7 @@ Public Class csLog
 
     Private Const LOG_DIR As String = "Logs\"
     Private Const LOG_FILE_NAME As String = "[DATE]_TraceLog.xml"
+    Private Shared ReadOnly m_oWriteLock As New Object
 
 #End Region
 
@@ -81,41 +82,43 @@ Public Class csLog
 
         ' Loading or converting is outside the Try, so an unreadable file or a bad USERID throws
         ' to the caller. Only a failed write returns False.
-        If isFileExists(FileName) Then
-            Dim oXmlDoc As New Xml.XmlDocument
-            oXmlDoc.Load(FileName)
+        SyncLock m_oWriteLock
+            If isFileExists(FileName) Then
+                Dim oXmlDoc As New Xml.XmlDocument
+                oXmlDoc.Load(FileName)
 
-            strContent = oXmlDoc.DocumentElement.OuterXml
+                strContent = oXmlDoc.DocumentElement.OuterXml
 
-            If IsNothing(oXmlDoc.DocumentElement.Attributes(XML_ATT_VERSION)) Then
-                strContent = UpdateContent(strContent)
+                If IsNothing(oXmlDoc.DocumentElement.Attributes(XML_ATT_VERSION)) Then
+                    strContent = UpdateContent(strContent)
+                End If
+
+                If Not IsNothing(Item) Then
+                    ' The new id is the count of items already in the file, so ids are 0-based. For
+                    ' example, a file holding 3 items gives the new item id 3.
+                    Item.Id = oXmlDoc.DocumentElement.ChildNodes.Count
+                End If
             End If
 
-            If Not IsNothing(Item) Then
-                ' The new id is the count of items already in the file, so ids are 0-based. For
-                ' example, a file holding 3 items gives the new item id 3.
-                Item.Id = oXmlDoc.DocumentElement.ChildNodes.Count
+            ' UpdateFile passes Nothing, which arrives as a default structure whose DateOfEvent is
+            ' Nothing. This check is what skips the insertion in that case.
+            If Not IsNothing(Item) AndAlso Not IsNothing(Item.DateOfEvent) AndAlso Item.DateOfEvent <> "" Then
+                ' The new item goes straight after the opening root tag, so the newest entry comes
+                ' first. It is added only where that exact opening-tag text occurs in the content.
+                strContent = strContent.Replace("<" & XML_NAME_ROOT & " " & XML_ATT_VERSION & "=""1.0.0"">", "<" & XML_NAME_ROOT & " " & XML_ATT_VERSION & "=""1.0.0"">" & Item.ToXmlString)
             End If
-        End If
 
-        ' UpdateFile passes Nothing, which arrives as a default structure whose DateOfEvent is
-        ' Nothing. This check is what skips the insertion in that case.
-        If Not IsNothing(Item) AndAlso Not IsNothing(Item.DateOfEvent) AndAlso Item.DateOfEvent <> "" Then
-            ' The new item goes straight after the opening root tag, so the newest entry comes
-            ' first. It is added only where that exact opening-tag text occurs in the content.
-            strContent = strContent.Replace("<" & XML_NAME_ROOT & " " & XML_ATT_VERSION & "=""1.0.0"">", "<" & XML_NAME_ROOT & " " & XML_ATT_VERSION & "=""1.0.0"">" & Item.ToXmlString)
-        End If
+            Try
+                ' Rewrites the whole file in UTF-8 on every call rather than appending.
+                oWriter = New StreamWriter(FileName, False, Text.Encoding.UTF8)
+                oWriter.Write(strContent)
+                oWriter.Close()
 
-        Try
-            ' Rewrites the whole file in UTF-8 on every call rather than appending.
-            oWriter = New StreamWriter(FileName, False, Text.Encoding.UTF8)
-            oWriter.Write(strContent)
-            oWriter.Close()
-
-            Return True
-        Catch ex As Exception
-            Return False
-        End Try
+                Return True
+            Catch ex As Exception
+                Return False
+            End Try
+        End SyncLock
 
     End Function
 
