@@ -405,6 +405,7 @@ Public Class csPlugIn
                 csLog.Trace(csLog.eType.Infos, "Add new plug-in", "Creation of Plug-In " & m_strName & " [" & m_nId & "]", "BrisaTec.csPlugIn.Save()")
                 Return True
             Else
+                m_MyError = New csError(m_MyQuery.LastException, "", "", "", csError.eCustomError.e_No_Error)
                 Return False
             End If
         Else
@@ -455,7 +456,7 @@ Public Class csPlugIn
             End If
         Else
             ' Deletes for good. The translation, parameter and group/survey rows are removed
-            ' before the plug-in row itself. The results of these Execute calls are not checked.
+            ' before the plug-in row itself. Only the result of the plug-in row delete is checked.
             SQL = "Delete from AV_PlugIn_Translation where PlugInId=" & m_nId
             m_MyQuery.Execute(SQL)
 
@@ -466,9 +467,13 @@ Public Class csPlugIn
             m_MyQuery.Execute(SQL)
 
             SQL = "Delete from AV_PlugIns where PlugInId=" & m_nId
-            m_MyQuery.Execute(SQL)
+            If Not m_MyQuery.Execute(SQL) Then
+                m_MyError = New csError(m_MyQuery.LastException, "", "", "", csError.eCustomError.e_No_Error)
+                Return False
+            End If
 
             csLog.Trace(csLog.eType.Infos, "Deletion of plug-in", "Deletion of Plug-In " & m_strName & " [" & m_nId & "]", "BrisaTec.csPlugIn.Delete()")
+            Return True
         End If
     End Function
 
