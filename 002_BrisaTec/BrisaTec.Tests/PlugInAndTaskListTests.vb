@@ -35,6 +35,14 @@ Public Class PlugInAndTaskListTests
     End Sub
 
     <Fact>
+    Public Sub InvertTasksOfTheListLoadWithTheirStoredParameters()
+        Dim q As Query = QueryFactory.GetQuery()
+        q.Execute("INSERT INTO AV_Tasks (Name, Type, Parameters, UserId) VALUES ('a', 8, '4#1', 9), ('b', 8, 'Data Source=db;Password=p#w', 9)")
+        Dim tasks As New csTasksCollection(9)
+        Assert.Equal({1, 0}, {tasks(0).SurveyIdToInvertData, tasks(1).SurveyIdToInvertData})
+    End Sub
+
+    <Fact>
     Public Sub AuditReportFiltersByDate()
         Dim q As Query = QueryFactory.GetQuery(Folder & "BrisaTecReport.mdb")
         For Each d As Date In {#1/10/2026#, #1/11/2026 9:00:00 AM#, #1/12/2026#}

@@ -154,14 +154,15 @@ Public Class csTasks
             ' "4#12#cs" gives SQL, survey 12 and connection string "cs". A connection string
             ' containing '#' is cut at that character.
             Dim strSplitParam() As String = m_strParameters.Split(INVERTDATA_SEPARATOR)
-            ' A Parameters value with no '#' leaves the QES default and an empty connection
-            ' string.
-            If strSplitParam.Length > 1 Then
-                ' The text is converted to the enum, so the first field must be numeric.
+            ' A Parameters value with no '#', or whose first field is no number (a connection
+            ' string alone, as the task page saves it), leaves the QES default and an empty
+            ' connection string.
+            If strSplitParam.Length > 1 AndAlso IsNumeric(strSplitParam(INVERTDATA_DATATYPE_INDEX)) Then
+                ' The text is converted to the enum.
                 m_nDataTypeToInvertData = strSplitParam(INVERTDATA_DATATYPE_INDEX)
                 If m_nDataTypeToInvertData = eDataTypeToInvertData.SQL Then 'sql data
                     m_nSurveyIdToInvertData = strSplitParam(INVERTDATA_SURVEYID_INDEX)
-                    m_strConnectionStringToInvertData = strSplitParam(INVERTDATA_CONNECTIONSTRING_INDEX)
+                    If strSplitParam.Length > INVERTDATA_CONNECTIONSTRING_INDEX Then m_strConnectionStringToInvertData = strSplitParam(INVERTDATA_CONNECTIONSTRING_INDEX)
                 End If
             End If
         End If
