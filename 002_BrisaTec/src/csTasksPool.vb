@@ -11,6 +11,7 @@ Public Class csTasksPool
 
     Private m_MySurveyCollection As SyvonixSurvey.ISurveyCollection = SyvonixSurvey.SurveyFactory.GetCollection
     Private m_MyMailingPool As csEmailPool = Nothing
+    Private ReadOnly m_PoolLock As New Object
 
     Public Sub New(ByRef MailingPool As csEmailPool)
         MyBase.New()
@@ -219,6 +220,12 @@ Public Class csTasksPool
     End Sub
 
     Private Sub ListenTasks()
+        SyncLock m_PoolLock
+            ListenTasksLocked()
+        End SyncLock
+    End Sub
+
+    Private Sub ListenTasksLocked()
         If ShouldExecuteTask() Then
             Dim task As csTasksPoolItem = m_arrTasksPool(0)
             ' The task is removed before it runs, so a failure can only put it back through
@@ -315,8 +322,10 @@ Public Class csTasksPool
     End Enum
 
     Public Sub StartListen()
-        m_LastDate = Date.Now
-        InitPoolOfTasks()
+        SyncLock m_PoolLock
+            m_LastDate = Date.Now
+            InitPoolOfTasks()
+        End SyncLock
 
 
         m_MyTimeToListenTasks.Start()
@@ -343,7 +352,9 @@ Public Class csTasksPool
             If Task.TaskIdWhenSuccess Then
                 TaskWhenSuccess = New csTasksPoolItem(Task.TaskIdWhenSuccess, Me)
                 ' The chained task goes through ExecuteTask, which restarts listening afterwards.
-                ExecuteTask(TaskWhenSuccess)
+                SyncLock m_PoolLock
+                    ExecuteTask(TaskWhenSuccess)
+                End SyncLock
             End If
             RaiseEvent Refresh()
         End If
