@@ -29,6 +29,7 @@ Public Class csTasksType
         MyQuery = QueryFactory.GetQuery
         cmd = MyQuery.GetReader(sSQL)
         If Not IsNothing(cmd) Then
+            Try
             If cmd.Read Then
                 rst = cmd
                 m_nId = TypeId
@@ -43,7 +44,9 @@ Public Class csTasksType
                 m_strNameOfType = objTranslation.Item(m_strTranslationKey)
             End If
 
-            cmd.Close()
+            Finally
+                cmd.Close()
+            End Try
         End If
     End Sub
     Public ReadOnly Property Id() As Integer
