@@ -46,7 +46,7 @@ Public Class CompanyProperties
 
         ' ActionId maps to the enum: 0 is Load, 1 is Save, 2 is Delete. Any other number matches
         ' no case, so nothing runs and m_MyCompany stays Nothing.
-        If m_nActionId = eActionId.Load And Request.Params("ActionId") <> "" Then
+        If m_nActionId = eActionId.Load And Request.HttpMethod = "POST" And Request.Params("ActionId") <> "" Then
             m_nActionId = CInt(Request.Params("ActionId"))
         End If
 

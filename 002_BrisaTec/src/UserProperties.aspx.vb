@@ -76,6 +76,8 @@ Partial Public Class UserProperties
 
         If m_nActionId = eActionId.Load And Request.Params("ActionId") <> "" Then
             m_nActionId = Request.Params("ActionId")
+            'Changes come by POST; only the tree's e-mail sending comes by GET
+            If Request.HttpMethod <> "POST" And m_nActionId <> eActionId.SendEmail Then m_nActionId = eActionId.Load
         End If
 
         'Do the action before load tables
