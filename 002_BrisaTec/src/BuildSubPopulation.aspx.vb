@@ -70,7 +70,7 @@ Public Class BuildSubPopulation
 
         For Each subpop As ISubPopulation In listSubPop
             Dim strAttributes As String = "SubPopMode=""" & subpop.Type & """ SaveLevelId=""" & subpop.ApplyTo & """ UserId=""" & subpop.CreatedBy & """"
-            m_strSubPopOption += csFormatting.GetSelectOption(subpop.Id, subpop.Name, False, strAttributes)
+            m_strSubPopOption += csFormatting.GetSelectOption(subpop.Id, HttpUtility.HtmlEncode(subpop.Name), False, strAttributes)
         Next
     End Sub
 

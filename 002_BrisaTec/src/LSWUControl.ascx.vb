@@ -438,7 +438,7 @@ Public Class LSWUControl
 
             Dim MyPops As IEnumerator(Of ISubPopulation) = subpops.GetEnumerator
             While MyPops.MoveNext
-                ValueList.Append(csFormatting.GetSelectOption(MyPops.Current.Id, MyPops.Current.Name, (MyPops.Current.Id = m_MySettings.SubPopulationId)))
+                ValueList.Append(csFormatting.GetSelectOption(MyPops.Current.Id, HttpUtility.HtmlEncode(MyPops.Current.Name), (MyPops.Current.Id = m_MySettings.SubPopulationId)))
             End While
 
         End If
@@ -468,7 +468,7 @@ Public Class LSWUControl
         ' requirement.
         Dim MyPops As IEnumerator(Of ISubPopulation) = SubPopulationFactory.GetCollection(m_MySurvey.Id, MyGroup, True).GetEnumerator
         While MyPops.MoveNext
-            ValueList.Append(csFormatting.GetSelectOption(MyPops.Current.Id, MyPops.Current.Name, (MyPops.Current.Id = m_MySettings.AllInterviewsSubPopulationId)))
+            ValueList.Append(csFormatting.GetSelectOption(MyPops.Current.Id, HttpUtility.HtmlEncode(MyPops.Current.Name), (MyPops.Current.Id = m_MySettings.AllInterviewsSubPopulationId)))
         End While
 
         If m_AddInheritsCheckBox And Not (IsNothing(m_MySettings.UserSettings)) Then
@@ -495,7 +495,7 @@ Public Class LSWUControl
 
         Dim MyPops As IEnumerator(Of ISubPopulation) = SubPopulationFactory.GetCollection(m_MySurvey.Id, MyGroup, True).GetEnumerator
         While MyPops.MoveNext
-            ValueList.Append(csFormatting.GetSelectOption(MyPops.Current.Id, MyPops.Current.Name, (MyPops.Current.Id = m_MySettings.SubPopulationId)))
+            ValueList.Append(csFormatting.GetSelectOption(MyPops.Current.Id, HttpUtility.HtmlEncode(MyPops.Current.Name), (MyPops.Current.Id = m_MySettings.SubPopulationId)))
         End While
 
         If m_AddInheritsCheckBox And Not (IsNothing(m_MySettings.UserSettings)) Then

@@ -61,7 +61,7 @@ Public Class SaveToPortFolio
         Dim MyEnum As System.Collections.Generic.IEnumerator(Of IPortfolio) = CType(PortfolioFactory.GetCollection(m_nSurveyId, MyUser), IBasicList(Of IPortfolio)).GetEnumerator
         While MyEnum.MoveNext
             With MyEnum.Current
-                m_arrOptions(.ApplyTo) &= csFormatting.GetSelectOption(.Id, "..." & .Name, False, " UserId=""" & .CreatedBy & """")
+                m_arrOptions(.ApplyTo) &= csFormatting.GetSelectOption(.Id, "..." & HttpUtility.HtmlEncode(.Name), False, " UserId=""" & .CreatedBy & """")
             End With
         End While
     End Sub
