@@ -229,9 +229,9 @@ Public Class IFrameSurveySettings
         End If
 
         m_strXml = MySettings.ToXml()
-        ' Single quotes are backslash-escaped, which is the form a single-quoted JavaScript string
+        ' Backslashes, single quotes and line breaks are escaped, as a single-quoted JavaScript string
         ' needs.
-        m_strXml = m_strXml.Replace("'", "\'")
+        m_strXml = m_strXml.Replace("\", "\\").Replace("'", "\'").Replace(vbCr, "\r").Replace(vbLf, "\n")
     End Sub
 
     ''' <summary>
