@@ -26,7 +26,7 @@ Public Class ImportFromSurvey
             Dim oSurvey As SyvonixSurvey.ISurvey
             For Each oSurvey In MyColl
                 If (oSurvey.Id <> CurrSurvey.Id) Then
-                    SourceSurveyList &= csFormatting.GetSelectOption(oSurvey.Id, oSurvey.Name, False, "")
+                    SourceSurveyList &= csFormatting.GetSelectOption(oSurvey.Id, HttpUtility.HtmlEncode(oSurvey.Name), False, "")
                 End If
             Next
         End With

@@ -232,7 +232,7 @@ Public Class TaskProperties
         Dim collSurvey As SyvonixSurvey.ISurveyCollection = SyvonixSurvey.SurveyFactory.GetCollection()
         For nCount As Integer = 0 To collSurvey.Count - 1
             Dim Survey As SyvonixSurvey.ISurvey = collSurvey(nCount)
-            m_strSurvey &= csFormatting.GetSelectOption(Survey.Id, Survey.Name, Survey.Id = MyTask.SurveyId, "")
+            m_strSurvey &= csFormatting.GetSelectOption(Survey.Id, Server.HtmlEncode(Survey.Name), Survey.Id = MyTask.SurveyId, "")
             Survey = Nothing
         Next
     End Sub

@@ -166,7 +166,7 @@ Partial Class Report
 
         MySurveyCollection = SurveyFactory.GetCollection()
         For i = 0 To MySurveyCollection.Count - 1
-            m_strSurveyOption &= csFormatting.GetSelectOption(MySurveyCollection(i).Id, MySurveyCollection(i).Name, m_nSurveyId = MySurveyCollection(i).Id)
+            m_strSurveyOption &= csFormatting.GetSelectOption(MySurveyCollection(i).Id, Server.HtmlEncode(MySurveyCollection(i).Name), m_nSurveyId = MySurveyCollection(i).Id)
         Next
 
         MyPlugInCollection = New csPlugInCollection
