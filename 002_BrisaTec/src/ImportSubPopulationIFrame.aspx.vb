@@ -72,16 +72,16 @@ Public Class ImportSubPopulationIFrame
                 If arrValues(nIndex) <> String.Empty Then
                     Dim oSubPopulation As SyvonixSurvey.ISubPopulation = SyvonixSurvey.SubPopulationFactory.GetSubPopulationFromSurveyFile(Srv.Id, CInt(arrValues(nIndex)))
                     If IsNothing(oSubPopulation) Then
-                        strMsg &= Trim(arrTitles(nIndex)) & " ~ " & m_MyTranslation.GetValue("lblSPNonImport") & "-<br>"
+                        strMsg &= HttpUtility.HtmlEncode(Trim(arrTitles(nIndex))) & " ~ " & m_MyTranslation.GetValue("lblSPNonImport") & "-<br>"
                         nCountFailed += 1
                     Else
                         oSubPopulation.Name = Trim(arrTitles(nIndex))
                         oSubPopulation.ApplyTo = nApplyTo
                         If oSubPopulation.Save(UserToAnalyze) Then
                             nCountSuccess += 1
-                            strMsg &= oSubPopulation.Name & "  ~ " & m_MyTranslation.GetValue("lblSPImport") & " -<br>"
+                            strMsg &= HttpUtility.HtmlEncode(oSubPopulation.Name) & "  ~ " & m_MyTranslation.GetValue("lblSPImport") & " -<br>"
                         Else
-                            strMsg &= oSubPopulation.Name & "  ~ " & m_MyTranslation.GetValue("lblSPNonImport") & " -<br>"
+                            strMsg &= HttpUtility.HtmlEncode(oSubPopulation.Name) & "  ~ " & m_MyTranslation.GetValue("lblSPNonImport") & " -<br>"
                             nCountFailed += 1
                         End If
                     End If

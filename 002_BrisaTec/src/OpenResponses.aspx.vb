@@ -35,7 +35,7 @@ Public Class OpenResponses
 
         If nSubPopId <> -1 Then
             Dim subPop As SyvonixSurvey.ISubPopulation = SyvonixSurvey.SubPopulationFactory.GetSubPopulation(nSubPopId, False)
-            m_strQuestionCaption &= String.Concat("<br/><span style=""font-size:9pt;"">", m_MyTranslation.Item("lblSubPop"), ": ", subPop.Name, "</span>")
+            m_strQuestionCaption &= String.Concat("<br/><span style=""font-size:9pt;"">", m_MyTranslation.Item("lblSubPop"), ": ", HttpUtility.HtmlEncode(subPop.Name), "</span>")
         End If
 
         ' Retrieve the ouput directory
