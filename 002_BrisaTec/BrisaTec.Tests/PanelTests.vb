@@ -20,18 +20,19 @@ Public Class PanelTests
         AppDomain.CurrentDomain.SetData(".appVPath", "/")
     End Sub
 
-    ''' <summary>A request of the session (GET, query given) on the sample survey; its output goes to Output.</summary>
-    Private Shared Sub SignIn(ByVal query As String)
+    ''' <summary>A request of the session (GET, or POST when posted; query given) on the sample survey; its output goes to Output.</summary>
+    Private Shared Sub SignIn(ByVal query As String, Optional ByVal posted As Boolean = False)
         Output = New StringWriter()
         Dim request As New HttpRequest("page.aspx", "http://127.0.0.1/Pages/Analysis/page.aspx", query)
+        If posted Then GetType(HttpRequest).GetField("http_method", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(request, "POST")
         request.Cookies.Add(New HttpCookie(AppContext.SESSION_COOKIE, Session.Id))
         HttpContext.Current = New HttpContext(request, New HttpResponse(Output))
         AppContext.OpenSurvey(1)
     End Sub
 
     ''' <summary>Runs the page for such a request and gives it back.</summary>
-    Private Shared Function Run(Of T As {UI.Page, New})(ByVal query As String) As T
-        SignIn(query)
+    Private Shared Function Run(Of T As {UI.Page, New})(ByVal query As String, Optional ByVal posted As Boolean = False) As T
+        SignIn(query, posted)
         Dim page As New T()
         ' As the markup's AutoEventWireup="false": Page_Load runs once, through Handles.
         GetType(UI.Control).GetProperty("AutoEventWireup", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(page, False)
@@ -104,10 +105,10 @@ Public Class PanelTests
         Dim back As Object = Run(Of BrisaTec.OpenExplorerIFrame)("TypeOfFile=0&lastPath=" & HttpUtility.UrlEncode("Sub\Deeper\") & "&isBack=true")
         Assert.Equal("Sub\", Field(back, "m_strPath"))
         Assert.Equal("Sub", Field(back, "m_strSelDirName"))
-        Dim made As Object = Run(Of BrisaTec.OpenExplorerIFrame)("TypeOfFile=0&lastPath=" & HttpUtility.UrlEncode(Field(back, "m_strPath")) & "&NewItemName=Made")
+        Dim made As Object = Run(Of BrisaTec.OpenExplorerIFrame)("TypeOfFile=0&lastPath=" & HttpUtility.UrlEncode(Field(back, "m_strPath")) & "&NewItemName=Made", True)
         Assert.True(Directory.Exists(root & "Sub\Made"))
         Assert.Equal("Sub", Field(made, "m_strSelDirName"))
-        Run(Of BrisaTec.OpenExplorerIFrame)("TypeOfFile=-1&lastPath=" & HttpUtility.UrlEncode("Sub\") & "&NewItemName=AllFiles")
+        Run(Of BrisaTec.OpenExplorerIFrame)("TypeOfFile=-1&lastPath=" & HttpUtility.UrlEncode("Sub\") & "&NewItemName=AllFiles", True)
         Assert.True(Directory.Exists(root & "Sub\AllFiles"))
         Dim top As Object = Run(Of BrisaTec.OpenExplorerIFrame)("TypeOfFile=0&lastPath=" & HttpUtility.UrlEncode("Sub\") & "&isBack=true")
         Assert.Equal("", Field(top, "m_strPath"))
@@ -116,9 +117,12 @@ Public Class PanelTests
 
     <Fact>
     Public Sub PackageNamedWithASlashKeepsItsNameAndRemovedQuestions()
-        Run(Of BrisaTec.IFrameSurveyPackages)("SurveyId=1&Action=1&PackageId=0&strUnchecked=" & HttpUtility.UrlEncode("North/South/4$5"))
+        Run(Of BrisaTec.IFrameSurveyPackages)("SurveyId=1&Action=1&PackageId=0&strUnchecked=" & HttpUtility.UrlEncode("North/South/4$5"), True)
         Dim package As ISurveyPackage = SurveyPackageFactory.GetCollection(1).Single(Function(p) p.Name = "North/South")
         Assert.Equal({"4", "5"}, package.RemoveItems)
+        ' A delete in the address (a GET) is no post of the page: the package stays
+        Run(Of BrisaTec.IFrameSurveyPackages)("SurveyId=1&Action=2&PackageId=" & package.Id)
+        Assert.Contains(SurveyPackageFactory.GetCollection(1), Function(p) p.Id = package.Id)
         Assert.True(package.Delete())
     End Sub
 

@@ -52,7 +52,7 @@ Partial Class AdminSelRights
 
         m_strContextualMenu &= "var MyContextMenu = new MenuBar;"
         GetContextualMenu()
-        If Request.Params.Item("action") <> String.Empty Then m_nActionId = CType(CInt(Request.Params.Item("action")), eAction)
+        If Request.HttpMethod = "POST" And Request.Params.Item("action") <> String.Empty Then m_nActionId = CType(CInt(Request.Params.Item("action")), eAction)
 
         If m_nActionId = eAction.DeleteRight Then
             Dim nRightId As Integer = CInt(Request.Params.Item("rightId"))

@@ -58,7 +58,7 @@ Public Class AdminSelSurveys
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
-        Select Case CType(Me.Request.Params("Action"), eAction)
+        Select Case CType(If(Request.HttpMethod = "POST", Me.Request.Params("Action"), Nothing), eAction)
 
             'Create new survey
             Case eAction.AddSurvey

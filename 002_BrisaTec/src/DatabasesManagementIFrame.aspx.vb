@@ -49,7 +49,7 @@ Public Class DatabasesManagementIFrame
         m_nDbType = CType(Request.Params("db"), eDbType)
 
         ' A missing parameter equals "" in Visual Basic, so no action runs.
-        If Request.Params("ActionId") <> "" Then
+        If Request.HttpMethod = "POST" And Request.Params("ActionId") <> "" Then
             m_nAction = CType(Request.Params("ActionId"), eAction)
         End If
 

@@ -20,7 +20,7 @@ Public Class EmailProperties
         m_nLanguageId = If(Request.Params("LanguageId") <> "", CInt(Request.Params("LanguageId")), m_MyTranslation.LanguageId)
         m_MyText = If(m_MyTemplate.Translations.GetFromUniqueIdentifier(CStr(m_nLanguageId)), SyvonixExchange.MailFactory.GetMailTemplateTranslation(m_nLanguageId))
 
-        If Request.Params("Action") = "1" Then
+        If Request.HttpMethod = "POST" And Request.Params("Action") = "1" Then
             m_nActionId = 1
             m_MyTemplate.Name = Request.Params("txtName")
             m_MyTemplate.Description = Request.Params("txtDescription")

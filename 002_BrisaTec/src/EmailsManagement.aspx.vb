@@ -51,7 +51,7 @@ Public Class EmailsManagement
 
         ' A missing nAction equals "" in Visual Basic; a non-numeric value throws in the
         ' conversion.
-        If Request.Params("nAction") <> "" Then
+        If Request.HttpMethod = "POST" And Request.Params("nAction") <> "" Then
             m_nAction = CType(Request.Params("nAction"), eAction)
         End If
 

@@ -38,7 +38,7 @@ Public Class IFrameSurveyCategories
         '/15/09/05
 
         m_nSurveyId = CInt(Request.Params("SurveyId"))
-        If (Request.Params("Action") <> "") Then m_nActionId = CInt(Request.Params("Action"))
+        If (Request.HttpMethod = "POST" And Request.Params("Action") <> "") Then m_nActionId = CInt(Request.Params("Action"))
         Select Case m_nActionId
             Case eAction.Add
                 AddCategory()

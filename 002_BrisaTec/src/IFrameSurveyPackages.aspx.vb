@@ -51,7 +51,7 @@ Public Class IFrameSurveyPackages
         m_nSurveyId = CInt(Request.Params("SurveyId"))
         m_MySurvey = SurveyFactory.GetSurvey(m_nSurveyId)
 
-        Select Case Request.Params("Action")
+        Select Case If(Request.HttpMethod = "POST", Request.Params("Action"), "")
             Case "1", "3" 'Add, Save
                 SavePackage()
             Case "2"

@@ -74,7 +74,7 @@ Public Class IFrameSurveySettings
         m_nItemId = CInt(Request.Params("iId"))
 
         'Récupération de l'action
-        If Request.Params("action") <> String.Empty Then
+        If Request.HttpMethod = "POST" And Request.Params("action") <> String.Empty Then
             ' The numeric text converts to the enum by value, so "2" gives Update. A number
             ' outside the enum matches no case and only reloads the grid.
             m_nAction = CType(Request.Params("action"), eAction)

@@ -48,7 +48,7 @@ Public Class IFrameSurveyWeightings
         m_strContextualMenu &= "var MyContextMenu = new MenuBar;"
         GetContextualMenu()
 
-        If Request.Params("Action") <> String.Empty Then
+        If Request.HttpMethod = "POST" And Request.Params("Action") <> String.Empty Then
             m_nActionId = CType(CInt(Request.Params("Action")), eAction)
         End If
 

@@ -45,7 +45,7 @@ Public Class LanguagesManagement
 
         ' Reset each request; "action" must be numeric or CType throws.
         m_nActionId = eAction.None
-        If Request.Params.Item("action") <> "" Then
+        If Request.HttpMethod = "POST" And Request.Params.Item("action") <> "" Then
             m_nActionId = CType(Request.Params.Item("action"), eAction)
         End If
 

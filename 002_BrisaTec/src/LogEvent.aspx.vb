@@ -49,7 +49,7 @@ Public Class LogEvent
 
 
         ' "action" and "logsType" must be numeric; CType throws on other text.
-        If Request.Params.Item("action") <> "" Then
+        If Request.HttpMethod = "POST" And Request.Params.Item("action") <> "" Then
             m_nAction = CType(Request.Params.Item("action"), eAction)
         End If
         If Request.Params.Item("logsType") <> "" Then

@@ -56,7 +56,7 @@ Public Class ManualUpdateIFrame
         Me.m_arrVisible(1) = "none"
         Me.m_arrVisible(2) = "none"
 
-        If Request.Params("Action") <> "" Then
+        If Request.HttpMethod = "POST" And Request.Params("Action") <> "" Then
             m_nAction = CType(Request.Params("Action"), eAction)
         End If
 

@@ -33,7 +33,7 @@ Public Class SendEmailAsynch
     Protected AppHelper As SyvonixCommon.WebAppHelper = SyvonixCommon.WebAppHelper.GetInstance
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        If Request.Params("action") <> "" Then m_nAction = CInt(Request.Params("action"))
+        If Request.HttpMethod = "POST" And Request.Params("action") <> "" Then m_nAction = CInt(Request.Params("action"))
         Select Case m_nAction
             Case eAction.StartEmailing
                 StartEmailing()

@@ -38,7 +38,7 @@ Partial Public Class ServersManagement
             m_MyServer = SyvonixExchange.ServerFactory.GetCurrentServer
         End If
 
-        If Request.Params("action") <> String.Empty Then
+        If Request.HttpMethod = "POST" And Request.Params("action") <> String.Empty Then
             m_nAction = Request.Params("action")
         End If
         Select Case m_nAction

@@ -216,7 +216,7 @@ Partial Public Class ServiceManagement
 
     Private Sub Execute()
 
-        If Request.Params("nAction") <> String.Empty Then
+        If Request.HttpMethod = "POST" And Request.Params("nAction") <> String.Empty Then
             m_nActionId = CInt(Request.Params("nAction"))
         End If
         If m_nActionId <> eAction.None Then

@@ -43,6 +43,7 @@ Public Class Statistics
         ' The action must be numeric. When it is absent, only the date list is built.
         If Request.Params("Action") <> "" Then
             m_nAction = CInt(Request.Params("Action"))
+            If Request.HttpMethod <> "POST" And m_nAction = eAction.eDeleteStat Then m_nAction = eAction.eNone
             Select Case m_nAction
                 Case eAction.eNone
                     CreateOption()

@@ -30,7 +30,7 @@ Public Class Storage
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         CreateContextualMenu()
         ' Only the exact value "true" saves. Any other value just displays the page.
-        If Request.Params("isSave") = "true" Then
+        If Request.HttpMethod = "POST" And Request.Params("isSave") = "true" Then
             SavePath()
         End If
         InitHashTableFromSettings()

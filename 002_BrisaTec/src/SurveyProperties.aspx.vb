@@ -78,7 +78,7 @@ Public Class SurveyProperties
 
         ' Saving runs before the display fields are built, so the page renders the values as
         ' stored after the save and reload.
-        If Request.Params("Action") = "1" Then
+        If Request.HttpMethod = "POST" And Request.Params("Action") = "1" Then
             Me.SaveSurvey()
         End If
 

@@ -21,7 +21,7 @@ Public Class UserAccount
     Protected AppHelper As SyvonixCommon.WebAppHelper = SyvonixCommon.WebAppHelper.GetInstance
 
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
-        If Request.Params("ActionId") <> String.Empty Then m_nActionId = CInt(Request.Params("ActionId"))
+        If Request.HttpMethod = "POST" And Request.Params("ActionId") <> String.Empty Then m_nActionId = CInt(Request.Params("ActionId"))
 
         Select Case m_nActionId
             Case eActionId.Save

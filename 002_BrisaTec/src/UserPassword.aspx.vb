@@ -19,6 +19,7 @@ Public Class UserPassword
         Dim nAction As eAction = eAction.None
         If Request.Params("action") <> String.Empty Then
             nAction = CType(Request.Params("action"), eAction)
+            If Request.HttpMethod <> "POST" And nAction = eAction.Save Then nAction = eAction.None
         End If
 
         PasswordCtrl.InitUser()

@@ -45,7 +45,7 @@ Public Class SessionsManagement
         FlatTabSettings.tabTitle = m_MyTranslation("tabSessionsSettings")
         FlatTabSessions.tabTitle = m_MyTranslation("tabOnLineSessions")
         ' The action must be numeric. An absent or empty value keeps None.
-        If (Request.Params("action") <> String.Empty) Then
+        If (Request.HttpMethod = "POST" And Request.Params("action") <> String.Empty) Then
             m_nAction = CInt(Request.Params("action"))
         End If
         ' The action runs before the settings are read below, so the form shows values that were
