@@ -50,6 +50,7 @@ Public Class AsynchSubPopulation
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Put user code to initialize the page here
         m_nAction = CType(Request.Params("Action"), eAction)
+        If Request.HttpMethod <> "POST" And (m_nAction = eAction.Save Or m_nAction = eAction.Delete) Then m_nAction = eAction.None
 
         Select Case m_nAction
 

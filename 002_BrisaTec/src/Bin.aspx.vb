@@ -40,7 +40,7 @@ Public Class Bin
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         ' A missing parameter compares equal to String.Empty in Visual Basic, so no action runs.
-        If Request.Params("Action") <> String.Empty Then
+        If Request.HttpMethod = "POST" And Request.Params("Action") <> String.Empty Then
             ' The text goes through integer conversion, so a non-numeric value throws. Numbers
             ' outside 1 to 3 pass and reach the per-item branch of DoAction, where neither Remove
             ' nor Restore runs and an error is reported.

@@ -39,6 +39,7 @@ Public Class ChartAsynch
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         If Request.Params("Action") <> "" Then
             m_nAction = CType(Request.Params("Action"), eAction)
+            If Request.HttpMethod <> "POST" And (m_nAction = eAction.Save Or m_nAction = eAction.Delete) Then m_nAction = eAction.None
         End If
 
         If m_nAction <> eAction.LoadTemplate And m_nAction <> eAction.AddNew Then

@@ -40,7 +40,7 @@ Partial Class CommonDialogAsynch
     ''' <param name="e">The event args</param>
     ''' <remarks></remarks>
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        If Request.Params("ActionId") <> "" Then
+        If Request.HttpMethod = "POST" And Request.Params("ActionId") <> "" Then
             m_nAction = CType(Request.Params("ActionId"), eAction)
         End If
 

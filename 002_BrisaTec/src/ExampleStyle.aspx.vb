@@ -64,7 +64,7 @@ Public Class ExampleStyle
             m_nTabStyleId = CInt(Request.Params("TabStyleId"))
         End If
 
-        If Request.Params("Action") <> String.Empty Then
+        If Request.HttpMethod = "POST" And Request.Params("Action") <> String.Empty Then
             m_nAction = CInt(Request.Params("Action"))
         End If
 

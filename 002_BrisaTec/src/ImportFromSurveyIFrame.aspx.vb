@@ -19,7 +19,7 @@ Partial Public Class ImportFromSurveyIFrame
 #Region " Page "
 
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        If Not String.IsNullOrEmpty(Request.Params("action")) Then
+        If Request.HttpMethod = "POST" And Not String.IsNullOrEmpty(Request.Params("action")) Then
             m_nAction = CType(Request.Params("action"), eAction)
         End If
 

@@ -107,7 +107,7 @@ Public Class OpenExplorerIFrame
         End If
 
         'If we are manager item (new, rename, delete)
-        If Request.Params("OldItemName") <> "" Or Request.Params("NewItemName") <> "" Then
+        If Request.HttpMethod = "POST" And (Request.Params("OldItemName") <> "" Or Request.Params("NewItemName") <> "") Then
             ManageItem(DirectoryPath, Request.Params("OldItemName"), Request.Params("NewItemName"))
         End If
 

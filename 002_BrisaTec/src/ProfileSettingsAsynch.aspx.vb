@@ -36,7 +36,7 @@ Public Class ProfileSettingsAsynch
 
 #End Region
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        If Request.Params("isSave") = "true" Then
+        If Request.HttpMethod = "POST" And Request.Params("isSave") = "true" Then
             If Not Converter.ToBoolean(Request.Params("isPorfolioSettings")) Then
                 Me.SaveMergeOptions()
             Else

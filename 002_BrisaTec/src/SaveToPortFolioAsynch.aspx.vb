@@ -88,7 +88,7 @@ Public Class SaveToPortFolioAsynch
         m_nFolderId = Request.Params("FolderId")
         m_strFolderName = Request.Params("FolderCaption")
 
-        If Request.Params("Action") <> String.Empty Then
+        If Request.HttpMethod = "POST" And Request.Params("Action") <> String.Empty Then
             m_nAction = Request.Params("Action")
         End If
 

@@ -79,7 +79,7 @@ Public Class SaveToPortFolioIFrame
             Me.m_nFolderId = Request.Params("FolderId")
         End If
 
-        If Request.Params("Action") <> String.Empty Then
+        If Request.HttpMethod = "POST" And Request.Params("Action") <> String.Empty Then
             Me.m_nAction = Request.Params("Action")
         End If
 

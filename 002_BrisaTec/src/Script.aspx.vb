@@ -57,6 +57,7 @@ Public Class AsynchVariable
 
         If Request.Params("Action") <> String.Empty Then
             m_nAction = CInt(Request.Params("Action"))
+            If Request.HttpMethod <> "POST" And m_nAction = eAction.Save Then m_nAction = eAction.None
         End If
         Select Case m_nAction
             Case eAction.Save

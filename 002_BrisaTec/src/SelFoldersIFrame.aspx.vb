@@ -68,7 +68,7 @@ Partial Public Class SelFoldersIFrame
         m_strContextualMenu &= "var MyContextMenu = new MenuBar;"
         Me.CreateContextualMenu()
 
-        If Request.Params("Action") <> "" Then
+        If Request.HttpMethod = "POST" And Request.Params("Action") <> "" Then
             m_nAction = CType(Request.Params("Action"), eAction)
         End If
 

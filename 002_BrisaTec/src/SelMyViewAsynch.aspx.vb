@@ -42,7 +42,7 @@ Partial Class SelMyViewAsynch
 
         Me.Page.EnableViewState = False
 
-        If Request.Params("Action") <> "" Then
+        If Request.HttpMethod = "POST" And Request.Params("Action") <> "" Then
             m_nAction = CType(Request.Params("Action"), eAction)
         End If
 

@@ -45,6 +45,8 @@ Public Class SelProfilesIFrame
         Page.EnableViewState = False
         'Put user code to initialize the page here
         If Request.Params("ActionId") <> String.Empty Then m_nAction = CInt(Request.Params("ActionId"))
+        'The list opens and removes a profile by GET; saves come by POST only
+        If Request.HttpMethod <> "POST" And (m_nAction = eActionId.SaveProfile Or m_nAction = eActionId.SaveAndReloadProfile) Then m_nAction = eActionId.LoadProfile
         If Request.Params("ProfileId") <> String.Empty Then m_MyProfile = Analysis.UserData.ProfileQuestionsFactory.GetProfile(CInt(Request.Params("ProfileId")))
 
         Select Case m_nAction

@@ -31,7 +31,7 @@ Public Class TaskPropertiesIFrame
 #End Region
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        If Request.Params("Action") <> "" Then m_nAction = CInt(Request.Params("Action"))
+        If Request.HttpMethod = "POST" And Request.Params("Action") <> "" Then m_nAction = CInt(Request.Params("Action"))
 
         Select Case m_nAction
             Case eAction.Save
