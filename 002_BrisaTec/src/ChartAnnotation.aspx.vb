@@ -44,7 +44,7 @@ Public Class ChartAnnotation
             Annotation.FxType = .Type
             Annotation.ColorInHexa = .HexaColor
             Annotation.GradientStyle = .GradientStyle
-            Annotation.GradientVariant = CType(.GradientVariant, Integer) + 1
+            Annotation.GradientVariant = .GradientVariant + 1
             Annotation.BeginColorInHexa = .HexaColorBegin
             Annotation.EndColorInHexa = .HexaColorEnd
             Annotation.PredefineGradient = .AdvancedGradientId

@@ -85,9 +85,9 @@ Partial Public Class ExportResult
     Private Sub DoExport()
         Dim strFileLocation As String = String.Empty
         If m_nPortfolioId = 0 Or m_strInputKey = String.Empty Then
-            strFileLocation = CStr(m_MyResultController.[Export](m_nPageIndex, m_MyExportOptions, m_strOutputFileName))
+            strFileLocation = m_MyResultController.[Export](m_nPageIndex, m_MyExportOptions, m_strOutputFileName)
         Else
-            strFileLocation = CStr(m_MyResultController.[Export](m_strInputKey, m_nPageIndex, m_MyExportOptions, m_strOutputFileName))
+            strFileLocation = m_MyResultController.[Export](m_strInputKey, m_nPageIndex, m_MyExportOptions, m_strOutputFileName)
         End If
         If strFileLocation <> String.Empty Then
             strFileLocation = String.Format("../../../{0}", SyvonixCommon.AppContext.GetPathAsUrl(strFileLocation))

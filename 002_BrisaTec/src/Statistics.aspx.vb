@@ -174,7 +174,7 @@ Public Class Statistics
         ' Any failure to convert or find the user gives UNKNOWN. Only a null survey gives UNKNOWN
         ' for the survey.
         Try
-            strUser = CType(MyUserCollection.GetObjectById(CInt(arrySplit(1))), SyvonixUsers.User).Name
+            strUser = MyUserCollection.GetObjectById(CInt(arrySplit(1))).Name
         Catch
             strUser = "UNKNOWN"
         End Try

@@ -605,7 +605,7 @@ Public Class csCompanyImportExport
                         For z = 0 To MyCompanyCollection(i).Groups(j).Users.Count - 1
                             Dim CurrentUser As User = MyCompanyCollection(i).Groups(j).Users(z)
                             'Fetch the right of actual User
-                            Dim CurrentUserRight As Right = CType(MyRightCollection.GetObjectById(CurrentUser.RightId), Right)
+                            Dim CurrentUserRight As Right = MyRightCollection.GetObjectById(CurrentUser.RightId)
 
                             If mdUsefull.IsAvailableUser(Admin, CurrentRight, CurrentUser) And CurrentUserRight.Administration(SHEETNAME_USERS).Level <= CurrentRight.Administration(SHEETNAME_USERS).Level Then
                                 Dim userRow As ExcelRow = New ExcelRow()
@@ -1118,9 +1118,9 @@ Public Class csCompanyImportExport
             myUser = New User()
         Else
             userId = CInt(id)
-            Dim storedUser As User = CType(m_MyUserCollection.GetObjectById(userId), User)
+            Dim storedUser As User = m_MyUserCollection.GetObjectById(userId)
             If storedUser.Name <> name Or storedUser.CompanyId <> CompanyId Or storedUser.GroupId <> GroupId Or storedUser.LanguageId <> languageId Or storedUser.RightId <> rightId Then
-                myUser = CType(m_MyUserCollection.GetObjectById(userId), User)
+                myUser = m_MyUserCollection.GetObjectById(userId)
             End If
         End If
 
@@ -1283,7 +1283,7 @@ Public Class csCompanyImportExport
                 Return False
             End If
 
-            If (CType(m_MyRightCollection.GetObjectById(id), Right)).IsDeleted Then
+            If m_MyRightCollection.GetObjectById(id).IsDeleted Then
                 m_MyLastException = New Exception("The right with id " & id & " was deleted")
 
                 Dim err As New csError(m_MyLastException, "BrisaTec.csCompanyImportExport.VerifyRights()", "Try to import the users using Excel files", "", csError.eCustomError.e_No_Error)
@@ -1293,7 +1293,7 @@ Public Class csCompanyImportExport
             End If
 
             'Verify if the name of the right was change...
-            If Not (CType(m_MyRightCollection.GetObjectById(id), Right)).Name = m_arrSheets(eExcelSheets.Rights).Label(RowIndex, eRightsCol.RightName) Then
+            If Not m_MyRightCollection.GetObjectById(id).Name = m_arrSheets(eExcelSheets.Rights).Label(RowIndex, eRightsCol.RightName) Then
                 m_MyLastException = New Exception("The name of right " & id & " was change, the excel files seems old")
 
                 Dim err As New csError(m_MyLastException, "BrisaTec.csCompanyImportExport.VerifyRights()", "Try to import the users using Excel files", "", csError.eCustomError.e_No_Error)
@@ -1643,8 +1643,8 @@ Public Class csCompanyImportExport
 
                             Return False
                         End If
-                        If CType(m_MyRightCollection.GetObjectById(id), Right).IsDeleted Then
-                            m_MyLastException = New Exception("The right " & CType(m_MyRightCollection.GetObjectById(id), Right).Id & " was deleted")
+                        If m_MyRightCollection.GetObjectById(id).IsDeleted Then
+                            m_MyLastException = New Exception("The right " & m_MyRightCollection.GetObjectById(id).Id & " was deleted")
 
                             Dim err As New csError(m_MyLastException, "BrisaTec.csCompanyImportExport.VerifyUserRow()", "Try to import the users using the Excel file", "", csError.eCustomError.e_No_Error)
                             err.TreatError(csLog.eType.Warnings)
@@ -1725,8 +1725,8 @@ Public Class csCompanyImportExport
                     End If
                     'Only test if right and language is authorized could not be good or not
                     'No test on the password
-                    If ((CType(m_MyUserCollection.GetObjectById(CInt(userId)), User)).IsDeleted) Then
-                        m_MyLastException = New Exception("The user " & (CType(m_MyUserCollection.GetObjectById(CInt(userId)), User)).Name & " was deleted")
+                    If (m_MyUserCollection.GetObjectById(CInt(userId)).IsDeleted) Then
+                        m_MyLastException = New Exception("The user " & m_MyUserCollection.GetObjectById(CInt(userId)).Name & " was deleted")
 
                         Dim err As New csError(m_MyLastException, "BrisaTec.csCompanyImportExport.VerifyUserRow()", "Try to import the users using the Excel file", "", csError.eCustomError.e_No_Error)
                         err.TreatError(csLog.eType.Warnings)
