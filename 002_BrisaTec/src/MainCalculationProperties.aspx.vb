@@ -54,11 +54,11 @@ Public Class MainCalculationProperties
             If m_strCalculationKey = KEY_NEW_FLAT Or m_strCalculationKey = KEY_NEW_CROSS Then
                 'New calculation
                 MyCalculation = Analysis.XTab.CalculationFactory.GetCalculation(IIf(m_strCalculationKey = KEY_NEW_FLAT, eCalculationStructure.Flat, eCalculationStructure.Cross))
-                m_strCalculationKey = CType(MyCalculation, SyvonixCommon.IExtendedListItem).UniqueIdentifier
+                m_strCalculationKey = MyCalculation.UniqueIdentifier
             Else
                 'Existing calculation
                 Dim colCalculations As Analysis.XTab.ICalculationCollection = SyvonixCommon.WebCache.GetValue("Calculations")
-                MyCalculation = CType(colCalculations, SyvonixCommon.IExtendedList(Of Analysis.XTab.ICalculation, Analysis.XTab.ICalculationCollection)).GetFromUniqueIdentifier(m_strCalculationKey)
+                MyCalculation = colCalculations.GetFromUniqueIdentifier(m_strCalculationKey)
             End If
             m_nCalculationType = CInt(MyCalculation.GetCalculationType)
 
@@ -103,11 +103,11 @@ Public Class MainCalculationProperties
         Dim colCalculation As Analysis.XTab.ICalculationCollection = CType(SyvonixCommon.WebCache.GetValue("Calculations"), Analysis.XTab.ICalculationCollection)
 
         If m_strCalculationKeyBefore <> String.Empty Then
-            Dim MyCalculationBefore As Analysis.XTab.ICalculation = CType(colCalculation, SyvonixCommon.IExtendedList(Of Analysis.XTab.ICalculation, Analysis.XTab.ICalculationCollection)).GetFromUniqueIdentifier(m_strCalculationKeyBefore)
+            Dim MyCalculationBefore As Analysis.XTab.ICalculation = colCalculation.GetFromUniqueIdentifier(m_strCalculationKeyBefore)
             MyCalculation.IsSelected = True
-            CType(colCalculation, SyvonixCommon.IExtendedList(Of Analysis.XTab.ICalculation, Analysis.XTab.ICalculationCollection)).Insert(MyCalculationBefore, MyCalculation)
+            colCalculation.Insert(MyCalculationBefore, MyCalculation)
         Else
-            CType(colCalculation, SyvonixCommon.IExtendedList(Of Analysis.XTab.ICalculation, Analysis.XTab.ICalculationCollection)).Update(MyCalculation)
+            colCalculation.Update(MyCalculation)
         End If
         SyvonixCommon.WebCache.SetValue("Calculations", colCalculation)
         SyvonixCommon.WebCache.RemoveValue("Calculation")
@@ -118,7 +118,7 @@ Public Class MainCalculationProperties
     End Sub
 
     Private Sub DisplayCollection(ByVal Collection As Analysis.XTab.ICalculationCollection)
-        Dim [Enum] As IEnumerator(Of Analysis.XTab.ICalculation) = CType(Collection, SyvonixCommon.IBasicList(Of Analysis.XTab.ICalculation)).GetEnumerator
+        Dim [Enum] As IEnumerator(Of Analysis.XTab.ICalculation) = Collection.GetEnumerator
         Do While [Enum].MoveNext
         Loop
 

@@ -150,7 +150,7 @@ Public Class SaveOpen
     Private Sub LoadProfile()
         Dim sBuffer As String = "<root>"
 
-        Dim iEnu As System.Collections.Generic.IEnumerator(Of IProfileQuestions) = CType(ProfileQuestionsFactory.GetCollection(m_MySurvey.Id, m_MyUser), IBasicList(Of IProfileQuestions)).GetEnumerator
+        Dim iEnu As System.Collections.Generic.IEnumerator(Of IProfileQuestions) = ProfileQuestionsFactory.GetCollection(m_MySurvey.Id, m_MyUser).GetEnumerator
         While iEnu.MoveNext
             With iEnu.Current
                 If .CreatedBy = m_MyUser.Id Then

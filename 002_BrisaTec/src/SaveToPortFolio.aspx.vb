@@ -58,7 +58,7 @@ Public Class SaveToPortFolio
         m_arrOptions(3) = String.Empty
         m_arrOptions(4) = String.Empty
 
-        Dim MyEnum As System.Collections.Generic.IEnumerator(Of IPortfolio) = CType(PortfolioFactory.GetCollection(m_nSurveyId, MyUser), IBasicList(Of IPortfolio)).GetEnumerator
+        Dim MyEnum As System.Collections.Generic.IEnumerator(Of IPortfolio) = PortfolioFactory.GetCollection(m_nSurveyId, MyUser).GetEnumerator
         While MyEnum.MoveNext
             With MyEnum.Current
                 m_arrOptions(.ApplyTo) &= csFormatting.GetSelectOption(.Id, "..." & .Name, False, " UserId=""" & .CreatedBy & """")

@@ -116,7 +116,7 @@ Public Class SaveToPortFolioIFrame
             MyPortCol.Add(MyPort)
         End If
 
-        Dim MyEnum As System.Collections.Generic.IEnumerator(Of IPortfolio) = CType(MyPortCol, IBasicList(Of IPortfolio)).GetEnumerator()
+        Dim MyEnum As System.Collections.Generic.IEnumerator(Of IPortfolio) = MyPortCol.GetEnumerator()
 
         Dim sbBuffer As New Text.StringBuilder
 
@@ -154,7 +154,7 @@ Public Class SaveToPortFolioIFrame
         Dim Po As IPortfolio = PortfolioFactory.GetPortfolio(m_nFolderId)
         Dim sbBuffer As New Text.StringBuilder
         sbBuffer.Append("<root>")
-        Dim MyEnum As System.Collections.Generic.IEnumerator(Of IPortfolioItem) = CType(Po.Items, IBasicList(Of IPortfolioItem)).GetEnumerator()
+        Dim MyEnum As System.Collections.Generic.IEnumerator(Of IPortfolioItem) = Po.Items.GetEnumerator()
         While MyEnum.MoveNext
             Dim MyItem As IPortfolioItem = MyEnum.Current
             sbBuffer.Append(GetXmlNodeListAsString(MyItem.Id, MyItem.Name, 1, ""))

@@ -127,7 +127,7 @@ Public Class SelProfilesIFrame
             ' sinon on récupère les erreurs
             m_nErrorId = -1
             m_strErrorDescription = "Unknown error"
-            If Not IsNothing(CType(m_MyProfile, SyvonixCommon.IExceptionnable).LastException) Then m_strErrorDescription = CType(m_MyProfile, SyvonixCommon.IExceptionnable).LastException.Message
+            If Not IsNothing(m_MyProfile.LastException) Then m_strErrorDescription = m_MyProfile.LastException.Message
         End If
     End Sub
 
@@ -138,7 +138,7 @@ Public Class SelProfilesIFrame
         If Not m_MyProfile.Delete() Then
             m_nErrorId = -1
             m_strErrorDescription = "Unknown error"
-            If Not IsNothing(CType(m_MyProfile, SyvonixCommon.IExceptionnable).LastException) Then m_strErrorDescription = CType(m_MyProfile, SyvonixCommon.IExceptionnable).LastException.Message
+            If Not IsNothing(m_MyProfile.LastException) Then m_strErrorDescription = m_MyProfile.LastException.Message
         End If
     End Sub
 

@@ -43,7 +43,7 @@ Public Class UserAccountControl
         Dim MyLanguage As SyvonixCommon.ILanguage
         While myEnum.MoveNext
             MyLanguage = myEnum.Current
-            m_strLanguageOption &= csFormatting.GetSelectOption(CStr(CType(MyLanguage, SyvonixDAL.IDbObject).Id), CType(MyLanguage, SyvonixDAL.IDbObject).Name, CType(MyLanguage, SyvonixDAL.IDbObject).Id = m_MyUser.LanguageId, "")
+            m_strLanguageOption &= csFormatting.GetSelectOption(CStr(MyLanguage.Id), MyLanguage.Name, MyLanguage.Id = m_MyUser.LanguageId, "")
             MyLanguage = Nothing
         End While
     End Sub

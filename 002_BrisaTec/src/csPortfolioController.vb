@@ -122,12 +122,12 @@ Public Class csPortfolioController
             ' Outputs are generated for every result page before caching, so the stored results
             ' already contain them.
             While nResult < MyXTab.Results.Count
-                DirectCast(MyXTab.Results, IBasicList(Of IXTabResultPage))(nResult).GenerateOutputs()
+                MyXTab.Results(nResult).GenerateOutputs()
                 nResult += 1
             End While
 
             CachePortfolioItem.Id = PortfolioItemId
-            CachePortfolioItem.Name = CType(PortfolioItem, IDbObject).Name
+            CachePortfolioItem.Name = PortfolioItem.Name
             CachePortfolioItem.Results = MyXTab.Results
             ' The expiry is stored as an OLE Automation date. For example, CacheDelay 30 at 10:00
             ' gives 10:30.
@@ -149,7 +149,7 @@ Public Class csPortfolioController
             Return CachePortfolioItem
         Else
             ' On failure the exception is read from the portfolio item, not from the cross-tab.
-            m_MyLastException = CType(PortfolioItem, IExceptionnable).LastException
+            m_MyLastException = PortfolioItem.LastException
             Return Nothing
         End If
     End Function
