@@ -28,8 +28,7 @@ namespace AVCleaner
         private void CleanResources()
         {
             Console.WriteLine("Cleaning temporary files");
-            ICollector collector = CollectorFactory.GetMainCollector();
-            collector.Collect();
+            CollectorFactory.GetMainCollector().Collect();
         }
 
         private void BackupLogs()

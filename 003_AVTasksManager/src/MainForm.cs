@@ -95,8 +95,7 @@ namespace AVTasksManager
                         string taskId = parameters["taskId"].ToString();
                         if (MathUsefull.IsNumber(taskId))
                         {
-                            int id = Converter.ToInt(taskId);
-                            StartTask(id);
+                            StartTask(Converter.ToInt(taskId));
                         }
                     }
                     break;
@@ -118,8 +117,7 @@ namespace AVTasksManager
                         string surveyId = parameters["sryId"].ToString();
                         if (MathUsefull.IsNumber(surveyId))
                         {
-                            int id = Converter.ToInt(surveyId);
-                            GenerateSurveyStructure(id);
+                            GenerateSurveyStructure(Converter.ToInt(surveyId));
                         }
                     }
                     break;
@@ -292,8 +290,7 @@ namespace AVTasksManager
 
             // Generation runs on its own thread so the command handler returns at once. The id
             // stays blocked until OnDone fires.
-            ThreadStart surveyDefinitionGenerating = new ThreadStart(generator.GenerateXml);
-            Thread thread = new Thread(surveyDefinitionGenerating);
+            Thread thread = new Thread(new ThreadStart(generator.GenerateXml));
             thread.Start();
         }
 
