@@ -37,8 +37,7 @@ Partial Public Class ExportCenter
 #Region "Page_Load"
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Put user code to initialize the page here
-        Dim MyUser As SyvonixUsers.User = m_MyUser
-        Dim MyCompany As SyvonixUsers.Company = MyUser.CompanyInfo
+        Dim MyCompany As SyvonixUsers.Company = m_MyUser.CompanyInfo
         VBaselineExportCenter.Title = m_MyTranslation("frmDownloadCenter")
         VBaselineExportCenter.IconSrc = "../../../Styles/Images/Icon32x/ExportCenter.png"
 

@@ -102,8 +102,7 @@ Public Class LanguageExportation
             If IsNothing(objTranslation.LastException) = False Then
                 Me.m_strErrorDescription = System.Web.HttpUtility.HtmlEncode(objTranslation.LastException.Message)
             Else
-                Dim oErr As csError = New csError(csError.eCustomError.eUNKNOWN, "", "")
-                Me.m_strErrorDescription = oErr.MessageForJS
+                Me.m_strErrorDescription = New csError(csError.eCustomError.eUNKNOWN, "", "").MessageForJS
             End If
         End If
     End Sub

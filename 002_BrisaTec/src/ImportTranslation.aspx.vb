@@ -44,8 +44,7 @@ Public Class LanguageImportation
                 If IsNothing(objTranslation.LastException) = False Then
                     Me.m_strErrorDescription = System.Web.HttpUtility.HtmlEncode(objTranslation.LastException.Message)
                 Else
-                    Dim objError As csError = New csError(csError.eCustomError.eUNKNOWN, "", "")
-                    Me.m_strErrorDescription = objError.MessageForJS
+                    Me.m_strErrorDescription = New csError(csError.eCustomError.eUNKNOWN, "", "").MessageForJS
                 End If
             End If
         End If

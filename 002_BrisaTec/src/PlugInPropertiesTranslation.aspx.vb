@@ -41,9 +41,8 @@ Public Class PlugInPropertiesTranslation
 
     Private Sub SaveTranslations()
         Dim sQuery As String = "Delete * from AV_PlugIn_Translation where PlugInId=" & m_nPlugInId
-        Dim oQuery As SyvonixDAL.Query = SyvonixDAL.QueryFactory.GetQuery
 
-        oQuery.Execute(sQuery)
+        SyvonixDAL.QueryFactory.GetQuery.Execute(sQuery)
         Dim oXML As Xml.XmlDocument = New Xml.XmlDocument
         oXML.XmlResolver = Nothing
 

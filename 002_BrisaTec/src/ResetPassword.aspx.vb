@@ -38,8 +38,7 @@ Public Class ResetPassword
         Dim strEmail As String
 
         strReq = "SELECT UserId FROM AV_Users WHERE UserLogin='" & Query.FormatString(strLogin) & "';"
-        Dim oQuery As Query = QueryFactory.GetQuery()
-        Dim oRs As IDataReader = oQuery.GetReader(strReq)
+        Dim oRs As IDataReader = QueryFactory.GetQuery().GetReader(strReq)
         nUserId = 0
         If oRs.Read() Then
             nUserId = oRs.Item("UserId")

@@ -108,8 +108,7 @@ Partial Public Class TasksListIFrame
             m_nErrorId = -1
             m_strErrorDescription = Task.GetError.MessageForJS
         Else
-            Dim oRemoteCall As SyvonixExchange.IRemoteCall = SyvonixExchange.RemoteFactory.GetRemoteCall(SyvonixExchange.eRemoteService.SyvonixAnalysis)
-            oRemoteCall.Call("ReloadPool")
+            SyvonixExchange.RemoteFactory.GetRemoteCall(SyvonixExchange.eRemoteService.SyvonixAnalysis).Call("ReloadPool")
         End If
         LoadList()
     End Sub

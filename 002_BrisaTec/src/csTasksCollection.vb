@@ -25,8 +25,7 @@ Public Class csTasksCollection
 
     Private Sub Init(ByVal SqlQuery As String)
 
-        Dim oVQuery As Query = QueryFactory.GetQuery
-        Dim oReader As IDataReader = oVQuery.GetReader(SqlQuery)
+        Dim oReader As IDataReader = QueryFactory.GetQuery.GetReader(SqlQuery)
             If Not IsNothing(oReader) Then
                 Do While (oReader.Read())
                 List.Add(New csTasks(CInt(oReader("TaskId"))))
