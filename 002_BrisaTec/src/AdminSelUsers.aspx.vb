@@ -115,7 +115,7 @@ Public Class AdminSelUsers
         Dim lang As ILanguage = LanguageFactory.GetLanguage(oUser.LanguageId)
         If IsNothing(lang) OrElse (lang.IsDisabled Or lang.Id = 0) Then
             'The language of user not exist anymore
-            oUser.LanguageId = 2057
+            oUser.LanguageId = eLanguageId.eng_uk
             oUser.Save()
             csLog.Trace(csLog.eType.Warnings, "The language of user not exist or not available", _
                 "The system has automatically switch the language of user, because his actual language was deleted or not available", _

@@ -84,9 +84,9 @@ Public Class ExampleStyle
         End Select
 
         'Parameters in the source url to define the xml source based on the language id
-        Dim nLanguageId As Integer = 2057
-        If m_MyUser.LanguageId = 1036 Then
-            nLanguageId = 1036
+        Dim nLanguageId As Integer = eLanguageId.eng_uk
+        If m_MyUser.LanguageId = eLanguageId.fra_fr Then
+            nLanguageId = eLanguageId.fra_fr
         End If
         'Assign the good source to the xml control
         MyResult.DocumentSource = "ExampleStyle_" & nLanguageId & ".xml"

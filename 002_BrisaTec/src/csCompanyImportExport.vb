@@ -1136,7 +1136,7 @@ Public Class csCompanyImportExport
 
             If Not exist Then
                 'If the selected language is not valid (does not exist in AV_Language anymore, we force the company language to en-UK
-                languageId = 2057
+                languageId = eLanguageId.eng_uk
             End If
 
             Dim newUser As Boolean = (myUser.Id = 0)
