@@ -168,7 +168,7 @@ Public Class Statistics
         Dim strItemNode As String = ""
         Dim oSurvey As SyvonixSurvey.ISurvey
         Dim strUser As String = String.Empty
-        Dim nConnectionTime As String
+        Dim strConnectionTime As String
 
         arrySplit = Line.Split(ControlChars.Tab)
         ' Any failure to convert or find the user gives UNKNOWN. Only a null survey gives UNKNOWN
@@ -187,10 +187,10 @@ Public Class Statistics
         End If
         ' Converts milliseconds to seconds, e.g. 12500 becomes 12.5. The string uses the current
         ' culture's number format.
-        nConnectionTime = (CLng(arrySplit(3)) / 1000)
+        strConnectionTime = (CLng(arrySplit(3)) / 1000)
         ' Names are HTML-encoded because they go into attribute values. The other fields are
         ' copied as read.
-        strItemNode = "<STAT HOUR=""" & arrySplit(0) & """ SURVEY=""" & Server.HtmlEncode(strSurvey) & """ USER=""" & Server.HtmlEncode(strUser) & """ TIME=""" & nConnectionTime & """ QROW=""" & arrySplit(4) & """ QCOL=""" & arrySplit(5) & """ QEDGE=""" & arrySplit(6) & """ INTER=""" & arrySplit(7) & """/>"
+        strItemNode = "<STAT HOUR=""" & arrySplit(0) & """ SURVEY=""" & Server.HtmlEncode(strSurvey) & """ USER=""" & Server.HtmlEncode(strUser) & """ TIME=""" & strConnectionTime & """ QROW=""" & arrySplit(4) & """ QCOL=""" & arrySplit(5) & """ QEDGE=""" & arrySplit(6) & """ INTER=""" & arrySplit(7) & """/>"
         Return strItemNode
     End Function
 
