@@ -171,8 +171,7 @@ Public Class AdminSelSurveys
         Dim strPath As String = sSurveyDirectory & Me.Request.Params("sPath")
 
         'The survey file must stay inside the survey directory
-        Dim strRoot As String = System.IO.Path.GetFullPath(sSurveyDirectory).TrimEnd("\"c, "/"c) & System.IO.Path.DirectorySeparatorChar
-        If Not System.IO.Path.GetFullPath(strPath).StartsWith(strRoot, StringComparison.OrdinalIgnoreCase) Then
+        If Not IsInsideFolder(sSurveyDirectory, strPath) Then
             m_nErrorId = -1
             m_strErrorDescription = New csError(csError.eCustomError.eUNKNOWN).MessageForJS
             Exit Sub

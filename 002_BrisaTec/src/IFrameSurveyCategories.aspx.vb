@@ -69,9 +69,7 @@ Public Class IFrameSurveyCategories
     Private Sub AddCategory()
         Dim MySurvey As SyvonixSurvey.ISurvey = SyvonixSurvey.SurveyFactory.GetSurvey(m_nSurveyId)
         Dim sPath As String = AppSettings.Item(SyvonixCommon.AppSettings.eKey.DS_DATA_PATH) & Request.Params("sPath")
-        Dim sDataPath As String = System.IO.Path.GetFullPath(AppSettings.Item(SyvonixCommon.AppSettings.eKey.DS_DATA_PATH))
-        If Not sDataPath.EndsWith(System.IO.Path.DirectorySeparatorChar.ToString()) Then sDataPath &= System.IO.Path.DirectorySeparatorChar.ToString()
-        If Not System.IO.Path.GetFullPath(sPath).StartsWith(sDataPath, StringComparison.OrdinalIgnoreCase) Then
+        If Not IsInsideFolder(AppSettings.Item(SyvonixCommon.AppSettings.eKey.DS_DATA_PATH), sPath) Then
             m_nErrorId = -1
             m_strErrorDescription = New csError(csError.eCustomError.eUNKNOWN).Message
             Return

@@ -271,4 +271,21 @@ Public Module mdUsefull
         Return admin.Contains(user.Id, SyvonixUsers.AdministrateEntity.eEntityType.User)
     End Function
 
+    ''' <summary>
+    ''' True only when the file's full path starts with the folder's full path plus a separator. The
+    ''' added separator stops a sibling folder such as "Logs2" from matching. Case is ignored, and
+    ''' any exception gives False.
+    ''' </summary>
+    Public Function IsInsideFolder(ByVal strFolder As String, ByVal strFilePath As String) As Boolean
+        Try
+            Dim strBase As String = IO.Path.GetFullPath(strFolder)
+            If Not strBase.EndsWith(IO.Path.DirectorySeparatorChar.ToString()) Then
+                strBase &= IO.Path.DirectorySeparatorChar
+            End If
+            Return IO.Path.GetFullPath(strFilePath).StartsWith(strBase, StringComparison.OrdinalIgnoreCase)
+        Catch
+            Return False
+        End Try
+    End Function
+
 End Module
