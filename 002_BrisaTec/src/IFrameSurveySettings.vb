@@ -229,9 +229,8 @@ Public Class IFrameSurveySettings
         End If
 
         m_strXml = MySettings.ToXml()
-        ' Backslashes, single quotes and line breaks are escaped, as a single-quoted JavaScript string
-        ' needs.
-        m_strXml = m_strXml.Replace("\", "\\").Replace("'", "\'").Replace(vbCr, "\r").Replace(vbLf, "\n")
+        ' Escaped as a single-quoted JavaScript string needs.
+        m_strXml = HttpUtility.JavaScriptStringEncode(m_strXml)
     End Sub
 
     ''' <summary>

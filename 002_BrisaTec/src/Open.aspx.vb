@@ -71,7 +71,7 @@ Partial Class Open
             strXml.Append("</root>")
             m_strXmlFlow = strXml.ToString
         End If
-        m_strXmlFlow = m_strXmlFlow.Replace("\", "\\").Replace("'", "\'").Replace(vbCr, "\r").Replace(vbLf, "\n")
+        m_strXmlFlow = HttpUtility.JavaScriptStringEncode(m_strXmlFlow)
     End Sub
 #End Region
 

@@ -73,11 +73,7 @@ Public Class SubPopulationByGui
             Dim Subpop As ISubPopulation = SubPopulationFactory.GetSubPopulation(m_nSubPopulationId, False)
             WebCache.SetValue("SubPopulation", Subpop)
             m_strDescription = Subpop.Description
-            m_strScript = Subpop.Script
-            m_strScript = m_strScript.Replace("\", "\\")
-            m_strScript = m_strScript.Replace(ControlChars.Quote, "\""")
-            m_strScript = m_strScript.Replace(ControlChars.Cr, "\r")
-            m_strScript = m_strScript.Replace(ControlChars.Lf, "\n")
+            m_strScript = HttpUtility.JavaScriptStringEncode(Subpop.Script)
             If Subpop.Type = 0 Then
                 m_nLogic12 = Subpop.GUIDefinition.Logic12
                 m_nLogic14 = Subpop.GUIDefinition.Logic14
