@@ -55,16 +55,11 @@ Public Class AdministrationTests
     <Fact>
     Public Sub CompanyPageUpdateGivesNoOneTheCompanyAgain()
         ' CompanyProperties saves an existing company (its creator, the administrator, no longer administers it)
-        Dim session As AppContext.UserSession = AppContext.CreateSession(New User(1))
-        Web.HttpContext.Current = TestDatabase.NewRequest("http://127.0.0.1/CompanyProperties.aspx", session.Id, "nCompanyId=2&txtName=Client company")
-        Try
-            Dim page As New BrisaTec.CompanyProperties()
-            GetType(Web.UI.Page).GetField("_request", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(page, Web.HttpContext.Current.Request)
-            GetType(BrisaTec.CompanyProperties).GetMethod("SaveCompany", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(page, Nothing)
-        Finally
-            Web.HttpContext.Current = Nothing
-            AppContext.RemoveSession(session.Id)
-        End Try
+        TestDatabase.InRequest("admin", Sub()
+                                            Dim page As New BrisaTec.CompanyProperties()
+                                            GetType(Web.UI.Page).GetField("_request", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(page, Web.HttpContext.Current.Request)
+                                            GetType(BrisaTec.CompanyProperties).GetMethod("SaveCompany", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(page, Nothing)
+                                        End Sub, "nCompanyId=2&txtName=Client company")
         Assert.Equal("Client company", New Company(2).Name)
         Dim admins As IDataReader = QueryFactory.GetQuery().GetReader("SELECT COUNT(*) FROM AV_Users_Admin WHERE UserId=1 AND ItemType=3")
         admins.Read()

@@ -41,21 +41,12 @@ Public Class ChartTests
         ' ChartAsynch after the session's template was deleted: the chart type tab shows the default template, and a change applies to it
         SyvonixCommon.AppSettings.GetInstance()(SyvonixCommon.AppSettings.eKey.InstallDir) = Path.Combine(TestDatabase.Root, "002_BrisaTec", "src") & "/"
         SyvonixCommon.AppSettings.GetInstance()(SyvonixCommon.AppSettings.eKey.CHART_ENGINE) = CStr(eChartEngine.Nevron)
-        Dim session As SyvonixCommon.AppContext.UserSession = SyvonixCommon.AppContext.CreateSession(New SyvonixUsers.User(1))
-        Dim request As New Web.HttpRequest("", "http://127.0.0.1/ChartAsynch.aspx", "Action=10&t=3&s=0&stck=0&stckSt=0&is3d=0")
-        request.Cookies.Add(New Web.HttpCookie(SyvonixCommon.AppContext.SESSION_COOKIE, session.Id))
-        AppDomain.CurrentDomain.SetData(".appPath", Folder)
-        AppDomain.CurrentDomain.SetData(".appVPath", "/")
-        Web.HttpContext.Current = New Web.HttpContext(request, New Web.HttpResponse(New StringWriter()))
-        Try
-            Dim page As New BrisaTec.ChartAsynch()
-            GetType(Web.UI.Control).GetProperty("AutoEventWireup", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(page, False)
-            CType(page, Web.IHttpHandler).ProcessRequest(Web.HttpContext.Current)
-            Assert.Equal(eChartType.Pie, CType(SyvonixCommon.WebCache.GetValue("ChartTemplate"), IChartTemplate).Definition.ChartType)
-        Finally
-            Web.HttpContext.Current = Nothing
-            SyvonixCommon.AppContext.RemoveSession(session.Id)
-        End Try
+        TestDatabase.InRequest("admin", Sub()
+                                            Dim page As New BrisaTec.ChartAsynch()
+                                            GetType(Web.UI.Control).GetProperty("AutoEventWireup", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(page, False)
+                                            CType(page, Web.IHttpHandler).ProcessRequest(Web.HttpContext.Current)
+                                            Assert.Equal(eChartType.Pie, CType(SyvonixCommon.WebCache.GetValue("ChartTemplate"), IChartTemplate).Definition.ChartType)
+                                        End Sub, "Action=10&t=3&s=0&stck=0&stckSt=0&is3d=0")
     End Sub
 
     Private Shared Function FindExample() As String

@@ -43,10 +43,10 @@ Public Module TestDatabase
         Return context
     End Function
 
-    ''' <summary>Runs action in a web request, signed in as login unless it is "" (the site's folder lets System.Web read its settings).</summary>
-    Public Sub InRequest(ByVal login As String, ByVal action As Action)
+    ''' <summary>Runs action in a web request with that query, signed in as login unless it is "" (the site's folder lets System.Web read its settings).</summary>
+    Public Sub InRequest(ByVal login As String, ByVal action As Action, Optional ByVal query As String = "")
         Dim session As SyvonixCommon.AppContext.UserSession = If(login = "", Nothing, SyvonixCommon.AppContext.CreateSession(New SyvonixUsers.User(SyvonixUsers.User.FindByLogin(login))))
-        System.Web.HttpContext.Current = NewRequest("http://127.0.0.1/", If(session Is Nothing, "", session.Id))
+        System.Web.HttpContext.Current = NewRequest("http://127.0.0.1/", If(session Is Nothing, "", session.Id), query)
         Try
             action()
         Finally
