@@ -95,23 +95,19 @@ Public Class SendEmailIFrame
                         Dim arrStrParameters() As String = myTask.Parameters.Split(";"c)
 
                         Dim cpt As Integer = 0
-                        Try
-                            Dim MyUserCollection As New UserCollection
-                            For cpt = 0 To UBound(arrStrParameters, 1)
-                                'An entry that names no user (empty after a trailing ";", not a number, deleted user) is skipped
-                                Dim nUserId As Integer
-                                If Not Integer.TryParse(arrStrParameters(cpt), nUserId) Then Continue For
-                                Dim MyUser As User = CType(MyUserCollection.GetObjectById(nUserId), User)
-                                If IsNothing(MyUser) Then Continue For
-                                If m_strArrUserId <> "" Then m_strArrUserId &= ","
-                                If m_strArrUserName <> "" Then m_strArrUserName &= ","
-                                m_strArrUserId &= MyUser.Id
-                                m_strArrUserName &= """" & MyUser.Name & " &lt;" & MyUser.Email & "&gt;"""
-                                MyUser = Nothing
-                            Next
-                        Catch ex As Exception
-                            Throw
-                        End Try
+                        Dim MyUserCollection As New UserCollection
+                        For cpt = 0 To UBound(arrStrParameters, 1)
+                            'An entry that names no user (empty after a trailing ";", not a number, deleted user) is skipped
+                            Dim nUserId As Integer
+                            If Not Integer.TryParse(arrStrParameters(cpt), nUserId) Then Continue For
+                            Dim MyUser As User = CType(MyUserCollection.GetObjectById(nUserId), User)
+                            If IsNothing(MyUser) Then Continue For
+                            If m_strArrUserId <> "" Then m_strArrUserId &= ","
+                            If m_strArrUserName <> "" Then m_strArrUserName &= ","
+                            m_strArrUserId &= MyUser.Id
+                            m_strArrUserName &= """" & MyUser.Name & " &lt;" & MyUser.Email & "&gt;"""
+                            MyUser = Nothing
+                        Next
                     End If
 
             End Select
