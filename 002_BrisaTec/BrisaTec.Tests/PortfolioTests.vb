@@ -98,6 +98,35 @@ Public Class PortfolioTests
     End Sub
 
     <Fact>
+    Public Sub OnlyTheOwnerChangesAFolderAndUpToHisSaveLevel()
+        ' The analyst (level 1) works from SaveToPortFolioIFrame on the folders of the manager, and saves at the company level
+        SyvonixCommon.AppSettings.GetInstance()(SyvonixCommon.AppSettings.eKey.PhysicalAppPath) = Folder
+        Dim managers As IPortfolio = PortfolioFactory.GetPortfolio()
+        managers.Name = "Manager's"
+        managers.SurveyId = 1
+        Assert.True(managers.Save(New User(3)))
+        TestDatabase.InRequest("analyst", Sub()
+                                              Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+                                              Dim folders As New BrisaTec.SaveToPortFolioAsynch()
+                                              folders.GetType().GetField("m_nFolderId", flags).SetValue(folders, managers.Id)
+                                              folders.GetType().GetField("m_strFolderName", flags).SetValue(folders, "Analyst's")
+                                              folders.GetType().GetMethod("RenamePortfolio", flags).Invoke(folders, Nothing)
+                                              folders.GetType().GetMethod("DeletePortfolio", flags).Invoke(folders, Nothing)
+                                              folders.GetType().GetField("m_nFolderId", flags).SetValue(folders, 0)
+                                              folders.GetType().GetField("m_nApplyTo", flags).SetValue(folders, 3)
+                                              folders.GetType().GetMethod("AddPortfolio", flags).Invoke(folders, Nothing)
+                                              Dim items As New BrisaTec.SaveToPortFolioIFrame()
+                                              GetType(Web.UI.Page).GetField("_request", flags).SetValue(items, Web.HttpContext.Current.Request)
+                                              items.GetType().GetField("m_nFolderId", flags).SetValue(items, managers.Id)
+                                              items.GetType().GetMethod("SavePortFolioContent", flags).Invoke(items, Nothing)
+                                          End Sub, "ItemId=0&ItemCaption=Sales&sry=1&loadOpt=XTabSettings:0")
+        Dim kept As IPortfolio = PortfolioFactory.GetPortfolio(managers.Id)
+        Assert.Equal("Manager's", kept.Name)
+        Assert.Empty(kept.Items)
+        Assert.DoesNotContain(PortfolioFactory.GetCollection(1, New User(2)), Function(p) p.Name = "Analyst's")
+    End Sub
+
+    <Fact>
     Public Sub ImportPastTheRightsPortfolioLimitIsRefused()
         ' ImportPortfolioIFrame counts the user's portfolios of the survey in AV_Folders, where they are saved
         Dim q As Query = QueryFactory.GetQuery()

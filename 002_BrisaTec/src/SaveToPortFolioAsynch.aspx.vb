@@ -124,7 +124,7 @@ Public Class SaveToPortFolioAsynch
         MyPort.Name = m_strFolderName
         MyPort.SurveyId = m_nSurveyId
         MyPort.ApplyTo = m_nApplyTo
-        If MyPort.Save() Then
+        If IsAllowed(m_nApplyTo, AppContext.GetUserId()) AndAlso MyPort.Save() Then
             m_nNewFolderId = MyPort.Id
             m_nFolderId = m_nNewFolderId
             TraceInReport(csReportEvent.eEventType.SavePortFolio, m_nSurveyId, MyPort.Id, 0, 0)
@@ -143,7 +143,7 @@ Public Class SaveToPortFolioAsynch
     Private Sub RenamePortfolio()
         Dim Port As IPortfolio = PortfolioFactory.GetPortfolio(m_nFolderId)
         Port.Name = m_strFolderName
-        If Port.Save() Then
+        If IsAllowed(Port.ApplyTo, Port.CreatedBy) AndAlso Port.Save() Then
             m_nErrorId = 0
             m_strErrorDescription = String.Empty
         Else
@@ -159,7 +159,7 @@ Public Class SaveToPortFolioAsynch
     ''' -----------------------------------------------------------------------------
     Private Sub DeletePortfolio()
         Dim Port As IPortfolio = PortfolioFactory.GetPortfolio(m_nFolderId)
-        If Port.Delete() Then
+        If IsAllowed(Port.ApplyTo, Port.CreatedBy) AndAlso Port.Delete() Then
             TraceInReport(csReportEvent.eEventType.DeletePortFolio, m_nSurveyId, m_nFolderId, 0, 0)
         Else
             m_nErrorId = -1
@@ -168,6 +168,17 @@ Public Class SaveToPortFolioAsynch
         End If
 
     End Sub
+
+    ''' -----------------------------------------------------------------------------
+    ''' <summary>
+    ''' Whether the user may save a portfolio of that owner at that level: his own, up to the level SaveToPortFolio offers him
+    ''' </summary>
+    ''' -----------------------------------------------------------------------------
+    Friend Shared Function IsAllowed(ByVal nApplyTo As Integer, ByVal nOwnerId As Integer) As Boolean
+        Dim nRightToSave As Integer = AppContext.GetRight.Analyse("Portfolio").Level
+        If nRightToSave > 1 And AppContext.GetUser.IsVirtual Then nRightToSave = 1
+        Return nApplyTo <= nRightToSave And nOwnerId = AppContext.GetUserId()
+    End Function
 #End Region
 
 End Class

@@ -176,6 +176,7 @@ Public Class SaveToPortFolioIFrame
     ''' -----------------------------------------------------------------------------
     Private Sub SavePortFolioContent()
         Dim MyItem As IPortfolioItem = PortfolioFactory.GetPortfolioItem(Request.Params("ItemId"))
+        Dim isAllowed As Boolean = IsAllowedFolder(Me.m_nFolderId) And (MyItem.Id = 0 OrElse IsAllowedFolder(MyItem.PortfolioId))
         With MyItem
             .Name = Request.Params("ItemCaption")
             .SurveyId = Request.Params("sry")
@@ -194,7 +195,7 @@ Public Class SaveToPortFolioIFrame
                 .LoadingOptions = PortfolioFactory.GetPortfolioItemLoadingOptions(MySettings.LoadingOptions)
             End If
         End With
-        If MyItem.Save() Then
+        If isAllowed AndAlso MyItem.Save() Then
             m_nErrorId = 0
             m_strErrorDescription = String.Empty
             TraceInReport(csReportEvent.eEventType.SaveItemInPortFolio, MyItem.SurveyId, MyItem.Id, MyItem.PortfolioId, 0)
@@ -207,6 +208,16 @@ Public Class SaveToPortFolioIFrame
         LoadPortFolioContent()
 
     End Sub
+
+    ''' -----------------------------------------------------------------------------
+    ''' <summary>
+    ''' Whether the user may save in that folder, as SaveToPortFolioAsynch allows it
+    ''' </summary>
+    ''' -----------------------------------------------------------------------------
+    Private Function IsAllowedFolder(ByVal nFolderId As Integer) As Boolean
+        Dim Port As IPortfolio = PortfolioFactory.GetPortfolio(nFolderId)
+        Return Not IsNothing(Port) AndAlso SaveToPortFolioAsynch.IsAllowed(Port.ApplyTo, Port.CreatedBy)
+    End Function
 
     ''' -----------------------------------------------------------------------------
     ''' <summary>
