@@ -76,6 +76,23 @@ Public Class PanelTests
     End Sub
 
     <Fact>
+    Public Sub ScriptPageSavesTheCalculatedQuestionOfItsOwnerOnly()
+        SignIn("")
+        Dim variable As ICalculatedQuestion = CalculatedQuestionFactory.GetCalculatedQuestion()
+        variable.Name = "Older"
+        variable.SurveyId = 1
+        variable.Script = "age>40"
+        Assert.True(variable.Save())
+        Dim query As String = "Action=1&Type=0&SaveLevel=1&LoopLevel=0&SurveyId=1&Script=age%3C40&DefaultScriptSeparator=%3B&isUseBreakLine=false&VariableId=" & variable.Id
+        Run(Of BrisaTec.AsynchVariable)(query & "&Caption=Younger", True)
+        Assert.Equal("Younger", CalculatedQuestionFactory.GetCalculatedQuestion(variable.Id, False).Name)
+        ' The analyst's question: the administrator's NumVariable shows it disabled
+        Assert.True(SyvonixDAL.QueryFactory.GetQuery().Execute("UPDATE AV_CalculatedQuestions SET UserId=2 WHERE CalculatedQuestionId=?", variable.Id))
+        Run(Of BrisaTec.AsynchVariable)(query & "&Caption=Oldest", True)
+        Assert.Equal("Younger", CalculatedQuestionFactory.GetCalculatedQuestion(variable.Id, False).Name)
+    End Sub
+
+    <Fact>
     Public Sub SearchPagesReloadTheFirstPageAndRefuseAMissingIndex()
         Run(Of BrisaTec.SelSearchsIFrame)("ActionId=1&Pattern=e&SurveyId=1&MaxQuestionCount=1&LocationLevel=0&PackageId=0&QuestionClass=-1")
         Dim first As String = CType(WebCache.GetValue("TvwSearch"), IQuestionCollection)(0).Caption

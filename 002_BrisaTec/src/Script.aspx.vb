@@ -131,7 +131,8 @@ Public Class AsynchVariable
         Dim MyVariable As ICalculatedQuestion = GetCalculatedQuestion()
 
         If CompileScript(MyVariable) Then
-            If MyVariable.Save = False Then
+            ' Only its owner saves a calculated question, as NumVariable and ModVariable enable it
+            If Not (MyVariable.CreatedBy = AppContext.GetUserId() Or MyVariable.Id = 0) OrElse MyVariable.Save = False Then
                 m_strErrorDescription = "Unknown error"
                 m_nErrorId = eErrorType.UNKNOWN_ERROR
                 If Not IsNothing(MyVariable.LastException) Then
