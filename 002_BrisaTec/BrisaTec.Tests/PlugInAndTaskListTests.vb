@@ -61,4 +61,16 @@ Public Class PlugInAndTaskListTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AuditReportDatesWithATimeKeepTheirDotInACommaCulture()
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
+        Try
+            Dim c As New csReportCondition() With {.isDateAfter = True, .DateAfter = 46033.25, .isDateBefore = True, .DateBefore = 46034.75}
+            Assert.Equal(" (EventDate>46033.25) and (EventDate<46034.75)", c.GetConditionWHERE())
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
 End Class

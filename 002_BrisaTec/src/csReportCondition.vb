@@ -225,18 +225,18 @@ Public Class csReportCondition
         If m_isUseDateAft Then
 
             If Not strPart = "" Then
-                strPart = " and (EventDate>" & m_dDateAft & ")"
+                strPart = " and (EventDate>" & m_dDateAft.ToString(Globalization.CultureInfo.InvariantCulture) & ")"
             Else
-                strPart = " (EventDate>" & m_dDateAft & ")"
+                strPart = " (EventDate>" & m_dDateAft.ToString(Globalization.CultureInfo.InvariantCulture) & ")"
             End If
             strWhere &= strPart
         End If
         If m_isUseDateBef Then
 
             If Not strPart = "" Then
-                strPart = " and (EventDate<" & m_dDateBef & ")"
+                strPart = " and (EventDate<" & m_dDateBef.ToString(Globalization.CultureInfo.InvariantCulture) & ")"
             Else
-                strPart = " (EventDate<" & m_dDateBef & ")"
+                strPart = " (EventDate<" & m_dDateBef.ToString(Globalization.CultureInfo.InvariantCulture) & ")"
             End If
             strWhere &= strPart
         End If
