@@ -99,4 +99,16 @@ Public Class WorkbookTests
         Assert.True(user.Save())
     End Sub
 
+    <Fact>
+    Public Sub AllocationOfAnUnknownPackageIsRefused()
+        Dim path As String = Exported("Administrator")
+        Dim book As xlsgen.IXlsWorkbook = New xlsgen.CoXlsEngineClass().Open(path, path)
+        book.WorksheetByIndex(6).Label(2, 1) = "No such package"
+        book.WorksheetByIndex(6).Label(2, 3) = "Analyst"
+        book.Close()
+        Dim import As New BrisaTec.csCompanyImportExport(path)
+        Assert.False(import.Import())
+        Assert.Equal("Cannot found the package with name No such package", import.LastException.Message)
+    End Sub
+
 End Class

@@ -1038,7 +1038,7 @@ Public Class csCompanyImportExport
         Dim allocatedName As String = m_arrSheets(eExcelSheets.PackageAllocations).Label(RowIndex, ePackageAllocationsCol.AllocatedName)
 
         While Not String.IsNullOrEmpty(packageName) And Not String.IsNullOrEmpty(allocatedName)
-            TreatPackageAllocation(RowIndex)
+            If Not TreatPackageAllocation(RowIndex) Then Return False
 
             RowIndex += 1
 
