@@ -100,7 +100,7 @@ Public Class WorkbookTests
     End Sub
 
     <Fact>
-    Public Sub AllocationOfAnUnknownPackageIsRefused()
+    Public Sub AllocationOfAnUnknownPackageOrAQuestionRowBeforeAnyPackageIsRefused()
         Dim path As String = Exported("Administrator")
         Dim book As xlsgen.IXlsWorkbook = New xlsgen.CoXlsEngineClass().Open(path, path)
         book.WorksheetByIndex(6).Label(2, 1) = "No such package"
@@ -109,6 +109,15 @@ Public Class WorkbookTests
         Dim import As New BrisaTec.csCompanyImportExport(path)
         Assert.False(import.Import())
         Assert.Equal("Cannot found the package with name No such package", import.LastException.Message)
+        path = Exported("Administrator")
+        book = New xlsgen.CoXlsEngineClass().Open(path, path)
+        For Each cell As String() In {({"1", ""}), ({"2", ""}), ({"3", ""}), ({"4", "comment"})}
+            book.WorksheetByIndex(5).Label(2, CInt(cell(0))) = cell(1)
+        Next
+        book.Close()
+        import = New BrisaTec.csCompanyImportExport(path)
+        Assert.False(import.Import())
+        Assert.Equal("Cannot obtain the key of the question for row 2.", import.LastException.Message)
     End Sub
 
 End Class

@@ -929,7 +929,7 @@ Public Class csCompanyImportExport
                         Return False
                     End If
                 Case ePackageRowTypes.QuestionRow
-                    If Not RegisterRemovedItem(RowIndex, CurrentPackage) Then
+                    If CurrentPackage Is Nothing OrElse Not RegisterRemovedItem(RowIndex, CurrentPackage) Then
                         If IsNothing(m_MyLastException) Then
                             m_MyLastException = New Exception("Cannot obtain the key of the question for row " & RowIndex & ".")
                         Else
