@@ -250,6 +250,7 @@ Partial Public Class csTasksPoolItem
         dStart = Now
         Dim oSurvey As SyvonixSurvey.ISurvey
         oSurvey = SyvonixSurvey.SurveyFactory.GetSurvey(Me.SurveyId)
+        If IsNothing(oSurvey) Then Return False
         isOK = oSurvey.Reload()
         If Not isOK Then
             Dim sErrorMessage As String = String.Empty
