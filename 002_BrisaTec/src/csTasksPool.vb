@@ -248,8 +248,9 @@ Public Class csTasksPool
         Dim task As csTasksPoolItem = m_arrTasksPool(0)
         strTime = CStr(System.DateTime.Now.Hour) & ":" & CStr(System.DateTime.Now.Minute) & ":" & CStr(System.DateTime.Now.Second)
         ' Only the head is checked, so this depends on SortPool having run after every insertion.
-        ' The time string is not padded (for example "9:5:3").
-        If System.DateTime.Now.Day = task.DayOfExecution And task.HourOfExecution <= ToOATime(strTime) Then
+        ' The time string is not padded (for example "9:5:3"). A day other than today or tomorrow
+        ' has passed (listening was stopped over it), so that task is due at once.
+        If (System.DateTime.Now.Day = task.DayOfExecution And task.HourOfExecution <= ToOATime(strTime)) Or (System.DateTime.Now.Day <> task.DayOfExecution And System.DateTime.Now.AddDays(1).Day <> task.DayOfExecution) Then
             Return True
         Else
             Return False
