@@ -93,6 +93,17 @@ Public Class PanelTests
     End Sub
 
     <Fact>
+    Public Sub QuestionSentFromTheMainTreeKeepsItsSelectionThereWhenThePanelsCopyChanges()
+        SignIn("")
+        WebCache.SetValue("TvwMain", QuestionFactory.GetCollection())
+        WebCache.SetValue("TvwRow", QuestionFactory.GetCollection())
+        Run(Of BrisaTec.AsynchTreeView)("action=chk&tvw=TvwMain&q=Q3&r=Q3R1&chkV=false")
+        Run(Of BrisaTec.AsynchTreeView)("action=add&tvw=TvwRow&tvwSrc=TvwMain&q=Q3")
+        Run(Of BrisaTec.AsynchTreeView)("action=chk&tvw=TvwRow&q=Q3&r=Q3R1&chkV=true")
+        Assert.False(CType(WebCache.GetValue("TvwMain"), IQuestionCollection)(0).Responses.GetFromUniqueIdentifier("Q3R1").IsSelected)
+    End Sub
+
+    <Fact>
     Public Sub SearchPagesReloadTheFirstPageAndRefuseAMissingIndex()
         Run(Of BrisaTec.SelSearchsIFrame)("ActionId=1&Pattern=e&SurveyId=1&MaxQuestionCount=1&LocationLevel=0&PackageId=0&QuestionClass=-1")
         Dim first As String = CType(WebCache.GetValue("TvwSearch"), IQuestionCollection)(0).Caption

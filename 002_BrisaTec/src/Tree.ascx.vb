@@ -322,8 +322,9 @@ Partial Public Class AsynchTreeView
                 NewQuestion.Key = strQuestionKey
             End If
 
-            ' Unlike the cached-source path, the question found in TvwMain is not cloned here
-            ' before it is given the new identifier.
+            ' Cloned, as in the cached-source path, so the question kept in TvwMain is not
+            ' given the new identifier and selection.
+            NewQuestion = NewQuestion.Clone()
             NewQuestion.SetUniqueIdentifier(GetDecodedUniqueIdentifier(strAllNewQuestionIdentifiers(iQuestion)))
             ApplyResponsesSettings(NewQuestion)
 
