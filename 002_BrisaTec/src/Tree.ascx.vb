@@ -432,7 +432,7 @@ Partial Public Class AsynchTreeView
                 TargetQuestion.Responses.Insert(oReferenceR, GetSelectedResponses)
             Else
                 oReferenceR.ParentResponse.Responses.Insert(oReferenceR, GetSelectedResponses)
-                TargetQuestion.Responses.Update(oReferenceR)
+                TargetQuestion.Responses.Update(oReferenceR.ParentResponse)
             End If
 
             ' The question returned by GetQuestionOfResponses was refreshed and edited, so it
