@@ -50,6 +50,20 @@ Public Class SignInTests
     End Sub
 
     <Fact>
+    Public Sub MainScreenMenuEndingWithASubMenuIsBuiltWithTheToolbarSeparatorAfterIt()
+        Dim q As Query = QueryFactory.GetQuery()
+        Assert.True(q.Execute("INSERT INTO AV_Menus(MenuOrder,ParentId,Name,TranslationKey,Action,MenuType,isInToolBar,isContainSubMenu,AddSeparatorAfter) VALUES(43,40,'mnuTools','mnuAbout','',1,-1,-1,-1),(44,43,'mnuSub','mnuOpen','showOpen',1,-1,0,0)"))
+        Dim toolBar As String = ""
+        Try
+            ' Reading past the last row must end the sub item loop
+            Assert.True(Threading.Tasks.Task.Run(Sub() TestDatabase.InRequest("admin", Sub() toolBar = New BrisaTec.csMenu(0).GetMenu("mnuHelp").GetJSToolBar())).Wait(10000))
+        Finally
+            q.Execute("DELETE FROM AV_Menus WHERE MenuOrder > 42")
+        End Try
+        Assert.Contains("tb_mnuSub", toolBar)
+    End Sub
+
+    <Fact>
     Public Sub MainScreenOpensTheDefaultSurveyOrTheLastOneOpened()
         Dim q As Query = QueryFactory.GetQuery()
         Assert.True(q.Execute("INSERT INTO AV_Surveys(SurveyId,Name,ServerId,DataSource,DataSourceType,isDeleted) VALUES(52,'Wave 2',1,'Sample.qes',0,0),(53,'Gone',1,'Sample.qes',0,1)"))

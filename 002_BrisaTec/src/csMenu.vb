@@ -166,6 +166,7 @@ Public Class csMenu
         '=> Create the Item Menu object
         Dim MyMenu As csJSMenu = GetItemMenuWithReader(oReader)
         Dim bFound As Boolean = False
+        Dim bHasRow As Boolean = False
         ' Read now because the sub item loop below moves the reader off this row; the flag belongs
         ' to this row, not to its last sub item.
         Dim bAddSeparatorAfter As Boolean = GetBoolean(oReader.Item("AddSeparatorAfter"))
@@ -176,9 +177,9 @@ Public Class csMenu
         '------------------------------------------------------------------------------------------------------------------
         If oReader.Item("isContainSubMenu") Then
             Dim nMenuOrder As Integer = oReader.Item("MenuOrder")
-            oReader.Read()
+            bHasRow = oReader.Read()
             'Search the sub items
-            Do While nMenuOrder = oReader.Item("ParentId")
+            Do While bHasRow AndAlso nMenuOrder = oReader.Item("ParentId")
                 Dim bAdd As Boolean = True
 
                 ' Sub items do not go through isShowMenu; only these two rights checks filter
@@ -204,7 +205,7 @@ Public Class csMenu
 
                 End With
 
-                oReader.Read()
+                bHasRow = oReader.Read()
                 bFound = True
             Loop
 
@@ -223,7 +224,7 @@ Public Class csMenu
         'Check if this item is a new menu.
         'Add the new menu or the item menu.
         '------------------------------------------------------------------------------------------------------------------
-        If bFound Then
+        If bFound And bHasRow Then
             If oReader.Item("ParentId") = 0 Then
                 'If it's a checked PlugIn then don't add that menu
                 If isShowMenu(oReader) Then m_strLastestMenuName = AddMenu(oReader)
