@@ -61,6 +61,7 @@ Public Class SignInTests
             q.Execute("DELETE FROM AV_Menus WHERE MenuOrder > 42")
         End Try
         Assert.Contains("tb_mnuSub", toolBar)
+        Assert.Contains("ToolBarSeparator", toolBar)
     End Sub
 
     <Fact>

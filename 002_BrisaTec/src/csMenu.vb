@@ -216,7 +216,7 @@ Public Class csMenu
         If bAddSeparatorAfter Then
             m_arrJsMenu(m_nMenuCount - 1).Add(New csJSMenu(csJSMenu.eItemMenu.Separator, "", ""))
             ' The trailing separator takes the container's toolbar flag.
-            m_arrJsMenu(m_nMenuCount - 1).Item(m_arrJsMenu(m_nMenuCount - 1).ItemCount - 1).IsInToolBar = MyMenu.IsInToolBar
+            m_arrJsMenu(m_nMenuCount - 1).Item(m_arrJsMenu(m_nMenuCount - 1).ItemCount).IsInToolBar = MyMenu.IsInToolBar
         End If
 
         '------------------------------------------------------------------------------------------------------------------
