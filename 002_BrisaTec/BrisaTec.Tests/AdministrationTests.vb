@@ -129,6 +129,23 @@ Public Class AdministrationTests
     End Sub
 
     <Fact>
+    Public Sub PasswordPageTakesAnotherUsersIdFromAnAdministratorOnly()
+        For Each login As String In {"analyst", "admin"}
+            TestDatabase.InRequest(login, Sub()
+                                              Dim page As New Web.UI.Page()
+                                              GetType(Web.UI.Page).GetField("_request", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(page, Web.HttpContext.Current.Request)
+                                              Dim control As New BrisaTec.UserPasswordControl() With {.Page = page}
+                                              If login = "admin" Then
+                                                  control.InitUser()
+                                                  Assert.False(control.IsActualPasswordRequired)
+                                              Else
+                                                  Assert.Equal(403, Assert.Throws(Of Web.HttpException)(Sub() control.InitUser()).GetHttpCode())
+                                              End If
+                                          End Sub, "nUserId=3")
+        Next
+    End Sub
+
+    <Fact>
     Public Sub ConnectAsUserNeedsTheAdministratorsPassword()
         Dim session As AppContext.UserSession = AppContext.CreateSession(New User(1))
         Dim sessionCom As SyvonixExchange.ISessionCom = SyvonixExchange.SessionComFactory.GetClientSession()

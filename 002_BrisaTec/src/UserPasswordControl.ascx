@@ -9,7 +9,7 @@
 // Asks UserPassword.aspx for the quality of the new password (action 1) and saves it (action 2).
 function pwdPost(action,done){var f=new FormData(),x=new XMLHttpRequest();
   [].forEach.call(document.querySelectorAll('#pwdCtrl input[name]'),function(i){f.append(i.name,i.value);});f.append('action',action);
-  x.open('POST','<%= m_strPathToRoot %>Pages/Account/UserPassword.aspx<%= m_isActualPassRequired ? "" : "?nUserId=" + m_MyUser.Id %>');
+  x.open('POST','<%= m_strPathToRoot %>Pages/Account/UserPassword.aspx<%= m_isActualPassRequired ? "" : "?nUserId=" + m_MyUser.Id + "&FTL=" + HttpUtility.UrlEncode(Request.QueryString["FTL"]) %>');
   x.onload=function(){done(x.responseText);};x.send(f);}
 function pwdTag(text,tag){var m=new RegExp('<'+tag+'>([^<]*)</'+tag+'>').exec(text);return m?m[1]:'';}
 var pwdLevels=['','<%= m_MyTranslation["lblWeak"] %>','<%= m_MyTranslation["lblMediocre"] %>','<%= m_MyTranslation["lblGood"] %>','<%= m_MyTranslation["lblGreat"] %>'];

@@ -65,6 +65,8 @@ Public Class UserPasswordControl
     Public Sub InitUser()
         If Request.QueryString("nUserId") <> String.Empty Then
             m_MyUser = New User(CType(Request.QueryString("nUserId"), Integer))
+            'A given user's password is set without his current one only by an administrator or through his first-time-login link
+            If Not Me.MaySetPasswordOfUser() Then Throw New HttpException(403, "Setting the password of this user needs the Administration right.")
             m_MyRight = New Right(m_MyUser.RightId)
         Else
             m_MyUser = SyvonixCommon.AppContext.GetUser
@@ -93,6 +95,19 @@ Public Class UserPasswordControl
                 m_strMinStrength = m_MyTranslation.Item("lblGreat")
         End Select
     End Sub
+
+    ''' <summary>
+    ''' True when the signed-in user holds the Administration right that Global.asax asks of the administration pages,
+    ''' or when the request carries the user's first-time-login link (AccountActivation.aspx, before any sign-in)
+    ''' still valid as Authentificate.aspx checks it: the password is unchanged since the link's date.
+    ''' </summary>
+    Private Function MaySetPasswordOfUser() As Boolean
+        Dim MyRight As Right = SyvonixCommon.AppContext.GetRight
+        If Not IsNothing(MyRight) AndAlso MyRight.Administration("Administration").Visible Then Return True
+        Dim Crypto As New CryptographyEngine(CryptographyEngine.AlgorithmType.Triples)
+        Dim LinkParams() As String = Crypto.Decrypt(Request.QueryString("FTL"), Crypto.Encrypt("FTL_KEY_PLACEHOLDER", "CRYPTO_KEY_PLACEHOLDER")).Split(";"c)
+        Return LinkParams.Length > 1 AndAlso LinkParams(0) = CStr(m_MyUser.Id) AndAlso m_MyUser.DateOfPasswordChange < Converter.ToDouble(LinkParams(1))
+    End Function
 
     Public Sub GetQuality()
         Me.InitPasswordQuality()
