@@ -146,6 +146,13 @@ Public Class AdministrationTests
     End Sub
 
     <Fact>
+    Public Sub TreeDeleteLinkFollowedByGetKeepsTheGroup()
+        Assert.True(QueryFactory.GetQuery().Execute("INSERT INTO AV_Groups(GroupId,GroupName,CompanyId) VALUES(61,'Kept',2)"))
+        TestDatabase.InRequest("admin", Sub() Call New BrisaTec.GroupProperties().ProcessRequest(Web.HttpContext.Current), "isDelete=1&GroupId=61")
+        Assert.NotNull(New GroupCollection().GetObjectById(61))
+    End Sub
+
+    <Fact>
     Public Sub ConnectAsUserNeedsTheAdministratorsPassword()
         Dim session As AppContext.UserSession = AppContext.CreateSession(New User(1))
         Dim sessionCom As SyvonixExchange.ISessionCom = SyvonixExchange.SessionComFactory.GetClientSession()

@@ -39,8 +39,8 @@ Public Class CompanyProperties
     Protected m_MyTranslation As Translation = AppContext.GetTranslation()
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        ' isDelete in the query string takes priority over any posted ActionId.
-        If Request.QueryString("isDelete") <> "" Then
+        ' isDelete in the query string of a POST (the tree's, with the anti-forgery token) takes priority over any posted ActionId.
+        If Request.QueryString("isDelete") <> "" And Request.HttpMethod = "POST" Then
             m_nActionId = eActionId.Delete
         End If
 

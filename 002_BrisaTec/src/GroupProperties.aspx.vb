@@ -90,7 +90,8 @@ Partial Public Class GroupProperties
     ''' </remarks>
     ''' -----------------------------------------------------------------------------
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        If Request.QueryString("isDelete") <> "" Then
+        'The tree deletes by POST, so with the anti-forgery token
+        If Request.QueryString("isDelete") <> "" And Request.HttpMethod = "POST" Then
             m_nActionId = eActionId.DeleteGroup
         End If
 

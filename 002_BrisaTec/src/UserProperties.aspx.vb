@@ -70,7 +70,8 @@ Partial Public Class UserProperties
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
-        If Request.QueryString("isDelete") <> "" Then
+        'The tree deletes by POST, so with the anti-forgery token
+        If Request.QueryString("isDelete") <> "" And Request.HttpMethod = "POST" Then
             m_nActionId = eActionId.Delete
         End If
 

@@ -29,7 +29,10 @@ function connectAsUser(){if(type()!='2')return;var p=prompt('Password');if(!p)re
 function exportList(){if('<%= m_strExportFileName %>')location='<%= m_strExportFileName %>';}
 function importList(){show('ImportUsers.aspx');}
 function reloadPage(){location='AdminSelUsers.aspx';}
-function deleteItem(){var t=type();if(t&&confirm(o.sel.getAttribute('caption')))show('Properties/'+['Company','Group','User'][t]+'Properties.aspx?isDelete=1&'+['Company','Group','User'][t]+'Id='+id(o.sel));}
+// Deletes by a POST into the properties frame, with the anti-forgery field of the page's form.
+function deleteItem(){var t=type(),f=document.createElement('form');if(t&&confirm(o.sel.getAttribute('caption'))){f.method='post';f.target='p_wndProp';
+  f.action='Properties/'+['Company','Group','User'][t]+'Properties.aspx?isDelete=1&'+['Company','Group','User'][t]+'Id='+id(o.sel);
+  f.appendChild(document.querySelector('input[name=__AntiCsrfToken]').cloneNode());document.body.appendChild(f).submit();}}
 document.getElementById('tree').oncontextmenu=function(e){mnuRoot.popup(e.pageX,e.pageY);return false;};
 reloadTree();
 </script></body></html>
