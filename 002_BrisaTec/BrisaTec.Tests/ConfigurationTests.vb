@@ -133,7 +133,7 @@ Public Class ConfigurationTests
     End Sub
 
     <Fact>
-    Public Sub LatestBackupAndDefaultLogDeletionDateAreTheNewestFiles()
+    Public Sub LatestBackupIsTheNewestFileAndDefaultLogDeletionDateTheOldest()
         Dim settings As AppSettings = AppSettings.GetInstance()
         settings(AppSettings.eKey.InstallRoot) = Folder & "install/"
         MakeDated(Folder & "install/ServerResources/DbBackup/", "BrisaTec_{0}120000.mdb")
@@ -144,7 +144,7 @@ Public Class ConfigurationTests
         Assert.Equal(CType(listed(2), Hashtable)("CreationDate"), page.Latest)
         settings(AppSettings.eKey.ClientDirectory) = Folder & "client/"
         MakeDated(Folder & "client/Logs/", "{0}_TraceLog.xml")
-        Assert.Equal("01/03/2099", New LogPage().DefaultDeletionDate())
+        Assert.Equal("01/01/2099", New LogPage().DefaultDeletionDate())
     End Sub
 
 End Class

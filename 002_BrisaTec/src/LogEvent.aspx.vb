@@ -98,13 +98,9 @@ Public Class LogEvent
                     strDate = TransformToDate(strDate, "dd/mm/yyyy")
 
 
-                    ' keep first date for min date
-                    If nIndex = 0 Then
-                        ' Set only when the entry at index 0 after reversal is a matching file;
-                        ' otherwise it stays empty.
-                        m_strDateMin = strDate
-                    End If
-                    ' keep last date as max date
+                    ' keep first date for min date: the files come newest first, so the last one met is the oldest
+                    m_strDateMin = strDate
+                    ' keep last date as max date: the first one met is the newest
                     If m_strDateMax = "" Then m_strDateMax = strDate
 
 
