@@ -154,4 +154,17 @@ Public Class PanelTests
         Assert.True(package.Delete())
     End Sub
 
+    <Fact>
+    Public Sub CalculatedResponsePageListsTheCaptionsAsScriptStrings()
+        ' BuildCalculatedResponse puts the captions of the question's responses into '...' script strings
+        File.WriteAllLines(TestDatabase.Folder & "Units.qes", {"SURVEY|Units", "QUESTION|1|unit|Unit|single|1", "RESPONSE|1|1|Sales\North"})
+        Assert.True(SyvonixDAL.QueryFactory.GetQuery().Execute("INSERT INTO AV_Surveys(SurveyId,Name,ServerId,DataSource,DataSourceType) VALUES(54,'Units',1,'Units.qes',0)"))
+        SignIn("")
+        AppContext.OpenSurvey(54)
+        Dim page As New BrisaTec.BuildCalculatedResponse()
+        page.GetType().GetField("m_strQuestionKey", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(page, "Q1")
+        page.GetType().GetMethod("LoadResponse", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(page, Nothing)
+        Assert.Equal("'Sales\\North'", Field(page, "m_strResponsesList"))
+    End Sub
+
 End Class

@@ -67,7 +67,7 @@ Public Class BuildCalculatedResponse
         Dim r As IResponse
         For Each r In q.Responses
             If m_strResponsesList <> String.Empty Then m_strResponsesList &= ","
-            m_strResponsesList &= "'" & r.Caption.Replace("'", "\'") & "'"
+            m_strResponsesList &= "'" & HttpUtility.JavaScriptStringEncode(r.Caption) & "'"
         Next
 
         m_strResponseCaption = m_MyTranslation("txtNew")
