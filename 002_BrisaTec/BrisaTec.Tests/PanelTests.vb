@@ -155,8 +155,9 @@ Public Class PanelTests
     End Sub
 
     <Fact>
-    Public Sub CalculatedResponsePageListsTheCaptionsAsScriptStrings()
-        ' BuildCalculatedResponse puts the captions of the question's responses into '...' script strings
+    Public Sub CalculatedResponsePageListsTheCaptionsAsScriptStringsAndOpensWhenItsTreeIsNoLongerCached()
+        ' BuildCalculatedResponse puts the captions of the question's responses into '...' script strings; a response to edit whose
+        ' panel tree is no longer cached opens as a new one
         File.WriteAllLines(TestDatabase.Folder & "Units.qes", {"SURVEY|Units", "QUESTION|1|unit|Unit|single|1", "RESPONSE|1|1|Sales\North"})
         Assert.True(SyvonixDAL.QueryFactory.GetQuery().Execute("INSERT INTO AV_Surveys(SurveyId,Name,ServerId,DataSource,DataSourceType) VALUES(54,'Units',1,'Units.qes',0)"))
         SignIn("")
@@ -165,6 +166,13 @@ Public Class PanelTests
         page.GetType().GetField("m_strQuestionKey", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(page, "Q1")
         page.GetType().GetMethod("LoadResponse", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(page, Nothing)
         Assert.Equal("'Sales\\North'", Field(page, "m_strResponsesList"))
+        WebCache.RemoveValue("TvwRow")
+        page = New BrisaTec.BuildCalculatedResponse()
+        For Each f As String() In {({"m_strQuestionKey", "Q1"}), ({"m_strLocation", "TvwRow"}), ({"m_strEntryCode", "Q1R1"})}
+            page.GetType().GetField(f(0), BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(page, f(1))
+        Next
+        page.GetType().GetMethod("LoadResponse", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(page, Nothing)
+        Assert.Equal(AppContext.GetTranslation()("txtNew"), Field(page, "m_strResponseCaption"))
     End Sub
 
 End Class

@@ -113,7 +113,12 @@ Partial Class AsynchCalculatedResponse
         If CompileScript() Then
 
             Dim qc As IQuestionCollection = CType(WebCache.GetValue(m_strLocation), IQuestionCollection)
-            Dim q As IQuestion = qc.GetFromUniqueIdentifier(m_strQuestionKey)
+            Dim q As IQuestion = If(IsNothing(qc), Nothing, qc.GetFromUniqueIdentifier(m_strQuestionKey))
+            If IsNothing(q) Then
+                m_strErrorDescription = "Unknown error"
+                m_nErrorId = eErrorType.UNKNOWN_ERROR
+                Exit Sub
+            End If
 
             q.Refresh()
 

@@ -74,9 +74,9 @@ Public Class BuildCalculatedResponse
 
         If m_strEntryCode <> String.Empty Then
             Dim cachedQuestions As IQuestionCollection = CType(WebCache.GetValue(m_strLocation), SyvonixSurvey.IQuestionCollection)
-            Dim cachedQuestion As IQuestion = cachedQuestions.GetFromUniqueIdentifier(m_strQuestionKey)
+            Dim cachedQuestion As IQuestion = If(IsNothing(cachedQuestions), Nothing, cachedQuestions.GetFromUniqueIdentifier(m_strQuestionKey))
 
-            r = cachedQuestion.Responses.GetFromUniqueIdentifier(m_strEntryCode)
+            r = If(IsNothing(cachedQuestion), Nothing, cachedQuestion.Responses.GetFromUniqueIdentifier(m_strEntryCode))
             If Not IsNothing(r) Then
                 m_strResponseCaption = r.Caption
                 m_strScript = r.Script
