@@ -175,4 +175,19 @@ Public Class PanelTests
         Assert.Equal(AppContext.GetTranslation()("txtNew"), Field(page, "m_strResponseCaption"))
     End Sub
 
+    <Fact>
+    Public Sub ScriptEditorShowsTheStoredScriptAndCaptionsAsTheyAre()
+        ' ScriptToolBar writes a numeric calculated question's script into its textarea, and a closed one's response captions into its list
+        SignIn("")
+        Dim bar As New BrisaTec.ScriptToolBar() With {.GlobalScript = "comment = ""R&amp;D"" OR age > 40"}
+        bar.GetType().GetMethod("InitForm", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(bar, Nothing)
+        Dim area As String = CStr(Field(bar, "m_strTextArea"))
+        Assert.Equal(bar.GlobalScript, HttpUtility.HtmlDecode(area.Substring(area.IndexOf(">") + 1).Replace("</textarea>", "")))
+        bar = New BrisaTec.ScriptToolBar() With {.IsClosed = True}
+        bar.Responses.Add(CalculatedQuestionFactory.GetResponse("R&amp;D", "age < 40"))
+        bar.GetType().GetMethod("InitForm", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(bar, Nothing)
+        Dim list As String = CStr(Field(bar, "m_strResponsesList"))
+        Assert.Equal("R&amp;D", HttpUtility.HtmlDecode(list.Substring(list.IndexOf("class=""Item"">") + 13).Replace("</td></tr>", "")))
+    End Sub
+
 End Class

@@ -100,7 +100,7 @@ Public Class ScriptToolBar
                 m_strResponsesList &= "<tr><td height=""20px;"" style=""cursor:hand"" id=""TdMod_" & nIndex & """" _
                                         & " ModId=""" & nIndex & """" _
                                         & " onmousedown=""GetModalityScript(this);"" class=""Item"">" _
-                                        & MyEnum.Current.Caption _
+                                        & HttpUtility.HtmlEncode(MyEnum.Current.Caption) _
                                         & "</td></tr>"
 
                 nIndex += 1
@@ -113,7 +113,7 @@ Public Class ScriptToolBar
             Dim YRows As Integer = CInt(IIf(m_isCalculatedQuestion, 14, 10))
             Dim XCols As Integer = CInt(IIf(m_isCalculatedQuestion, 105, 96))
 
-            m_strTextArea = "<textarea  onmouseover=""Drop();"" onchange=""p_wndParent.m_isEdit=true;"" rows=""" & YRows & """ cols=""" & XCols & """ name=""EditScript"" id=""EditScript"" onmousedown=""GetFocus();"" oncontextmenu=""PopupMenu();return false;""  class=""WinFormCaption"">" & m_strGlobalScript & "</textarea>"
+            m_strTextArea = "<textarea  onmouseover=""Drop();"" onchange=""p_wndParent.m_isEdit=true;"" rows=""" & YRows & """ cols=""" & XCols & """ name=""EditScript"" id=""EditScript"" onmousedown=""GetFocus();"" oncontextmenu=""PopupMenu();return false;""  class=""WinFormCaption"">" & HttpUtility.HtmlEncode(m_strGlobalScript) & "</textarea>"
 
             m_strIsMod = "display:none"
             m_strStyle = String.Empty
