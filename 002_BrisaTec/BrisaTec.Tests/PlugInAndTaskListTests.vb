@@ -21,6 +21,18 @@ Public Class PlugInAndTaskListTests
     End Sub
 
     <Fact>
+    Public Sub PlugInPageSavesABlankPopupSizeAsZero()
+        ' PlugInPropertiesGeneral posts its width, height, left and top as typed, so a box left empty comes as ""
+        Dim page As New PlugInPropertiesGeneral()
+        TestDatabase.InRequest("admin", Sub()
+                                            GetType(Web.UI.Page).GetField("_request", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(page, Web.HttpContext.Current.Request)
+                                            GetType(PlugInPropertiesGeneral).GetMethod("SavePlugIn", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(page, Nothing)
+                                        End Sub, "txtName=Popup&AccessType=1&cmbViewMode=1&cmbPopupType=0&txtWidth=&txtHeight=300&txtLeft=&txtTop=")
+        Dim saved As New csPlugIn(CInt(GetType(PlugInPropertiesGeneral).GetField("m_nPlugInId", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(page)))
+        Assert.Equal({0, 300, 0, 0}, {saved.Width, saved.Height, saved.Left, saved.Top})
+    End Sub
+
+    <Fact>
     Public Sub TaskOneIsNeverDeletedAndChainsAreCut()
         Dim q As Query = QueryFactory.GetQuery()
         q.Execute("DELETE FROM AV_Tasks WHERE TaskId=1 OR UserId=1")
