@@ -21,6 +21,17 @@ Public Class PlugInAndTaskListTests
     End Sub
 
     <Fact>
+    Public Sub PlugInListGivesTheNamesAndDescriptionsBack()
+        ' PlugInsManagement reads the list's XML and shows the c and d attributes of each item
+        Dim p As New csPlugIn() With {.Name = "Sales & stats", .Description = "Charts & tables, it's quick", .Url = "http://127.0.0.1/stats"}
+        Assert.True(p.Save())
+        Dim list As New Xml.XmlDocument()
+        list.LoadXml(New csPlugInCollection().ToXml())
+        Dim item As Xml.XmlElement = CType(list.SelectSingleNode("/ROOT/item[@id='" & p.Id & "']"), Xml.XmlElement)
+        Assert.Equal({p.Name, p.Description}, {item.GetAttribute("c"), item.GetAttribute("d")})
+    End Sub
+
+    <Fact>
     Public Sub PlugInPageSavesABlankPopupSizeAsZero()
         ' PlugInPropertiesGeneral posts its width, height, left and top as typed, so a box left empty comes as ""
         Dim page As New PlugInPropertiesGeneral()

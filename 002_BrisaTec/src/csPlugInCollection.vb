@@ -65,9 +65,9 @@ Public Class csPlugInCollection
             ' Descriptions over 85 characters are cut to 82 plus "...", so a 100-character text
             ' becomes exactly 85.
             If strDescription.Length > 85 Then strDescription = strDescription.Substring(0, 82) & "..."
-            ' A backslash-escaped quote becomes &quot; so it cannot close the d attribute.
-            strDescription = csFormatting.JavaScriptEncode(strDescription).Replace("\""", "&quot;")
-            strXml &= "<item id=""" & MyPlugIn.Id & """ c=""" & MyPlugIn.Name & """ t=""0"" isV=""" & _
+            ' The name and description are HTML-encoded, so a quote, ampersand or angle bracket cannot break the XML.
+            strDescription = HttpUtility.HtmlEncode(strDescription)
+            strXml &= "<item id=""" & MyPlugIn.Id & """ c=""" & HttpUtility.HtmlEncode(MyPlugIn.Name) & """ t=""0"" isV=""" & _
                 IIf(MyPlugIn.isDisabled, "1", "0") & """ " _
                 & "d" _
                 & "=" & """" & strDescription & """" _
