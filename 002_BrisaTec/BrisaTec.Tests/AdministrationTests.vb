@@ -153,6 +153,26 @@ Public Class AdministrationTests
     End Sub
 
     <Fact>
+    Public Sub UserFormPostedBackToTheTreeDeleteAddressSavesAndKeepsTheUser()
+        Assert.True(QueryFactory.GetQuery().Execute("INSERT INTO AV_Users(UserId,UserName,UserLogin,GroupId) VALUES(62,'Kept','kept',2)"))
+        TestDatabase.InRequest("admin", Sub()
+                                            Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+                                            Dim form As Specialized.NameValueCollection = Activator.CreateInstance(GetType(Web.HttpRequest).Assembly.GetType("System.Web.WebROCollection"), True)
+                                            form.Add("ActionId", "1")
+                                            form.Add("nUserId", "0")
+                                            form.Add("nGroupId", "2")
+                                            GetType(Web.HttpRequest).GetField("http_method", flags).SetValue(Web.HttpContext.Current.Request, "POST")
+                                            GetType(Web.HttpRequest).GetMethod("SetForm", flags).Invoke(Web.HttpContext.Current.Request, {form})
+                                            Try
+                                                Call New BrisaTec.UserProperties().ProcessRequest(Web.HttpContext.Current)
+                                            Catch ex As Web.HttpUnhandledException
+                                                'After the action: the page's user control and lists' folder are not laid out in this host
+                                            End Try
+                                        End Sub, "isDelete=1&UserId=62")
+        Assert.Equal(62, User.FindByLogin("kept"))
+    End Sub
+
+    <Fact>
     Public Sub ConnectAsUserNeedsTheAdministratorsPassword()
         Dim session As AppContext.UserSession = AppContext.CreateSession(New User(1))
         Dim sessionCom As SyvonixExchange.ISessionCom = SyvonixExchange.SessionComFactory.GetClientSession()

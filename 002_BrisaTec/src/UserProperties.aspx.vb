@@ -70,8 +70,8 @@ Partial Public Class UserProperties
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
-        'The tree deletes by POST, so with the anti-forgery token
-        If Request.QueryString("isDelete") <> "" And Request.HttpMethod = "POST" Then
+        'The tree deletes by POST, so with the anti-forgery token, and posts no ActionId; this page's form posts back to the same address with one
+        If Request.QueryString("isDelete") <> "" And Request.HttpMethod = "POST" And Request.Params("ActionId") = "" Then
             m_nActionId = eActionId.Delete
         End If
 
