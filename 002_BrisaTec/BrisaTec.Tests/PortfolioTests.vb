@@ -127,6 +127,31 @@ Public Class PortfolioTests
     End Sub
 
     <Fact>
+    Public Sub OnlyTheOwnerChangesAFolderOpenedFromItsLink()
+        ' The analyst opens the manager's folder in SelFoldersIFrame from its folder link, and renames, re-options and deletes
+        Dim managers As IPortfolio = PortfolioFactory.GetPortfolio()
+        managers.Name = "Manager's"
+        managers.SurveyId = 1
+        Assert.True(managers.Save(New User(3)))
+        Dim item As IPortfolioItem = PortfolioFactory.GetPortfolioItem(0)
+        item.Name = "Sex by age"
+        item.PortfolioId = managers.Id
+        Assert.True(item.Save())
+        TestDatabase.InRequest("analyst", Sub()
+                                              Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+                                              Dim folder As New BrisaTec.SelFoldersIFrame()
+                                              GetType(Web.UI.Page).GetField("_request", flags).SetValue(folder, Web.HttpContext.Current.Request)
+                                              folder.GetType().GetField("m_nFolderId", flags).SetValue(folder, managers.Id)
+                                              For Each action As String In {"SavePortfolio", "RenamePortfolioItem", "SaveLoadingOptions", "DeletePortfolioItem"}
+                                                  folder.GetType().GetMethod(action, flags).Invoke(folder, Nothing)
+                                              Next
+                                          End Sub, "FolderName=Analyst's&FolderContentId=" & item.Id & "&FolderContentCaption=Sales&loadingOptions=XTabSettings:0")
+        Dim kept As IPortfolio = PortfolioFactory.GetPortfolio(managers.Id)
+        Assert.Equal("Manager's", kept.Name)
+        Assert.Equal(ePortfolioItemLoadingType.Dynamic, kept.Items.Single(Function(i) i.Name = "Sex by age").LoadingOptions("XTabSettings"))
+    End Sub
+
+    <Fact>
     Public Sub ImportPastTheRightsPortfolioLimitIsRefused()
         ' ImportPortfolioIFrame counts the user's portfolios of the survey in AV_Folders, where they are saved
         Dim q As Query = QueryFactory.GetQuery()

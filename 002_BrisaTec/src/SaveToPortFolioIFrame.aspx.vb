@@ -214,7 +214,7 @@ Public Class SaveToPortFolioIFrame
     ''' Whether the user may save in that folder, as SaveToPortFolioAsynch allows it
     ''' </summary>
     ''' -----------------------------------------------------------------------------
-    Private Function IsAllowedFolder(ByVal nFolderId As Integer) As Boolean
+    Friend Shared Function IsAllowedFolder(ByVal nFolderId As Integer) As Boolean
         Dim Port As IPortfolio = PortfolioFactory.GetPortfolio(nFolderId)
         Return Not IsNothing(Port) AndAlso SaveToPortFolioAsynch.IsAllowed(Port.ApplyTo, Port.CreatedBy)
     End Function

@@ -105,7 +105,7 @@ Partial Public Class SelFoldersIFrame
                     Dim currentPortfolioItemId As Integer = CInt(portfolioItemIds(j))
                     If currentPortfolioItemId <> 0 Then
                         Dim curPortfolioItem As Analysis.UserData.IPortfolioItem = Analysis.UserData.PortfolioFactory.GetPortfolioItem(currentPortfolioItemId)
-                        If Not IsNothing(curPortfolioItem) Then
+                        If Not IsNothing(curPortfolioItem) AndAlso SaveToPortFolioIFrame.IsAllowedFolder(curPortfolioItem.PortfolioId) Then
                             curPortfolioItem.ChangeOrder(i)
                             i += 1
                         End If
@@ -155,7 +155,7 @@ Partial Public Class SelFoldersIFrame
             CurrentPortfolio.Settings.ExportOptions = Analysis.XTab.MergeOptionsFactory.GetExportOptions(xmlDoc.DocumentElement)
         End If
 
-        If CurrentPortfolio.Save Then
+        If SaveToPortFolioAsynch.IsAllowed(CurrentPortfolio.ApplyTo, CurrentPortfolio.CreatedBy) AndAlso CurrentPortfolio.Save Then
         Else
             m_nErrorId = -1
             m_strErrorDescription = "Unknown error"
@@ -173,7 +173,7 @@ Partial Public Class SelFoldersIFrame
 
         CurrentPortfolioItem.Name = Trim(Request.Params("FolderContentCaption"))
 
-        If CurrentPortfolioItem.Save Then
+        If SaveToPortFolioIFrame.IsAllowedFolder(CurrentPortfolioItem.PortfolioId) AndAlso CurrentPortfolioItem.Save Then
         Else
             m_nErrorId = -1
             m_strErrorDescription = "Unknown error"
@@ -199,7 +199,7 @@ Partial Public Class SelFoldersIFrame
             CurrentPortfolioItem.LoadingOptions.Update(itemId, CType(loadingOption, Analysis.UserData.ePortfolioItemLoadingType))
         Next
 
-        If CurrentPortfolioItem.Save Then
+        If SaveToPortFolioIFrame.IsAllowedFolder(CurrentPortfolioItem.PortfolioId) AndAlso CurrentPortfolioItem.Save Then
         Else
             m_nErrorId = -1
             m_strErrorDescription = "Unknown error"
@@ -215,7 +215,7 @@ Partial Public Class SelFoldersIFrame
         Dim CurrentPortfolioItem As Analysis.UserData.IPortfolioItem = Analysis.UserData.PortfolioFactory.GetPortfolioItem(CType(Request.Params("FolderContentId"), Integer))
         m_nFolderId = CurrentPortfolioItem.PortfolioId
 
-        If CurrentPortfolioItem.Delete Then
+        If SaveToPortFolioIFrame.IsAllowedFolder(CurrentPortfolioItem.PortfolioId) AndAlso CurrentPortfolioItem.Delete Then
         Else
             m_nErrorId = -1
             m_strErrorDescription = "Unknown error"
