@@ -145,9 +145,14 @@ Public Class PortfolioTests
                                               For Each action As String In {"SavePortfolio", "RenamePortfolioItem", "SaveLoadingOptions", "DeletePortfolioItem"}
                                                   folder.GetType().GetMethod(action, flags).Invoke(folder, Nothing)
                                               Next
-                                          End Sub, "FolderName=Analyst's&FolderContentId=" & item.Id & "&FolderContentCaption=Sales&loadingOptions=XTabSettings:0")
+                                              ' and the export options of the profile settings, by the folder's id
+                                              Dim settings As New BrisaTec.ProfileSettingsAsynch()
+                                              GetType(Web.UI.Page).GetField("_request", flags).SetValue(settings, Web.HttpContext.Current.Request)
+                                              settings.GetType().GetMethod("SavePortfolioSettings", flags).Invoke(settings, Nothing)
+                                          End Sub, "FolderName=Analyst's&FolderContentId=" & item.Id & "&FolderContentCaption=Sales&loadingOptions=XTabSettings:0&portfolioId=" & managers.Id & "&exportImageType=1&exportOneTabPerSheet=true")
         Dim kept As IPortfolio = PortfolioFactory.GetPortfolio(managers.Id)
         Assert.Equal("Manager's", kept.Name)
+        Assert.False(kept.Settings.ExportOptions.IsOneTabPerSheet)
         Assert.Equal(ePortfolioItemLoadingType.Dynamic, kept.Items.Single(Function(i) i.Name = "Sex by age").LoadingOptions("XTabSettings"))
     End Sub
 

@@ -263,7 +263,7 @@ Public Class ProfileSettingsAsynch
 
         If IsNothing(portfolio) Then
             WebCache.SetValue("PortfolioMergeOptions", portfolioSettings)
-        Else
+        ElseIf SaveToPortFolioAsynch.IsAllowed(portfolio.ApplyTo, portfolio.CreatedBy) Then
             portfolio.Save()
         End If
 
