@@ -37,6 +37,17 @@ Public Class WorkbookTests
         Return path
     End Function
 
+    ''' <summary>Edits an exported workbook and checks that its import is refused with that message.</summary>
+    Private Shared Sub AssertRefused(ByVal edit As Action(Of xlsgen.IXlsWorkbook), ByVal message As String)
+        Dim path As String = Exported("Administrator")
+        Dim book As xlsgen.IXlsWorkbook = New xlsgen.CoXlsEngineClass().Open(path, path)
+        edit(book)
+        book.Close()
+        Dim import As New BrisaTec.csCompanyImportExport(path)
+        Assert.False(import.Import())
+        Assert.Equal(message, import.LastException.Message)
+    End Sub
+
     <Fact>
     Public Sub ExportedWorkbookWithARenamedUserIsImportedBack()
         Dim path As String = Exported("Chief administrator")
@@ -51,35 +62,19 @@ Public Class WorkbookTests
 
     <Fact>
     Public Sub WorkbookOfAnotherVersionOrWithABadRightIdIsRefused()
-        Dim path As String = Exported("Administrator")
-        Dim book As xlsgen.IXlsWorkbook = New xlsgen.CoXlsEngineClass().Open(path, path)
-        book.WorksheetByIndex(1).Label(3, 2) = "1.2"
-        book.Close()
-        Dim import As New BrisaTec.csCompanyImportExport(path)
-        Assert.False(import.Import())
-        Assert.Equal("The information of version is incorrect", import.LastException.Message)
-        path = Exported("Administrator")
-        book = New xlsgen.CoXlsEngineClass().Open(path, path)
-        book.WorksheetByIndex(3).Label(2, 1) = "x"
-        book.Close()
-        import = New BrisaTec.csCompanyImportExport(path)
-        Assert.False(import.Import())
-        Assert.Equal("Incorrect right id", import.LastException.Message)
+        AssertRefused(Sub(book) book.WorksheetByIndex(1).Label(3, 2) = "1.2", "The information of version is incorrect")
+        AssertRefused(Sub(book) book.WorksheetByIndex(3).Label(2, 1) = "x", "Incorrect right id")
     End Sub
 
     <Fact>
     Public Sub UserRowOutsideAGroupIsRefused()
-        Dim path As String = Exported("Administrator")
-        Dim book As xlsgen.IXlsWorkbook = New xlsgen.CoXlsEngineClass().Open(path, path)
-        book.WorksheetByIndex(2).Label(3, 4) = ""
-        book.WorksheetByIndex(2).Label(3, 3) = ""
-        For Each cell As String() In {({"6", "Someone"}), ({"7", "someone@localhost"}), ({"8", "someone"}), ({"10", "1"}), ({"11", "2057"})}
-            book.WorksheetByIndex(2).Label(3, CInt(cell(0))) = cell(1)
-        Next
-        book.Close()
-        Dim import As New BrisaTec.csCompanyImportExport(path)
-        Assert.False(import.Import())
-        Assert.Equal("The user is not into company or group", import.LastException.Message)
+        AssertRefused(Sub(book)
+                          book.WorksheetByIndex(2).Label(3, 4) = ""
+                          book.WorksheetByIndex(2).Label(3, 3) = ""
+                          For Each cell As String() In {({"6", "Someone"}), ({"7", "someone@localhost"}), ({"8", "someone"}), ({"10", "1"}), ({"11", "2057"})}
+                              book.WorksheetByIndex(2).Label(3, CInt(cell(0))) = cell(1)
+                          Next
+                      End Sub, "The user is not into company or group")
     End Sub
 
     <Fact>
@@ -101,23 +96,15 @@ Public Class WorkbookTests
 
     <Fact>
     Public Sub AllocationOfAnUnknownPackageOrAQuestionRowBeforeAnyPackageIsRefused()
-        Dim path As String = Exported("Administrator")
-        Dim book As xlsgen.IXlsWorkbook = New xlsgen.CoXlsEngineClass().Open(path, path)
-        book.WorksheetByIndex(6).Label(2, 1) = "No such package"
-        book.WorksheetByIndex(6).Label(2, 3) = "Analyst"
-        book.Close()
-        Dim import As New BrisaTec.csCompanyImportExport(path)
-        Assert.False(import.Import())
-        Assert.Equal("Cannot found the package with name No such package", import.LastException.Message)
-        path = Exported("Administrator")
-        book = New xlsgen.CoXlsEngineClass().Open(path, path)
-        For Each cell As String() In {({"1", ""}), ({"2", ""}), ({"3", ""}), ({"4", "comment"})}
-            book.WorksheetByIndex(5).Label(2, CInt(cell(0))) = cell(1)
-        Next
-        book.Close()
-        import = New BrisaTec.csCompanyImportExport(path)
-        Assert.False(import.Import())
-        Assert.Equal("Cannot obtain the key of the question for row 2.", import.LastException.Message)
+        AssertRefused(Sub(book)
+                          book.WorksheetByIndex(6).Label(2, 1) = "No such package"
+                          book.WorksheetByIndex(6).Label(2, 3) = "Analyst"
+                      End Sub, "Cannot found the package with name No such package")
+        AssertRefused(Sub(book)
+                          For Each cell As String() In {({"1", ""}), ({"2", ""}), ({"3", ""}), ({"4", "comment"})}
+                              book.WorksheetByIndex(5).Label(2, CInt(cell(0))) = cell(1)
+                          Next
+                      End Sub, "Cannot obtain the key of the question for row 2.")
     End Sub
 
 End Class
